@@ -1,0 +1,32 @@
+using System.CodeDom.Compiler;
+using System.ComponentModel;
+using System.Diagnostics;
+using System.Xml.Serialization;
+using System.ServiceModel;
+
+namespace AxisInterface.PACSAxisService
+{
+    [DebuggerStepThrough()]
+    [GeneratedCode("System.ServiceModel", "4.0.0.0")]
+    [EditorBrowsable(EditorBrowsableState.Advanced)]
+    [MessageContract(WrapperName = "GetAntipassbackDataList", WrapperNamespace = "http://www.axis.com/vapix/ws/pacs", IsWrapped = true)]
+    public class GetAntipassbackDataListRequest
+    {
+
+        [MessageBodyMember(Namespace = "http://www.axis.com/vapix/ws/pacs", Order = 0)]
+        public int Limit;
+
+        [MessageBodyMember(Namespace = "http://www.axis.com/vapix/ws/pacs", Order = 1)]
+        public string StartReference;
+
+        public GetAntipassbackDataListRequest()
+        {
+        }
+
+        public GetAntipassbackDataListRequest(int Limit, string StartReference)
+        {
+            this.Limit = Limit;
+            this.StartReference = StartReference;
+        }
+    }
+}

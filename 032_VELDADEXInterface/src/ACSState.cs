@@ -1,0 +1,12 @@
+namespace VELDADEXInterface
+{
+    /// <summary>
+    /// States to which a mask applies: online, offline, or both.
+    /// </summary>
+    public enum ACSState
+    {
+        Online,
+        Offline,
+        Both
+    }
+}

@@ -1,0 +1,31 @@
+namespace UCommon.Enum
+{ 
+    /// <summary>
+    /// Values are implicit, 0 to 9. Inserting a member renumbers everything after it.
+    /// </summary>
+    public enum AccessConfigType : int
+    {
+        Single,
+        Primary,
+        Secondary,
+        Turnstile,
+        Elevator_NoFloorFeedback,
+        Elevator_FloorFeedback,
+        Elevator_Otis,
+        Elevator_Veldadex,
+        Elevator_TyssenKrupp,
+        Elevator_Mitsubishi
+    }
+   
+    /// <summary>
+    /// Values are implicit, 0 to 3.
+    /// </summary>
+    public enum DoorMaskType : int
+    {
+        MaskDoorForced,
+        UnmaskDoorForced,
+        MaskDoorHeld,
+        UnmaskDoorHeld
+    }
+    
+}

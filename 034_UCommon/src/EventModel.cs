@@ -1,0 +1,29 @@
+using System;
+
+namespace UCommon
+{
+    public enum EventSource : int
+    {
+        Driver = 0x00,
+        Controller = 0x01,
+        SubController = 0x02,
+        Reader = 0x03,
+        Door = 0x04,
+        Monitor = 0x05,
+        Control = 0x06,
+        Camera = 0x07
+    }
+
+    /// <summary>
+    /// Levels combine as bits, e.g. LOG | ALARM = 0x0005. NONE sets no bit, so test with HasFlag or
+    /// a mask, not equality.
+    /// </summary>
+    [Flags]
+    public enum EventLogLevel : int
+    {
+        NONE = 0x0000,
+        LOG = 0x0001,
+        DISPLAY = 0x0002,
+        ALARM = 0x0004,
+    }
+}

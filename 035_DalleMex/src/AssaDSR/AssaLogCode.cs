@@ -1,0 +1,132 @@
+namespace DalleMex.AssaDSR
+{
+    /// <summary>
+    /// Event codes reported by the lock server, one per log entry. Each member has an explicit
+    /// value because the number is what arrives on the wire, so existing values must never be
+    /// renumbered or reused; new codes go at the end with the next free number.
+    /// </summary>
+    public enum AssaLogCode 
+    {
+        /// <summary>
+        /// Zero is also what an uninitialized AssaLogCode holds, so a default value reads as
+        /// PROPRIETARY rather than as "no event".
+        /// </summary>
+        PROPRIETARY = 0
+      , DOOR_FORCED = 1
+      , DOOR_HELD = 2
+      , DOOR_BOLTTHROWN = 3
+      , DOOR_BOLTRETRACTED = 4
+      , MODE_PROGRAMMING = 5
+      , MODE_LOCKOUT = 6
+      , MODE_LOCKOUT_TIMED = 7
+      , MODE_LOCKOUT_USER = 8
+      , MODE_RELOCK = 9
+      , MODE_EMERGENCY = 10
+      , MODE_PANIC = 11
+      , MODE_RESET = 12
+      , MODE_NORMAL = 13
+      , MODE_PASSAGE = 14
+      , MODE_PASSAGE_TIMED = 15
+      , MODE_PASSAGE_USER = 16
+      , MODE_LOCKED = 17
+      , MODE_LOCKED_TIMED = 18
+      , MODE_LOCKED_USER = 19
+      , MODE_SECURED = 20
+      , MODE_PANIC_END = 21
+      , BATTERY_DEPLETED = 22
+      , BATTERY_REPLACED = 23
+      , BATTERY_CRITICAL = 24
+      , BATTERY_WARN = 25
+      , BATTERY_CHECK_ERROR = 26
+      , USER_MODIFY = 27
+      , USER_REVOKE = 28
+      , USER_ADD = 29
+      , USER_BADTIME = 30
+      , USER_INVALID = 31
+      , USER_OK = 32
+      , ACCESS_DENIED = 33
+      , ACCESS_DENIED_INVALID_PIN = 34
+      , ACCESS_DENIED_SCHEDULE = 35
+      , ACCESS_DENIED_LOCKOUT = 36
+      , ACCESS_DENIED_BOLTED = 37
+      , ACCESS_DENIED_EXPIRED = 38
+      , ACCESS_DENIED_BUSY = 39
+      , ACCESS_DENIED_SUSPENDED = 40
+      , ACCESS_DENIED_PANIC = 41
+      , ACCESS_DENIED_PASSAGE = 42
+      , ACCESS_GRANTED = 43
+      , ACCESS_GRANTED_REMOTEUNLOCK = 44
+      , ACCESS_GRANTED_ONE_TIME_USER = 45
+      , ACCESS_GRANTED_NOTIFY = 46
+      , ACCESS_GRANTED_DEADBOLT_OVERRIDE = 47
+      , ACCESS_KEYOVERRIDE = 48
+      , ACCESS_INVALIDENTRY = 49
+      , AUTHORIZATION_SUCCESS_COMMUSER = 50
+      , AUTHORIZATION_DENY_COMMUSER = 51
+      , AUTHORIZATION_SUCCESS_MASTER = 52
+      , AUTHORIZATION_FAIL_MASTER = 53
+      , LOG_LOGCLEARED = 54
+      , LOG_LOGWRAPPED = 55
+      , FIRMWARE_UPDATE_ABORT = 56
+      , FIRMWARE_UPDATE_ERROR = 57
+      , FIRMWARE_UPDATE_TIMEOUT = 58
+      , FIRMWARE_UPDATE_SUCCESS = 59
+      , FIRMWARE_UPDATE_FAIL = 60
+      , DB_USERDB_RESET = 61
+      , DB_USERDB_RESET_USER = 62
+      , CLOCK_DATETIMESET = 63
+      , CLOCK_DSTFORWARD = 64
+      , CLOCK_DSTBACK = 65
+      , CLOCK_ERROR = 66
+      , CLOCK_RESET = 67
+      , NVRAM_CLEAR = 68
+      , NVRAM_OK = 69
+      , NVRAM_CLEAR_USER = 70
+      , NVRAM_LAYUT_CHANGED = 71
+      , NVRAM_CHECKSUM = 72
+      , HW_MORTISE_ERROR = 73
+      , HW_POWER_ERROR = 74
+      , HW_DPAC_ERROR = 75
+      , COMMUNICATION_ERROR = 76
+      , COMMUNICATION_TIMEOUT = 77
+      , COMMUNICATION_HW_DISABLED = 78
+      , COMMUNICATION_START = 79
+      , COMMUNICATION_END = 80
+      , RESET_PERFORMED = 81
+      , REMOTE_AUTHORIZATION_REQUEST = 82
+      , RXOVERRUN = 83
+      , ACCESSPOINT_RXHELD = 84
+      , ACCESSPOINT_DELETED = 85
+      , ACCESSPOINT_CREATED = 86
+      , ACCESSPOINT_REPLACED = 87
+      , ACCESSPOINT_CONFIRMED = 88
+      , ACCESSPOINT_UNCONFIRMED = 89
+      , ACCESSPOINT_ONLINE = 90
+      , ACCESSPOINT_OFFLINE = 91
+      , ACCESSPOINT_REQUEST_CLOCK_RESET = 92
+      , INTERNAL_ERROR = 93
+      , LOG_RETRIEVED = 94
+      , FIRMWARE_TAMPERED = 95
+      , LOCK_TAMPERED = 96
+      , AUDIT_LOG = 97
+      , MISSED_CALLBACKS_FROM_DSR = 98
+      , INTEGRITY_CHECK_FAILED = 99
+      , PRESENT_ON_BLACKLIST = 100
+      , BLACKLIST_CLEARED = 101
+      , BLACKLIST_LOADED = 102
+      , ESCAPE_RETURN_START = 103
+      , ESCAPE_RETURN_END = 104
+      , ACCESSPOINT_ENABLE_ENHANCED_MODE = 105
+      , ACCESSPOINT_DISABLE_ENHANCED_MODE = 106
+      , ACCESSPOINT_CHANGE_POWER_TYPE = 107
+      , BULK_IMPORT_STATUS = 108
+      , PRIVACY_START = 109
+      , PRIVACY_END = 110
+      , ACCESS_DENIED_PRIVACY = 111
+      , DOOR_OPEN = 112
+      , DOOR_CLOSE = 113
+      , DOOR_EXIT = 114
+      , ACCESS_DENIED_NOTACTIVATED = 115
+      , ACCESS_DENIED_DEACTIVATED = 116
+    }
+}

@@ -1,0 +1,9 @@
+using System;
+
+namespace SecurityLib
+{
+	public interface ISecurityObjectManager
+	{
+		string GetSecurityObjectName( Guid securityId );
+	}
+}

@@ -1,0 +1,7 @@
+namespace SecurityLib.Interfaces
+{
+	public interface ISecurityWSProvider
+	{
+		SecurityLib.Proxy.Security.Security SecurityWS { get; }
+	}
+}
