@@ -10,6 +10,8 @@ namespace SyteDex
     {
         None,          // There will be no logging
         Error,         // Only Errors are reported
+        Normal,        // Normal operation: no debug lines
+        Information,   // Debug switched on: Debug, Performance and Trace lines are written
         Debug,         // Debug message as written out
         Performance,   // Debug message plus performance stats
         Trace          // Debug messages with method enter and exit

@@ -32,7 +32,11 @@ namespace SyteDex.Enums
         /// <summary>
         /// Shutting down the software module
         /// </summary>
-        Shutdown  
+        Shutdown,
+        /// <summary>
+        /// Server not reachable; a reconnect reuses the existing client
+        /// </summary>
+        Offline
       
         #endregion
     }

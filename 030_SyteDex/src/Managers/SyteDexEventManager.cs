@@ -116,22 +116,22 @@ namespace SyteDex.Managers
                                     switch (eventArr[5])
                                     {
                                         case "10": //locked - open
-                                            tempDoor.PhysicalState = Enums.DoorState.DoorStateUnknown;
+                                            tempDoor.PhysicalState = Enums.DoorPhysicalState.Unknown;
                                             tempDoor.DoorOpen = true;
                                             tempDoor.DoorLocked = true;
                                             break;
                                         case "11": //unlocked - open
-                                            tempDoor.PhysicalState = Enums.DoorState.DoorStateOpen;
+                                            tempDoor.PhysicalState = Enums.DoorPhysicalState.Open;
                                             tempDoor.DoorOpen = true;
                                             tempDoor.DoorLocked = false;
                                             break;
                                         case "0": //locked - closed
-                                            tempDoor.PhysicalState = Enums.DoorState.DoorStateClosed;
+                                            tempDoor.PhysicalState = Enums.DoorPhysicalState.Closed;
                                             tempDoor.DoorOpen = false;
                                             tempDoor.DoorLocked = true;
                                             break;
                                         case "1": //unlocked - closed
-                                            tempDoor.PhysicalState = Enums.DoorState.DoorStateClosed;
+                                            tempDoor.PhysicalState = Enums.DoorPhysicalState.Closed;
                                             tempDoor.DoorOpen = false;
                                             tempDoor.DoorLocked = false;
                                             break;
@@ -139,7 +139,7 @@ namespace SyteDex.Managers
                                         // open and locked flags keep their previous values, and
                                         // the state is still published.
                                         default:
-                                            tempDoor.PhysicalState = Enums.DoorState.DoorStateUnknown;
+                                            tempDoor.PhysicalState = Enums.DoorPhysicalState.Unknown;
                                             break;
                                     }
                                     _system.StateManager.SetDoorState(tempDoor);
@@ -621,32 +621,32 @@ namespace SyteDex.Managers
                     // Lock-only codes store a lock state in PhysicalState and leave DoorOpen as it
                     // was.
                     case "OO003": //Door is locked
-                        tempDoor.PhysicalState = Enums.DoorState.LockStateLocked;
+                        tempDoor.PhysicalState = Enums.DoorPhysicalState.Locked;
                         tempDoor.DoorLocked = true;
                         _system.StateManager.SetDoorState(tempDoor);
                         break;
                     case "OO004":
                     case "OO006": //Door is unlocked
-                        tempDoor.PhysicalState = Enums.DoorState.LockStateUnlocked;
+                        tempDoor.PhysicalState = Enums.DoorPhysicalState.Unlocked;
                         tempDoor.DoorLocked = false;
                         _system.StateManager.SetDoorState(tempDoor);
                         break;
                     // Held and forced both mark the door as open and locked.
                     case "IO008": //Door is held
-                        tempDoor.PhysicalState = Enums.DoorState.DoorStateHeld;
+                        tempDoor.PhysicalState = Enums.DoorPhysicalState.Held;
                         tempDoor.DoorOpen = true;
                         tempDoor.DoorLocked = true;
                         _system.StateManager.SetDoorState(tempDoor);
                         break;
                     case "IO009": //Door is forced
-                        tempDoor.PhysicalState = Enums.DoorState.DoorStateForced;
+                        tempDoor.PhysicalState = Enums.DoorPhysicalState.Forced;
                         tempDoor.DoorOpen = true;
                         tempDoor.DoorLocked = true;
                         _system.StateManager.SetDoorState(tempDoor);
                         break;
                     // Closing resets the physical state but leaves DoorLocked as it was.
                     case "IO011": //Door is closed
-                        tempDoor.PhysicalState = Enums.DoorState.DoorStateClosed;
+                        tempDoor.PhysicalState = Enums.DoorPhysicalState.Closed;
                         tempDoor.DoorOpen = false;
                         _system.StateManager.SetDoorState(tempDoor);
                         break;

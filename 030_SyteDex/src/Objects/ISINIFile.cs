@@ -27,7 +27,7 @@ namespace SyteDex.Objects
         public ISINIFile(string ININame)
         {
             var fullName = Assembly.GetExecutingAssembly().CodeBase;
-            path = fullName.Replace("file:///", "").Replace(".dll", ".ini");
+            path = new Uri(fullName).LocalPath.Replace(".dll", ".ini");
         }
 
         public void IniWriteValue(string Section, string Key, string Value)
