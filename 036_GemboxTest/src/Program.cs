@@ -419,11 +419,11 @@ namespace GemboxTest
             switch (rStyle)
             {
                 case ReportStyle.Row:
-                    doc = DocumentModel.Load(baseFolder + "\\rowTemplate.docx");
+                    doc = DocumentModel.Load(Path.Combine(baseFolder, "rowTemplate.docx"));
 
                     break;
                 case ReportStyle.Column:
-                    doc = DocumentModel.Load(baseFolder + "\\colTemplate.docx");
+                    doc = DocumentModel.Load(Path.Combine(baseFolder, "colTemplate.docx"));
 
                     break;
             }
