@@ -42,7 +42,7 @@ namespace Dorvevia.ScpdNet.Wrapper
                 IntPtr pConfigCmnd = Marshal.AllocHGlobal(CfgCmndBufferSize);
 
                 Marshal.WriteInt16(pConfigCmnd, command);
-                Marshal.WriteInt16((IntPtr)((Int32)pConfigCmnd + 2), 0);
+                Marshal.WriteInt16(pConfigCmnd, 2, 0);
 
 #if DEBUG_X86_64
                 IntPtr pConfigData = (IntPtr)(pConfigCmnd.ToInt64() + (Int32)Marshal.OffsetOf(typeof(CFG_CMND), "cfgCmndBuffer"));
@@ -114,7 +114,7 @@ namespace Dorvevia.ScpdNet.Wrapper
                 try
                 {
                     Marshal.WriteInt16(pConfigCmnd, command);
-                    Marshal.WriteInt16((IntPtr)((Int32)pConfigCmnd + 2), 0);
+                    Marshal.WriteInt16(pConfigCmnd, 2, 0);
 
 #if DEBUG_X86_64
                     IntPtr pConfigData = (IntPtr)(pConfigCmnd.ToInt64() + 
@@ -272,7 +272,7 @@ namespace Dorvevia.ScpdNet.Wrapper
                     pConfigCmndSIO = Marshal.AllocHGlobal(CfgCmndBufferSize);
 
                     Marshal.WriteInt16(pConfigCmndSIO, command);
-                    Marshal.WriteInt16((IntPtr)((Int32)pConfigCmndSIO + 2), 0);
+                    Marshal.WriteInt16(pConfigCmndSIO, 2, 0);
 
 #if DEBUG_X86_64
                     IntPtr pConfigSIOData = (IntPtr)(pConfigCmndSIO.ToInt64() + 
