@@ -241,10 +241,10 @@ namespace GemBox.Document
                 var m = tb.TextBoxFormat.InternalMargin;
                 var fit = tb.TextBoxFormat.AutoFit == TextAutoFit.ResizeShapeToFitText ? "mso-fit-shape-to-text:t" : "";
                 var anchor = tb.TextBoxFormat.VerticalAlignment == VerticalAlignment.Center ? "middle" : tb.TextBoxFormat.VerticalAlignment == VerticalAlignment.Bottom ? "bottom" : "top";
-                sb.AppendFormat(Inv, "<v:shape id=\"{0}\" type=\"#_x0000_t202\" style=\"{1};v-text-anchor:{2}\" {3} {4}>{10}<v:textbox inset=\"{5}pt,{6}pt,{7}pt,{8}pt\" style=\"{9}\"><w:txbxContent>",
+                sb.AppendFormat(Inv, "<v:rect id=\"{0}\" style=\"{1};v-text-anchor:{2}\" {3} {4}>{10}<v:textbox inset=\"{5}pt,{6}pt,{7}pt,{8}pt\" style=\"{9}\"><w:txbxContent>",
                     id, style, anchor, stroke, fill, m.Left, m.Top, m.Right, m.Bottom, fit, fillChild);
                 foreach (var b in tb.Blocks) sb.Append(WriteBlock(b, ctx).OuterXml);
-                sb.Append("</w:txbxContent></v:textbox></v:shape>");
+                sb.Append("</w:txbxContent></v:textbox></v:rect>");
             }
             else sb.AppendFormat("<v:rect id=\"{0}\" style=\"{1}\" {2} {3}>{4}</v:rect>", id, style, stroke, fill, fillChild);
             return sb.Append("</w:pict>").ToString();
