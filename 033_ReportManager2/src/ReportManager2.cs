@@ -56,7 +56,7 @@ namespace ReportManager2
                 DBPassword = _functions.xKeyShow(ref DBPassowrd, "IMY");
                 SqlServer = int.Parse(_functions.ReadSys1("OS", "SQL_Server"));
 
-                AbsolutePath = (Filename.EndsWith(@"\") ? Filename : Filename + @"\") + databaseName;
+                AbsolutePath = Path.Combine(Filename, databaseName);
 
                 // We can alter Database Type if necessary in the OS.INI
                 switch ((DatabaseType)SqlServer)
