@@ -4,6 +4,7 @@ using System.Xml;
 using System.Data;
 using System.Globalization;
 using Seer.BaseLibCS;
+using SecurityLib;
 
 namespace UserModel
 {

@@ -1275,7 +1275,7 @@ namespace SecurityLib.Server
                 {
                     try
                     {
-                        user = UserManager.CreateActiveDirectoryUser(identity.Name, null);
+                        user = (global::UserModel.Server.CUser)UserManager.CreateActiveDirectoryUser(identity.Name, null);
                     }
                     catch (Exception e)
                     {

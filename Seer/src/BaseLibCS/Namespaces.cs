@@ -1,0 +1,22 @@
+// Seer base library: namespaces that 037_SecurityLib only imports (each holds this one marker type).
+namespace Seer { internal static class NamespaceMarker { } }
+namespace Seer.Utilities { internal static class NamespaceMarker { } }
+namespace Seer.Logging { internal static class NamespaceMarker { } }
+namespace Seer.DataAccess { internal static class NamespaceMarker { } }
+namespace Seer.SharedTypes { internal static class NamespaceMarker { } }
+namespace Seer.Common { internal static class NamespaceMarker { } }
+namespace Seer.Database.Registration { internal static class NamespaceMarker { } }
+namespace Seer.Database.BaseLibCS { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Utilities { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Properties { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Objects { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Events { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Diagnostics { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Database { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Cryptography { internal static class NamespaceMarker { } }
+namespace Seer.BaseLibCS.Configuration { internal static class NamespaceMarker { } }
+namespace Seer.DirectoryServices.ActiveDirectory.Converters { internal static class NamespaceMarker { } }
+namespace Seer.DirectoryServices.ActiveDirectory.Configuration { internal static class NamespaceMarker { } }
+namespace SeerLogSources { internal static class NamespaceMarker { } }
+namespace SecurityServicesLib { internal static class NamespaceMarker { } }
+namespace Ixtano.CommonLib.DirectoryServices { internal static class NamespaceMarker { } }

@@ -1,0 +1,146 @@
+// Seer base library (the maker's own, in no registry): Active Directory access over LDAP (System.DirectoryServices).
+// The LDAP server is named by the settings ActiveDirectory/Path (e.g. LDAP://127.0.0.1/DC=example,DC=com), User and Password.
+using System;
+using System.Collections.Generic;
+using System.DirectoryServices;
+using System.Linq;
+using System.Security.Principal;
+
+namespace Seer.BaseLibCS
+{
+    public class CActiveDirectory : IDisposable
+    {
+        private readonly string m_path = ConfigUtils.GetSettingGlobal("ActiveDirectory", "Path", "LDAP://127.0.0.1");
+        private DirectoryEntry m_root;
+
+        public DirectoryEntry Root
+        {
+            get
+            {
+                return m_root = m_root ?? new DirectoryEntry(m_path, ConfigUtils.GetSettingGlobal("ActiveDirectory", "User", null),
+                    ConfigUtils.GetSettingGlobal("ActiveDirectory", "Password", null));
+            }
+        }
+
+        /// <summary>Binds as the user; returns the account name (without a domain part) or throws.</summary>
+        public string Authenticate(string userName, string password)
+        {
+            var account = userName.Contains("\\") ? userName.Substring(userName.IndexOf('\\') + 1) : userName;
+            using (var entry = new DirectoryEntry(m_path, userName, password))
+            {
+                var native = entry.NativeObject;
+            }
+            return account;
+        }
+
+        public void Dispose()
+        {
+            if (m_root != null) m_root.Dispose();
+            m_root = null;
+        }
+    }
+}
+
+namespace Seer.DirectoryServices.ActiveDirectory
+{
+    [Serializable]
+    public class DirectoryEntryInfo
+    {
+        public string SID { get; set; }
+        public string DistinguishedName { get; set; }
+        public string Name { get; set; }
+        public string AccountName { get; set; }
+        public string Description { get; set; }
+        public string CommonName { get; set; }
+        public string[] Parents { get; set; }
+        public int PrimaryGroupId { get; set; }
+        public bool IsGroup { get; set; }
+
+        public string ToString(bool detailed)
+        {
+            return detailed ? string.Format("{0} ({1}, {2})", Name, AccountName, DistinguishedName) : Name;
+        }
+
+        public override string ToString() { return ToString(false); }
+    }
+
+    /// <summary>Entries read from the directory, found by distinguished name, SID or account name.</summary>
+    public class Directory
+    {
+        private readonly List<DirectoryEntryInfo> m_entries = new List<DirectoryEntryInfo>();
+
+        public Directory() { MaxSize = 1000; }
+        public Directory(DirectoryEntryInfo[] entries) : this() { m_entries.AddRange(entries); }
+
+        public int MaxSize { get; set; }
+        public DirectoryEntryInfo[] Entries { get { return m_entries.ToArray(); } }
+
+        private static string Escape(string s)
+        {
+            return (s ?? string.Empty).Replace("\\", "\\5c").Replace("*", "\\2a").Replace("(", "\\28").Replace(")", "\\29");
+        }
+
+        private static string Term(string search, bool exact)
+        {
+            return exact ? Escape(search) : "*" + Escape(search) + "*";
+        }
+
+        public int PopulateUsers(DirectoryEntry root, string search, bool exact)
+        {
+            return Populate(root, string.Format("(&(objectCategory=person)(objectClass=user)(|(sAMAccountName={0})(name={0})))", Term(search, exact)));
+        }
+
+        public int PopulateGroups(DirectoryEntry root, string search, bool exact)
+        {
+            return Populate(root, string.Format("(&(objectClass=group)(|(sAMAccountName={0})(name={0})))", Term(search, exact)));
+        }
+
+        /// <summary>Adds the entries that the LDAP filter finds; returns how many were added.</summary>
+        public int Populate(DirectoryEntry root, string filter)
+        {
+            int added = 0;
+            using (var searcher = new DirectorySearcher(root, filter) { SizeLimit = MaxSize })
+            {
+                foreach (SearchResult r in searcher.FindAll())
+                {
+                    var info = new DirectoryEntryInfo
+                    {
+                        DistinguishedName = First(r, "distinguishedName"),
+                        Name = First(r, "name"),
+                        CommonName = First(r, "cn"),
+                        AccountName = First(r, "sAMAccountName"),
+                        Description = First(r, "description"),
+                        Parents = r.Properties["memberOf"].Cast<object>().Select(o => o.ToString()).ToArray(),
+                        IsGroup = r.Properties["objectClass"].Cast<object>().Any(o => o.ToString() == "group"),
+                    };
+                    int pg;
+                    if (int.TryParse(First(r, "primaryGroupID"), out pg)) info.PrimaryGroupId = pg;
+                    var sid = r.Properties["objectSid"].Count > 0 ? r.Properties["objectSid"][0] as byte[] : null;
+                    if (sid != null) info.SID = new SecurityIdentifier(sid, 0).Value;
+                    if (GetEntry(info.DistinguishedName) == null) { m_entries.Add(info); added++; }
+                }
+            }
+            return added;
+        }
+
+        private static string First(SearchResult r, string name)
+        {
+            return r.Properties[name].Count > 0 ? r.Properties[name][0].ToString() : null;
+        }
+
+        public DirectoryEntryInfo GetEntry(string distinguishedName)
+        {
+            return m_entries.FirstOrDefault(e => string.Equals(e.DistinguishedName, distinguishedName, StringComparison.OrdinalIgnoreCase));
+        }
+
+        public DirectoryEntryInfo GetEntryBySID(string sid)
+        {
+            return m_entries.FirstOrDefault(e => e.SID == sid);
+        }
+
+        public DirectoryEntryInfo GetEntryByAccountName(string accountName)
+        {
+            return m_entries.FirstOrDefault(e => string.Equals(e.AccountName, accountName, StringComparison.OrdinalIgnoreCase));
+        }
+    }
+}
