@@ -189,7 +189,7 @@ Partial Public Class LibFunctions
             If SQL_Server <> 0 Then
                 DB_User = ReadSys2("OS", "Database_Username", Suffix)
                 DB_Password = ReadSys2("OS", "Database_Passwordn", Suffix)
-                DB_Password = iDecrypt(DB_Password, "KEY_PLACEHOLDER", "", "SHA1", 2, "IV_PLACEHOLDER16", 256)
+                DB_Password = iDecrypt(DB_Password, "KEY_PLACEHOLDER", "", "SHA1", 2, "@1B2c3D4e5F6g7H8", 256)
             Else
                 DB_User = ""
                 DB_Password = ""

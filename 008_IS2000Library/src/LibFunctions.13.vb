@@ -220,6 +220,23 @@ err_Write_EventMan:
 
     End Sub
 
+    ' Drains the queue of Write_EventMan into event files for the server, one at a time.
+    Public Sub ProcessEventUpdate(robject As Object)
+        SyncLock _eventProcessingLock
+            If _eventProcessing Or _eventQueue.Count = 0 Then Exit Sub
+            _eventProcessing = True
+        End SyncLock
+        Try
+            While _eventQueue.Count > 0
+                Write_EventAlarm(_eventQueue.Dequeue(), 2)
+            End While
+        Finally
+            SyncLock _eventProcessingLock
+                _eventProcessing = False
+            End SyncLock
+        End Try
+    End Sub
+
     Public Function Read_Pro(section As Integer, Key As String, Optional f As Integer = 0) As String
 
         On Error GoTo Read_Pro_Err

@@ -279,12 +279,10 @@ oops:
         ReadSys1 = ""
         ROOT_KEY = "HKEY_LOCAL_MACHINE"
 
-        ' Here index 0 reads the same subkey as index 7, while the write routines map 0 to a
-        ' different subkey.
         Select Case CShort(Val("0" & My.Computer.Registry.GetValue(ROOT_KEY & "\SOFTWARE\Microsoft", "OEM_Index", "")))
             Case 0
                 Myro = "JALBELIX Corporation"
-                Mykey = "DraroNex"
+                Mykey = "IS2000"
             Case 7
                 Myro = "JALBELIX Corporation"
                 Mykey = "DraroNex"
@@ -325,7 +323,7 @@ oops:
         Select Case CShort(Val("0" & My.Computer.Registry.GetValue(ROOT_KEY & "\SOFTWARE\Microsoft", "OEM_Index", "")))
             Case 0
                 Myro = "JALBELIX Corporation"
-                Mykey = "DraroNex"
+                Mykey = "IS2000"
             Case 7
                 Myro = "JALBELIX Corporation"
                 Mykey = "DraroNex"

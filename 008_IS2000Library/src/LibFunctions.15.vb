@@ -27,7 +27,7 @@ Partial Public Class LibFunctions
         Select Case SQL_Server
             Case 4
 
-                If SQL.Contains("l", StringComparer.InvariantCultureIgnoreCase) Then
+                If SQL.IndexOf("l", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                     SQL = Replace(SQL, "\", "\\\\")
                 Else
                     SQL = Replace(SQL, "\", "\\\")

@@ -321,7 +321,7 @@ L0:
         Dim a As New StatusUpdate
         a.statusAddress = Adr
         a.status = s
-        ' Only queues the change; nothing reaches the database until ProcessStatusUpdate runs.
+        ' Only queues the change; the status timer's ProcessStatusUpdate writes it to the database.
         _statusQueue.Enqueue(a)
     End Sub
     Public Sub ProcessStatusUpdate(robject As Object)

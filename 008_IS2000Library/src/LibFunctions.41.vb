@@ -9,6 +9,9 @@ Public Partial Class LibFunctions
         Dim User_ID As Short
         Dim User_Name As String
     End Structure
+    Public Structure Card_Alarm_Privileges
+        Dim User_ID As Short
+    End Structure
     Public Structure Card_Privileges
         Dim User_ID As Short
         Dim Master_Token As String

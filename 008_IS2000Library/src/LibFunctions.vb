@@ -61,6 +61,10 @@ Partial Public Class LibFunctions
 
     Public Sub New()
         MyBase.New()
+        _statusTimerCallback = AddressOf ProcessStatusUpdate
+        _eventTimerCallback = AddressOf ProcessEventUpdate
+        _statusTimer = New System.Threading.Timer(_statusTimerCallback, Nothing, 1000, 1000)
+        _eventTimer = New System.Threading.Timer(_eventTimerCallback, Nothing, 1000, 1000)
     End Sub
 
     Private Shared Function GdipCreateBitmapFromGdiDib(ByVal pBIH As IntPtr, ByVal pPix As IntPtr, ByRef pBitmap As IntPtr) As Integer

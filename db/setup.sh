@@ -1,0 +1,17 @@
+#!/bin/bash
+# Setup of what the programs read: the IS2000 database on MariaDB (db/*.sql, in name order) and the
+# IS2000 settings in Mono's registry, written by IS2000_Library's own Init_OEM and WriteSys2
+# (db/setup.cs; more values in db/settings/*.txt: Section<TAB>Key<TAB>Value, $IS2000_HOME expanded).
+set -e
+cd "$(dirname "$0")/.."
+export IS2000_HOME=${IS2000_HOME:-/var/lib/is2000} MONO_IOMAP=all
+mysql -e "CREATE DATABASE IF NOT EXISTS IS2000;
+  CREATE USER IF NOT EXISTS 'is2000'@'localhost' IDENTIFIED BY 'is2000';
+  CREATE USER IF NOT EXISTS 'is2000'@'127.0.0.1' IDENTIFIED BY 'is2000';
+  GRANT ALL ON IS2000.* TO 'is2000'@'localhost'; GRANT ALL ON IS2000.* TO 'is2000'@'127.0.0.1';"
+for f in db/*.sql; do mysql IS2000 < "$f"; done
+mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware}
+lib=008_IS2000Library/src/bin/Debug/net48
+[ -f $lib/IS2000_Library.dll ] || dotnet build 008_IS2000Library/src/IS2000Library.vbproj -nologo -v q
+MONO_PATH=$lib csharp -r:$lib/IS2000_Library.dll db/setup.cs
+echo "IS2000 database and settings ready (IS2000_HOME=$IS2000_HOME)"
