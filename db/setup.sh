@@ -9,6 +9,7 @@ mysql -e "CREATE DATABASE IF NOT EXISTS IS2000;
   CREATE USER IF NOT EXISTS 'is2000'@'localhost' IDENTIFIED BY 'is2000';
   CREATE USER IF NOT EXISTS 'is2000'@'127.0.0.1' IDENTIFIED BY 'is2000';
   GRANT ALL ON IS2000.* TO 'is2000'@'localhost'; GRANT ALL ON IS2000.* TO 'is2000'@'127.0.0.1';"
+bash stubs/kernel32/build.sh
 for f in db/*.sql; do mysql IS2000 < "$f"; done
 mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware}
 lib=008_IS2000Library/src/bin/Debug/net48

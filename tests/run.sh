@@ -2,6 +2,8 @@
 # Builds the solution and runs both xunit projects under Mono; the last line is "N passed, N failed".
 cd "$(dirname "$0")/.." || exit 1
 export MONO_IOMAP=all
+# Native stand-ins: kernel32's INI functions (libkernel32.so on the library path) and scpd_net.
+bash stubs/kernel32/build.sh && bash stubs/scpd_net/build.sh || { echo "0 passed, 1 failed"; exit 1; }
 dotnet build IS2000.slnx -nologo -v q 2>&1 | grep -E ' error |rror\(s\)' | sort -u
 [ "${PIPESTATUS[0]}" = 0 ] || { echo "0 passed, 1 failed"; exit 1; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
