@@ -9,7 +9,7 @@ namespace AxVICONNETCONTROLLib
     [System.ComponentModel.DefaultEvent("OnSiteDown")]
     [System.ComponentModel.DesignTimeVisible(true)]
     [System.Windows.Forms.AxHost.ClsidAttribute("{8b499b36-a2ae-4d8d-a74c-59799f0dfeb6}")]
-    public class AxVideoPlayer : System.Windows.Forms.AxHost
+    public partial class AxVideoPlayer : System.Windows.Forms.AxHost
     {
         /// <summary>
         /// This field is set only by AttachInterfaces, and every member checks it for null before
