@@ -338,7 +338,7 @@ BadFile:
     ''' </summary>
     Public Sub AddProgramToFirewall(ByVal name As String, ByVal path As String, ByVal direction As FirewallDirection, ByVal allow As Boolean)
         Try
-            Dim myInboundRule As NetFwTypeLib.INetFwRule = System.Activator.CreateInstance(System.Type.GetTypeFromProgID("HNetCfg.FWRule"))
+            Dim myInboundRule As NetFwTypeLib.INetFwRule = CreateObject("HNetCfg.FWRule")
             Dim myFirewallType As System.Type
 
             myInboundRule.Enabled = True
@@ -350,7 +350,7 @@ BadFile:
 
             myFirewallType = Type.GetTypeFromProgID("HNetCfg.FwPolicy2")
             Dim myWindowsFirewallInstance As NetFwTypeLib.INetFwPolicy2
-            myWindowsFirewallInstance = System.Activator.CreateInstance(myFirewallType)
+            myWindowsFirewallInstance = CreateObject("HNetCfg.FwPolicy2")
             ' Failures are swallowed here too, and a repeated name adds a second rule.
             myWindowsFirewallInstance.Rules.Add(myInboundRule)
         Catch ex As Exception
@@ -361,7 +361,7 @@ BadFile:
 
     Public Sub AddPortToFirewall(ByVal name As String, ByVal ports As String, ByVal direction As FirewallDirection, ByVal protocol As FirewallProtocol, ByVal allow As Boolean)
         Try
-            Dim myInboundRule As NetFwTypeLib.INetFwRule = System.Activator.CreateInstance(System.Type.GetTypeFromProgID("HNetCfg.FWRule"))
+            Dim myInboundRule As NetFwTypeLib.INetFwRule = CreateObject("HNetCfg.FWRule")
             Dim myFirewallType As System.Type
 
             myInboundRule.Enabled = True
@@ -377,7 +377,7 @@ BadFile:
 
             myFirewallType = Type.GetTypeFromProgID("HNetCfg.FwPolicy2")
             Dim myWindowsFirewallInstance As NetFwTypeLib.INetFwPolicy2
-            myWindowsFirewallInstance = System.Activator.CreateInstance(myFirewallType)
+            myWindowsFirewallInstance = CreateObject("HNetCfg.FwPolicy2")
             ' Any failure, such as lacking rights to change the firewall policy, is swallowed and
             ' the caller gets no indication. Adding a rule with an existing name creates another
             ' rule.

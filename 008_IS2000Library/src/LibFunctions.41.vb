@@ -95,7 +95,7 @@ Public Partial Class LibFunctions
     ''' </summary>
     Public Sub EnableFirewallRule(ruleName As String)
         Try
-            Dim firewallPolicy As INetFwPolicy2 = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"))
+            Dim firewallPolicy As INetFwPolicy2 = CreateObject("HNetCfg.FwPolicy2")
             For Each Rule As NetFwTypeLib.INetFwRule In firewallPolicy.Rules
                 If String.Equals(ruleName, Rule.Name) Then
                     Rule.Enabled = True
@@ -112,7 +112,7 @@ Public Partial Class LibFunctions
     ''' </summary>
     Public Sub DisableFirewallRule(ruleName As String)
         Try
-            Dim firewallPolicy As INetFwPolicy2 = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"))
+            Dim firewallPolicy As INetFwPolicy2 = CreateObject("HNetCfg.FwPolicy2")
             For Each Rule As NetFwTypeLib.INetFwRule In firewallPolicy.Rules
                 If String.Equals(ruleName, Rule.Name) Then
                     Rule.Enabled = False
@@ -131,7 +131,7 @@ Public Partial Class LibFunctions
     ''' </summary>
     Public Sub RemoveFirewallRule(ruleName As String)
         Dim dupCount As Integer = 0
-        Dim firewallPolicy As INetFwPolicy2 = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"))
+        Dim firewallPolicy As INetFwPolicy2 = CreateObject("HNetCfg.FwPolicy2")
         For Each Rule As NetFwTypeLib.INetFwRule In firewallPolicy.Rules
             If String.Equals(ruleName, Rule.Name) Then
                 dupCount = dupCount + 1
@@ -149,7 +149,7 @@ Public Partial Class LibFunctions
     ''' </summary>
     Public Function FirewallRuleExists(ruleName As String) As Boolean
         Dim result As Boolean = False
-        Dim firewallPolicy As INetFwPolicy2 = Activator.CreateInstance(Type.GetTypeFromProgID("HNetCfg.FwPolicy2"))
+        Dim firewallPolicy As INetFwPolicy2 = CreateObject("HNetCfg.FwPolicy2")
         For Each Rule As NetFwTypeLib.INetFwRule In firewallPolicy.Rules
             If String.Equals(ruleName, Rule.Name) Then
                 result = True

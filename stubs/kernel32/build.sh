@@ -5,5 +5,5 @@
 set -e
 dir=${KERNEL32_DIR:-/usr/local/lib}
 mkdir -p "$dir"
-gcc -shared -fPIC -O2 -Wall -o "$dir/libkernel32.so" "$(dirname "$0")/kernel32.c"
+gcc -shared -fPIC -O2 -Wall -o "$dir/libkernel32.so" "$(dirname "$0")/kernel32.c" -ldl
 ldconfig

@@ -282,3 +282,19 @@ int64_t WritePrivateProfileStringW(const wchar16 *a, const wchar16 *k, const wch
 int64_t WritePrivateProfileString(const void *a, const void *k, const void *v, const void *f) { return write_any(a, k, v, f); }
 uint32_t GetPrivateProfileIntA(const char *a, const char *k, int32_t d, const char *f) { return get_int(a, k, d, f); }
 uint32_t GetPrivateProfileIntW(const wchar16 *a, const wchar16 *k, int32_t d, const wchar16 *f) { return get_int(a, k, d, f); }
+
+/* LoadLibrary/GetProcAddress/FreeLibrary for wrappers that probe a native DLL for an export:
+ * "name.dll" is opened as libname.so on the library path; NULL when it isn't there. */
+#include <dlfcn.h>
+void *LoadLibrary(const char *name)
+{
+    char so[512];
+    const char *dot = strrchr(name, '.');
+    void *h = dlopen(name, RTLD_NOW);
+    if (h) return h;
+    snprintf(so, sizeof so, "lib%.*s.so", (int)(dot && !strcasecmp(dot, ".dll") ? dot - name : (long)strlen(name)), name);
+    return dlopen(so, RTLD_NOW);
+}
+void *LoadLibraryA(const char *name) { return LoadLibrary(name); }
+void *GetProcAddress(void *module, const char *name) { return module ? dlsym(module, name) : NULL; }
+int FreeLibrary(void *module) { return module ? dlclose(module) == 0 : 0; }
