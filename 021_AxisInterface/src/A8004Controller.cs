@@ -210,7 +210,7 @@ namespace AxisInterface
                     Logger.Instance.LoggerWriteLine(ISLoggingLevel.VeryVerbose, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - A8004 Command Dequeued - " + this.Address + " - Command Count : " + _commandQueue.Count.ToString());
                 }
                 commandType = cmd.CommandType.ToString();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, string.Format("{0} - {1} - {2} - {3} GUID : {4}", "A8004", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, commandType, queueProcessID));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, string.Format("{0} - {1} - {2} - {3} GUID : {4}", "A8004", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, commandType, queueProcessID));
 
                 // SyncSystemTime is the only command acted on here. Any other dequeued command is
                 // consumed without effect.
@@ -235,7 +235,7 @@ namespace AxisInterface
                 swQueueProcess.Stop();
                 if (commandType != string.Empty)
                 {
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, string.Format("{0} - {1} - {2} - Elapsed Time:{3} - GUID : {4}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, commandType, swQueueProcess.ElapsedMilliseconds, queueProcessID));
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, string.Format("{0} - {1} - {2} - Elapsed Time:{3} - GUID : {4}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, commandType, swQueueProcess.ElapsedMilliseconds, queueProcessID));
                 }
             }
         }
@@ -278,7 +278,7 @@ namespace AxisInterface
                     if (!this._attemptingRealtimeConnect)
                     {
                         this._attemptingRealtimeConnect = true;
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling()");
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling()");
 
                         // A connect is tried only when the parser reports status 1 and both media
                         // credentials are non-empty.
@@ -313,7 +313,7 @@ namespace AxisInterface
                 this._readyForCommands = false;
             }
             spStartRealTimePolling.Stop();
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling() Elapsed Time:" + spStartRealTimePolling.ElapsedMilliseconds.ToString());
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling() Elapsed Time:" + spStartRealTimePolling.ElapsedMilliseconds.ToString());
         }
 
         private void StopRealtimePolling()
@@ -345,7 +345,7 @@ namespace AxisInterface
         {
             Stopwatch stopwatch = new Stopwatch();
             stopwatch.Start();
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + " - GetSystemDateTime()");
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + " - GetSystemDateTime()");
 
             try
             {
@@ -435,7 +435,7 @@ namespace AxisInterface
             }
 
             stopwatch.Stop();
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + " - GetSystemDateTime() Elapsed Time:" + stopwatch.ElapsedMilliseconds.ToString());
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + " - GetSystemDateTime() Elapsed Time:" + stopwatch.ElapsedMilliseconds.ToString());
         }
 
         /// <summary>

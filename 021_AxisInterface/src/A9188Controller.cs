@@ -324,7 +324,7 @@ namespace AxisInterface
                     if (!_attemptingRealtimeConnect)
                     {
                         _attemptingRealtimeConnect = true;
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling()");
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling()");
                         if (_eventParser.Status == AxisMediaParserLib.EventParserStatus.stInitialized &&
                             _eventParser.MediaPassword != string.Empty && _eventParser.MediaUsername != string.Empty)
                         {
@@ -368,7 +368,7 @@ namespace AxisInterface
                 _readyForCommands = false;
             }
             sw.Stop();
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling() Elapsed Time:" + sw.ElapsedMilliseconds.ToString());
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - StartRealtimePolling() Elapsed Time:" + sw.ElapsedMilliseconds.ToString());
         }
 
         /// <summary>
@@ -406,7 +406,7 @@ namespace AxisInterface
         {
             Stopwatch sw = new Stopwatch();
             sw.Start();
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - GetSystemDateTime()");
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - GetSystemDateTime()");
 
             try
             {
@@ -468,11 +468,11 @@ namespace AxisInterface
                 {
                     _dateRequested = false;
                     _lastSystemTimeRequest = DateTime.Now;
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - A9188 LastSystemTimeRequest Set() - DateRequested : " + _dateRequested.ToString() + " _lastSystemTimeRequest : " + _lastSystemTimeRequest.ToString("MMM dd, yyyy HH:mm:ss:fff"));
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - A9188 LastSystemTimeRequest Set() - DateRequested : " + _dateRequested.ToString() + " _lastSystemTimeRequest : " + _lastSystemTimeRequest.ToString("MMM dd, yyyy HH:mm:ss:fff"));
                 }
             }
             sw.Stop();
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - GetSystemDateTime() Elapsed Time:" + sw.ElapsedMilliseconds.ToString());
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - GetSystemDateTime() Elapsed Time:" + sw.ElapsedMilliseconds.ToString());
 
         }
         #endregion
@@ -555,12 +555,12 @@ namespace AxisInterface
 
                     cmd = _commandQueue.Dequeue();
 
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - A9188 Command Dequeued - " + Address + " - Command Count : " + _commandQueue.Count.ToString());
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - A9188 Command Dequeued - " + Address + " - Command Count : " + _commandQueue.Count.ToString());
 
                 }
 
                 type = cmd.CommandType.ToString();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, string.Format("{0} - {1} - {2} - {3} GUID : {4}", "A9188", System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, type, newGuid));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, string.Format("{0} - {1} - {2} - {3} GUID : {4}", "A9188", System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, type, newGuid));
 
                 // Command types not listed below are dequeued and discarded without action.
                 switch (cmd.CommandType)
@@ -596,11 +596,11 @@ namespace AxisInterface
             finally
             {
                 this.ProcessingQueue = false;
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, string.Format("{0} - {1} -  A9188 ProcessingQueue Changed : {2}  ",System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, this.ProcessingQueue));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, string.Format("{0} - {1} -  A9188 ProcessingQueue Changed : {2}  ",System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, this.ProcessingQueue));
                 sw.Stop();
                 if (type != string.Empty)
                 {
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, string.Format("{0} - {1} - {2} - Elapsed Time:{3} - GUID : {4}", System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, type, sw.ElapsedMilliseconds, newGuid));
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, string.Format("{0} - {1} - {2} - Elapsed Time:{3} - GUID : {4}", System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, type, sw.ElapsedMilliseconds, newGuid));
                 }
             }
         }
@@ -619,12 +619,12 @@ namespace AxisInterface
             {
                 if (timeZone != null)
                 {
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - SetSystemDateTime() - " + timeZone);
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - SetSystemDateTime() - " + timeZone);
                 }
                 else
                 {
 
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - SetSystemDateTime() - " + "TIMEZONE IS NULL");
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - SetSystemDateTime() - " + "TIMEZONE IS NULL");
                 }
                 // An empty result after encoding causes SE987 to be reported instead of the three
                 // requests. This covers the case where no POSIX string was found for the zone.

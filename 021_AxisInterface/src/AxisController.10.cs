@@ -654,7 +654,7 @@ namespace AxisInterface
             {
                 var date = UseServerTime ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, DateTime.UtcNow, DSTEnabled);
                 returnMsg.results.Add(Guid.NewGuid().ToString(), "SE073|" + date + "|" + _controllerID.ToString() + "|CONTROLLER||0");
-                Logger.Instance.LogException(ISLoggingLevel.Info, e);
+                Logger.Instance.LogException(ISLoggingLevel.INFO, e);
             }
             // This event is raised on both success and failure, so the caller always gets a log
             // message.
@@ -698,7 +698,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Info, e);
+                Logger.Instance.LogException(ISLoggingLevel.INFO, e);
             }
 
         }

@@ -46,7 +46,7 @@ namespace AxisInterface
                 string requestParameters = string.Empty;
 
                 HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, request.RequestUri.ToString());
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, request.RequestUri.ToString());
                 request.Credentials = new NetworkCredential(this.Username, this._securePassword);
                 request.ServicePoint.BindIPEndPointDelegate = new BindIPEndPoint(BindIPEndpointCallback);
 
@@ -66,7 +66,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, e);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, e);
             }
         }
 
@@ -152,7 +152,7 @@ namespace AxisInterface
                     {
                         this._attemptingRealtimeConnect = true;
 
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + " - StartRealtimePolling()");
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + " - StartRealtimePolling()");
 
 
                         // The stream is opened only when Status is 1 and both media credentials
@@ -162,13 +162,13 @@ namespace AxisInterface
                         {
                             this.buffer = null;
 
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                                 string.Format("{0} - {1} - Controller {2}  - StartRealtimePolling() - Starting realtime event stream connection. ",
                                     DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
                             _eventParser.Connect(out _cookieID, out _numStreams, out buffer);
 
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                                 string.Format("{0} - {1} - Controller {2}  - StartRealtimePolling() - Finished realtime event stream connection. ",
                                     DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
@@ -197,13 +197,13 @@ namespace AxisInterface
                             // connection is already open.
                             GetAuditTrail(_lastEventDate);
 
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                                 string.Format("{0} - {1} - Controller {2}  - StartRealtimePolling() - Starting realtime event stream parser. ",
                                     DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
                             _eventParser.Start();
 
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                                 string.Format("{0} - {1} - Controller {2}  - StartRealtimePolling() - Finished realtime event stream parser. ",
                                     DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
@@ -215,11 +215,11 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                     string.Format("{0} - {1} - Controller {2}  - Error in  StartRealtimePolling(). ",
                         DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
-                Logger.Instance.LogException(ISLoggingLevel.Error, e);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, e);
 
                 // Any failure during connect, catch-up or start leaves the controller marked as
                 // not connected and not ready for commands.
@@ -228,18 +228,18 @@ namespace AxisInterface
                 _connected = false;
                 _readyForCommands = false;
 
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                     string.Format("{0} - {1} - Controller {2}  - Error in  StartRealtimePolling(). Finished resetting all variables. ",
                         DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
             }
 
             watch.Stop();
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                 string.Format("{0} - {1} - Controller {2}  - Finished StartRealtimePolling(). ",
                     DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + 
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + this.Address + 
                 " - StartRealtimePolling() Elapsed Time:" + watch.ElapsedMilliseconds.ToString());
         }
 
@@ -249,7 +249,7 @@ namespace AxisInterface
             {
                 try
                 {
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                         string.Format("{0} - {1} - Controller {2}  - StopRealtimePolling() - stopping previous parser",
                             DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
 
@@ -261,13 +261,13 @@ namespace AxisInterface
                         _eventParser.Disconnect();
                     }
 
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                         string.Format("{0} - {1} - Controller {2}  - StopRealtimePolling() - stopping previous parser completed",
                             DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID));
                 }
                 catch (Exception e)
                 {
-                    Logger.Instance.LogException(ISLoggingLevel.Error, "Controller " + _controllerID.ToString(), "StopRealtimePolling()", e);
+                    Logger.Instance.LogException(ISLoggingLevel.ERROR, "Controller " + _controllerID.ToString(), "StopRealtimePolling()", e);
                 }
             }
         }
@@ -296,8 +296,8 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, "Controller " + this.Address, "RealtimeEventCallback()", e);
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, metadata);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, "Controller " + this.Address, "RealtimeEventCallback()", e);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, metadata);
             }
         }
 
@@ -306,11 +306,11 @@ namespace AxisInterface
             try
             {
                 // The error code is logged as 8 hex digits, so -1 appears as FFFFFFFF.
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Performance,
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.PERFORMANCE,
                     string.Format("{0} - {1} - Controller {2}  - RealtimeEventOnError - {3:X8}",
                         DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID, errorCode));
 
-                Logger.Instance.PerformanceWriteLine(ISLoggingLevel.Performance,
+                Logger.Instance.PerformanceWriteLine(ISLoggingLevel.PERFORMANCE,
                     string.Format("{0} - {1} - Controller {2}  - RealtimeEventOnError - {3:X8}",
                         DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID, errorCode));
 

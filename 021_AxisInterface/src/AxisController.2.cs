@@ -200,7 +200,7 @@ namespace AxisInterface
                             break;
                         }
 
-                    case IS2000Common.Enums.ISCommandType.BulkAddorModifyAccessLevel:
+                    case IS2000Common.Enums.ISCommandType.BulkAddOrModifyAccessLevel:
                         {
                             if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
                             {
@@ -287,7 +287,7 @@ namespace AxisInterface
                             break;
                         }
 
-                    case IS2000Common.Enums.ISCommandType.AddorModifyDoorSchedule:
+                    case IS2000Common.Enums.ISCommandType.AddOrModifyDoorSchedule:
                         {
                             if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
                             {
@@ -422,7 +422,7 @@ namespace AxisInterface
                         ControllerID = this._controllerID,
                         CommandType = IS2000Common.Enums.ISCommandType.QueueCountChanged,
                         IPAddress = this.Address,
-                        PointType = IS2000Common.Enums.ISPoint.CONTROLLER
+                        PointType = IS2000Common.Enums.ISPoint.Controller
                     };
 
                     this._commandQueue.Enqueue(cmd);
@@ -461,7 +461,7 @@ namespace AxisInterface
                         ControllerID = this._controllerID,
                         CommandType = IS2000Common.Enums.ISCommandType.QueueCountChanged,
                         IPAddress = this.Address,
-                        PointType = IS2000Common.Enums.ISPoint.CONTROLLER
+                        PointType = IS2000Common.Enums.ISPoint.Controller
                     };
 
 
@@ -539,7 +539,7 @@ namespace AxisInterface
                     ControllerID = this._controllerID,
                     CommandType = IS2000Common.Enums.ISCommandType.QueueCountChanged,
                     IPAddress = this.Address,
-                    PointType = IS2000Common.Enums.ISPoint.CONTROLLER
+                    PointType = IS2000Common.Enums.ISPoint.Controller
                 };
 
                 queueMessage.results.Add(Guid.NewGuid().ToString(),
@@ -724,7 +724,7 @@ namespace AxisInterface
                     controllerInfoMessage.ControllerID = this._controllerID;
                     controllerInfoMessage.CommandType = IS2000Common.Enums.ISCommandType.SetTimezone;
                     controllerInfoMessage.IPAddress = this.Address;
-                    controllerInfoMessage.PointType = IS2000Common.Enums.ISPoint.CONTROLLER;
+                    controllerInfoMessage.PointType = IS2000Common.Enums.ISPoint.Controller;
 
                     string currentTime = this.UseServerTime ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") :
                         IS2000Common.ISTimeZone.Instance.UtcToLocalPosix(this._posixString, DateTime.UtcNow, this.DSTEnabled);
@@ -785,7 +785,7 @@ namespace AxisInterface
                 controllerInfoMessage.ControllerID = this._controllerID;
                 controllerInfoMessage.CommandType = IS2000Common.Enums.ISCommandType.GetControllerInfo;
                 controllerInfoMessage.IPAddress = this.Address;
-                controllerInfoMessage.PointType = IS2000Common.Enums.ISPoint.CONTROLLER;
+                controllerInfoMessage.PointType = IS2000Common.Enums.ISPoint.Controller;
 
                 IS2000Common.Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.LOGGING_ERR, string.Format(@"{0} - {1} - Controller {2}  - GetControllerInfo() - {3} ",
                    DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), this.Address, this.ControllerID, eventURL));

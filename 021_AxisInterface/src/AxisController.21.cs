@@ -40,7 +40,7 @@ namespace AxisInterface
             eventMessage.ControllerID = _controllerID;
             eventMessage.CommandType = ISCommandType.Events;
             eventMessage.IPAddress = Address;
-            eventMessage.PointType = ISPoint.NONE;
+            eventMessage.PointType = ISPoint.None;
             string reasonCode = string.Empty;
 
             #region Update Points
@@ -420,7 +420,7 @@ namespace AxisInterface
             eventMessage.ControllerID = _controllerID;
             eventMessage.CommandType = ISCommandType.Events;
             eventMessage.IPAddress = Address;
-            eventMessage.PointType = ISPoint.NONE;
+            eventMessage.PointType = ISPoint.None;
 
             string auditDate;
 

@@ -57,7 +57,7 @@ namespace AxisInterface
             catch (Exception ex)
             {
                 // Errors are logged under "GetControllerInfo()" rather than this method's name.
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, string.Format("Controller {0}", Address), "GetControllerInfo()", ex);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, string.Format("Controller {0}", Address), "GetControllerInfo()", ex);
             }
         }
         /// <summary>
@@ -295,7 +295,7 @@ namespace AxisInterface
             {
                 _totalMissedHeartbeats++;
                 _missedHeartbeat++;
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, "Controller " + ControllerID.ToString() + " - Address " + Address, "GetSystemDateTime()", e);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, "Controller " + ControllerID.ToString() + " - Address " + Address, "GetSystemDateTime()", e);
             }
             finally
             {
@@ -306,7 +306,7 @@ namespace AxisInterface
                 {
                     _lastSystemTimeRequest = DateTime.Now;
                     _dateRequested = false;
-                    IS2000Common.Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.Verbose, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - " + "LastSystemTimeRequest Set() - DateRequested : " + _dateRequested.ToString() + " _lastSystemTimeRequest : " + _lastSystemTimeRequest.ToString("MMM dd, yyyy HH:mm:ss:fff"));
+                    IS2000Common.Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.VERBOSE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - " + "LastSystemTimeRequest Set() - DateRequested : " + _dateRequested.ToString() + " _lastSystemTimeRequest : " + _lastSystemTimeRequest.ToString("MMM dd, yyyy HH:mm:ss:fff"));
                 }
             }
             timer.Stop();
@@ -463,7 +463,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, "Controller " + Address, "InitializePanel()", e);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, "Controller " + Address, "InitializePanel()", e);
             }
 
             // The result is always reported as SE060 or SE061, whether the steps succeeded or
@@ -606,7 +606,7 @@ namespace AxisInterface
             catch (Exception e)
             {
                 // The legacy path logs under the same method name as InitializePanel.
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, "Controller " + Address, "InitializePanel()", e);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, "Controller " + Address, "InitializePanel()", e);
             }
 
             string posix = (true == UseServerTime) ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, DateTime.UtcNow, DSTEnabled);
@@ -676,7 +676,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, "Controller " + Address, "UpdateControllerSettings()", e);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, "Controller " + Address, "UpdateControllerSettings()", e);
             }
 
             string posix = (true == UseServerTime) ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, DateTime.UtcNow, DSTEnabled);
@@ -741,7 +741,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, "Controller " + Address, "UpdateControllerSettings()", e);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, "Controller " + Address, "UpdateControllerSettings()", e);
             }
 
             string posix = (true == UseServerTime) ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, DateTime.UtcNow, DSTEnabled);
@@ -801,7 +801,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.Error, string.Format("Controller {0}", Address), "RebootController()", ex);
+                IS2000Common.Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, string.Format("Controller {0}", Address), "RebootController()", ex);
             }
         }
     }

@@ -508,7 +508,7 @@ namespace AxisInterface
                 }
 
                 _Stopwatch.Stop();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, string.Format("{0} - {1} - FullDownloadUsers() Generated {2} Credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _CredentialSets.Count, _Stopwatch.ElapsedMilliseconds));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Format("{0} - {1} - FullDownloadUsers() Generated {2} Credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _CredentialSets.Count, _Stopwatch.ElapsedMilliseconds));
 
                 _Stopwatch.Restart();
 
@@ -549,7 +549,7 @@ namespace AxisInterface
                 } while (!string.IsNullOrEmpty(_CredentialToken));
 
                 _Stopwatch.Stop();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, string.Format("{0} - {1}  - FullDownloadUsers() Retrieved {2}  Credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _Retrieved, _Stopwatch.ElapsedMilliseconds));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Format("{0} - {1}  - FullDownloadUsers() Retrieved {2}  Credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _Retrieved, _Stopwatch.ElapsedMilliseconds));
 
 
                 _Stopwatch.Restart();
@@ -576,7 +576,7 @@ namespace AxisInterface
                 }
 
                 _Stopwatch.Stop();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, string.Format("{0} - {1} - FullDownloadUsers() Removed {2} credentials from panel : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _RemovedCredentials.Count, _Stopwatch.ElapsedMilliseconds));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Format("{0} - {1} - FullDownloadUsers() Removed {2} credentials from panel : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _RemovedCredentials.Count, _Stopwatch.ElapsedMilliseconds));
 
 
                 _Stopwatch.Restart();
@@ -600,14 +600,14 @@ namespace AxisInterface
 
                         _Chunk2 += _MaxSize2;
                         _Stopwatch2.Stop();
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, string.Format("{0} - {1} - FullDownloadUsers() Downloaded chunk of {2} credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _MaxSize2, _Stopwatch2.ElapsedMilliseconds));
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Format("{0} - {1} - FullDownloadUsers() Downloaded chunk of {2} credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _MaxSize2, _Stopwatch2.ElapsedMilliseconds));
 
                     } while (_Chunk2 < _NewCredentials.Count);
                 }
                 _Stopwatch.Stop();
                 // The count logged is the number of responses returned, not the number of
                 // credentials sent.
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, string.Format("{0} - {1} - FullDownloadUsers() Downloaded {2} credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _NewResponses.Count, _Stopwatch.ElapsedMilliseconds));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Format("{0} - {1} - FullDownloadUsers() Downloaded {2} credentials : {3}ms", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _NewResponses.Count, _Stopwatch.ElapsedMilliseconds));
 
                 _Stopwatch.Restart();
             }

@@ -52,7 +52,7 @@ namespace AxisInterface
                         case ISReaderMode.Card_and_PIN_and_VIP:
                         case ISReaderMode.Card_or_Number:
                         case ISReaderMode.FacilityCode_only:
-                        case ISReaderMode.Card_only:
+                        case ISReaderMode.Card_Only:
                         case ISReaderMode.PIN_only:
                         case ISReaderMode.Card_and_PIN:
                         case ISReaderMode.Card_and_PIN_or_Facility_Code:
@@ -104,7 +104,7 @@ namespace AxisInterface
                         case ISReaderMode.Card_or_Number:
                             authProfile = bHasREX ? new string[] { AxisConstants.REX.token } : new string[] { };
                             break;
-                        case ISReaderMode.Card_only:
+                        case ISReaderMode.Card_Only:
                             if (UseFacilityCode)
                                 authProfile = bHasREX ? new string[] { AxisConstants.CARD_ONLY2.token, AxisConstants.CARD_RAW_ONLY.token, AxisConstants.REX.token } : new string[] { AxisConstants.CARD_ONLY2.token, AxisConstants.CARD_RAW_ONLY.token };
                             else
@@ -161,7 +161,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + base.Address, "ChangeReaderMode()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + base.Address, "ChangeReaderMode()", e);
             }
         }        
 
@@ -208,7 +208,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + base.Address, "ChangeDoorMode()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + base.Address, "ChangeDoorMode()", e);
             }
         }
         
@@ -324,7 +324,7 @@ namespace AxisInterface
                 _axisIDpointService.SetIdPointConfiguration(idList);
 
                 Dictionary<string, string> m = (new ISMessage() { ControllerID = _controllerID, CommandType = ISCommandType.MODIFY_CARD_FORMAT,
-                    IPAddress = base.Address, PointType = ISPoint.CONTROLLER }).results;
+                    IPAddress = base.Address, PointType = ISPoint.Controller }).results;
                 // Queues a status event with fields separated by "|". The fields are code, local
                 // time (for example "Mar 05, 2024  14:07:09" with two spaces), controller id,
                 // point type, an empty field and 0. A new GUID key keeps each entry unique.
@@ -332,7 +332,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + _controllerID.ToString(), "ModifyCardFormat()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + _controllerID.ToString(), "ModifyCardFormat()", e);
             }
         }
 
@@ -457,13 +457,13 @@ namespace AxisInterface
                     ControllerID = _controllerID,
                     CommandType = ISCommandType.MODIFY_CARD_FORMAT,
                     IPAddress = base.Address,
-                    PointType = ISPoint.CONTROLLER
+                    PointType = ISPoint.Controller
                 }).results;
                 m.Add(Guid.NewGuid().ToString(), "SE062|" + DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") + "|" + _controllerID.ToString() + "|CONTROLLER||0");
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + _controllerID.ToString(), "ModifyCardFormat()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + _controllerID.ToString(), "ModifyCardFormat()", e);
             }
         }
 
@@ -503,7 +503,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + _controllerID.ToString(), "MomentaryUnlock()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + _controllerID.ToString(), "MomentaryUnlock()", e);
             }
         }
 
@@ -557,7 +557,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + _controllerID.ToString(), "AddOrModifyDoorSchedule()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + _controllerID.ToString(), "AddOrModifyDoorSchedule()", e);
             }
         }
 
@@ -603,7 +603,7 @@ namespace AxisInterface
             }
             catch (Exception e)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, "Controller " + _controllerID.ToString(), "AddOrModifyDoorSchedule()", e);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, "Controller " + _controllerID.ToString(), "AddOrModifyDoorSchedule()", e);
             }
         }
     }

@@ -71,7 +71,7 @@ namespace AxisInterface
             set
             {
                 _useServerTimeForEvents = value;
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, "UseServerTime value changed to " + _useServerTimeForEvents);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, "UseServerTime value changed to " + _useServerTimeForEvents);
             }
         }
 
@@ -87,12 +87,12 @@ namespace AxisInterface
                 // The outcome of the unlock is only logged. Construction continues whether or not
                 // it succeeded.
                 bool unlocked = new Chilkat.Http().UnlockComponent("CHILKAT_UNLOCK_CODE");
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, unlocked ? "Chilkat successfully unlocked" : "Chilkat not successfully unlocked");
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, unlocked ? "Chilkat successfully unlocked" : "Chilkat not successfully unlocked");
             }
             catch (Exception ex)
             {
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, "Could not unlock component");
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, "Could not unlock component");
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -115,7 +115,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return isProcessing;
         }
@@ -129,7 +129,7 @@ namespace AxisInterface
             {
                 int workerThreads;
                 int completitionPortThreads;
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + "Starting AxisManager thread...");
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + "Starting AxisManager thread...");
                 running = true;
                 // Instance is always this object, because the constructor is private and only the
                 // static field creates it.
@@ -139,17 +139,17 @@ namespace AxisInterface
                 _pollTimer = new Timer(_tcb, null, TIMER_START_DELAY, COMMANDWATCHER_HEARTBEAT);
 
                 ThreadPool.GetMinThreads(out workerThreads, out completitionPortThreads);
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + "Starting GetMinThreads() WorkerThreads:" + workerThreads + " CompletitionPortThreads" + completitionPortThreads);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + "Starting GetMinThreads() WorkerThreads:" + workerThreads + " CompletitionPortThreads" + completitionPortThreads);
                 // Raising the minimum lets the pool create up to four times its default number of
                 // threads immediately, without its gradual injection delay. For example, a minimum
                 // of 8 worker threads becomes 32.
                 ThreadPool.SetMinThreads(workerThreads * 4, completitionPortThreads * 4);
                 ThreadPool.GetMinThreads(out workerThreads, out completitionPortThreads);
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + "Starting GetMinThreads() WorkerThreads:" + workerThreads + " CompletitionPortThreads" + completitionPortThreads);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + "Starting GetMinThreads() WorkerThreads:" + workerThreads + " CompletitionPortThreads" + completitionPortThreads);
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -199,7 +199,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -218,7 +218,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -248,8 +248,8 @@ namespace AxisInterface
                             controller.EventAvailable += AddMessageToQueue;
                             controller.UseServerTime = UseServerTimeForEvents;
                             addedSuccessfully = true;
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "AddController()", controllerID));
-                            Logger.Instance.PerformanceWriteLine(ISLoggingLevel.Error, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "AddController()", controllerID));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "AddController()", controllerID));
+                            Logger.Instance.PerformanceWriteLine(ISLoggingLevel.ERROR, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "AddController()", controllerID));
 
                         }
                     }
@@ -257,7 +257,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return addedSuccessfully;
         }
@@ -281,13 +281,13 @@ namespace AxisInterface
                         controller.EventAvailable += AddMessageToQueue;
                         controller.UseServerTime = UseServerTimeForEvents;
                         addedSuccessfully = true;
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "AddController()", controllerID));
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "AddController()", controllerID));
                     }
                 }
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return addedSuccessfully;
         }
@@ -312,7 +312,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return addedSuccessfully;
         }
@@ -336,7 +336,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return addedSuccessfully;
         }
@@ -381,7 +381,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return addedSuccessfully;
         }
@@ -414,7 +414,7 @@ namespace AxisInterface
                         offlineMessage.ControllerID = controllerID;
                         offlineMessage.CommandType = ISCommandType.ControllerOffline;
                         offlineMessage.IPAddress = ipAddress;
-                        offlineMessage.PointType = ISPoint.CONTROLLER;
+                        offlineMessage.PointType = ISPoint.Controller;
                         // The offline event is a pipe-separated record: code, local time with two
                         // spaces between date and time, controller ID, point type, then three
                         // empty fields. The Guid key keeps the entry unique within results.
@@ -427,15 +427,15 @@ namespace AxisInterface
                         // The offline message is queued before the entry is removed, so the host
                         // hears about the controller while its ID is still registered.
                         _webControllers.Remove(controllerID);
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "RemoveController()", controllerID));
-                        Logger.Instance.PerformanceWriteLine(ISLoggingLevel.Error, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "RemoveController()", controllerID));
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "RemoveController()", controllerID));
+                        Logger.Instance.PerformanceWriteLine(ISLoggingLevel.ERROR, String.Format("{0} - {1} - {2} : Controller {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), ipAddress, "RemoveController()", controllerID));
 
 
                     }
                 }
                 catch (Exception ex)
                 {
-                    Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                    Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
                     removedSuccessfully = false;
                 }
             }
@@ -457,7 +457,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -476,7 +476,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -496,7 +496,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -516,7 +516,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -535,7 +535,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -557,7 +557,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -578,7 +578,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -598,7 +598,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -617,7 +617,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -642,7 +642,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -663,7 +663,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -685,7 +685,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -705,7 +705,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -724,7 +724,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -746,7 +746,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -773,7 +773,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -793,7 +793,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -813,7 +813,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -837,7 +837,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -857,7 +857,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -878,7 +878,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -902,7 +902,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -922,7 +922,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -942,7 +942,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -962,7 +962,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -982,7 +982,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1001,7 +1001,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1023,7 +1023,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1041,7 +1041,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return performedSync;
         }
@@ -1059,7 +1059,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return performedSync;
         }
@@ -1077,7 +1077,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
             return performedSync;
         }
@@ -1098,7 +1098,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1116,7 +1116,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1142,7 +1142,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1163,7 +1163,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1180,7 +1180,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1202,7 +1202,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1224,7 +1224,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1244,7 +1244,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1264,7 +1264,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1286,7 +1286,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 
@@ -1304,7 +1304,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, "AxisManager.Instance.CompletedPersonnelDownload()", "Failed to decrement", ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, "AxisManager.Instance.CompletedPersonnelDownload()", "Failed to decrement", ex);
             }
         }
 
@@ -1317,7 +1317,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, "AxisManager.Instance.AddCredentialInfo()", "Attempting to add to the credential cache", ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, "AxisManager.Instance.AddCredentialInfo()", "Attempting to add to the credential cache", ex);
             }
         }
 
@@ -1332,7 +1332,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, "AxisManager.Instance.GetCredentialInfo()", "Attempting to get from the credential cache", ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, "AxisManager.Instance.GetCredentialInfo()", "Attempting to get from the credential cache", ex);
             }
             return cardNumber;
         }
@@ -1347,7 +1347,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, "AxisManager.Instance.RemoveCredentialInfo()", "Attempting to remove from the credential cache", ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, "AxisManager.Instance.RemoveCredentialInfo()", "Attempting to remove from the credential cache", ex);
             }
         }
 
@@ -1385,7 +1385,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
 
         }
@@ -1446,7 +1446,7 @@ namespace AxisInterface
                     }
                     else if (command != null)
                     {
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, "Controller " + command.ControllerID + " does not exist. Command " + command.CommandType + " ignored.");
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, "Controller " + command.ControllerID + " does not exist. Command " + command.CommandType + " ignored.");
                     }
                 }
 
@@ -1474,7 +1474,7 @@ namespace AxisInterface
                     }
                     else if (pCommand != null)
                     {
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, "Controller " + pCommand.ControllerID + " does not exist. Priority Command " + pCommand.CommandType + " ignored.");
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, "Controller " + pCommand.ControllerID + " does not exist. Priority Command " + pCommand.CommandType + " ignored.");
                     }
                 }
 
@@ -1492,7 +1492,7 @@ namespace AxisInterface
                             // The flag is set on this thread before the task is scheduled, so it
                             // is already true before the background work begins.
                             a1001.ProcessingPriorityQueue = true;
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, String.Format("{0} - {1} -  A1001 ProcessingPriorityQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, a1001.ProcessingPriorityQueue));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, String.Format("{0} - {1} -  A1001 ProcessingPriorityQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, a1001.ProcessingPriorityQueue));
                             // Each controller's queue runs on its own thread-pool task. This is
                             // why Start raises the pool minimum: many controllers can need a
                             // thread at the same moment.
@@ -1502,7 +1502,7 @@ namespace AxisInterface
                         if (a1001.NeedsProcessQueue())
                         {
                             a1001.ProcessingQueue = true;
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, String.Format("{0} - {1} -  A1001 ProcessingQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, a1001.ProcessingQueue));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, String.Format("{0} - {1} -  A1001 ProcessingQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, a1001.ProcessingQueue));
                             Task.Factory.StartNew(a1001.ProcessQueues, CancellationToken.None, TaskCreationOptions.None, TaskScheduler.Default);
                         }
                     }
@@ -1513,7 +1513,7 @@ namespace AxisInterface
                         if (r8004.NeedsProcessQueue())
                         {
                             r8004.ProcessingQueue = true;
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, String.Format("{0} - {1} -  A8004 ProcessingQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, r8004.ProcessingQueue));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, String.Format("{0} - {1} -  A8004 ProcessingQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, r8004.ProcessingQueue));
                             Task.Factory.StartNew(r8004.ProcessQueues, CancellationToken.None, TaskCreationOptions.None, TaskScheduler.Default);
                         }
                     }
@@ -1523,7 +1523,7 @@ namespace AxisInterface
                         if (r9188.NeedsProcessQueue())
                         {
                             r9188.ProcessingQueue = true;
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, String.Format("{0} - {1} -  A9188 ProcessingQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, r9188.ProcessingQueue));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, String.Format("{0} - {1} -  A9188 ProcessingQueue Changed : {2}  ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controller.Address, r9188.ProcessingQueue));
                             Task.Factory.StartNew(r9188.ProcessQueues, CancellationToken.None, TaskCreationOptions.None, TaskScheduler.Default);
                         }
                     }
@@ -1531,7 +1531,7 @@ namespace AxisInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
             }
         }
 

@@ -146,7 +146,7 @@ namespace InovonicsInterface
                         ISMessage isMessage = new ISMessage();
                         isMessage.ControllerID = _controllerID;
                         isMessage.IPAddress = _portName;
-                        isMessage.PointType = IS2000Common.Enums.ISPoint.CONTROLLER;
+                        isMessage.PointType = IS2000Common.Enums.ISPoint.Controller;
                         isMessage.results.Add("event1", "PO001|" + DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") + "|" + _controllerID.ToString() + "|CONTROLLER|||");
 
                         Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.DEBUG, "PO001|" + DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") + "|" + _controllerID.ToString() + "|CONTROLLER|||");
@@ -168,7 +168,7 @@ namespace InovonicsInterface
             ISMessage isMessage = new ISMessage();
             isMessage.ControllerID = _controllerID;
             isMessage.IPAddress = _portName;
-            isMessage.PointType = IS2000Common.Enums.ISPoint.CONTROLLER;
+            isMessage.PointType = IS2000Common.Enums.ISPoint.Controller;
             isMessage.results.Add("event1", "PO003|" + DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") + "|" + _controllerID.ToString() + "|CONTROLLER|||");
 
             Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.DEBUG, "PO003|" + DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") + "|" + _controllerID.ToString() + "|CONTROLLER|||");

@@ -288,7 +288,7 @@ namespace ISAssaAbloy
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Error, ex);
+                Logger.Instance.LogException(ISLoggingLevel.ERROR, ex);
                 return;
             }
             finally

@@ -245,7 +245,7 @@ namespace ISAssaAbloy
             {
                 DSRController client = (DSRController)_webControllers[controllerID];
                 ISCommand command = new ISCommand(controllerID, 0);
-                command.CommandType = ISCommandType.AddOrModifyTimeschedule;
+                command.CommandType = ISCommandType.AddOrModifyTimeSchedule;
                 command.IPAddress = client.Address;
 
                 lock (_commandLock)
@@ -394,7 +394,7 @@ namespace ISAssaAbloy
             {
                 DSRController client = (DSRController)_webControllers[controllerID];
                 ISCommand command = new ISCommand(controllerID, 0);
-                command.CommandType = ISCommandType.AddOrModifyAccessLevel;
+                command.CommandType = ISCommandType.BulkAddOrModifyAccessLevel;
                 command.IPAddress = client.Address;
 
                 lock (_commandLock)

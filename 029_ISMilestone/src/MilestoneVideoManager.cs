@@ -390,7 +390,7 @@ namespace ISMilestone
         /// <param name="someObject"></param>
         private void PollDatabaseForEvents(object someObject)
         {
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - PollDatabaseForEvents Called : IsRetrievingEvents : {_isPollingEvents} ");
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - PollDatabaseForEvents Called : IsRetrievingEvents : {_isPollingEvents} ");
             try
             {
                 long lastEventIndex = 0;
@@ -426,7 +426,7 @@ namespace ISMilestone
                     if (lastEventIndex < currentEventID)
                         lastEventIndex = currentEventID;
                     string command = String.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}|", eventID, trueTime.ToString("MMM dd, yyyy HH:mm:ss:fff"), address, "", data1, data2, currentEventID);
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " PollDatabaseForEvents Sending data : " + command);
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " PollDatabaseForEvents Sending data : " + command);
 
                     //PreBuffer Picture for new users
                     if (ACCESS_EVENT.Contains(eventID.ToUpper()))
@@ -500,7 +500,7 @@ namespace ISMilestone
             finally
             {
                 _eventPollTimer.Change(COMMANDWATCHER_HEARTBEAT, -1);
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - PollDatabaseForEvents Finished : IsRetrievingEvents : {_isPollingEvents} ");
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - PollDatabaseForEvents Finished : IsRetrievingEvents : {_isPollingEvents} ");
             }
         }
         private void PollDatabaseForAlarms(object someObject)
@@ -538,7 +538,7 @@ namespace ISMilestone
                     if (lastEventIndex < currentEventID)
                         lastEventIndex = currentEventID;
                     string command = String.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}|", eventID, trueTime.ToString("MMM dd, yyyy HH:mm:ss:fff"), address, "", data1, data2, currentEventID);
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, "Data Received : " + DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + command);
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, "Data Received : " + DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + command);
                     BroadcastToACM(command);
                 }
                 if (data.Tables[0].Rows.Count > 0)
@@ -662,7 +662,7 @@ namespace ISMilestone
         {
             try
             {
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - BroadcastToACM Called : {s + "\0"}");
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - BroadcastToACM Called : {s + "\0"}");
                 Byte[] data = UTF8Encoding.UTF8.GetBytes(s + "\0");
                 lock (_connectedACMClientsLock)
                 {
@@ -754,7 +754,7 @@ namespace ISMilestone
                 {
 
                     Byte[] dataBytes = client.ReceivedDataBuffer.ToArray();
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, "ACMDataReceived() - " + UTF8Encoding.UTF8.GetString(dataBytes));
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, "ACMDataReceived() - " + UTF8Encoding.UTF8.GetString(dataBytes));
                     String[] alldata = UTF8Encoding.UTF8.GetString(dataBytes).Split('\0');
                     foreach (String message in alldata)
                     {
@@ -1107,7 +1107,7 @@ namespace ISMilestone
                     using (OleDbDataAdapter da = new OleDbDataAdapter(AccessControlCommand))
                     {
                         AccessControlConnection.Open();
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, "Attempting to retrieve subcontrollers.");
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, "Attempting to retrieve subcontrollers.");
                         AccessControlCommand.Connection = AccessControlConnection;
                         AccessControlCommand.CommandText = "SELECT Address, Controller_Address, Description from Sub_Controllers WHERE sub_controller_type = '26100' OR sub_controller_type like '121%' OR sub_controller_type like '191%' OR sub_controller_type like '221%'";
                         da.Fill(dsAxisSubControllers);
@@ -1419,7 +1419,7 @@ namespace ISMilestone
                     string data2 = !row["Data2"].Equals(DBNull.Value) ? (string)row["Data2"] : String.Empty;
                     long currentEventID = (long)row["ID"];
                     String eventDataToSend = String.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}", eventID, trueTime.ToString("MMM dd, yyyy HH:mm:ss:fff"), address, "", data1, data2, currentEventID);
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, "Data Received : " + DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + eventDataToSend);
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, "Data Received : " + DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + eventDataToSend);
                 }
 
             }
@@ -1537,7 +1537,7 @@ namespace ISMilestone
                 ControllerModel controllerModel = ControllerModel.Unsupported;
                 _driverLookup.TryGetValue(driverAddress, out controllerModel);
 
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, String.Format("Attempting to parse command: DriverAddress = {0}; DriverModel={4}; Controller = {1}; Subcontroller = {2}; TempDeviceAddress = {3}",
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, String.Format("Attempting to parse command: DriverAddress = {0}; DriverModel={4}; Controller = {1}; Subcontroller = {2}; TempDeviceAddress = {3}",
                     driverAddress,
                     contAddress,
                     subContAddress,
@@ -1564,13 +1564,13 @@ namespace ISMilestone
                         break;
                 }
 
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace,String.Format("Command is : {0}", command));
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE,String.Format("Command is : {0}", command));
 
                 if (!String.IsNullOrEmpty(command))
                 {
 
                     String commandFileName = String.Format(@"{0}\Drivers\{1}\commands\{2}.cm0", RemotePath, deviceInfo[0], Guid.NewGuid());
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace,String.Format("Attempting to write Command to : {0}", commandFileName));
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE,String.Format("Attempting to write Command to : {0}", commandFileName));
                     using (StreamWriter sw = new StreamWriter(commandFileName))
                     {
                         sw.WriteLine(command);

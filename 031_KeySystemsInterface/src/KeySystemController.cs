@@ -137,7 +137,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -192,7 +192,7 @@ namespace KeySystemsInterface
             message.PointType = ISPoint.Controller;
             message.results.Add(Guid.NewGuid().ToString(), content);
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, content);
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, content);
 
             //retrieve key status
             var keyStatusCmd = new ISCommand(ControllerID, 0);
@@ -254,13 +254,13 @@ namespace KeySystemsInterface
                 message.PointType = ISPoint.Controller;
                 message.results.Add(Guid.NewGuid().ToString(), content);
 
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, content);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, content);
 
                 OnEventAvailable(new ISMessageArgs() { message = message });
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -297,7 +297,7 @@ namespace KeySystemsInterface
                         command = LastSentData;
                         LastCommandRetryCount++;
 
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, String.Format(DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " +
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, String.Format(DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " +
                                 Address + " - Request timed out... attempting resend {0} of {1}.", LastCommandRetryCount, MAX_SEND_ATTEMPTS));
                         _socket.Enqueue(Encoding.ASCII.GetBytes(command));
                     }
@@ -340,7 +340,7 @@ namespace KeySystemsInterface
                         LastSentCommand = cmd;
                         LastSentData = null;
 
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, String.Format("{0} - Command Dequeued - {1} - Command Count : {2} - CommandType : {3}",
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, String.Format("{0} - Command Dequeued - {1} - Command Count : {2} - CommandType : {3}",
                             DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _commandQueue.Count, cmd.CommandType));
                     }
 
@@ -503,13 +503,13 @@ namespace KeySystemsInterface
                     // exact bytes. Only the log copy is masked.
                     LastSentData = command;
                     LastSentCommandDateTime = DateTime.Now;
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, MaskPins(command));
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, MaskPins(command));
                     _socket.Enqueue(Encoding.ASCII.GetBytes(command));
                 }
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
             finally
             {
@@ -620,7 +620,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -786,7 +786,7 @@ namespace KeySystemsInterface
 
         private void RetrieveEvents()
         {
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info,
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO,
                             "Controller : " + ControllerID.ToString() + " Attempting to read last event ID for : " + PanelID);
 
             // The last event ID is kept per panel in the ini file so events missed while offline
@@ -796,7 +796,7 @@ namespace KeySystemsInterface
 
             ISCommand sendCmd = null;
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info,
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO,
                             "Controller : " + ControllerID.ToString() + " Last Event ID for Panel : " + lastEventId);
 
             // uint.Parse throws on a non-numeric stored value. That exception propagates to the
@@ -1109,11 +1109,11 @@ namespace KeySystemsInterface
                         // buffer for a later call.
                         if (str.StartsWith("<") && str.EndsWith(">"))
                         {
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, "Attempting to parse Receivied Data: " + MaskPins(str));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, "Attempting to parse Receivied Data: " + MaskPins(str));
 
                             var convertedData = ConvertToXML(str);
 
-                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, MaskPins(str) + "has been converted to xml: " + MaskPins(convertedData));
+                            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, MaskPins(str) + "has been converted to xml: " + MaskPins(convertedData));
 
                             try
                             {
@@ -1140,7 +1140,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
             finally
             {
@@ -1243,8 +1243,8 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Critical, "ParseEvent Error : " + MaskPins(eventToParse?.ToString()));
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.CRITICAL, "ParseEvent Error : " + MaskPins(eventToParse?.ToString()));
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
 
             // reset ProcessingQueue to false if command is a reply
@@ -1302,13 +1302,13 @@ namespace KeySystemsInterface
                 {
                     message.results.Add(Guid.NewGuid().ToString(), eventAsset);
 
-                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, eventAsset);
+                    Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, eventAsset);
                     OnEventAvailable(new ISMessageArgs() { message = message });
                 }
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -1375,7 +1375,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -1427,7 +1427,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -1528,7 +1528,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -1594,7 +1594,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -1619,7 +1619,7 @@ namespace KeySystemsInterface
             message.IPAddress = Address;
             message.PointType = ISPoint.Controller;
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, "Parsing Command Reply - " + MaskPins(eventToParse.ToString()));
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, "Parsing Command Reply - " + MaskPins(eventToParse.ToString()));
             bool commandReply = false;
 
             ISCommandType lastCommandSent;
@@ -1782,7 +1782,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
 
             return commandReply;
@@ -1803,7 +1803,7 @@ namespace KeySystemsInterface
             }
             catch (Exception ex)
             {
-                Logger.Instance.LogException(ISLoggingLevel.Critical, ex);
+                Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
             }
         }
 
@@ -1836,7 +1836,7 @@ namespace KeySystemsInterface
             // is not used. The event below compares acks with the expected total.
             var successfulDownload = checkTotal ? _numUsersDownloaded + 1 == _usersInLock.Count : true;
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, string.Format("{0} - {1} - SendDownloadUserEvent() - Number Downloaded:{2} - Number Expected: {3} ",
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.INFO, string.Format("{0} - {1} - SendDownloadUserEvent() - Number Downloaded:{2} - Number Expected: {3} ",
                                                                             DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, _numUsersDownloaded, _numUsersDownloadExpected));
             // SE062 is reported when every queued user was acked. Otherwise SE063 is reported.
             if (_numUsersDownloaded == _numUsersDownloadExpected)

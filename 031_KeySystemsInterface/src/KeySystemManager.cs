@@ -577,10 +577,10 @@ namespace KeySystemsInterface
             {
                 // Result keys are only written out when Debug logging is on, saving the string
                 // building otherwise.
-                if ((Logger.Instance.LogLevel & ISLoggingLevel.Debug) == ISLoggingLevel.Debug)
+                if ((Logger.Instance.LogLevel & ISLoggingLevel.DEBUG) == ISLoggingLevel.DEBUG)
                 {
                     foreach (string key in e.message.results.Keys)
-                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - KeySystemManager Received Event - " + e.message.IPAddress + " - " + key + " - " + e.message.results[key]);
+                        Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - KeySystemManager Received Event - " + e.message.IPAddress + " - " + key + " - " + e.message.results[key]);
                 }
 
                 // Called inside _responseLock so events from different controller threads reach

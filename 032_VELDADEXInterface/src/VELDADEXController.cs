@@ -68,10 +68,10 @@ namespace VELDADEXInterface
                 _secondaryELIPort = secondaryELIPort;
                 _controllerID = controllerID;
                 _idGenerator = new Random();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Primary RCGIF - " + _primaryRCGIFAddress + ":" + _primaryRCGIFPort.ToString());
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Secondary RCGIF - " + _secondaryRCGIFAddress + ":" + _secondaryRCGIFPort.ToString());
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Primary ELI - " + _primaryELIAddress + ":" + _primaryELIPort.ToString());
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Secondary ELI - " + _secondaryELIAddress + ":" + _secondaryELIPort.ToString());
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Primary RCGIF - " + _primaryRCGIFAddress + ":" + _primaryRCGIFPort.ToString());
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Secondary RCGIF - " + _secondaryRCGIFAddress + ":" + _secondaryRCGIFPort.ToString());
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Primary ELI - " + _primaryELIAddress + ":" + _primaryELIPort.ToString());
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Secondary ELI - " + _secondaryELIAddress + ":" + _secondaryELIPort.ToString());
             }
             catch (Exception ex)
             {
@@ -79,7 +79,7 @@ namespace VELDADEXInterface
             }
             stopwatch.Stop();
 
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Trace, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Address - VELDADEXController() Elapsed Time:" + stopwatch.ElapsedMilliseconds.ToString());
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - Address - VELDADEXController() Elapsed Time:" + stopwatch.ElapsedMilliseconds.ToString());
         }
 
         /// <summary>

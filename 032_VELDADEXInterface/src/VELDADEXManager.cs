@@ -102,7 +102,7 @@ namespace VELDADEXInterface
 				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
 				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
 				{
-					CommandType = ISCommandType.CALLELEVATOR
+					CommandType = ISCommandType.CallElevator
 				};
 				iSCommand1.Parameters.Add("terminalID", terminalID);
 				iSCommand1.Parameters.Add("userID", tempPassengerID);

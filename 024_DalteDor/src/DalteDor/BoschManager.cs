@@ -272,7 +272,7 @@ namespace DalteDor
                     // in. The IPAddress is copied from the panel when the command is built, so it
                     // reflects the address at queue time.
                     ISCommand command = new ISCommand(controllerID, 0);
-                    command.CommandType = ISCommandType.SETDATETIME;
+                    command.CommandType = ISCommandType.SetDateTime;
                     command.Parameters.Add("DateType", "LOCAL");
                     command.IPAddress = boschPanel.Address;
 
@@ -297,7 +297,7 @@ namespace DalteDor
                     BoschPanel boschPanel = (BoschPanel)_controllers[controllerID];
 
                     ISCommand command = new ISCommand(controllerID, 0);
-                    command.CommandType = ISCommandType.SETOUTPUT;
+                    command.CommandType = ISCommandType.SetOutput;
                     command.Parameters.Add("OutputNumber", outputNumber);
                     command.Parameters.Add("Active", relayActive);
                     command.IPAddress = boschPanel.Address;
@@ -467,7 +467,7 @@ namespace DalteDor
                     BoschPanel boschPanel = (BoschPanel)_controllers[controllerID];
 
                     ISCommand command = new ISCommand(controllerID, 0);
-                    command.CommandType = ISCommandType.BYPASSPOINT;
+                    command.CommandType = ISCommandType.BypassPoint;
                     command.Parameters.Add("PointNumber", pointToBypass);
                     command.IPAddress = boschPanel.Address;
 
@@ -492,7 +492,7 @@ namespace DalteDor
                     BoschPanel boschPanel = (BoschPanel)_controllers[controllerID];
 
                     ISCommand command = new ISCommand(controllerID, 0);
-                    command.CommandType = ISCommandType.UNBYPASSPOINT;
+                    command.CommandType = ISCommandType.UnbypassPoint;
                     command.Parameters.Add("PointNumber", pointToBypass);
                     command.IPAddress = boschPanel.Address;
 

@@ -239,7 +239,7 @@ namespace DalteDor
         lock (_commandListLock)
         {
           _commandQueue.Enqueue(cmdToQueue);
-          Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - Command Queued - {Address} - Command Count : {_commandQueue.Count.ToString()}");
+          Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")} - Command Queued - {Address} - Command Count : {_commandQueue.Count.ToString()}");
         }
       }
       catch (Exception e)
@@ -269,7 +269,7 @@ namespace DalteDor
           {
             LastSentCommandDateTime = DateTime.Now;
             commandToSend = _lastSentCommand;
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.Verbose, string.Format(DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - Request timed out... attempting resend {0} of {1}.", ++LastCommandRetryCount, MAX_SEND_ATTEMPTS));
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Format(DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") + " - " + Address + " - Request timed out... attempting resend {0} of {1}.", ++LastCommandRetryCount, MAX_SEND_ATTEMPTS));
           }
           else
           {
@@ -298,7 +298,7 @@ namespace DalteDor
               if (_commandQueue.Any() && Online)
               {
                 cmd = _commandQueue.Dequeue();
-                Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")}" +
+                Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, $"{DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff")}" +
                     $" - Command Dequeued - {Address} - Command Count : {_commandQueue.Count.ToString()}");
               }
               else
@@ -1904,7 +1904,7 @@ namespace DalteDor
       msg.PointType = ISPoint.Controller;
 
       msg.results.Add(Guid.NewGuid().ToString(), error);
-      Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, error);
+      Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, error);
       Online = false;
 
       OnEventAvailable(new ISMessageArgs { message = msg });
@@ -1923,7 +1923,7 @@ namespace DalteDor
       msg.PointType = ISPoint.Controller;
 
       msg.results.Add(Guid.NewGuid().ToString(), online);
-      Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, online);
+      Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, online);
       Online = true;
 
       OnEventAvailable(new ISMessageArgs { message = msg });
@@ -1975,7 +1975,7 @@ namespace DalteDor
       msg.PointType = ISPoint.Controller;
 
       msg.results.Add(Guid.NewGuid().ToString(), offline);
-      Logger.Instance.LoggerWriteLine(ISLoggingLevel.Debug, offline);
+      Logger.Instance.LoggerWriteLine(ISLoggingLevel.DEBUG, offline);
       if (Online)
       {
         Online = false;

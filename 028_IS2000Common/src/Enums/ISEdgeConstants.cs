@@ -9,7 +9,12 @@ namespace IS2000Common.Enums
     {
         None,
         Hard,
-        Soft
+        Soft,
+        // Names the parts use for the same three modes (017: Off/Timed/Strict and Disabled).
+        Disabled = None,
+        Off = None,
+        Timed = Soft,
+        Strict = Hard
     }
 
     /// <summary>
@@ -44,7 +49,9 @@ namespace IS2000Common.Enums
     {
         Input,
         SupervisedInput,
-        Output
+        Output,
+        InputAlwaysActive,
+        notUsed
     }
 
     /// <summary>
@@ -133,7 +140,180 @@ namespace IS2000Common.Enums
         ChangeOutputState,
         SetAntiPassback,
         ResetAntiPassaback,
-        Enrollment
+        Enrollment,
+
+        // Appended: commands and messages named by the drivers (021 024 026 029 031 032).
+        ControllerOffline,
+        ControllerCommFailure,
+        ControllerHeartbeatFailed,
+        Delete,
+        Modify,
+        EditPersonnelAddFinished,
+        EditPersonnelRemoveFinished,
+        PollPoints,
+        QueueCountChanged,
+        REPLY_GENERIC_CONTROLLER,
+        REPLY_GENERIC_POINT_STATUS,
+        RealtimeMessageAvailable,
+        UpdateProperty,
+        Users,
+        BulkAddOrModifyTimeSchedule,
+        AddedUserToPanel,
+        DeletedUserFromPanel,
+        ArmPanel,
+        DisarmPanel,
+        ChangeSpecificUserCardNumber,
+        ChangePanelHostPortNumber,
+        ConnectToNewPanel,
+        CreateSite,
+        GetReaderStatus,
+        GetPartitionStatus,
+        GetPoint,
+        PerformOutputFunction,
+        SaveNewControllerSettings,
+        ControllerComStatus,
+        DoorList,
+        ReloadDoor,
+        RemoveAccessPoint,
+        ClearSchedule,
+        ControllerDownload,
+        HardwareVersion,
+        Disable,
+        EventDownload,
+        UnitModify,
+        OutputControl,
+        LocalOutput,
+        VeldadexELIData,
+        VeldadexDOPData,
+        ISMsgs,
+
+        // Other names for the commands above: a manager queues a command under one name and its
+        // controller dispatches on another, so both names carry one value.
+        AddModifyUser = AddOrModifyUser,
+        UpdateSingleUser = AddOrModifyUser,
+        AddedUser = AddOrModifyUser,
+        AddOrEditUser = AddOrModifyUser,
+        CardholderModify = AddOrModifyUser,
+        DeleteSingleUser = RemoveUser,
+        RemovedUser = RemoveUser,
+        CardholderDelete = RemoveUser,
+        DELETEUSER = RemoveUser,
+        UserData = RemoveUser,
+        FullDownloadUser = FullDownloadUsers,
+        FullUserDownload = FullDownloadUsers,
+        CardholderDownloadAll = FullDownloadUsers,
+        DownloadUser = FullDownloadUsers,
+        ClearCredentialMemory = ClearUsers,
+        AddModifyTimeSchedule = ModifyTimeSchedule,
+        UpdateUserSchedule = ModifyTimeSchedule,
+        AddOrModifyTimeSchedule = ModifyTimeSchedule,
+        AddOrModifyTimeSchedules = BulkDownloadTimeSchedule,
+        FullDownloadTimeschedule = BulkDownloadTimeSchedule,
+        DeleteUserSchedule = RemoveTimeSchedule,
+        ClearUserSchedule = ClearTimeSchedule,
+        AddModifySubtractiveSchedule = AddOrModifySubtractiveSchedule,
+        UpdateTimeAndAccess = AddOrModifySubtractiveSchedule,
+        AddOrModifyBlackout = AddOrModifySubtractiveSchedule,
+        AddOrModifyHolidays = AddOrModifySubtractiveSchedule,
+        AddModifyHolidayGroup = AddHoliday,
+        RemoveHolidayGroup = RemoveHoliday,
+        AddModifyCardFormat = UpdateCardFormat,
+        UpdateCardFormats = UpdateCardFormat,
+        MODIFY_CARD_FORMAT = UpdateCardFormat,
+        SendCardFormat = UpdateCardFormat,
+        CredentialModify = UpdateCardFormat,
+        SetTimezone = SetDateTime,
+        TimeSynchronization = SetDateTime,
+        SyncSystemTime = SetDateTime,
+        DateTime = SetDateTime,
+        DateTimeSet = SetDateTime,
+        DateTimeGet = GetDateTime,
+        SystemTime = GetDateTime,
+        GetSystemTime = GetDateTime,
+        ControllerTime = GetDateTime,
+        GetControllerInformation = GetControllerInfo,
+        ControllerInfo = GetControllerInfo,
+        TestCommand = GetControllerInfo,
+        UpdatePanelSettings = UpdateControllerSettings,
+        UpdateSettings = UpdateControllerSettings,
+        UpdateLockSettings = UpdateControllerSettings,
+        UpdateControllerConfiguration = UpdateControllerSettings,
+        ControllerReboot = RebootController,
+        MomentaryUnlockDoor = PulseRelay,
+        ActivateStrike = PulseRelay,
+        SetIOState = PulseRelay,
+        AddModifyAccessLevel = AddOrModifyAccessLevel,
+        AccessGroupModify = AddOrModifyAccessLevel,
+        BulkAddModifyAccessLevel = BulkAddAccessLevel,
+        BulkAddOrModifyAccessLevel = BulkAddAccessLevel,
+        AccessLevelDownload = FullDownloadAccessLevel,
+        FullAccessLevelDownload = FullDownloadAccessLevel,
+        AccessGroupSetAll = FullDownloadAccessLevel,
+        DownloadAccessLevels = FullDownloadAccessLevel,
+        RemoveatIndex = RemoveAccessLevel,
+        AccessGroupDelete = RemoveAccessLevel,
+        ClearAccessLevel = ClearAccessLevels,
+        StatusUpdate = DoorStatus,
+        RequestDoorStatus = DoorStatus,
+        ChangeDoorModes = ChangeIOMode,
+        ChangeIO = ChangeIOMode,
+        SetIODefinition = ChangeIOMode,
+        UpdateDoorState = ChangeDoorMode,
+        SETDOORSTATE = ChangeDoorMode,
+        DoorResetRelay = ChangeDoorMode,
+        UpdateReaderOperationalMode = ChangeReaderMode,
+        DoorModeChange = ChangeReaderMode,
+        GetAuditTrail = AuditTrail,
+        RequestAuditTrail = AuditTrail,
+        EventReceived = EventUpdate,
+        Events = EventUpdate,
+        Log = GetNewLog,
+        SetDoorSchedule = AddOrModifyDoorSchedule,
+        AddOrModifyDeviceGroupAreaSchedules = AddOrModifyDoorSchedule,
+        AddOrModifySchedule = AddOrModifyDoorSchedule,
+        ClearDeviceGroupAreaSchedules = ClearSchedule,
+        RefreshDeviceGroupAreaSchedules = RefreshDoorSchedule,
+        RefreshSchedule = RefreshDoorSchedule,
+        UpgradeController = UpgradeFirmware,
+        AddModifyTriggerMacro = AddTriggersAndMacros,
+        AddTriggerAndMacro = AddTriggersAndMacros,
+        AddTriggerAndMacros = AddTriggersAndMacros,
+        ClearTriggerMacro = ClearTriggersAndMacros,
+        ClearTriggerAndMacro = ClearTriggersAndMacros,
+        ClearAllTriggerAndMacro = ClearTriggersAndMacros,
+        ChangeRelayState = ChangeOutputState,
+        UpdateOutputState = ChangeOutputState,
+        SetOutput = ChangeOutputState,
+        SetVirtualIO = VirtualIO,
+        TriggerVirtualRelay = VirtualIO,
+        SetAPB = SetAntiPassback,
+        ResetAPB = ResetAntiPassaback,
+        ResetAntiPassback = ResetAntiPassaback,
+        AreaArm = ArmArea,
+        SilenceArea = SilenceAlarm,
+        AreaSilenceBell = SilenceAlarm,
+        GETCONTROLLERDATAREQUEST = RequestData,
+        GetUser = RequestData,
+        DataUpload = RequestData,
+        SETCONTROLLERDATAREQUEST = SetData,
+        SetDoorCommand = SetData,
+        UpdateKeyProperties = SetData,
+        DataDownload = SetData,
+        KeySysCustom = OutputControl,
+        ConfirmLock = ConfirmDoor,
+        GetUserCount = UserCount,
+        DirectoryCount = UserCount,
+        GetDoorList = DoorList,
+        RemoveDoor = RemoveAccessPoint,
+        ClearDSR = ClearController,
+        ReestablishCommunication = RegisterCallback,
+        HeartBeat = ControllerHeartbeatRequest,
+        SendHearbeat = ControllerHeartbeatRequest,
+        DeleteController = ControllerOffline,
+        DELETE_CONTROLLER = ControllerOffline,
+        CameraList = GetCameraList,
+        SETMODE = VeldadexELIData,
+        WRITEISDATA = VeldadexDOPData
     }
 
     /// <summary>
@@ -691,6 +871,10 @@ namespace IS2000Common.Enums
     /// <summary>
     /// Bit flags that can be combined. ALL = 0x1FF is the OR of every single bit from ERROR through
     /// NETWORK, so any new level needs both the next free bit (0x200) and an update to ALL.
+    /// The names after ALL are the levels the drivers name, each on the bit of the level it means:
+    /// ERROR also carries the warnings and the drivers' minimal/normal tier (the default setting 1),
+    /// INFO2 the debug/trace/verbose detail, PERFORMANCE the timings, PERFORMANCE2 the queue
+    /// tracing, EVENT the received events, NETWORK the traffic; ALL-level lines need every bit.
     /// </summary>
     [Flags]
     [Serializable]
@@ -706,7 +890,24 @@ namespace IS2000Common.Enums
         EVENT2 = 0x00000040,
         INFO2 = 0x00000080,
         NETWORK = 0x00000100,
-        ALL = 0x000001FF
+        ALL = 0x000001FF,
+
+        Errors = ERROR, Exception = ERROR, Exceptions = ERROR, LogError = ERROR, LOGGING_ERR = ERROR,
+        ERROR_ALL = ERROR, Caution = ERROR, WARN = ERROR, Warning = ERROR, LOGGING_WRN = ERROR,
+        ISLOG_WARN = ERROR, Normal_Error_Warning = ERROR, Normal = ERROR, Minimal = ERROR, Terse = ERROR,
+        Standard = ERROR, Basic = ERROR, Simple = ERROR, Low = ERROR, Level1 = ERROR, Logging_Enabled = ERROR,
+        Fatal = CRITICAL, MAJOR = CRITICAL, Mustinform = CRITICAL,
+        Inform = INFO, Informational = INFO, INFOMATION = INFO, LOGGING_MSG = INFO, ISMinor = INFO,
+        DEBUG = INFO2, TRACE = INFO2, VERBOSE = INFO2, Detailed = INFO2, ISDetail = INFO2, DebugBasic = INFO2,
+        DebugDetailed = INFO2, Debug3 = INFO2, ISDebug = INFO2, LOGGING_DBG = INFO2, ISVerbose = INFO2,
+        Diag = INFO2, Full = INFO2, Dump = INFO2, VerboseHidden = INFO2, VeryVerbose = INFO2, Extreme = INFO2,
+        Ultra = INFO2, ISDebugLongVerbose = INFO2, Level16 = INFO2,
+        Profiling = PERFORMANCE, Timing = PERFORMANCE, MethodTime = PERFORMANCE,
+        Queue = PERFORMANCE2, Dispatcher = PERFORMANCE2, ConnectionListener = PERFORMANCE2,
+        COMMANDWATCHER = PERFORMANCE2, CommandQueue = PERFORMANCE2,
+        Response = EVENT, RECEIVE = EVENT,
+        Communication = NETWORK, TRAFFIC = NETWORK, Transaction = NETWORK,
+        ISLOG_ALL = ALL, ISSuppressed = ALL
     }
 
     /// <summary>
@@ -717,7 +918,14 @@ namespace IS2000Common.Enums
         Controller = 0x00000000,
         Reader = 0x00000001,
         Monitor = 0x00000002,
-        Control = 0x00000003
+        Control = 0x00000003,
+        Doors = 0x00000004,
+        Site = 0x00000005,
+        Camera = 0x00000006,
+        Device = 0x00000007,
+        None = 0x00000008,
+        INVALID = 0x00000009,
+        NOTAPPLICABLE = None
     }
 
     /// <summary>
@@ -743,10 +951,54 @@ namespace IS2000Common.Enums
         Primary_Then_Secondary,
         Primary_Or_Secondary,
         Primary_And_Secondary,
-        Default                 // ACSServer ONLY: DO NOT USE IN ISSystem
+        Default,                // ACSServer ONLY: DO NOT USE IN ISSystem
+
+        // Appended after Default: modes the drivers name that none of the above holds.
+        CardOnlyVIP,
+        CardAndPINorCardorVIP,
+        MomentaryUnlock,
+        CardAndPINorCard,
+        CardAndPINorPINOnly,
+        Card_and_PIN_and_VIP,
+        Card_or_Number,
+        Card_and_PIN_or_Facility_Code,
+        Card_or_Raw_Number,
+        Card_or_Number_or_Pin,
+        CardPlusFacility,
+        ReadAllCredentials,
+
+        // Other names for the modes above (017, 021 legacy and current firmware, 029).
+        DisabledMode = Disabled,
+        Disabled_DoorLocked = Disabled,
+        DisabledPlusMode = DisabledPlus,
+        Unlock = Unlocked,
+        Free_Access = Unlocked,
+        UnlockedMode = Unlocked,
+        LockedMode = Locked,
+        FacilityCode = Facility,
+        FacilityCode_only = Facility,
+        FacilityCodeMode = Facility,
+        CardOnly = Card_Only,
+        CardOnlyMode = Card_Only,
+        ReadCard = Card_Only,
+        CardRawOnly = CardRaw_Only,
+        PINOnly = PIN,
+        PIN_only = PIN,
+        PinOnlyMode = PIN,
+        ReadPin = PIN,
+        SimplyPIN_PINOnly_NP = PIN,
+        CardRawAndPIN = CardRaw_And_PIN,
+        Card_and_PIN = CardAndPIN,
+        CardAndPinMode = CardAndPIN,
+        CardAndPIN_NP = CardAndPIN,
+        Card_or_PIN = CardOrPIN,
+        CardOrPinMode = CardOrPIN,
+        ReadCardOrPin = CardOrPIN,
+        Card_only_and_VIP = CardOnlyVIP,
+        UnlockedOnFirstCard = First_Person_In
     }
     /// <summary>
-    /// Supported video system back ends. Unknown is the last member.
+    /// Supported video system back ends. Unknown was the last member; the back ends 011 names follow it.
     /// </summary>
     public enum VideoServerType
     {
@@ -763,6 +1015,13 @@ namespace IS2000Common.Enums
         IVMS,
         Vicon,
         VideoInsight,
-        Unknown
+        Unknown,
+        Pelco,
+        Dedicated,
+        Dallmeier,
+        Avigilon,
+        Genetec,
+        Proto,
+        Exacq = ExacqVision
     }
 }
