@@ -28,5 +28,9 @@ namespace DalteDor.Enums
         Force_Stay_2_Arm = 14,
         //Not supported on AMAX systems
         Force_Away_Arm = 15,
+        // The names the service's 324 command passes
+        ExitArea = Master_Delay_Arm,
+        PerimeterDelayExit = Perimeter_Delay_Arm,
+        PerimeterInstantAlarm = Perimeter_Instant_Arm_,
     }
 }

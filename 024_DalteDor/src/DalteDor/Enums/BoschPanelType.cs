@@ -19,6 +19,10 @@ namespace DalteDor.Enums
         B5512 = 0xA4,
         B6512 = 0xA5,
         B8512G = 0xA6,
-        B9512G = 0xA7
+        B9512G = 0xA7,
+        B3512E = 0xA9,
+        B4512E = 0xAA,
+        B5512E = 0xAB,
+        B6512E = 0xAC
     }
 }

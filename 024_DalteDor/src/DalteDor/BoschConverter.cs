@@ -2,7 +2,7 @@ using System;
 
 namespace DalteDor
 {
-    public static class IxdalinConverter
+    public static class BoschConverter
     {
         /// <summary>
         /// Convert bytes to uint, Big-endian
@@ -27,9 +27,9 @@ namespace DalteDor
         }
 
         /// <summary>
-        /// Convert Ixdalin time stamp format to DateTime
+        /// Convert Bosch time stamp format to DateTime
         /// </summary>
-        public static DateTime IxdalinTimestampToDateTime(byte[] data, int startIndex)
+        public static DateTime BoschTimestampToDateTime(byte[] data, int startIndex)
         {
             // Year
             int year = data[startIndex];
