@@ -187,7 +187,7 @@ Partial Public Class LibFunctions
             ' With SQL_Server 0 no user or password is passed, and the connection string alone
             ' must authenticate.
             If SQL_Server <> 0 Then
-                DB_User = ReadSys2("OS", "Database_Username", Suffix)
+                DB_User = ReadSys2("OS", "Database_UserName", Suffix)
                 DB_Password = ReadSys2("OS", "Database_Passwordn", Suffix)
                 DB_Password = iDecrypt(DB_Password, "KEY_PLACEHOLDER", "", "SHA1", 2, "@1B2c3D4e5F6g7H8", 256)
             Else

@@ -50,8 +50,8 @@ Partial Public Class LibFunctions
 				' so each run writes its own file before the copy.
 				FileOpen(v_CnrFile, LocalPath & "\" & ComputerName & "paccnr" & m & RandNum & ".tmp", OpenMode.Output, OpenAccess.Default, OpenShare.Default)
 				v_NEW = RemotePath & "\Drivers\" & v_Driver
-				v_ON = Val(t_Cnr.Fields("physical_address")) & ""
-				v_Oem = Val(t_Cnr.Fields("controller_address"))
+				v_ON = Val(t_Cnr.Fields("physical_address").Value) & ""
+				v_Oem = Val(t_Cnr.Fields("controller_address").Value)
 				v_Site = Val("0" & t_Cnr.Fields("controller_type").Value)
 				v_Int = Val("0" & t_Cnr.Fields("connection_type").Value)
 				p2 = Val("0" & t_Cnr.Fields("site").Value)

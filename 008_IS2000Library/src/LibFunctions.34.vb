@@ -93,7 +93,7 @@ Partial Public Class LibFunctions
 					RS_DayType.CursorLocation = ADODB.CursorLocationEnum.adUseClient
 					' The loops below group consecutive rows by schedule id, so this ordering by
 					' timeschedule_id and interval is required.
-					RS_DayType.Open(TSQL("select * FROM timeschedules " & "where region_id = " & region & " " & "order by timeschedule_id, interval"))
+					RS_DayType.Open(TSQL("select * FROM timeschedules " & "where region_id = " & region & " " & "order by timeschedule_id, [interval]"))
 					CMT_SEQ = 0
 					gbl_errnum = 0
 					

@@ -1,0 +1,142 @@
+' Jobs of IS2000_Library (008) on MariaDB, the registry and files, with the settings of db/setup.sh.
+Imports System.IO
+Imports Xunit
+
+Public Class LibFunctionsTests
+    Shared ReadOnly Db As New ADODB.Connection
+    Shared ReadOnly L As IS2000_Library.LibFunctions = Start()
+
+    ' As a program starts the library: paths from the registry, then the database connections.
+    Shared Function Start() As IS2000_Library.LibFunctions
+        Dim f As New IS2000_Library.LibFunctions
+        f.init()
+        For Each name In {"access", "hardware", "alarms", "events", "audits"}
+            f.Init_CXN(name, 1)
+        Next
+        Db.Open(f.ReadSys2("OS", "Cxn_Access_Control"), "is2000", "is2000")
+        f.Execute_DB_Hardware("replace into drivers values (7, 'WS7')")
+        f.Execute_DB_Hardware("replace into regions values ('7.1', 1)")
+        f.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll, channel) values ('7.1', 7, 1, 1, 12000, 1, '10.0.0.5'), ('7.2', 7, 2, 2, 11004, 1, '')")
+        Directory.CreateDirectory(f.RemotePath & "\Drivers\7\commands")
+        Directory.CreateDirectory(f.RemotePath & "\Drivers\7\status")
+        Return f
+    End Function
+
+    Shared Function Q(sql As String) As String
+        Dim rs As New ADODB.Recordset
+        rs.ActiveConnection = Db
+        rs.Open(sql)
+        Q = If(rs.EOF, "", CStr(rs.Fields(0).Value))
+        rs.Close()
+    End Function
+
+    ' The text of the newest command file of driver 7 whose name holds part.
+    Shared Function CommandFile(part As String) As String
+        Dim f = New DirectoryInfo(L.RemotePath & "\Drivers\7\commands").GetFiles("*" & part & "*").OrderBy(Function(x) x.LastWriteTimeUtc).Last()
+        Return File.ReadAllText(f.FullName)
+    End Function
+
+    ' The event file in RemotePath\Events that decrypts back to msg, waiting up to 5 s.
+    Shared Function EventFileFor(msg As String) As String
+        For i = 1 To 50
+            For Each f In Directory.GetFiles(L.RemotePath & "\Events")
+                If L.xKeyShow(File.ReadAllText(f), "IMY") = msg Then Return f
+            Next
+            Threading.Thread.Sleep(100)
+        Next
+        Return Nothing
+    End Function
+
+    <Fact> Sub Database_from_registry_with_dialect_rewrite()
+        Assert.Equal(L.LocalPath & "\Data", L.RemotePath)
+        Assert.Equal(4, L.SQL_Server)
+        L.Write_Data("global_settings", 1, "Max_Regions", "5")
+        L.Write_Data("global_settings", 1, "Max_Regions", "6")
+        Assert.Equal("6", L.Read_Data("global_settings", 1, "Max_Regions"))
+        Assert.Equal("1", Q("select count(*) from global_settings where mField = 'Max_Regions'"))
+        L.Update_State("HS001", "7.1.H1")
+        L.Update_State("TS002|2024-05-06 07:08:09", "7.1.T1")
+        Assert.Equal("1", Q("select state from states where address = '7.1.H1'"))
+        Assert.Equal("1 2024-05-06 07:08:09", Q("select concat(state, ' ', last_updated) from states_ts where address = '7.1.T1'"))
+    End Sub
+
+    <Fact> Sub Settings_in_registry_and_ini_files()
+        L.WriteSys1("Test", "K1", "v1")
+        L.WriteSys2("Test", "K2", "v2", 1)
+        Assert.Equal("v1", L.ReadSys1("Test", "K1"))
+        Assert.Equal("v2", L.ReadSys2("Test", "K2", 1))
+        Dim ini = L.RemotePath & "\Drivers\t.ini"
+        L.write_info("General", "Debug_Mode", "0", ini)
+        L.write_info("General", "Name", "Front door", ini)
+        Assert.Equal("Front door", L.read_info(ini, "General", "Name"))
+        Assert.Equal("", L.read_info(ini, "General", "Missing"))
+        ' Status file of controller 7.2 (type 11004): input 1 normal, input 2 in alarm.
+        L.write_info("Status_Controllers", "Inputs", "1314", L.RemotePath & "\Drivers\7\status\controller002")
+        Assert.Equal(1, L.Get_Dev_Status("7.2.0.I01"))
+        Assert.Equal(0, L.Get_Dev_Status("7.2.0.I02"))
+    End Sub
+
+    <Fact> Sub Events_and_alarms()
+        L.Write_EventAlarm("ev-alarm-1", 0)
+        Assert.EndsWith(".evn", EventFileFor("ev-alarm-1"))
+        L.Write_EventMan("ev-queued-1")
+        Assert.EndsWith(".dsp", EventFileFor("ev-queued-1"))
+        L.Execute_DB_Access("delete from alarms where address = '7.1.0.I09'")
+        L.Create_Alarm("7.1.0.I09", "Door 9", "IO001", "Input alarm", "Ann", "", "3")
+        L.Create_Alarm("7.1.0.I09", "Door 9", "IO001", "Input alarm", "Ann", "", "3")
+        Assert.Equal("Active 3 2", Q("select concat(status, ' ', priority, ' ', alarmcount) from alarms where address = '7.1.0.I09'"))
+        L.Execute_DB_Access("replace into event_descriptions (event_id, log_type) values ('EV103', 103)")
+        L.Create_Event("7.1", "Lobby", "7.1.0.R1", "EV103", "Door forced", "Bob", "x")
+        Assert.Equal("Door forced", Q("select event_description from events where address = '7.1' and name = 'Bob' order by id desc"))
+        L.Audit_Log(11011, 407, "audit-1", "u1", "c1")
+        Assert.Equal("11011 u1 c1", Q("select concat(module_id, ' ', user, ' ', computername) from audits where data = 'audit-1'"))
+    End Sub
+
+    <Fact> Sub Controller_download_files()
+        L.Execute_DB_Access("replace into holidays values (1, 1, '2030-12-25', 1, 3)")
+        L.I_holidays("7.1")
+        Assert.Equal("1104 0 1 -1 0 0 0 0 0" & vbCrLf & "1104 0 1 -1 2030 12 25 1 3" & vbCrLf, CommandFile("hol001_D.001"))
+        L.Execute_DB_Access("replace into timeschedules (region_id, timeschedule_id, `interval`, begin_time, end_time, holiday, monday, friday) values (1, 2, 1, 830, 1700, 0, 1, 1)")
+        L.I_Time("7.1")
+        Assert.StartsWith("1103 0 1 2 2 12", CommandFile("time001_D.001"))
+        L.Execute_DB_Access("delete from macros where controller_address = '7.1'")
+        L.Execute_DB_Access("insert into macros (controller_address, macro_id, action_prefix, address, command) values ('7.1', 3, 0, '7.1.0.I5', 1)")
+        L.I_macros("7.1")
+        Assert.Contains("118 0 1 3 1 1 5 1" & vbCrLf, CommandFile("mac_D.001"))
+    End Sub
+
+    <Fact> Sub Commands_to_controllers_and_drivers()
+        L.Execute_DB_Hardware("delete from controller_commands where address = '7.x'")
+        L.CMD_Controllers("7.1", 0, 1)
+        L.CMD_Controllers("7.1", 1)
+        L.CMD_Controllers("7.1", 1)
+        Assert.Equal("301 001|207 001 10.0.0.5|318 001 001", Q("select group_concat(cmd order by id separator '|') from controller_commands where address = '7.x'"))
+        L.CMD_Drivers(0, 7, "WS7")
+        Assert.Equal("ss:7", Q("select command from workstations_cmd where description = 'WS7' order by id desc"))
+    End Sub
+
+    <Fact> Sub Key_resources_and_photo()
+        L.Write_RKSN("0123456789ABCDEF")
+        Assert.NotEqual("0123456789ABCDEF", Q("select rksn from db_ver"))
+        Assert.Equal("0123456789ABCDEF", L.Read_RKSN())
+        File.WriteAllText(L.LocalPath & "/xtest.res", "[Resource]" & vbCrLf & "407=Reset" & vbCrLf & "4071=Other" & vbCrLf, Text.Encoding.Unicode)
+        L.Resource_Language = "xtest"
+        Assert.Equal("Reset", L.Resource_Str(407))
+        Assert.Equal("", L.Resource_Str(40))
+        Dim jpg As Byte() = {&HFF, &HD8, &HFF, 1, 2, 3}
+        Dim rs As New ADODB.Recordset
+        rs.ActiveConnection = Db
+        rs.Open("select * from personnel_photos where file = 'p7.jpg'")
+        If rs.EOF Then rs.AddNew() : rs.Fields("file").Value = "p7.jpg"
+        rs.Fields("blobdata").Value = jpg
+        rs.Update()
+        Directory.CreateDirectory(L.LocalPath & "\data\graphics\photos")
+        L.LoadPictureFromDB("p7.jpg")
+        Assert.Equal(jpg, File.ReadAllBytes(L.LocalPath & "\data\graphics\photos\p7.jpg"))
+    End Sub
+
+    <Fact> Sub TSQL_for_MariaDB()
+        Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
+        Assert.Equal("update t set a = 'x\\\y'", L.TSQL("update t set a = 'x\y'"))
+    End Sub
+End Class
