@@ -596,9 +596,9 @@ End Class
 Class FrontSide
     Inherits Side
 
-    <JsonProperty("offsetY")>
-    Friend Property OffsetX As Double = 0
     <JsonProperty("offsetX")>
+    Friend Property OffsetX As Double = 0
+    <JsonProperty("offsetY")>
     Friend Property OffsetY As Double = 0
     ''' <summary>
     ''' Tracks left as Nothing are omitted from the JSON rather than written as null.

@@ -1018,7 +1018,7 @@ L0:
 
     Public Function GetCardLayoutList2(siteId As Long, ByRef responseCode As Integer) As String
         Dim outputList As New List(Of COMKeyValuePair)
-        Dim outputBuilder As New Text.StringBuilder
+        Dim outputBuilder As New System.Text.StringBuilder
         Dim vcListWsUri As String = String.Empty
         Dim vcListHttpRequest As New Chilkat.Http
         Dim jsonData As String
@@ -1099,7 +1099,7 @@ L0:
     End Function
 
     Public Function ImportVirtualCredentials(accessToken As String, siteId As Long, fileName As String, path As String) As String
-        Dim outputBuilder As New Text.StringBuilder
+        Dim outputBuilder As New System.Text.StringBuilder
         Try
             Dim qrHttp As New Chilkat.Http
             Dim qrReq As New Chilkat.HttpRequest
@@ -1348,7 +1348,7 @@ L0:
 
     Public Function GetReaderConfigurationListCOM2(siteId As Long, ByRef responseCode As Integer) As String
         Dim outputList As New List(Of COMKeyValuePair)
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         Dim t = GetReaderConfigurationList2(siteId, responseCode)
         For Each o In t
             sb.Append($"{o.Key},{o.Value};")
@@ -1371,7 +1371,7 @@ L0:
     End Function
 
     Public Function GetSiteListCOM2() As String
-        Dim sb As New Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         Dim t = GetSiteList2()
         For Each o In t
             sb.Append($"{o.Key},{o.Value};")
@@ -2094,8 +2094,8 @@ L0:
             Dim sHttp = New Chilkat.Http
 
             If System.IO.File.Exists(imagePath) Then
-                Dim encodedFirstName As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(firstName))
-                Dim encodedLastName As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(lastName))
+                Dim encodedFirstName As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(firstName))
+                Dim encodedLastName As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(lastName))
 
                 safrEndpointUrl = If(IsSafrLocalServer,
             $"https://{SafrServer}:{SafrCOVIEndpoint}/people?insert=true",
@@ -2208,8 +2208,8 @@ L0:
             End If
 
             If System.IO.File.Exists(imagePath) Then
-                Dim encodedFirstName As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(firstName))
-                Dim encodedLastName As String = Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(lastName))
+                Dim encodedFirstName As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(firstName))
+                Dim encodedLastName As String = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(lastName))
 
 
                 safrEndpointUrl = If(IsSafrLocalServer,

@@ -1,12 +1,6 @@
 Imports System.Runtime.InteropServices
 
-''' <summary>
-''' The Guid attribute repeats ClassId, and the two must stay identical so the class has one COM
-''' identity. ClassInterfaceType.None stops .NET generating its own class interface, leaving the one
-''' ComClass builds from InterfaceId.
-''' </summary>
-<Guid("B76573D2-97B4-43F6-91B4-CA8EAAA823AC"),
-ClassInterface(ClassInterfaceType.None), ComClass(COMKeyValuePair.ClassId, COMKeyValuePair.InterfaceId, COMKeyValuePair.EventsId)>
+<ComClass(COMKeyValuePair.ClassId, COMKeyValuePair.InterfaceId, COMKeyValuePair.EventsId)>
 Public Class COMKeyValuePair
     ''' <summary>
     ''' Key and Value start as empty strings rather than Nothing, so a client that reads them before
@@ -53,12 +47,7 @@ Public Class COMKeyValuePair
 
 End Class
 
-''' <summary>
-''' This follows the same pattern as COMKeyValuePair: the Guid attribute must equal ClassId, and
-''' ComClass supplies the interface.
-''' </summary>
-<Guid("DA1C4A29-6F90-43D8-8C9C-32901C0D6F5A"),
-ClassInterface(ClassInterfaceType.None), ComClass(VirtualCredential.ClassId, VirtualCredential.InterfaceId, VirtualCredential.EventsId)>
+<ComClass(VirtualCredential.ClassId, VirtualCredential.InterfaceId, VirtualCredential.EventsId)>
 Public Class VirtualCredential
     ''' <summary>
     ''' Only the String properties are listed here. The Integer and Long ids (ConfigurationId,
