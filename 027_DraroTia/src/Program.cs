@@ -15,9 +15,9 @@ namespace DraroTia
 		{
 			try
 			{
-				// The trailing backslash keeps that prefix length exact; "C:\data" becomes
+				// The trailing separator keeps that prefix length exact; "C:\data" becomes
 				// "C:\data\" (8 chars), so "C:\data\a.txt" yields "a.txt".
-				string sourceDirectory = args[0].EndsWith("\\") ? args[0] : args[0] + "\\";
+				string sourceDirectory = args[0].EndsWith(Path.DirectorySeparatorChar.ToString()) ? args[0] : args[0] + Path.DirectorySeparatorChar;
 				string zipFile = args[1];	
 				
 				_logFileName = zipFile.Replace(".zip",".log");
@@ -33,9 +33,9 @@ namespace DraroTia
 						//Directories
 						foreach (DirectoryInfo directory in directories)
 						{
-							// A trailing backslash marks a folder entry, so empty folders are
+							// A trailing slash marks a folder entry, so empty folders are
 							// kept.
-							archive.CreateEntry(directory.FullName.Remove(0,sourceDirectory.Length) + "\\");
+							archive.CreateEntry(directory.FullName.Remove(0,sourceDirectory.Length) + "/");
 						}
 						//Files
 						foreach (FileInfo file in files)
