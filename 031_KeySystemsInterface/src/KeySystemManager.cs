@@ -571,6 +571,40 @@ namespace KeySystemsInterface
             }
         }
 
+        /// <summary>
+        /// Holds queued commands in the queue until Resume; the timer keeps running.
+        /// </summary>
+        public override void Pause()
+        {
+            lock (_commandLock)
+            {
+                active = false;
+            }
+        }
+
+        public override void Resume()
+        {
+            lock (_commandLock)
+            {
+                active = true;
+            }
+        }
+
+        /// <summary>
+        /// Adds a controller without a login.
+        /// </summary>
+        public override bool AddController(string ipAddress, int port, uint controllerID)
+        {
+            return AddController(controllerID, ipAddress, port, string.Empty, string.Empty);
+        }
+
+        /// <summary>
+        /// Controllers are processed on tasks, not through ProcessControllerQueue; nothing to finish.
+        /// </summary>
+        protected override void FinishedProcessingQueue(IAsyncResult ar)
+        {
+        }
+
         private void AddMessageToQueue(object sender, ISMessageArgs e)
         {
             lock (_responseLock)
