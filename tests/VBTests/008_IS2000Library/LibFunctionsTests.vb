@@ -4,6 +4,7 @@ Imports Xunit
 
 Public Class LibFunctionsTests
     Shared ReadOnly Db As New ADODB.Connection
+    Shared ReadOnly U As String = Guid.NewGuid().ToString("N")
     Shared ReadOnly L As IS2000_Library.LibFunctions = Start()
 
     ' As a program starts the library: paths from the registry, then the database connections.
@@ -18,6 +19,11 @@ Public Class LibFunctionsTests
         f.Execute_DB_Hardware("replace into regions values ('7.1', 1)")
         f.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll, channel) values ('7.1', 7, 1, 1, 12000, 1, '10.0.0.5'), ('7.2', 7, 2, 2, 11004, 1, '')")
         Directory.CreateDirectory(f.RemotePath & "\Drivers\7\commands")
+        For Each old In Directory.GetFiles(f.RemotePath & "\Drivers\7\commands") : File.Delete(old) : Next
+        f.Execute_DB_Hardware("delete from states where address like '7.1.%'")
+        f.Execute_DB_Hardware("delete from states_ts where address like '7.1.%'")
+        f.Execute_DB_Access("delete from global_settings where mField = 'Max_Regions'")
+        f.Execute_DB_Access("delete from workstations_cmd where description = 'WS7'")
         Directory.CreateDirectory(f.RemotePath & "\Drivers\7\status")
         Return f
     End Function
@@ -77,19 +83,19 @@ Public Class LibFunctionsTests
     End Sub
 
     <Fact> Sub Events_and_alarms()
-        L.Write_EventAlarm("ev-alarm-1", 0)
-        Assert.EndsWith(".evn", EventFileFor("ev-alarm-1"))
-        L.Write_EventMan("ev-queued-1")
-        Assert.EndsWith(".dsp", EventFileFor("ev-queued-1"))
+        L.Write_EventAlarm("ev-alarm-" & U, 0)
+        Assert.EndsWith(".evn", EventFileFor("ev-alarm-" & U))
+        L.Write_EventMan("ev-queued-" & U)
+        Assert.EndsWith(".dsp", EventFileFor("ev-queued-" & U))
         L.Execute_DB_Access("delete from alarms where address = '7.1.0.I09'")
         L.Create_Alarm("7.1.0.I09", "Door 9", "IO001", "Input alarm", "Ann", "", "3")
         L.Create_Alarm("7.1.0.I09", "Door 9", "IO001", "Input alarm", "Ann", "", "3")
         Assert.Equal("Active 3 2", Q("select concat(status, ' ', priority, ' ', alarmcount) from alarms where address = '7.1.0.I09'"))
         L.Execute_DB_Access("replace into event_descriptions (event_id, log_type) values ('EV103', 103)")
-        L.Create_Event("7.1", "Lobby", "7.1.0.R1", "EV103", "Door forced", "Bob", "x")
-        Assert.Equal("Door forced", Q("select event_description from events where address = '7.1' and name = 'Bob' order by id desc"))
-        L.Audit_Log(11011, 407, "audit-1", "u1", "c1")
-        Assert.Equal("11011 u1 c1", Q("select concat(module_id, ' ', user, ' ', computername) from audits where data = 'audit-1'"))
+        L.Create_Event("7.1", "Lobby", "7.1.0.R1", "EV103", "Door forced", U, "x")
+        Assert.Equal("Door forced", Q("select event_description from events where address = '7.1' and name = '" & U & "'"))
+        L.Audit_Log(11011, 407, U, "u1", "c1")
+        Assert.Equal("11011 u1 c1", Q("select concat(module_id, ' ', user, ' ', computername) from audits where data = '" & U & "'"))
     End Sub
 
     <Fact> Sub Controller_download_files()
@@ -112,7 +118,7 @@ Public Class LibFunctionsTests
         L.CMD_Controllers("7.1", 1)
         Assert.Equal("301 001|207 001 10.0.0.5|318 001 001", Q("select group_concat(cmd order by id separator '|') from controller_commands where address = '7.x'"))
         L.CMD_Drivers(0, 7, "WS7")
-        Assert.Equal("ss:7", Q("select command from workstations_cmd where description = 'WS7' order by id desc"))
+        Assert.Equal("ss:7", Q("select command from workstations_cmd where description = 'WS7'"))
     End Sub
 
     <Fact> Sub Key_resources_and_photo()
@@ -131,6 +137,7 @@ Public Class LibFunctionsTests
         rs.Fields("blobdata").Value = jpg
         rs.Update()
         Directory.CreateDirectory(L.LocalPath & "\data\graphics\photos")
+        File.Delete(L.LocalPath & "\data\graphics\photos\p7.jpg")
         L.LoadPictureFromDB("p7.jpg")
         Assert.Equal(jpg, File.ReadAllBytes(L.LocalPath & "\data\graphics\photos\p7.jpg"))
     End Sub
