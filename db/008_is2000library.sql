@@ -34,3 +34,5 @@ CREATE TABLE IF NOT EXISTS macros (id INT AUTO_INCREMENT PRIMARY KEY, controller
   address VARCHAR(50), command INT, property1 VARCHAR(50), property2 VARCHAR(50), property3 VARCHAR(50), property4 VARCHAR(50),
   property5 VARCHAR(50), property6 VARCHAR(50), message VARCHAR(100));
 CREATE TABLE IF NOT EXISTS personnel_photos (file VARCHAR(255) PRIMARY KEY, blobdata LONGBLOB);
+CREATE TABLE IF NOT EXISTS triggers (id INT AUTO_INCREMENT PRIMARY KEY, controller_address VARCHAR(50), trigger_id INT, event_id VARCHAR(10),
+  source VARCHAR(50), property VARCHAR(50), time_schedule INT, macro_id INT, tvar1 VARCHAR(20), tvar2 VARCHAR(20), tvar3 VARCHAR(20), tvar4 VARCHAR(20));
