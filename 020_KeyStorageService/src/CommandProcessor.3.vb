@@ -8,8 +8,6 @@ Imports IS2000Common.Enums
 
 Partial Module CommandProcessor
 
-    Public Const Driver_Num As Int32 = 9000
-
 
     Sub Set_ConneX(ByVal beX As Int16)
         On Error GoTo Set_ConneX_Error

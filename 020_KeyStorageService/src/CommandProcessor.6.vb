@@ -362,11 +362,11 @@ Partial Module CommandProcessor
                                     Dim tfromDate As Double = Val("0" & x(10 + ACL_CARD_MAX))
 
                                     If Precision_Access = 0 Then
-                                        DateAdd(DateInterval.Day, tthruDate, "1900-1-1")
-                                        DateAdd(DateInterval.Day, tfromDate, "1900-1-1")
+                                        DateAdd(DateInterval.Day, tthruDate, CDate("1900-1-1"))
+                                        DateAdd(DateInterval.Day, tfromDate, CDate("1900-1-1"))
                                     Else
-                                        DateAdd(DateInterval.Second, tthruDate, "1970-1-1")
-                                        DateAdd(DateInterval.Second, tfromDate, "1970-1-1")
+                                        DateAdd(DateInterval.Second, tthruDate, CDate("1970-1-1"))
+                                        DateAdd(DateInterval.Second, tfromDate, CDate("1970-1-1"))
                                     End If
 
                                     If UBound(x) > 5 Then

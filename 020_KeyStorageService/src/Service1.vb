@@ -282,7 +282,7 @@ Public Class Service1
         ' The thread is started last, after the arrays and folders above exist.
         mainProcessThread.Start()
 
-        CommandProcessor.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & Timer & ") >>>>>>>>>>>>>>>")
+        CommandProcessor.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & DateAndTime.Timer & ") >>>>>>>>>>>>>>>")
         Exit Sub
 err_Start_UP:
         CommandProcessor.errName = "err_Start_UP:  " + Err.Description
