@@ -368,7 +368,7 @@ err_Main:
                 ProcessISEvent(msg)
             End While
         Catch ex As Exception
-            Logger.Instance.LogException(ISLoggingLevel.Errors, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") & " - Controller.vb EventHandlerTimerFunction ", , ex)
+            Logger.Instance.LogException(ISLoggingLevel.Errors, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") & " - Controller.vb EventHandlerTimerFunction ", "", ex)
         Finally
             msg = Nothing
             SyncLock _eventLock

@@ -7,7 +7,7 @@ Imports DMPInterface
 Imports DMPInterface.AlarmLog
 Imports IS2000Common
 Imports IS2_Lib
-Imports OS = IS2000_Library.OS_Interface
+
 
 Partial Module m_cnr
     ''' <summary>
