@@ -54,6 +54,12 @@ namespace IS2000Common
             _commandParameters = new Dictionary<string, object>();
             _commandBytes = new List<byte[]>();
         }
+        /// <summary>
+        /// A command for the controller as a whole (point 0).
+        /// </summary>
+        public ISCommand(UInt32 controllerID) : this(controllerID, 0)
+        {
+        }
         public void AddCommandBytes(byte[] cmd)
         {
             _commandBytes.Add(cmd);

@@ -179,14 +179,19 @@ namespace IS2000Common.BaseClass
 
         /// <summary>
         /// This method will watch the commands queue and relay than to their
-        /// respective controller.
+        /// respective controller. A manager overrides this form or the timer form below.
         /// </summary>
-        protected abstract void CommandWatcher();
+        protected virtual void CommandWatcher()
+        {
+        }
 
         /// <summary>
-        /// The timer-callback handler for CommandWatcher.
+        /// The timer-callback handler for CommandWatcher; unless overridden it runs CommandWatcher().
         /// </summary>
-        protected abstract void CommandWatcher(Object placeholderObject);
+        protected virtual void CommandWatcher(Object placeholderObject)
+        {
+            CommandWatcher();
+        }
       
 
         /// <summary>
