@@ -106,7 +106,7 @@ namespace ADODB
             LockTypeEnum LockType = LockTypeEnum.adLockUnspecified, int Options = -1)
         {
             if (rows != null) throw new InvalidOperationException("Operation is not allowed when the object is open.");
-            if (ActiveConnection != null) this.ActiveConnection = (Connection)ActiveConnection;
+            if (ActiveConnection is Connection connection) this.ActiveConnection = connection;
             if (CursorType != CursorTypeEnum.adOpenUnspecified) this.CursorType = CursorType;
             if (LockType != LockTypeEnum.adLockUnspecified) this.LockType = LockType;
             var command = Source as Command;

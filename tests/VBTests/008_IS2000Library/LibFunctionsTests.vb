@@ -109,6 +109,10 @@ Public Class LibFunctionsTests
         L.Execute_DB_Access("insert into macros (controller_address, macro_id, action_prefix, address, command) values ('7.1', 3, 0, '7.1.0.I5', 1)")
         L.I_macros("7.1")
         Assert.Contains("118 0 1 3 1 1 5 1" & vbCrLf, CommandFile("mac_D.001"))
+        L.Execute_DB_Access("delete from triggers where controller_address = '7.1'")
+        L.Execute_DB_Access("insert into triggers (controller_address, trigger_id, event_id, source, time_schedule, macro_id) values ('7.1', 4, 'IO002', '7.1.0.I5', 2, 3)")
+        L.I_Triggers("7.1")
+        Assert.Contains("117 0 1 4 2 3 7 5 7 16 2 0 0 0 0 -1 -1 -1 -1", CommandFile("VM001_D.001"))
     End Sub
 
     <Fact> Sub Commands_to_controllers_and_drivers()
