@@ -359,7 +359,7 @@ Public Class Service1
         mainProcessThread = New Thread(td)
 
         mainProcessThread.Start()
-        DriverModule.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & CStr(Timer) & ") >>>>>>>>>>>>>>>")
+        DriverModule.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & CStr(DateAndTime.Timer) & ") >>>>>>>>>>>>>>>")
 
 
         Exit Sub
