@@ -118,11 +118,15 @@ namespace DMPInterface
                 _tcp.Connect(Address, _port);
                 var stream = _tcp.GetStream();
                 _writer = new StreamWriter(stream, Encoding.ASCII);
-                var reader = new StreamReader(stream, Encoding.ASCII);
                 Send("!I" + _account + "," + _password);
-                string line;
-                while ((line = reader.ReadLine()) != null)
-                    Parse(line.Trim());
+                var line = new StringBuilder();
+                int b;
+                while ((b = stream.ReadByte()) >= 0)
+                {
+                    if (b != '\r' && b != '\n') { line.Append((char)b); continue; }
+                    if (line.Length > 0) Parse(line.ToString().Trim());
+                    line.Clear();
+                }
             }
             catch (Exception ex)
             {

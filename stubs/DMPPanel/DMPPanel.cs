@@ -65,15 +65,17 @@ namespace DMPPanelStandIn
         private void Serve(TcpClient c)
         {
             var s = c.GetStream();
-            var r = new StreamReader(s, Encoding.ASCII);
             var w = new StreamWriter(s, Encoding.ASCII);
             bool logged = false;
             try
             {
-                string line;
-                while ((line = r.ReadLine()) != null)
+                var sb = new StringBuilder();
+                int b;
+                while ((b = s.ReadByte()) >= 0)
                 {
-                    line = line.Trim();
+                    if (b != '\r' && b != '\n') { sb.Append((char)b); continue; }
+                    string line = sb.ToString().Trim();
+                    sb.Clear();
                     if (line.Length < 2) continue;
                     lock (Received) Received.Add(line);
                     Console.WriteLine("<- " + line);
