@@ -198,6 +198,9 @@ namespace InovonicsInterface
             while (_running) {
                 lock (_serialLock) {
                     try {
+                        // Mono raises no DataReceived event, so the parser pass also collects what
+                        // the port holds.
+                        if (_comPort.BytesToRead > 0) DataReceived(_comPort, null);
                         byte packetLength = 0;
                         bool valid = true;
 
