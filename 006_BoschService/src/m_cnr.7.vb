@@ -8,7 +8,6 @@ Module m_cnr
 	Public DB_Hardware As ADODB.Connection
 	Public Driver_ID As Integer
 	Public errName As String
-	Public Exec_Flag As Boolean
 	Public LocalPath As String
 	Public gbl_errnum As Integer
 	Public RemotePath As String

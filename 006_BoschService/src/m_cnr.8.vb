@@ -464,7 +464,7 @@ err_Process2:
         SQL_AppRole = Val("0" & IS2_Lib.ReadSys1("OS", "SQL_AppRole"))
 
         DB_AppName = IS2_Lib.ReadSys1("OS", "Database_AppName")
-        DB_AppPassword = IS2_Lib.xKeyShow(IS2_Lib.ReadSys1("OS", "Database_AppPassword"), "<xkey>")
+        DB_AppPassword = IS2_Lib.xKeyShow(IS2_Lib.ReadSys1("OS", "Database_AppPassword"), "KEY_PLACEHOLDER")
 
 
         ' When SQL_Server is 0, no user name or password is used.
@@ -474,7 +474,7 @@ err_Process2:
         Else
             DB_UserName = IS2_Lib.ReadSys1("OS", "Database_UserName")
             DB_Password = IS2_Lib.ReadSys1("OS", "Database_Passwordn")
-            DB_Password = IS2_Lib.xKeyShow(DB_Password, "<xkey>")
+            DB_Password = IS2_Lib.xKeyShow(DB_Password, "KEY_PLACEHOLDER")
         End If
         IS2_Lib.SQL_Server = SQL_Server
 
