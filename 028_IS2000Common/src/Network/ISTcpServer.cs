@@ -46,6 +46,11 @@ namespace IS2000Common.Network
         {
             if (!ListenerRunning)
             {
+                // The server certificate (PFX) is loaded from CertificatePath for TLS listeners.
+                if (SSLEnabled && _serverCertificate == null)
+                {
+                    _serverCertificate = new X509Certificate2(CertificatePath, string.Empty);
+                }
                 var endpoint = new IPEndPoint(IPAddress.Any, ListenPort);
                 _listener = new TcpListener(endpoint);
                 _listener.Start();
