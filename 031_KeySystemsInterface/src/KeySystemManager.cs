@@ -572,6 +572,16 @@ namespace KeySystemsInterface
         }
 
         /// <summary>
+        /// Stops the command timer; this manager runs no watcher thread for the base Stop to join.
+        /// </summary>
+        public override void Stop()
+        {
+            running = false;
+            if (_pollTimer != null)
+                _pollTimer.Dispose();
+        }
+
+        /// <summary>
         /// Holds queued commands in the queue until Resume; the timer keeps running.
         /// </summary>
         public override void Pause()
