@@ -330,7 +330,8 @@ namespace IS2000Common.Network
             {
                 if (SSLEnabled && _sslStream != null)
                 {
-                    _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, _sslStream);
+                    // WriteAsync: under Mono SslStream's BeginWrite waits for the pending BeginRead
+                    _sslStream.WriteAsync(dataToSend, 0, dataToSend.Length).ContinueWith(t => endWrite(t));
                 }
                 else
                 {
@@ -424,7 +425,7 @@ namespace IS2000Common.Network
 
                     if (SSLEnabled)
                     {
-                        _sslStream.EndWrite(iar);
+                        ((System.Threading.Tasks.Task)iar).GetAwaiter().GetResult();
                     }
                 }
                 else

@@ -79,8 +79,8 @@ namespace CSharpTests.IS2000Common028
         [Fact]
         public void SocketsExchangeFramedMessages()
         {
-            // TLS (Exchange(true, ...)) hangs under Mono: SslStream's BeginWrite waits for the pending BeginRead.
             Assert.Equal("ECHO HELLO|1\0", Exchange(false, 47811));
+            Assert.Equal("ECHO HELLO|1\0", Exchange(true, 47812));
         }
 
         class DigestController : WebController
