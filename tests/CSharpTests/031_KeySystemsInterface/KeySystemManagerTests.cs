@@ -52,13 +52,13 @@ namespace CSharpTests.KeySystems031
                 new KeySystemUser { UserID = "77", FirstName = "Ann", LastName = "Lee", CardNumber = 1234, FacilityCode = 5, AccessLevel = 2 } });
             KeySystemManager.Instance.ModifyCardFormat(3102, 0, new List<ISCardFormat> { new ISCardFormat { ID = 0, NumBits = 26, CardNumberOffset = 9, CardNumberBits = 16, FacilityCodeOffset = 1, FacilityCodeBits = 8 } });
             KeySystemManager.Instance.SetKeyProperties(3102, new List<KeySystemKey> { new KeySystemKey { KeyNumber = 3, MaxTimeout = 90 } });
-            Wait(() => cab.KeyTimeouts.ContainsKey("3"), 40);
+            Wait(() => Event("SE060"), 40);
             Assert.Equal("1,3", cab.Groups["Access_Level_2"]);
             Assert.Contains("<user type=add userid=77 priv=0001 sc=5 extid=1234 group=Access_Level_2 activate=1>Ann Lee</user>", cab.Received);
             Assert.Contains("<group type=add  priv=0001 tzlist=s1-08-30-e1-17-15 keylist=1,3>Access_Level_2</group>", cab.Received);
             Assert.Contains("<panel type=set name=c_id>10-25</panel>", cab.Received);
             Assert.Equal("90", cab.KeyTimeouts["3"]);
-            Assert.True(Event("SE068") && Event("SE062") && Event("SE060"));
+            Assert.True(Event("SE068") && Event("SE062"));
             KeySystemManager.Instance.RemoveController(3102);
             cab.Stop();
         }
