@@ -154,7 +154,7 @@ namespace DMPInterface
             else if (line.StartsWith("-I"))
             {
                 Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, "DMP " + ControllerID + ": log-on refused");
-                Disconnect();
+                _tcp.Close();
             }
             else if (line[0] == '*')
             {
