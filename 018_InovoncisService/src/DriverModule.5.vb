@@ -269,7 +269,7 @@ L3:
                 Write_Info2("OS", "3", c, LocalPath & "\" & LT)
                 Write_Info2("OS", "4", Str(Log_Type), LocalPath & "\" & LT)
                 Write_Info2("OS", "5", cardinfo, LocalPath & "\" & LT)
-                FileCopy(LocalPath & "\" & LT, LocalPath & "\events\" & LT)
+                FileCopy(LocalPath & "\" & LT, LocalPath & "\Events\" & LT)
                 Kill(LocalPath & "\" & LT)
 
 
@@ -299,7 +299,7 @@ L3:
                 Write_Info2("OS", "3", c, LocalPath & "\" & LT)
                 Write_Info2("OS", "4", Str(Log_Type), LocalPath & "\" & LT)
                 Write_Info2("OS", "5", cardinfo, LocalPath & "\" & LT)
-                FileCopy(LocalPath & "\" & LT, LocalPath & "\events\" & LT)
+                FileCopy(LocalPath & "\" & LT, LocalPath & "\Events\" & LT)
                 Kill(LocalPath & "\" & LT)
 
             Case 999
