@@ -13,13 +13,11 @@ namespace AxisInterface
         /// This client must be created and connected before GenerateIDPoints runs. While it is null
         /// the two calls at the end of that method throw.
         /// </summary>
-        AxisInterface.AxisIdPointService.AxisIdPointPortClient _axisIDpointService = null;
 
         /// <summary>
         /// Used as the prefix of every IdPoint and configuration token, so tokens stay unique only
         /// when each controller has its own serial number.
         /// </summary>
-        private string SerialNumber { get; set; }
 
         /// <summary>
         /// Builds one configuration and one matching IdPoint for each reader and exit button in the

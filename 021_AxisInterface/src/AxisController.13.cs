@@ -4,28 +4,15 @@ using System.Linq;
 using System.Net;
 using System.ServiceModel;
 using System.Threading;
-using AxisInterface.AxisDeviceMgt;
 using AxisInterface.AxisObjects;
-using IS2000.Events;
-using IS2000.Events.EventArguments;
 using IS2000Common;
 using IS2000Common.BaseClass;
-using IS2000Common.ObjectClasses;
 using System.ServiceModel.Description;
-using IS2000Common.EventDatabaseHelper;
-using IS2000Common.DatabaseHelper;
-using AxisInterface.AxisBaseService;
 using AxisInterface.IdPointServiceLegacy;
 using AxisInterface.AxisIdPointServiceLegacy;
 using AxisInterface.AxisDoorControlService;
-using AxisInterface.AxisDoorMonitorService;
-using AxisInterface.AxisNotificationService;
-using AxisInterface.AxisLockService;
-using AxisInterface.AxisOperationQueue;
-using AxisInterface.AxisAccessControlScheduleService;
 using AxisInterface.AxisRemoteIO;
 using Chilkat;
-using AxisInterface.AxisObjects.ObjectExtender;
 
 namespace AxisInterface
 {

@@ -6,13 +6,9 @@ namespace AxisInterface
     using System.Collections.Generic;
     using System.Linq;
 
-    internal class AxisController : WebAccessControlController
+    internal partial class AxisController : WebAccessControlController
     {
-        private DoorControlServiceLegacy.DoorControlPortClient _doorControlServiceLegacy;
-        private AxisDoorControlService.AxisDoorControlPortClient _axisDoorService;
-        private AxisDoorControlServiceLegacy.AxisDoorControlPortClient _axisDoorServiceLegacy;
 
-        private string SerialNumber { get; set; }
 
         /// <summary>
         /// Builds one door configuration and one door for each relay output of every elevator-floor

@@ -1,10 +1,5 @@
-using ISCommon;
-using ISCommon.Model;
 using IS2000Common;
 using IS2000Common.BaseClass;
-using IS2000Common.IS2000Model;
-using IS2000Common.Interface;
-using IS2000Common.Settings;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -14,8 +9,6 @@ namespace AxisInterface
 {
     internal partial class AxisController : WebAccessControlController
     {
-        private Service.AxisIoPortClient _axisIOService;
-        private string SerialNumber { get; set; }
         /// <summary>
         /// Maps each controller port to the site's door functions. It reads the controller's
         /// current assignments and user list, edits the matching entries and sends back only the

@@ -1,5 +1,4 @@
 using IS2000Common.BaseClass;
-using IS2000Common.ConnectorObjects;
 using System;
 using System.Collections.Generic;
 using System.Linq;

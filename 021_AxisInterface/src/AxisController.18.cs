@@ -1,14 +1,10 @@
 using AxisInterface.AxisIOService;
-using AxisInterface.NetClientInterface;
 using AxisInterface.PACSAxisService;
 using AxisInterface.PACSServiceLegacy;
 using IS2000Common.BaseClass;
-using IS2000Common.CommonDefs;
-using IS2000Common.DB;
 using System;
 using System.Linq;
 using System.ServiceModel;
-using static IS2000Common.CommonDefs.AxisInterFaceCommonDefs;
 
 namespace AxisInterface
 {

@@ -1,8 +1,5 @@
 using Chilkat;
 using IS2000Common.BaseClass;
-using IS2000Common.IPDuplex;
-using IS2000Common.Response;
-using IS2000Common.Thread;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;

@@ -10,7 +10,6 @@ using System.Xml;
 using IS2000Common;
 using IS2000Common.BaseClass;
 using IS2000Common.Enums;
-using IS2000Common.Machine;
 
 namespace AxisInterface
 {

@@ -12,8 +12,6 @@ using System.Xml.XPath;
 using IS2000Common;
 using IS2000Common.BaseClass;
 using IS2000Common.Enums;
-using IS2000Common.Devices.Common;
-using IS2000Common.Devices.Exceptions;
 
 namespace AxisInterface
 {

@@ -1,17 +1,11 @@
 using AxisInterface.AxisDoorControlService;
 using AxisInterface.AxisDoorControlServiceLegacy;
-using AxisInterface.AxisIDPointRecognitionService;
-using AxisInterface.AxisIDPointRecognitionServiceLegacy;
 using AxisInterface.AxisIdPointService;
 using AxisInterface.AxisIdPointServiceLegacy;
-using AxisInterface.AxisIdPointSetupService;
-using AxisInterface.AxisIdPointSetupServiceLegacy;
 using AxisInterface.DoorControlService;
 using AxisInterface.DoorControlServiceLegacy;
 using AxisInterface.PACSService;
 using AxisInterface.PACSServiceLegacy;
-using AxisInterface.SystemInformation;
-using AxisInterface.SystemInformationLegacy;
 using IS2000Common;
 using IS2000Common.BaseClass;
 using IS2000Common.Enums;

@@ -1,14 +1,6 @@
-using IS2000;
-using IS2000.BaseClass;
-using IS2000.Enums;
-using IS2000.ViewFactory;
 using IS2000Common;
 using IS2000Common.BaseClass;
-using IS2000Common.DatabaseObjects;
 using IS2000Common.Enums;
-using IS2000Common.Events;
-using IS2000Common.Tasking;
-using ServerCommon.Tasking;
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -20,17 +12,7 @@ using AxisInterface.PACSServiceLegacy;
 using AxisInterface.UserService;
 using AxisInterface.UserServiceLegacy;
 using AxisInterface.PACSAxisService;
-using IS2000Common.ControlTypes;
-using IS2000Common.Interfaces;
 using System.IO;
-using IS2000Common.Enums.MonitorEvents;
-using IS2000Common.Enums.ControlPointStatus;
-using IS2000Common.Enums.MonitorEvents.POS;
-using IS2000Common.Enums.MonitorEvents.Doors;
-using IS2000Common.Enums.MonitorEvents.DoorControls;
-using IS2000Common.Enums.MonitorEvents.Inputs;
-using IS2000Common.DatabaseObjects.Intrusion;
-using IS2000Common.IntrusionEvents;
 
 
 namespace AxisInterface
