@@ -444,6 +444,38 @@ namespace VELDADEXInterface
         }
 
         /// <summary>
+        /// Raises PO003 for the primary RCGIF link.
+        /// </summary>
+        protected override void ControllerOfflineMessage()
+        {
+            ControllerOfflineMessage(_primaryRCGIFAddress, _primaryRCGIFPort);
+        }
+
+        /// <summary>
+        /// ProcessQueues also keeps the links up and sends the heartbeats, so it runs on every
+        /// watcher tick unless a pass is still running.
+        /// </summary>
+        public override bool NeedsProcessQueue()
+        {
+            return !ProcessingQueue;
+        }
+
+        /// <summary>
+        /// Commands are framed and sent by ProcessQueues; sending one queues it there.
+        /// </summary>
+        protected override void SendCommand(ISCommand cmd)
+        {
+            QueueCommand(cmd);
+        }
+
+        /// <summary>
+        /// Replies are only logged, so no command waits for an answer to be sent again.
+        /// </summary>
+        protected override void ResendCommand()
+        {
+        }
+
+        /// <summary>
         /// Adds a command to be sent by a later ProcessQueues call.
         /// </summary>
         internal void QueueCommand(ISCommand cmd)

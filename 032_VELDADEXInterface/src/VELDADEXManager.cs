@@ -133,6 +133,83 @@ namespace VELDADEXInterface
 		}
 
 		/// <summary>
+		/// Runs CommandWatcher(object) every 50 ms, starting one second from now.
+		/// </summary>
+		public override void Start()
+		{
+			Logger.Instance.LoggerWriteLine(ISLoggingLevel.VERBOSE, string.Concat(DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), " - Starting VeldadexManager thread..."));
+			this.running = true;
+			this.tcb = new TimerCallback(VELDADEXManager.Instance.CommandWatcher);
+			this._pollTimer = new Timer(this.tcb, null, VELDADEXManager.TIMER_START_DELAY, VELDADEXManager.COMMANDWATCHER_HEARTBEAT);
+		}
+
+		/// <summary>
+		/// Holds queued commands in the manager queue until Resume.
+		/// </summary>
+		public override void Pause()
+		{
+			lock (this._commandLock)
+			{
+				this.active = false;
+			}
+		}
+
+		public override void Resume()
+		{
+			lock (this._commandLock)
+			{
+				this.active = true;
+			}
+		}
+
+		/// <summary>
+		/// Timer callback: hands the queued commands to their controllers, then lets every
+		/// controller process its queues (reconnects, heartbeats, one command).
+		/// </summary>
+		protected override void CommandWatcher(object placeholderObject)
+		{
+			if (!this.running)
+			{
+				return;
+			}
+			try
+			{
+				while (true)
+				{
+					ISCommand iSCommand = null;
+					lock (this._commandLock)
+					{
+						if (this.active && this._commandQueue.Count > 0)
+						{
+							iSCommand = this._commandQueue.Dequeue();
+						}
+					}
+					if (iSCommand == null)
+					{
+						break;
+					}
+					Controller controller;
+					if (this._controllers.TryGetValue(iSCommand.ControllerID, out controller))
+					{
+						((VELDADEXController)controller).QueueCommand(iSCommand);
+					}
+				}
+				foreach (Controller controller1 in new List<Controller>(this._controllers.Values))
+				{
+					if (controller1.NeedsProcessQueue())
+					{
+						Manager.ProcessControllerQueue processControllerQueue = new Manager.ProcessControllerQueue(controller1.ProcessQueues);
+						processControllerQueue.BeginInvoke(new AsyncCallback(this.FinishedProcessingQueue), processControllerQueue);
+					}
+				}
+			}
+			catch (Exception exception)
+			{
+				Logger.Instance.LogException(ISLoggingLevel.Exception, exception);
+			}
+		}
+
+		/// <summary>
 		/// Ends the asynchronous queue processing and swallows any exception it raised, so one
 		/// failed controller pass does not stop the manager.
 		/// </summary>
