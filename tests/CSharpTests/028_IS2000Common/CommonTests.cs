@@ -7,6 +7,7 @@ using System.Net;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
+using System.Threading.Tasks;
 using IS2000Common;
 using IS2000Common.BaseClass;
 using IS2000Common.Enums;
@@ -81,6 +82,77 @@ namespace CSharpTests.IS2000Common028
         {
             Assert.Equal("ECHO HELLO|1\0", Exchange(false, 47811));
             Assert.Equal("ECHO HELLO|1\0", Exchange(true, 47812));
+        }
+
+        // A driver's shape (as 024/032 subclass the bases): the manager's timer hands queued commands to their
+        // controller, the controller sends them and raises an event that the manager relays.
+        class PairController : Controller
+        {
+            public PairController(uint id) { ControllerID = id; Address = "127.0.0.1"; }
+            public void QueueCommand(ISCommand cmd) { lock (_commandListLock) _commandQueue.Enqueue(cmd); }
+            public override bool NeedsProcessQueue() { lock (_commandListLock) return _commandQueue.Count > 0 && !ProcessingQueue; }
+            public override void ProcessQueues()
+            {
+                ProcessingQueue = true;
+                ISCommand cmd;
+                lock (_commandListLock) cmd = _commandQueue.Count > 0 ? _commandQueue.Dequeue() : null;
+                if (cmd != null) SendCommand(cmd);
+                ProcessingQueue = false;
+            }
+            protected override void SendCommand(ISCommand cmd)
+            {
+                var m = new ISMessage { ControllerID = ControllerID, CommandType = cmd.CommandType, IPAddress = Address };
+                m.results.Add("event0", "SENT|" + cmd.CommandType + "|" + cmd.PointID);
+                OnEventAvailable(new ISMessageArgs { message = m });
+            }
+            public override void Connect() { }
+            public override void Disconnect() { }
+            protected override void ResendCommand() { }
+            protected override void ControllerOnlineMessage() { }
+            protected override void ControllerOfflineMessage() { }
+        }
+
+        class PairManager : Manager
+        {
+            public override void Start() { running = true; commandPollerCallback = CommandWatcher; _commandPollTimer = new Timer(commandPollerCallback, null, 0, 50); }
+            public override void Stop() { running = false; _commandPollTimer.Dispose(); }
+            public override void Pause() { }
+            public override void Resume() { }
+            public override bool AddController(string ipAddress, int port, uint controllerID)
+            {
+                var c = new PairController(controllerID);
+                c.EventAvailable += AddResponseToQueue;
+                lock (_controllerLock) _controllers.Add(controllerID, c);
+                return true;
+            }
+            public override bool RemoveController(uint controllerID) { lock (_controllerLock) return _controllers.Remove(controllerID); }
+            public void Queue(ISCommand cmd) { lock (_commandLock) _commandQueue.Enqueue(cmd); }
+            protected override void CommandWatcher()
+            {
+                lock (_commandLock)
+                    while (_commandQueue.Count > 0) { ISCommand cmd = _commandQueue.Dequeue(); ((PairController)_controllers[cmd.ControllerID]).QueueCommand(cmd); }
+                foreach (Controller c in _controllers.Values.ToList())
+                    if (c.NeedsProcessQueue()) Task.Factory.StartNew(c.ProcessQueues);
+            }
+            protected override void FinishedProcessingQueue(IAsyncResult ar) { }
+        }
+
+        [Fact]
+        public void ManagerMovesQueuedCommandsToTheControllerAndEventsBack()
+        {
+            var manager = new PairManager();
+            object sender = null; ISMessage got = null;
+            var seen = new ManualResetEvent(false);
+            manager.EventAvailable += (s, e) => { sender = s; got = e.message; seen.Set(); };
+            manager.AddController("127.0.0.1", 0, 28001);
+            manager.Start();
+            manager.Queue(new ISCommand(28001, 2) { CommandType = ISCommandType.MomentaryUnlockDoor });
+            bool arrived = seen.WaitOne(5000);
+            manager.Stop();
+            Assert.True(arrived);
+            Assert.Same(manager, sender);
+            Assert.Equal(28001u, got.ControllerID);
+            Assert.Equal("SENT|" + ISCommandType.MomentaryUnlockDoor + "|2", got.results["event0"]);
         }
 
         class DigestController : WebController
