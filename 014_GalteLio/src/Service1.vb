@@ -417,7 +417,7 @@ Public Class Service1
         mainProcessThread = New Thread(newProcessThread)
         mainProcessThread.Start()
         ' Timer is the number of seconds since midnight.
-        m_cnr.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & Timer & ") >>>>>>>>>>>>>>>")
+        m_cnr.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & DateAndTime.Timer & ") >>>>>>>>>>>>>>>")
         Exit Sub
 
 err_Start_UP:

@@ -4,7 +4,6 @@ Imports IS2000Common.Enums
 Partial Module m_cnr
 
 
-    Public Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
 
     Public Sub Set_ConneX(ByVal beX As Short)

@@ -133,7 +133,7 @@ Partial Module m_cnr
                             Case "PO003"
 
                                 Call Go_Offline(ContNo)
-                                F_logevent((text), Driver_ID & "." & ContNo, ISEvent)
+                                F_logevent((text), Driver_ID & "." & ContNo, ISEvent, ISMask)
                             Case "PO001"
 
                                 ' Go_Online runs before the masks load, so if loading throws, the

@@ -7,6 +7,8 @@ namespace VELDADEXInterface
     {
         Online,
         Offline,
-        Both
+        Both,
+        CONTROL_ON = Online,
+        CONTROL_OFF = Offline
     }
 }
