@@ -19,7 +19,7 @@ using System.Net;
 
 namespace AxisInterface
 {
-    class A9188Controller : WebController
+    partial class A9188Controller : WebController
     {
         internal static readonly int MAX_SERVICE_TIME_MINUTES = 3;
         private static readonly string DocumentHeader = "<?xml version=\"1.0\" encoding=\"UTF-8\"?>";

@@ -63,7 +63,7 @@ namespace AxisInterface
 
                     // The RS485 descriptor is appended only for a configured reader interface.
                     // With no reader the list keeps just the fixed entries above.
-                    if (settings.Door1.Reader1 != Reader1Interface.None)
+                    if (settings.Door1.Reader1 != ReaderType.None)
                         configList.Add(RS485IdPointDescriptior(settings.Door1.Reader1));
 
                     conf.Configuration = configList.ToArray();
@@ -146,7 +146,7 @@ namespace AxisInterface
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
 
-                    if (settings.Door1.Reader1 != Reader1Interface.None)
+                    if (settings.Door1.Reader1 != ReaderType.None)
                         configList.Add(RS485IdPointDescriptior(settings.Door1.Reader1));
 
                     conf.Configuration = configList.ToArray();
@@ -192,7 +192,7 @@ namespace AxisInterface
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
 
-                    if (settings.Door2.Reader1 != Reader1Interface.None)
+                    if (settings.Door2.Reader1 != ReaderType.None)
                         configList.Add(RS485IdPointDescriptior(settings.Door2.Reader1));
 
                     conf.Configuration = configList.ToArray();
@@ -222,7 +222,7 @@ namespace AxisInterface
                     // In the two-reader layout each exit button is added only when its input is
                     // configured. Each button still takes its signal level and PIN rules from the
                     // door settings, not from the button setting.
-                    if (settings.Door1.FirstREX != REXInterface.None)
+                    if (settings.Door1.FirstREX != REXType.NoREX)
                     {
                         #region rex in
                         conf = new AxisInterface.AxisIdPointService.IdPointConfiguration();
@@ -253,7 +253,7 @@ namespace AxisInterface
                         #endregion
                     }
 
-                    if (settings.Door1.SecondREX != REXInterface.None)
+                    if (settings.Door1.SecondREX != REXType.NoREX)
                     {
                         #region rex out
                         conf = new AxisInterface.AxisIdPointService.IdPointConfiguration();
@@ -302,7 +302,7 @@ namespace AxisInterface
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
 
-                    if (settings.Door1.Reader1 != Reader1Interface.None)
+                    if (settings.Door1.Reader1 != ReaderType.None)
                         configList.Add(RS485IdPointDescriptior(settings.Door1.Reader1));
 
                     conf.Configuration = configList.ToArray();
@@ -343,7 +343,7 @@ namespace AxisInterface
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
 
-                    if (settings.Door2.Reader1 != Reader1Interface.None)
+                    if (settings.Door2.Reader1 != ReaderType.None)
                         configList.Add(RS485IdPointDescriptior(settings.Door2.Reader1));
 
                     conf.Configuration = configList.ToArray();
@@ -446,7 +446,7 @@ namespace AxisInterface
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     configList.Add(new AxisInterface.AxisIdPointService.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
 
-                    if (settings.Door1.Reader1 != Reader1Interface.None)
+                    if (settings.Door1.Reader1 != ReaderType.None)
                         configList.Add(RS485IdPointDescriptior(settings.Door1.Reader1));
 
                     conf.Configuration = configList.ToArray();

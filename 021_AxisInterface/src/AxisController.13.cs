@@ -44,7 +44,7 @@ namespace AxisInterface
                     // Configuration for Reader 1
                     Config = new AxisIdPointServiceLegacy.IdPointConfiguration();
                     // The reader type string comes from the Reader1 selection for this door. It is
-                    // sent even when the selection is DoorReader.None.
+                    // sent even when the selection is ReaderType.None.
                     ReaderType = GetReaderTypeString(settings.Door1.Reader1);
                     param = new List<AxisIdPointServiceLegacy.Configuration>();
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Reader.Type", Value = ReaderType });
@@ -55,9 +55,9 @@ namespace AxisInterface
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
                     // The RS485 descriptor is added only when a reader is actually selected. With
-                    // DoorReader.None the configuration keeps just the generic reader, LED, beeper
+                    // ReaderType.None the configuration keeps just the generic reader, LED, beeper
                     // and tamper entries.
-                    if (settings.Door1.Reader1 != DoorReader.None)
+                    if (settings.Door1.Reader1 != AxisInterface.ReaderType.None)
                     {
                         param.Add(RS485IdPointDescriptiorLegacy(settings.Door1.Reader1));
                     }
@@ -139,7 +139,7 @@ namespace AxisInterface
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Tampering.Type", Value = settings.Door1.TamperActiveLevel.ToString() });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
-                    if (settings.Door1.Reader1 != DoorReader.None)
+                    if (settings.Door1.Reader1 != AxisInterface.ReaderType.None)
                     {
                         param.Add(RS485IdPointDescriptiorLegacy(settings.Door1.Reader1));
                     }
@@ -179,7 +179,7 @@ namespace AxisInterface
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Tampering.Type", Value = settings.Door2.TamperActiveLevel.ToString() });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
-                    if (settings.Door2.Reader1 != DoorReader.None)
+                    if (settings.Door2.Reader1 != AxisInterface.ReaderType.None)
                     {
                         param.Add(RS485IdPointDescriptiorLegacy(settings.Door2.Reader1));
                     }
@@ -211,7 +211,7 @@ namespace AxisInterface
                     // In this layout the REX points are optional. REX IN is generated only when
                     // FirstREX is set, and REX OUT only when SecondREX is set. The one-door and
                     // two-door layouts always generate their REX points.
-                    if (settings.Door1.FirstREX != DoorREX.None)
+                    if (settings.Door1.FirstREX != REXType.NoREX)
                     {
                         // Configuration for REX IN
                         Config = new AxisIdPointServiceLegacy.IdPointConfiguration();
@@ -244,7 +244,7 @@ namespace AxisInterface
                     #endregion
 
                     #region REX OUT
-                    if (settings.Door1.SecondREX != DoorREX.None)
+                    if (settings.Door1.SecondREX != REXType.NoREX)
                     {
                         // Configuration for REX OUT
                         Config = new AxisIdPointServiceLegacy.IdPointConfiguration();
@@ -294,7 +294,7 @@ namespace AxisInterface
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Tampering.Type", Value = settings.Door1.TamperActiveLevel.ToString() });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
-                    if (settings.Door1.Reader1 != DoorReader.None)
+                    if (settings.Door1.Reader1 != AxisInterface.ReaderType.None)
                     {
                         param.Add(RS485IdPointDescriptiorLegacy(settings.Door1.Reader1));
                     }
@@ -334,7 +334,7 @@ namespace AxisInterface
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Tampering.Type", Value = settings.Door2.TamperActiveLevel.ToString() });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
-                    if (settings.Door2.Reader1 != DoorReader.None)
+                    if (settings.Door2.Reader1 != AxisInterface.ReaderType.None)
                     {
                         param.Add(RS485IdPointDescriptiorLegacy(settings.Door2.Reader1));
                     }
@@ -438,7 +438,7 @@ namespace AxisInterface
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Tampering.Type", Value = settings.Door1.TamperActiveLevel.ToString() });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.REX.Type", Value = "None" });
                     param.Add(new AxisIdPointServiceLegacy.Configuration() { Name = "IdPoint.Keypress.Type", Value = "Auto" });
-                    if (settings.Door1.Reader1 != DoorReader.None)
+                    if (settings.Door1.Reader1 != AxisInterface.ReaderType.None)
                     {
                         param.Add(RS485IdPointDescriptiorLegacy(settings.Door1.Reader1));
                     }

@@ -163,7 +163,7 @@ namespace AxisInterface
                     _ap.token = SerialNumber + "_AP_DoorIN";
                     // When the IN side has an exit button, the IN reader also accepts the REX
                     // profile as well as cards.
-                    _ap.AuthenticationProfile = settings.Door1.FirstREX != REXMode.None
+                    _ap.AuthenticationProfile = settings.Door1.FirstREX != REXType.NoREX
                         ? new string[] { AxisConstants.CARD_ONLY.token, AxisConstants.REX.token }
                         : new string[] { AxisConstants.CARD_ONLY.token };
 
@@ -218,7 +218,7 @@ namespace AxisInterface
                     _ap.token = SerialNumber + "_AP_DoorOUT";
                     // The OUT reader's REX profile depends on SecondREX, which is separate from
                     // FirstREX on the IN side.
-                    _ap.AuthenticationProfile = settings.Door1.SecondREX != REXMode.None
+                    _ap.AuthenticationProfile = settings.Door1.SecondREX != REXType.NoREX
                         ? new string[] { AxisConstants.CARD_ONLY.token, AxisConstants.REX.token }
                         : new string[] { AxisConstants.CARD_ONLY.token };
                     _aps.Add(_ap);
@@ -228,7 +228,7 @@ namespace AxisInterface
                     // Each exit button point is only created when its REX mode is not None. Its
                     // token is then added to both the access point list and the controller list,
                     // so the two lists stay in step.
-                    if (settings.Door1.FirstREX != REXMode.None)
+                    if (settings.Door1.FirstREX != REXType.NoREX)
                     {
                         _ap = new AxisInterface.PACSAxisService.AccessPoint();
                         _ap.Action = settings.Door1.SilentREX ? "AccessDoorWithoutUnlock" : "Access";
@@ -248,7 +248,7 @@ namespace AxisInterface
                         _aControllerAPs.Add(SerialNumber + "_AP_DoorRexIN");
                     }
 
-                    if (settings.Door1.SecondREX != REXMode.None)
+                    if (settings.Door1.SecondREX != REXType.NoREX)
                     {
                         _ap = new AxisInterface.PACSAxisService.AccessPoint();
                         // Both exit buttons share Door1's single SilentREX setting.

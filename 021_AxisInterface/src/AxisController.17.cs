@@ -101,7 +101,7 @@ namespace AxisInterface
                     ap.token = SerialNumber + "_AP_DoorIN";
                     // When the exit button on this side is enabled, the reader access point also
                     // accepts the REX profile next to card-only.
-                    ap.AuthenticationProfile = (settings.Door1.FirstREX == FirstREXDisable.disable) ?
+                    ap.AuthenticationProfile = (settings.Door1.FirstREX == REXType.NoREX) ?
                         new string[] { AxisConstants.CARD_ONLY.token } : new string[] { AxisConstants.CARD_ONLY.token, AxisConstants.REX.token };
                     apLegacyList.Add(ap);
                     apList.Add(new Legacy_AccessPolicy { AccessPoint = ap.token, Schedule = new string[] { "standard_always" } });
@@ -120,14 +120,14 @@ namespace AxisInterface
                     ap.token = SerialNumber + "_AP_DoorOUT";
                     // This is keyed on SecondREX but compared with the FirstREXDisable enum, the
                     // same type used for FirstREX.
-                    ap.AuthenticationProfile = (settings.Door1.SecondREX == FirstREXDisable.disable) ?
+                    ap.AuthenticationProfile = (settings.Door1.SecondREX == REXType.NoREX) ?
                         new string[] { AxisConstants.CARD_ONLY.token } : new string[] { AxisConstants.CARD_ONLY.token, AxisConstants.REX.token };
                     apLegacyList.Add(ap);
                     apList.Add(new Legacy_AccessPolicy { AccessPoint = ap.token, Schedule = new string[] { "standard_always" } });
                     // The REX access points are created and listed on the controller only when
                     // that button is enabled. In that case the layout has three or four access
                     // points instead of two.
-                    if (settings.Door1.FirstREX != FirstREXDisable.disable)
+                    if (settings.Door1.FirstREX != REXType.NoREX)
                     {
                         ap = new Legacy_AccessPoint();
                         ap.Action = settings.Door1.SilentREX ? "AccessDoorWithoutUnlock" : "Access";
@@ -147,7 +147,7 @@ namespace AxisInterface
                         apList.Add(new Legacy_AccessPolicy { AccessPoint = ap.token, Schedule = new string[] { "standard_always" } });
                         apTokenList.Add(SerialNumber + "_AP_DoorRexIN");
                     }
-                    if (settings.Door1.SecondREX != FirstREXDisable.disable)
+                    if (settings.Door1.SecondREX != REXType.NoREX)
                     {
                         ap = new Legacy_AccessPoint();
                         ap.Action = settings.Door1.SilentREX ? "AccessDoorWithoutUnlock" : "Access";

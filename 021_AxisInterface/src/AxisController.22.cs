@@ -135,8 +135,8 @@ internal partial class AxisController : WebAccessControlController
         }, serviceEndpoint);
 
 
-        gpioClient.ClientCredentials.HttpDigest.ClientCredential.UserName = AxisController.Username;
-        gpioClient.ClientCredentials.HttpDigest.ClientCredential.Password = AxisController.Password;
+        gpioClient.ClientCredentials.HttpDigest.ClientCredential.UserName = this.Username;
+        gpioClient.ClientCredentials.HttpDigest.ClientCredential.Password = this.Password;
         gpioClient.ClientCredentials.HttpDigest.AllowedImpersonationLevel = System.Security.Principal.TokenImpersonationLevel.Impersonation;
 
         // Port ids run from "0" to "15", one per floor output.

@@ -3,6 +3,7 @@ namespace AxisInterface
     using System.Collections.Generic;
     using IS2000Common;
     using IS2000Common.BaseClass;
+    using IS2000Common.Enums;
 
     internal partial class AxisController : WebAccessControlController
     {

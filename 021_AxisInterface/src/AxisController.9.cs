@@ -44,7 +44,7 @@ namespace AxisInterface
             {
                 if (_doors.Length > pointID)
                 {
-                    doorToken = PointIDToToken(pointID, AxisController.TokenType.Door, AxisController.TokenType.Door);
+                    doorToken = PointIDToToken(pointID, TokenType.Door, TokenType.Door);
 
                     // Null arguments are passed for the list call's two parameters, and the
                     // returned list is searched for the single entry whose token equals this
@@ -120,7 +120,7 @@ namespace AxisInterface
             {
                 if (_doorsLegacy.Length > pointID)
                 {
-                    doorToken = PointIDToTokenLegacy(pointID, AxisController.TokenType.Door, AxisController.TokenType.Door);
+                    doorToken = PointIDToTokenLegacy(pointID, TokenType.Door, TokenType.Door);
 
                     _axisDoorServiceLegacy.GetDoorScheduleConfigurationList(null, null, out doors);
 

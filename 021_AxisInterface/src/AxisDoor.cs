@@ -33,7 +33,7 @@ namespace AxisInterface
        private bool _gndWhenLocked = true;
        private bool _gndWhenDoorMonitorClosed = true;
        private REXType _firstRex = REXType.SingleREX;      // REX-Ignored, SingleREX, First, UnlockWhenPushed
-       private REXType _secondRex = REXType.REXIgnored;     // REX-Ignored, SingleREX, First, UnlockWhenPushed
+       private REXType _secondRex = REXType.NoREX;     // REX-Ignored, SingleREX, First, UnlockWhenPushed
        /// <summary>
        /// 0 is the default; the meaning of zero is decided by whoever reads this value.
        /// </summary>

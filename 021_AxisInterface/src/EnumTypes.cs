@@ -58,7 +58,8 @@ namespace AxisInterface
         RS485_Half_OSDP,
         RS485_Half_HADP,
         RS485_Full_OSDP,
-        RS485_Full_HADP
+        RS485_Full_HADP,
+        None
     }
 
     /// <summary>

@@ -60,6 +60,9 @@ namespace AxisInterface.AxisDoorControlService {
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/DoorControl/RemovePriorityConfiguration", ReplyAction="*")]
         [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         RemovePriorityConfigurationResponse RemovePriorityConfiguration(RemovePriorityConfigurationRequest request);
+        [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/DoorControl/ReleaseDoor", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
+        void ReleaseDoor(string Token, string PriorityLevel, ReleaseDoorExtension Extension);
     }
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="GetDoorConfigurationList", WrapperNamespace="http://www.axis.com/vapix/ws/DoorControl", IsWrapped=true)]

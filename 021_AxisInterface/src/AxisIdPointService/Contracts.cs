@@ -60,6 +60,9 @@ namespace AxisInterface.AxisIdPointService {
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointCapabilities", ReplyAction="*")]
         [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         AxisInterface.AxisIdPointService.IdPointCapabilities GetIdPointCapabilities(string Token);
+        [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/FeedbackMessage", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
+        void FeedbackMessage(string Token, AxisInterface.AxisIdPointService.IdPointFeedback Profile, string OtherProfile, string Message, AxisInterface.AxisIdPointService.BinaryData Graphics, AxisInterface.AxisIdPointService.BinaryData Audio);
     }
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="GetIdPointConfiguration", WrapperNamespace="http://www.axis.com/vapix/ws/IdPoint", IsWrapped=true)]

@@ -29,6 +29,12 @@ namespace AxisInterface.AxisIdPointServiceLegacy {
 
     [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://www.axis.com/vapix/ws/IdPoint")]
     public partial class IdPointConfiguration {
+        public string token { get; set; }
+        public string DeviceUUID { get; set; }
+        [System.Xml.Serialization.XmlElementAttribute("Configuration")]
+        public Configuration[] Configuration { get; set; }
+        [System.Xml.Serialization.XmlElementAttribute("IdDataConfiguration")]
+        public string[] IdDataConfiguration { get; set; }
     }
 
     [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://www.axis.com/vapix/ws/IdPoint")]

@@ -27,6 +27,9 @@ namespace AxisInterface.IdPointServiceLegacy {
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/idpoint/wsdl/GetIdPointCapabilities", ReplyAction="*")]
         [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         AxisInterface.IdPointServiceLegacy.IdPointCapabilities GetIdPointCapabilities(string Token);
+        [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/idpoint/wsdl/FeedbackMessage", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
+        void FeedbackMessage(string Token, AxisInterface.IdPointServiceLegacy.IdPointFeedback Profile, string OtherProfile, string Message, AxisInterface.IdPointServiceLegacy.BinaryData Graphics, AxisInterface.IdPointServiceLegacy.BinaryData Audio);
     }
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="GetIdPointInfoList", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]
@@ -55,6 +58,9 @@ namespace AxisInterface.IdPointServiceLegacy {
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="GetIdPointInfoResponse", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]
     public partial class GetIdPointInfoResponse {
+        [System.ServiceModel.MessageBodyMemberAttribute(Namespace="http://www.onvif.org/ver10/idpoint/wsdl", Order=0)]
+        [System.Xml.Serialization.XmlElementAttribute("IdPointInfo")]
+        public AxisInterface.IdPointServiceLegacy.IdPointInfo[] IdPointInfo;
     }
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="GetIdPointList", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]
@@ -74,6 +80,9 @@ namespace AxisInterface.IdPointServiceLegacy {
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="GetIdPointResponse", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]
     public partial class GetIdPointResponse {
+        [System.ServiceModel.MessageBodyMemberAttribute(Namespace="http://www.onvif.org/ver10/idpoint/wsdl", Order=0)]
+        [System.Xml.Serialization.XmlElementAttribute("IdPoint")]
+        public AxisInterface.IdPointServiceLegacy.IdPoint[] IdPoint;
     }
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="SetIdPoint", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]
@@ -85,6 +94,9 @@ namespace AxisInterface.IdPointServiceLegacy {
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="SetIdPointResponse", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]
     public partial class SetIdPointResponse {
+        [System.ServiceModel.MessageBodyMemberAttribute(Namespace="http://www.onvif.org/ver10/idpoint/wsdl", Order=0)]
+        [System.Xml.Serialization.XmlElementAttribute("Token")]
+        public string[] Token;
     }
 
     [System.ServiceModel.MessageContractAttribute(WrapperName="RemoveIdPoint", WrapperNamespace="http://www.onvif.org/ver10/idpoint/wsdl", IsWrapped=true)]

@@ -107,6 +107,12 @@ namespace AxisInterface.PACSServiceLegacy {
 
     [System.Xml.Serialization.XmlTypeAttribute(Namespace="http://www.onvif.org/ver10/accesscontrol/wsdl")]
     public partial class CredentialAccessProfile {
+        public System.DateTime ValidFrom { get; set; }
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public bool ValidFromSpecified { get; set; }
+        public System.DateTime ValidTo { get; set; }
+        [System.Xml.Serialization.XmlIgnoreAttribute()]
+        public bool ValidToSpecified { get; set; }
         public string AccessProfile { get; set; }
         [System.Xml.Serialization.XmlElementAttribute("Any")]
         public System.Xml.XmlElement[] Any { get; set; }
