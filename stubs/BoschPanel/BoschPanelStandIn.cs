@@ -23,7 +23,7 @@ namespace BoschPanelStandIn
         public const int Areas = 8, Points = 16, Outputs = 8, Users = 20, Keypads = 1, Doors = 1;
         public readonly byte[] AreaStatus = new byte[Areas + 1];
         public readonly byte[] PointStatus = new byte[Points + 1];
-        public readonly bool[] OutputOn = new bool[Outputs + 1];
+        public readonly bool[] OutputOn = new bool[256];
         public readonly SortedSet<ushort> Bypassed = new SortedSet<ushort>();
         public readonly Dictionary<string, string> Texts = new Dictionary<string, string>();
         public readonly Dictionary<ushort, byte[]> UserRecords = new Dictionary<ushort, byte[]>();   // uid, group, pin4, name\0, auths
@@ -216,7 +216,7 @@ namespace BoschPanelStandIn
                 case 0x32: // output: byte or u16 number, then on/off
                 {
                     int o = f.Length == 5 ? f[3] : ToU16(f, 3);
-                    if (o < 1 || o > Outputs) return Nak();
+                    if (o < 1 || o > 255) return Nak();
                     OutputOn[o] = f[f.Length - 1] != 0;
                     LogEvent(OutputOn[o] ? 40 : 41, 0, 0, 0, o - 1);
                     return Ack();
@@ -268,8 +268,8 @@ namespace BoschPanelStandIn
                     return UserRecords.ContainsKey(ToU16(f, 3)) ? Data(UserRecords[ToU16(f, 3)]) : Nak();
                 case 0x5A:
                     return UserInfos.ContainsKey(ToU16(f, 3)) ? Data(UserInfos[ToU16(f, 3)]) : Nak();
-                case 0x5D: // set sked: id, enabled, days, holidays, month, day of month, hour, minute, editable
-                    Skeds[f[3]] = new[] { f[4], f[6], f[5], f[7], f[8], f[9], f[10], f[11] };
+                case 0x5D: // set sked: id, enabled, days, holidays, month, day of month, hour, minute, editable; read back alike
+                    Skeds[f[3]] = new[] { f[4], f[5], f[6], f[7], f[8], f[9], f[10], f[11] };
                     return Ack();
                 case 0x5C:
                     return Data(Skeds.ContainsKey(f[3]) ? Skeds[f[3]] : new byte[8]);
