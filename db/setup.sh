@@ -11,7 +11,9 @@ mysql -e "CREATE DATABASE IF NOT EXISTS IS2000;
   GRANT ALL ON IS2000.* TO 'is2000'@'localhost'; GRANT ALL ON IS2000.* TO 'is2000'@'127.0.0.1';"
 bash stubs/kernel32/build.sh
 for f in db/*.sql; do mysql IS2000 < "$f"; done
-mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware,data/graphics/photos}
+mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware,Data/graphics/photos}
+# The web server's status file in the shared data folder (Get_Driver_Status2; services check that the folder is reachable).
+[ -f "$IS2000_HOME/Data/WebServer.ini" ] || printf '[OS]\nRunning=0\n' > "$IS2000_HOME/Data/WebServer.ini"
 lib=008_IS2000Library/src/bin/Debug/net48
 [ -f $lib/IS2000_Library.dll ] || dotnet build 008_IS2000Library/src/IS2000Library.vbproj -nologo -v q
 MONO_PATH=$lib csharp -r:$lib/IS2000_Library.dll db/setup.cs
