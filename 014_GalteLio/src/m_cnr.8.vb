@@ -36,7 +36,7 @@ Partial Module m_cnr
         ' 30.
         SQL_AppRole = Val("0" & IS2_Lib.readsys2("OS", "SQL_AppRole"))
         DB_AppName = IS2_Lib.ReadSys2("OS", "Database_AppName")
-        DB_AppPassword = IS2_Lib.xKeyShow(IS2_Lib.ReadSys2("OS", "Database_AppPassword"), "IMY")
+        DB_AppPassword = IS2_Lib.xKeyShow(IS2_Lib.ReadSys2("OS", "Database_AppPassword"), "KEY_PLACEHOLDER")
 
         ' A zero setting matches Case False and leaves the credentials blank. Any other value
         ' reads them.
@@ -47,7 +47,7 @@ Partial Module m_cnr
             Case Else
                 DB_UserName = IS2_Lib.readsys2("OS", "Database_UserName")
                 DB_Password = IS2_Lib.readsys2("OS", "Database_Passwordn")
-                DB_Password = IS2_Lib.xKeyShow(DB_Password, "IMY")
+                DB_Password = IS2_Lib.xKeyShow(DB_Password, "KEY_PLACEHOLDER")
         End Select
 
         IS2_Lib.SQL_Server = SQL_Server
