@@ -449,12 +449,11 @@ Module BadgeConverter
 
         If jsonColor.StartsWith("#") Then
             ' hex formatted color #ffffff
-            colors(0) = 0
             ' Hex colours need the full "#rrggbb" form, because shorter strings make Substring
             ' throw.
-            colors(3) = Convert.ToByte(jsonColor.Substring(5, 2), 16)
-            colors(2) = Convert.ToByte(jsonColor.Substring(3, 2), 16)
-            colors(1) = Convert.ToByte(jsonColor.Substring(1, 2), 16)
+            colors(2) = Convert.ToByte(jsonColor.Substring(5, 2), 16)
+            colors(1) = Convert.ToByte(jsonColor.Substring(3, 2), 16)
+            colors(0) = Convert.ToByte(jsonColor.Substring(1, 2), 16)
             convertedValue = BitConverter.ToInt32(colors, 0)
         ElseIf jsonColor.StartsWith("rgb") Then
             ' rgb or rgba formatted color rgb(255,255,255) rgba(255,255,255,1)
@@ -463,10 +462,9 @@ Module BadgeConverter
             ' rgba alpha is ignored, and each part must be an integer from 0 to 255.
             Dim substring = jsonColor.Substring(offset + 1, jsonColor.Length - offset - 2)
             Dim rgba = substring.Split(","c)
-            colors(0) = 0
-            colors(3) = Convert.ToByte(rgba(2))
-            colors(2) = Convert.ToByte(rgba(1))
-            colors(1) = Convert.ToByte(rgba(0))
+            colors(2) = Convert.ToByte(rgba(2))
+            colors(1) = Convert.ToByte(rgba(1))
+            colors(0) = Convert.ToByte(rgba(0))
             convertedValue = BitConverter.ToInt32(colors, 0)
         Else
             ' html attribute color (white)

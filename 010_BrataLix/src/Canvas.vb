@@ -5,7 +5,12 @@ Imports Newtonsoft.Json
 ''' </summary>
 MustInherit Class CanvasObject
     <JsonProperty("type")>
-    Friend MustOverride ReadOnly Property Type As String
+    Friend ReadOnly Property Type As String
+
+    Protected Sub New(type As String)
+        Me.Type = type
+    End Sub
+
     <JsonProperty("name")>
     Friend Property Name As String
     <JsonProperty("left")>
@@ -30,12 +35,16 @@ End Class
 
 Class CanavsRect
     Inherits CanvasObject
-    Friend Overrides ReadOnly Property Type As String = "rect"
+    Friend Sub New()
+        MyBase.New("rect")
+    End Sub
 End Class
 
 Class CanvasImage
     Inherits CanvasObject
-    Friend Overrides ReadOnly Property Type As String = "image"
+    Friend Sub New()
+        MyBase.New("image")
+    End Sub
     <JsonProperty("id")>
     Friend Property Id As String
     <JsonProperty("src")>
@@ -48,7 +57,9 @@ End Class
 
 Class CanvasTextbox
     Inherits CanvasObject
-    Friend Overrides ReadOnly Property Type As String = "textbox"
+    Friend Sub New()
+        MyBase.New("textbox")
+    End Sub
     <JsonProperty("text")>
     Friend Property Text As String
     <JsonProperty("textAlign")>
