@@ -175,7 +175,7 @@ Public Class LibFunctions
         Dim useWindowsAuth As Boolean = (Integer.Parse(IS2Lib.ReadSys1("OS", "Database_Auth")) <> 0)
         Dim sqlApplicationRole As String = IS2Lib.ReadSys1("OS", "SQL_AppRole")
         Dim user As String = IS2Lib.ReadSys1("OS", "Database_UserName")
-        Dim sqlPassword As String = IS2Lib.xKeyShow(password, "IMY")
+        Dim sqlPassword As String = IS2Lib.xKeyShow(password, "KEY_PLACEHOLDER")
         Dim sqlServerType As Integer = Integer.Parse(IS2Lib.ReadSys1("OS", "SQL_Server"))
 
         Dim sqlConnString As String = IS2Lib.ReadSys1("OS", "Cxn_Access_Control")
