@@ -260,7 +260,7 @@ Module OS
         ' DayOfWeek counts from Sunday = 0, so the +1 gives 1 for Sunday through 7 for Saturday.
         ' The value 8 marks a holiday.
         utc = Now.DayOfWeek + 1
-        TSRS = Activator.CreateInstance(System.Type.GetTypeFromCLSID(v))
+        TSRS = New ADODB.Recordset
         TSRS.ActiveConnection = m_cnr.DB_Access
         TSRS.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
         TSRS.LockType = ADODB.LockTypeEnum.adLockOptimistic
@@ -307,7 +307,7 @@ Module OS
                 str = "Holiday"
         End Select
         v = New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-        TSRS = Activator.CreateInstance(System.Type.GetTypeFromCLSID(v))
+        TSRS = New ADODB.Recordset
         TSRS.ActiveConnection = m_cnr.DB_Access
         TSRS.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
         TSRS.LockType = ADODB.LockTypeEnum.adLockOptimistic
@@ -357,7 +357,7 @@ L1:     m_cnr.errName = "err_Chk_Time"
         PT_Chk = ""
         If m_cnr.StandAlone_Mode = 0 Then
             Dim A As System.Guid = New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
-            PTRS = Activator.CreateInstance(System.Type.GetTypeFromCLSID(A))
+            PTRS = New ADODB.Recordset
             PTRS.ActiveConnection = m_cnr.DB_Hardware
             PTRS.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
             PTRS.LockType = ADODB.LockTypeEnum.adLockOptimistic

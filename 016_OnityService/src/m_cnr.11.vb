@@ -2,12 +2,9 @@ Imports Microsoft.Win32
 
 Partial Module m_cnr
 
-    Public Driver_Service As Short
 
-    Public UK_Date As Short
 
    
-    Public TimerCount As Short
 
 
     Private Function GetSiteID()
@@ -407,6 +404,7 @@ err_Process2:
         Dim xdb As String
 
         IS2_Lib = CreateObject("IS2000_Library.LibFunctions")
+        AddHandler OnityInterface.WAPManager.Instance.EventAvailable, AddressOf WAP_EventAvailable
         IS2_Lib.init()
 
         xdb = IS2_Lib.readsys2("OS", "LocalPath")

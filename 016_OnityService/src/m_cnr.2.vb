@@ -6,8 +6,6 @@ Imports OnityInterface
 
 Partial Module m_cnr
 
-    Public gbl_errnum As Integer
-    Public Controller() As Controller_Type
 
     Public Sub i_Init(ByVal adr As String) ' initialize
         On Error GoTo err_Init

@@ -6,7 +6,6 @@ Imports OnityInterface
 
 Partial Module m_cnr
 
-    Public Write_Status() As Short
 
 
     Sub Scrn_Controller(ByVal cc As Short)

@@ -1,6 +1,5 @@
 Imports OnityInterface
 Partial Module m_cnr
-    Public Debug_Mode As Short
 
     ''' <summary>
     ''' Returns "year month day hour 0 0" for DST start, then the same for its end. Example: Y=2024,

@@ -5,9 +5,7 @@ Imports OnityInterface
 Imports ADODB
 Partial Module m_cnr
 
-    Public RegDesc() As String
 
-    Public SQL_Server As Short
 
     Public Sub II_DisplayEvent(ByVal ED As String, ByVal RegRet As Short, ByVal t As String, ByVal e As String, ByVal src As String, ByVal n As String, ByVal SQLd As String, ByVal ad As String, ByVal c As String)
 
