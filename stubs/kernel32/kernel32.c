@@ -14,7 +14,7 @@
 
 typedef uint16_t wchar16;
 
-/* Windows path to a Linux one: '\' -> '/', no "C:", each missing part matched without case. */
+/* Windows path to a Linux one: '\' -> '/', no "C:", each missing part matched without case (an exact name first). */
 static void map_path(const char *in, char *out, size_t size)
 {
     char tmp[4096];
@@ -33,7 +33,9 @@ static void map_path(const char *in, char *out, size_t size)
         DIR *d = opendir(len ? out : ".");
         const char *name = part;
         struct dirent *e;
-        while (d && (e = readdir(d)) != NULL)
+        char exact[4096];
+        snprintf(exact, sizeof exact, "%s%s%s", out, (len && out[len - 1] != '/') ? "/" : "", part);
+        while (d && stat(exact, &st) != 0 && (e = readdir(d)) != NULL)
             if (strcasecmp(e->d_name, part) == 0) { name = e->d_name; break; }
         snprintf(out + len, size - len, "%s%s", (len && out[len - 1] != '/') ? "/" : "", name);
         if (d) closedir(d);
