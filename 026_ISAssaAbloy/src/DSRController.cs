@@ -4,7 +4,6 @@ using System.Linq;
 using System.Text;
 using System.Xml.Linq;
 using IS2000Common;
-using IS2000Common.Extensions;
 using IS2000Common.Enums;
 using IS2000Common.AccessControl;
 using System.Collections.Concurrent;

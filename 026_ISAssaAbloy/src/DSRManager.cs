@@ -1,9 +1,6 @@
-using IS2000AddIn.AccessControl;
 using IS2000Common;
 using IS2000Common.AccessControl;
 using IS2000Common.BaseClass;
-using IS2000Common.Client;
-using IS2000Common.Database;
 using IS2000Common.Enums;
 using IS2000Common.Network;
 using System;
@@ -702,6 +699,51 @@ namespace ISAssaAbloy
             }
 
             return false;
+        }
+
+        public override void Pause()
+        {
+            active = false;
+        }
+
+        public override void Resume()
+        {
+            active = true;
+        }
+
+        public override void ChangeReaderMode(uint controllerID, ushort pointID, ISReaderMode mode)
+        {
+            ChangeReaderMode(controllerID, pointID.ToString(), mode);
+        }
+
+        /// <summary>
+        /// Holidays go to the router as the subtractive schedules of their holiday groups (1..8).
+        /// </summary>
+        public override void AddOrModifyHoliday(uint controllerID, ushort holidayGroup, List<ISHoliday> holidays)
+        {
+            AddOrModifySubtractiveSchedule(controllerID, DSR8Controller.HolidaysToSchedules(holidays));
+        }
+
+        // The DSR controllers take no reboot, holiday removal, audit trail or card format command (card formats are
+        // read from dsrCardFormats.xml; holidays are replaced by AddOrModifyHoliday).
+        public override void RebootController(uint controllerID)
+        {
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "RebootController: not supported by the door service router");
+        }
+
+        public override void RemoveHoliday(uint controllerID, ushort pointID, List<ISHoliday> holidays)
+        {
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "RemoveHoliday: not supported; send the remaining holidays with AddOrModifyHoliday");
+        }
+
+        public override void GetAuditTrail(uint controllerID, uint lastEventID)
+        {
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "GetAuditTrail: events come from the router's newEvent callbacks");
+        }
+
+        public override void ModifyCardFormat(uint controllerID, ushort pointID, List<ISCardFormat> format)
+        {
+            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "ModifyCardFormat: card formats are read from " + DSR_CARD_FORMAT);
         }
 
         #region RUNNING_METHODS
