@@ -46,6 +46,9 @@ Partial Module AntipassbackControl
 	End Structure
 
     Public Structure Controller_Type
+        ' Board type codes of the binary I/O and wiegand boards (Return_Controller_Type); no controller row of this driver carries them.
+        Const bi2_b16 As Short = -1
+        Const bi216 As Short = -2
         Dim IpAddress As String
         Dim Access_Control As Boolean
         Dim Info As String

@@ -6,7 +6,9 @@ namespace AxisInterface
     public enum ActiveLevel
     {
         ActiveLow,
-        ActiveHigh
+        ActiveHigh,
+        Open = ActiveHigh,
+        Closed = ActiveLow
     }
 
     public enum AxisDoorMode
@@ -27,7 +29,12 @@ namespace AxisInterface
         OneDoor,
         OneDoorTwoReader,
         TwoDoor,
-        ElevatorControl
+        ElevatorControl,
+        OneDoorOneReader = OneDoor,
+        OneDoorOneReaderIn = OneDoor,
+        OneDoorOneReaderOut = OneDoor,
+        TwoDoorTwoReaders = TwoDoor,
+        TwoDoorsTwoReaders = TwoDoor
     }
 
     public enum REXType
@@ -46,7 +53,13 @@ namespace AxisInterface
         InputTriggersReadermode,
         FirstManInUnlock,
         FirstManInLock,
-        InputTriggersOutput
+        InputTriggersOutput,
+        LinkFormC,
+        ReaderControl,
+        LockDown,
+        KeypadBeepandLED,
+        MomentaryUnlockDoor,
+        NotifyAction_KeypadEventTrigger
     }
 
     /// <summary>
@@ -59,7 +72,15 @@ namespace AxisInterface
         RS485_Half_HADP,
         RS485_Full_OSDP,
         RS485_Full_HADP,
-        None
+        None,
+        Not_Present = None,
+        TwoWire,
+        RS485,
+        RFID,
+        InternalHID,
+        InternalAba,
+        InternalOptitouch,
+        Keypad
     }
 
     /// <summary>
