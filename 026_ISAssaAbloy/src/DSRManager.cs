@@ -33,7 +33,7 @@ namespace ISAssaAbloy
         private static readonly string DSR_CARD_FORMAT = "dsrCardFormats.xml";
         private HttpListener _callbackListener;
         private Dictionary<string, ISSocket> _callbackConnections = new Dictionary<string, ISSocket>();
-        private static ISINIFile _iniFile = null;
+        private static ISINIFile _iniFile;
         #endregion FIELDS
 
         #region PROPERTIES
@@ -45,7 +45,7 @@ namespace ISAssaAbloy
 
         private ConcurrentQueue<ISCommand> CommandQueue { get; set; } = new ConcurrentQueue<ISCommand>();
 
-        private static List<AssaDecodeFormat> DriverCardFormats { get; set; } = null;
+        private static List<AssaDecodeFormat> DriverCardFormats { get; set; }
 
         public bool ParseRealtime { get; set; }
 
