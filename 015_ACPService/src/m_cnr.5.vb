@@ -153,7 +153,7 @@ Partial Module m_cnr
                 If (DriverCardCount = 1) Then
                     Controller(ca).BioCount = 0
                 Else
-                    Controller(ca).BioCount = IS2000_Library.ZK.GetDeviceDataCount(hHandle, "templatev10", "", "")
+                    Controller(ca).BioCount = ZK.GetDeviceDataCount(hHandle, "templatev10", "", "")
                 End If
             End SyncLock
         End If
@@ -167,7 +167,7 @@ Partial Module m_cnr
             Dim hHandle As IntPtr = hAdr(ca)
             If IntPtr.Zero <> hHandle Then
                 SyncLock lockThis
-                    Controller(ca).Num_Users = IS2000_Library.ZK.GetDeviceDataCount(hHandle, "user", "", "")
+                    Controller(ca).Num_Users = ZK.GetDeviceDataCount(hHandle, "user", "", "")
                 End SyncLock
             End If
         End If
@@ -194,7 +194,7 @@ Partial Module m_cnr
 			If IntPtr.Zero <> hHandle Then
 				If userInfo <> "" Then
                     SyncLock lockThis
-                        ret = IS2000_Library.ZK.SetDeviceData(hHandle, "user", userInfo, strStatus)
+                        ret = ZK.SetDeviceData(hHandle, "user", userInfo, strStatus)
                     End SyncLock
 				End If
 			End If
@@ -210,7 +210,7 @@ Partial Module m_cnr
 				' is empty it still reflects the user write.
 				If authLevels <> "" Then
                     SyncLock lockThis
-                        ret = IS2000_Library.ZK.SetDeviceData(hHandle, "userauthorize", authLevels, strStatus)
+                        ret = ZK.SetDeviceData(hHandle, "userauthorize", authLevels, strStatus)
                     End SyncLock
                 End If
 				' The user count is refreshed after any successful user write, whatever the
@@ -254,7 +254,7 @@ Partial Module m_cnr
             ' With no handle, ret stays 0 and the write is handled as a success.
             If IntPtr.Zero <> hHandle Then
                 SyncLock lockThis
-                    ret = IS2000_Library.ZK.SetDeviceData(hHandle, dTable, Data, sStatus)
+                    ret = ZK.SetDeviceData(hHandle, dTable, Data, sStatus)
                 End SyncLock
 			End If
 			Select Case LCase(dTable)

@@ -134,18 +134,18 @@ Partial Module m_cnr
         ' it is, and Go_Offline is not called for it.
         If IntPtr.Zero <> hAdr(ca) Then
             SyncLock lockThis
-                ZKInterface.ZK.Disconnect(hAdr(ca))
+                ZK.Disconnect(hAdr(ca))
                 Select Case Controller(ca).Connection_Type
                     ' Types 0 and 4 connect over TCP to port 4370. Every other type uses RS485 on
                     ' COM<Port>, with the controller's baud rate and physical address as device
                     ' id.
                     Case 0, 4
                         If Controller(ca).IP <> "" Then
-                            hAdr(ca) = ZKInterface.ZK.Connect("protocol=TCP,ipaddress=" & Controller(ca).IP & ",port=4370,timeout=2000,passwd=")
+                            hAdr(ca) = ZK.Connect("protocol=TCP,ipaddress=" & Controller(ca).IP & ",port=4370,timeout=2000,passwd=")
                         End If
                     Case Else
                         If Controller(ca).Port > 0 Then
-                            hAdr(ca) = ZKInterface.ZK.Connect("protocol=RS485,port=COM" & CStr(Controller(ca).Port) & ",baudrate=" & CStr(Controller(ca).Baud_Rate) & "bps,deviceid=" & CStr(Controller(ca).Physical_Address) & ",timeout=2000,passwd=")
+                            hAdr(ca) = ZK.Connect("protocol=RS485,port=COM" & CStr(Controller(ca).Port) & ",baudrate=" & CStr(Controller(ca).Baud_Rate) & "bps,deviceid=" & CStr(Controller(ca).Physical_Address) & ",timeout=2000,passwd=")
                         End If
                 End Select
             End SyncLock
