@@ -104,14 +104,19 @@ namespace DoorServiceRouter
             XElement reply;
             int status = 200;
             string op = "unknown";
+            string action = DSR.NamespaceName + "/fault";
             try
             {
-                XElement body = XDocument.Parse(text).Root.Element(SOAP + "Body").Elements().First();
+                XElement envelope = XDocument.Parse(text).Root;
+                XElement body = envelope.Element(SOAP + "Body").Elements().First();
                 op = body.Name.LocalName;
                 Request request = new Request() { Service = ctx.Request.Url.AbsolutePath, Operation = op, Body = body };
                 Requests.Enqueue(request);
                 Received?.Invoke(request);
                 reply = new XElement(DSR + (op + "Response"), Answer(op, body));
+                // The reply's action is the request's with Response for Request.
+                action = (string)envelope.Descendants(WSA + "Action").FirstOrDefault() ?? DSR.NamespaceName + "/" + op;
+                action = (action.EndsWith("Request") ? action.Substring(0, action.Length - 7) : action) + "Response";
             }
             catch (Exception ex)
             {
@@ -119,7 +124,6 @@ namespace DoorServiceRouter
                 reply = new XElement(SOAP + "Fault", new XElement(SOAP + "Code", new XElement(SOAP + "Value", "soap:Receiver")),
                     new XElement(SOAP + "Reason", new XElement(SOAP + "Text", ex.Message)));
             }
-            string action = string.Format("{0}/{1}Response", DSR.NamespaceName, op);
             byte[] bytes = Encoding.UTF8.GetBytes(Envelope(action, reply).ToString(SaveOptions.DisableFormatting));
             ctx.Response.StatusCode = status;
             ctx.Response.ContentType = "application/soap+xml; charset=utf-8";
