@@ -27,7 +27,7 @@ Partial Module m_cnr
         Request_IO(ca, True)
 
         ' Write driver status to the database
-        DB_Hardware.Execute("update [controllers] set cstatus=1 where address = '" & Driver_ID & "." & ca & "'")
+        DB_Hardware.Execute(IS2_Lib.TSQL("update [controllers] set cstatus=1 where address = '" & Driver_ID & "." & ca & "'"))
 
         Add_List("Status Online:  OWL=" & ca)
 
