@@ -29,6 +29,42 @@ namespace ISMilestone
             _serverURI = new Uri(!ipAddress.ToLower().Contains("http") ? "http://" + ipAddress + ":" + Port.ToString() : ipAddress);
         }
 
+        /// <summary>MilestoneVMS is built by its own constructor; the parameter form of the base class is not used.</summary>
+        protected override void CreateVMS(Dictionary<string, string> parameters)
+        {
+        }
+
+        /// <summary>Cameras are listed on request; nothing is queued for the server.</summary>
+        public override bool NeedsProcessQueue()
+        {
+            return false;
+        }
+
+        public override void ProcessQueues()
+        {
+        }
+
+        protected override void ControllerOnlineMessage()
+        {
+            RaiseControllerMessage("PO001");
+        }
+
+        protected override void ControllerOfflineMessage()
+        {
+            RaiseControllerMessage("PO003");
+        }
+
+        private void RaiseControllerMessage(string code)
+        {
+            IS2000Common.ISMessage message = new IS2000Common.ISMessage();
+            message.ControllerID = ControllerID;
+            message.CommandType = ISCommandType.ControllerDownload;
+            message.IPAddress = Address;
+            message.PointType = ISPoint.Controller;
+            message.results.Add("event0", $"{code}|{DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss")}|{this.ControllerID}|{this.Address}||");
+            OnEventAvailable(new ISMessageArgs() { message = message });
+        }
+
         public override void Connect()
         {
             try

@@ -6,7 +6,7 @@ using System.Net.Sockets;
 using System.Collections.Concurrent;
 using System.Threading;
 using System.IO;
-using System.Data.OleDb;
+using OleDbMariaDB;
 using VideoOS.Platform;
 using IS2000Common.Enums;
 using IS2000Common;
@@ -151,7 +151,7 @@ namespace ISMilestone
                 UseAppRole = functions.ReadSys2("OS", "SQL_AppRole", 1) != "0";
                 DBUserName = functions.ReadSys2("OS", "Database_UserName", 1);
                 string encodedPassword = functions.ReadSys2("OS", "Database_Passwordn", 1);
-                DBPassword = functions.xKeyShow(ref encodedPassword, "PASSWORD_KEY_PLACEHOLDER");
+                DBPassword = functions.xKeyShow(ref encodedPassword, "KEY_PLACEHOLDER");
                 AccessControlDB = functions.ReadSys2("OS", "Cxn_Access_Control", 1);
                 functions.Init_CXN("access", 1, 0);
                 functions.Init_CXN("hardware", 1, 0);

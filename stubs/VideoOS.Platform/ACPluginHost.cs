@@ -3,6 +3,7 @@
 // system Init, SetProperties (definition defaults overridden by the given values), Connect; it records what the managers
 // report, hands a fetched configuration back through ApplyConfiguration, and closes everything on Dispose.
 // Start: mono VideoOS.Platform.exe <plug-in.dll> [key=value ...]   (e.g. address=127.0.0.1 port=5000)
+// or the management-server stand-in: mono VideoOS.Platform.exe --vms <port> <user> <password> <camera name>...
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -104,6 +105,7 @@ namespace VideoOS.Platform.AccessControl.Host
                 Console.WriteLine("usage: VideoOS.Platform.exe <plug-in.dll> [key=value ...]");
                 return 1;
             }
+            if (args[0] == "--vms") return SDK.VmsStandIn.Run(args);
             var props = args.Skip(1).Select(a => a.Split(new[] { '=' }, 2)).Where(p => p.Length == 2).ToDictionary(p => p[0], p => p[1]);
             using (var host = Load(args[0], props))
             {
