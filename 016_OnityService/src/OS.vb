@@ -465,8 +465,9 @@ L0:     m_cnr.errName = "err_get_dev_status"
         ' wrapped in double quotes for the configured database.
         Dim kw(0 To 520) As String
         TSQL = SQL
-        ' Only SQL_Server = 2 rewrites the statement. Every other setting returns the SQL
-        ' unchanged.
+        ' SQL_Server = 4 (MySQL/MariaDB) takes the library's rewrite; 2 rewrites the statement
+        ' here. Every other setting returns the SQL unchanged.
+        If m_cnr.SQL_Server = 4 Then Return IS2_Lib.TSQL(SQL)
         If m_cnr.SQL_Server = 2 Then
             'MSSQL
             kw(1) = "ID"
