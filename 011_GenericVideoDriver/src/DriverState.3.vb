@@ -16,7 +16,7 @@ Partial Module DriverState
 		Dim SQLInsert As String
 		Dim wks_name As String
 		
-		RS.let_ActiveConnection(DB_Access)
+		RS.ActiveConnection = DB_Access
 		RS.CursorType = ADODB.CursorTypeEnum.adOpenDynamic
 		RS.LockType = ADODB.LockTypeEnum.adLockOptimistic
 		RS.CursorLocation = ADODB.CursorLocationEnum.adUseClient

@@ -383,6 +383,10 @@ err_acl_check:
 
             Exec_dbCMDs()
 
+            If FileRead = False Then
+                If Len(Dir(LocalPath & "\Commands\*.*")) > 0 Then Exec_CMDs()
+            End If
+
             Process2()
 
             System.Threading.Thread.Sleep(Timer_Val)
@@ -430,7 +434,7 @@ err_Main_Process:
 
         ' The licence is checked on every pass, after the screens are updated. Without the CCTV
         ' feature the driver logs the event and shuts down.
-        If Features.CCTV = 0 Then
+        If Features.CctvLevel = 0 Then
             I_logevent("", CStr(Driver_ID), "HS003", "", 103, "License Exceeded")
             Add_List("License Exceeded:  You must enable the Video Manager License in order to use this driver.")
             Shutdown()

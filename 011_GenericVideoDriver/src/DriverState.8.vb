@@ -279,7 +279,7 @@ Partial Module DriverState
         Else
             DB_UserName = IS2_Lib.ReadSys2("OS", "Database_UserName")
             DB_Password = IS2_Lib.ReadSys2("OS", "Database_Passwordn")
-            DB_Password = IS2_Lib.xKeyShow(DB_Password, "IMY") '(Encrypted as "password xor security code")
+            DB_Password = IS2_Lib.xKeyShow(DB_Password, "KEY_PLACEHOLDER") '(Encrypted as "password xor security code")
         End If
         IS2_Lib.SQL_Server = SQL_Server  ' Do this so as not to call ReadSys every time
 

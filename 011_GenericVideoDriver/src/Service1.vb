@@ -330,7 +330,7 @@ Public Class Service1
         mainProcessThread = New System.Threading.Thread(main_ts)
         mainProcessThread.Start()
         ' Timer is seconds since midnight.
-        DriverState.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & Timer & ") >>>>>>>>>>>>>>>")
+        DriverState.Add_List("<<<<<<<<<<<  Timer1 has Started  (" & DateAndTime.Timer & ") >>>>>>>>>>>>>>>")
         Exit Sub
 
 err_Start_UP:
