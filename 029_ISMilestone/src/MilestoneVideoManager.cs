@@ -419,10 +419,10 @@ namespace ISMilestone
                     string address = (string)row["Address"];
 
                     DateTime trueTime = new DateTime(date.Year, date.Month, date.Day, int.Parse(splitTime[0]), int.Parse(splitTime[1]), int.Parse(splitTime[2]));
-                    Double data1 = !row["Data"].Equals(DBNull.Value) ? (double)row["Data"] : 0;
+                    Double data1 = !row["Data"].Equals(DBNull.Value) ? Convert.ToDouble(row["Data"]) : 0;
                     string data2 = !row["Data2"].Equals(DBNull.Value) ? (string)row["Data2"] : String.Empty;
                     data2 = data2.Trim('\0');
-                    long currentEventID = (long)row["ID"];
+                    long currentEventID = Convert.ToInt64(row["ID"]);
                     if (lastEventIndex < currentEventID)
                         lastEventIndex = currentEventID;
                     string command = String.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}|", eventID, trueTime.ToString("MMM dd, yyyy HH:mm:ss:fff"), address, "", data1, data2, currentEventID);
@@ -532,9 +532,9 @@ namespace ISMilestone
                     string address = (string)row["Address"];
 
                     DateTime trueTime = new DateTime(date.Year, date.Month, date.Day, int.Parse(splitTime[0]), int.Parse(splitTime[1]), int.Parse(splitTime[2]));
-                    Double data1 = !row["Data"].Equals(DBNull.Value) ? (double)row["Data"] : 0;
+                    Double data1 = !row["Data"].Equals(DBNull.Value) ? Convert.ToDouble(row["Data"]) : 0;
                     string data2 = !row["Data2"].Equals(DBNull.Value) ? (string)row["Data2"] : String.Empty;
-                    long currentEventID = (long)row["ID"];
+                    long currentEventID = Convert.ToInt64(row["ID"]);
                     if (lastEventIndex < currentEventID)
                         lastEventIndex = currentEventID;
                     string command = String.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}|", eventID, trueTime.ToString("MMM dd, yyyy HH:mm:ss:fff"), address, "", data1, data2, currentEventID);
@@ -732,8 +732,9 @@ namespace ISMilestone
 
             lock (_connectedACMClientsLock)
             {
-                if (_connectedACMClients.ContainsKey(s.RemoteAddress) && !_connectedACMClients[s.RemoteAddress].Connected)
-                    _connectedACMClients.Remove(s.RemoteAddress);
+                // Clients are keyed by the name they log on with (RC600), not by their address.
+                foreach (string name in _connectedACMClients.Where(c => c.Value == s && !s.Connected).Select(c => c.Key).ToList())
+                    _connectedACMClients.Remove(name);
             }
             _sentUserPhotos.Clear();
         }
@@ -857,7 +858,7 @@ namespace ISMilestone
 
                 foreach (DataRow row in dsDriverInfo.Tables[0].Rows)
                 {
-                    Double driverID = row["Driver_ID"] is DBNull ? 0 : (double)row["Driver_ID"];
+                    Double driverID = row["Driver_ID"] is DBNull ? 0 : Convert.ToDouble(row["Driver_ID"]);
                     String driverType = row["Driver_Type"] is DBNull ? String.Empty : (string)row["Driver_Type"];
                     if (driverID != 0 && !String.IsNullOrEmpty(driverType))
                     {
@@ -1067,7 +1068,7 @@ namespace ISMilestone
             foreach (DataRow controllerInfo in dsControllers.Tables[0].Rows)
             {
                 string controllerAddress = (string)controllerInfo["Address"];
-                string controllerDescription = (string)controllerInfo["Description"];
+                string controllerDescription = controllerInfo["Description"].ToString();
                 controllerStatus = functions.Get_Controller_Status3(controllerAddress);
                 string broadcastString = String.Format("{0}|{1}|{2}|{3}||{4}|", "RR001", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controllerAddress, controllerDescription, controllerStatus);
                 BroadcastToACM(broadcastString);
@@ -1090,7 +1091,7 @@ namespace ISMilestone
             foreach (DataRow controllerInfo in dsControllers.Tables[0].Rows)
             {
                 string controllerAddress = (string)controllerInfo["Address"];
-                string controllerDescription = (string)controllerInfo["Description"];
+                string controllerDescription = controllerInfo["Description"].ToString();
                 controllerStatus = functions.Get_Controller_Status3(controllerAddress);
                 string broadcastString = String.Format("{0}|{1}|{2}|{3}||{4}|", "RR001", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), controllerAddress, controllerDescription, controllerStatus);
                 BroadcastToACM(broadcastString);
@@ -1247,7 +1248,7 @@ namespace ISMilestone
                             string description = (string)doorRow["Description"];
                             doorStatus = functions.Get_Dev_Status(deviceAddress);
                             String broadcastString = null;
-                            double dialect = (double)doorRow["Dialect"];
+                            double dialect = Convert.ToDouble(doorRow["Dialect"]);
                             string portalAddress = deviceAddress.Replace("R", "D");
 
                             if (deviceAddress.Contains("D"))
