@@ -185,7 +185,7 @@ ERR_Add_Event_Type:
     End Sub
 #End Region
     ''' <summary>
-    ''' Queues every file already in the Commands folder, storing full paths; a path already queued
+    ''' Queues every file already in the Commands folder by name, as CommandCreated does; a name already queued
     ''' is skipped, and any error (for example a missing folder) leaves the queue unchanged.
     ''' </summary>
     Public Sub PopulateFileQueue()
@@ -195,8 +195,8 @@ ERR_Add_Event_Type:
 
             SyncLock CommandFileList.SyncRoot
                 For Each file In files
-                    If Not CommandFileList.Contains(file) Then
-                        CommandFileList.Add(file)
+                    If Not CommandFileList.Contains(Path.GetFileName(file)) Then
+                        CommandFileList.Add(Path.GetFileName(file))
                     End If
                 Next
             End SyncLock

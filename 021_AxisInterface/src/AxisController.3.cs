@@ -231,8 +231,8 @@ namespace AxisInterface
                         if (true == _reconnectRealtime)
                         {
                             //stating realtime alarm monitoring
-                            base.StopRealtimePolling();
-                            base.StartRealtimePolling();
+                            this.StopRealtimePolling();
+                            this.StartRealtimePolling();
 
                             // Commands are accepted only once polling is running again and the IO
                             // states are about to be resynchronised.

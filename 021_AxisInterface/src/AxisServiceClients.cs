@@ -26,7 +26,16 @@ namespace AxisInterface
                 SendTimeout = new TimeSpan(0, AxisManager.MaxRequestWaitTime, 0)
             };
             string url = (ssl ? "https://" : "http://") + address + ":" + port.ToString() + path;
-            return make(binding, new EndpointAddress(url));
+            T client = make(binding, new EndpointAddress(url));
+            // Mono's HTTP channel takes the digest user from ClientCredentials.UserName only; the callers set HttpDigest.
+            var factory = (ChannelFactory)client.GetType().GetProperty("ChannelFactory").GetValue(client, null);
+            factory.Opening += (s, e) =>
+            {
+                var digest = factory.Credentials.HttpDigest.ClientCredential;
+                factory.Credentials.UserName.UserName = digest.UserName;
+                factory.Credentials.UserName.Password = digest.Password;
+            };
+            return client;
         }
 
         /// <summary>The metadata (event) stream of the device, read by the media parser.</summary>

@@ -1,0 +1,258 @@
+// Plain stand-in for an Axis A1001 door controller (a device; not rebuilt). It listens on 127.0.0.1 at the
+// port of the controller's row (controllers.baud_rate) and asks for HTTP digest auth (user/password given
+// on the command line). It answers the CGI calls (param.cgi list/update, date.cgi, io/port.cgi, restart ...),
+// the SOAP 1.2 operations posted to /vapix/services (and /vapix/axrio), matched by operation name in any
+// namespace, with a minimal response holding one door, its access point and its reader/relay assignment,
+// and the event stream /axis-media/media.amp?...event=on, one metadata XML document per line.
+// Each line typed on stdin (or passed to Emit) is sent to the connected event streams.
+// Every request seen is printed as "cgi <path>" or "soap <Operation>".
+// Usage: mono AxisDevice.exe <port> [user] [password]
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Security.Cryptography;
+using System.Text;
+using System.Threading;
+using System.Xml.Linq;
+
+namespace AxisDevice
+{
+    public class AxisDeviceStandIn
+    {
+        const string Realm = "AXIS_ACCC8E000001";
+        static readonly XNamespace Soap = "http://www.w3.org/2003/05/soap-envelope";
+        readonly TcpListener _listener;
+        readonly string _user, _password;
+        readonly List<Stream> _streams = new List<Stream>();
+        readonly string _nonce = Guid.NewGuid().ToString("N");
+        public readonly List<string> Seen = new List<string>();
+        public readonly Dictionary<string, string> Params = new Dictionary<string, string>
+        {
+            { "root.Properties.System.SerialNumber", "ACCC8E000001" },
+            { "root.Network.eth0.MACAddress", "AC:CC:8E:00:00:01" },
+            { "root.Network.eth0.IPAddress", "127.0.0.1" },
+            { "root.Properties.Firmware.Version", "1.50.0" },
+            { "root.Brand.ProdFullName", "A1001 Network Door Controller (stand-in)" },
+            { "root.Time.POSIXTimeZone", "GMT0" },
+        };
+        // Inner XML of the list answers: one door, its access point (reader IdPoint1) and the IO assignment.
+        static readonly Dictionary<string, string> Lists = new Dictionary<string, string>
+        {
+            { "GetDoorList", "<Door token=\"Door1\"/>" },
+            { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
+            { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token></IoUser></IoAssignment>" },
+        };
+
+        public AxisDeviceStandIn(int port, string user, string password)
+        {
+            _user = user; _password = password;
+            _listener = new TcpListener(IPAddress.Loopback, port);
+        }
+
+        public event Action<string> RequestSeen;
+
+        public void Start()
+        {
+            _listener.Start();
+            new Thread(() =>
+            {
+                try { while (true) { var c = _listener.AcceptTcpClient(); new Thread(() => Serve(c)) { IsBackground = true }.Start(); } }
+                catch (Exception) { }
+            }) { IsBackground = true }.Start();
+        }
+
+        public void Stop()
+        {
+            _listener.Stop();
+            lock (_streams) { foreach (var s in _streams) try { s.Close(); } catch (Exception) { } _streams.Clear(); }
+        }
+
+        /// <summary>Sends one metadata document (one line) to every open event stream.</summary>
+        public void Emit(string xml)
+        {
+            byte[] data = Encoding.UTF8.GetBytes(xml.Replace("\r", "").Replace("\n", "") + "\n");
+            lock (_streams)
+                foreach (var s in _streams.ToArray())
+                    try { s.Write(data, 0, data.Length); s.Flush(); } catch (Exception) { _streams.Remove(s); }
+        }
+
+        /// <summary>A notification in the form the event stream carries (e.g. "tns1:Device/tnsaxis:IO/Port", port 0, state 1).</summary>
+        public static string Notification(string topic, string source, string data)
+        {
+            return "<tt:MetadataStream xmlns:tt=\"http://www.onvif.org/ver10/schema\"><tt:Event><wsnt:NotificationMessage xmlns:wsnt=\"http://docs.oasis-open.org/wsn/b-2\" " +
+                "xmlns:tns1=\"http://www.onvif.org/ver10/topics\" xmlns:tnsaxis=\"http://www.axis.com/2009/event/topics\"><wsnt:Topic Dialect=\"http://docs.oasis-open.org/wsn/t-1/TopicExpression/Simple\">" +
+                topic + "</wsnt:Topic><wsnt:Message><tt:Message UtcTime=\"" + DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ") + "\" PropertyOperation=\"Changed\"><tt:Source>" + source +
+                "</tt:Source><tt:Data>" + data + "</tt:Data></tt:Message></wsnt:Message></wsnt:NotificationMessage></tt:Event></tt:MetadataStream>";
+        }
+
+        void Note(string what)
+        {
+            lock (Seen) Seen.Add(what);
+            RequestSeen?.Invoke(what);
+        }
+
+        void Serve(TcpClient client)
+        {
+            var stream = client.GetStream();
+            bool keep = false;
+            try
+            {
+                while (true)
+                {
+                    string head = ReadHead(stream);
+                    if (head == null) break;
+                    var lines = head.Split(new[] { "\r\n" }, StringSplitOptions.None);
+                    var first = lines[0].Split(' ');
+                    var headers = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+                    foreach (var l in lines.Skip(1)) { int i = l.IndexOf(':'); if (i > 0) headers[l.Substring(0, i).Trim()] = l.Substring(i + 1).Trim(); }
+                    if (headers.TryGetValue("Expect", out var ex) && ex.StartsWith("100")) Write(stream, "HTTP/1.1 100 Continue\r\n\r\n");
+                    byte[] body = ReadBody(stream, headers);
+                    string method = first[0], target = first[1];
+                    if (!Authorized(method, target, headers))
+                    {
+                        Write(stream, "HTTP/1.1 401 Unauthorized\r\nWWW-Authenticate: Digest realm=\"" + Realm + "\", nonce=\"" + _nonce + "\", algorithm=MD5, qop=\"auth\"\r\nContent-Length: 0\r\n\r\n");
+                        continue;
+                    }
+                    string path = target.Split('?')[0];
+                    if (path.StartsWith("/axis-media/"))
+                    {
+                        Note("stream " + target);
+                        Write(stream, "HTTP/1.1 200 OK\r\nContent-Type: text/plain\r\nConnection: close\r\n\r\n");
+                        lock (_streams) _streams.Add(stream);
+                        keep = true;
+                        return;
+                    }
+                    string type = "text/plain", answer;
+                    if (path.StartsWith("/vapix/")) { answer = SoapAnswer(Encoding.UTF8.GetString(body).TrimStart((char)0xFEFF)); type = "application/soap+xml; charset=utf-8"; }
+                    else { Note("cgi " + target); answer = CgiAnswer(path, target.Contains("?") ? target.Substring(target.IndexOf('?') + 1) : ""); }
+                    byte[] data = Encoding.UTF8.GetBytes(answer);
+                    Write(stream, "HTTP/1.1 200 OK\r\nContent-Type: " + type + "\r\nContent-Length: " + data.Length + "\r\n\r\n");
+                    stream.Write(data, 0, data.Length);
+                }
+            }
+            catch (Exception) { }
+            finally { if (!keep) client.Close(); }
+        }
+
+        string CgiAnswer(string path, string query)
+        {
+            var q = query.Split('&').Where(p => p.Length > 0).Select(p => p.Split(new[] { '=' }, 2))
+                .ToDictionary(p => Uri.UnescapeDataString(p[0]), p => p.Length > 1 ? Uri.UnescapeDataString(p[1]) : "");
+            if (path.EndsWith("/date.cgi") && q.TryGetValue("action", out var a) && a == "get")
+                return DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) + "\n";
+            if (path.EndsWith("/param.cgi") && q.TryGetValue("action", out a))
+            {
+                lock (Params)
+                {
+                    if (a == "list")
+                    {
+                        var groups = (q.TryGetValue("group", out var g) ? g : "root").Split(',');
+                        return string.Concat(Params.Where(p => groups.Any(x => p.Key.StartsWith(x))).Select(p => p.Key + "=" + p.Value + "\n"));
+                    }
+                    if (a == "update")
+                    {
+                        foreach (var p in q.Where(p => p.Key.StartsWith("root."))) Params[p.Key] = p.Value;
+                        return "OK\n";
+                    }
+                }
+            }
+            if (path.EndsWith("/io/port.cgi") && q.TryGetValue("checkactive", out var ports))
+                return string.Concat(ports.Split(',').Select(p => "port" + p + "=inactive\n"));
+            return "OK\n";
+        }
+
+        string SoapAnswer(string request)
+        {
+            var op = XDocument.Parse(request).Root.Element(Soap + "Body").Elements().First();
+            Note("soap " + op.Name.LocalName);
+            XNamespace ns = op.Name.Namespace;
+            string inner = Lists.TryGetValue(op.Name.LocalName, out var l) ? l : "";
+            var response = XElement.Parse("<" + op.Name.LocalName + "Response xmlns=\"" + ns + "\">" + inner + "</" + op.Name.LocalName + "Response>");
+            return new XDocument(new XElement(Soap + "Envelope", new XAttribute(XNamespace.Xmlns + "SOAP-ENV", Soap), new XElement(Soap + "Body", response))).ToString(SaveOptions.DisableFormatting);
+        }
+
+        bool Authorized(string method, string target, Dictionary<string, string> headers)
+        {
+            if (!headers.TryGetValue("Authorization", out var auth) || !auth.StartsWith("Digest ", StringComparison.OrdinalIgnoreCase)) return false;
+            var f = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            foreach (var part in SplitFields(auth.Substring(7))) { int i = part.IndexOf('='); if (i > 0) f[part.Substring(0, i).Trim()] = part.Substring(i + 1).Trim().Trim('"'); }
+            if (!f.ContainsKey("username") || f["username"] != _user || !f.ContainsKey("response")) return false;
+            string ha1 = Md5(_user + ":" + Realm + ":" + _password), ha2 = Md5(method + ":" + (f.TryGetValue("uri", out var u) ? u : target));
+            string expected = f.ContainsKey("qop") ? Md5(ha1 + ":" + f["nonce"] + ":" + f["nc"] + ":" + f["cnonce"] + ":" + f["qop"] + ":" + ha2) : Md5(ha1 + ":" + f["nonce"] + ":" + ha2);
+            return expected == f["response"];
+        }
+
+        static IEnumerable<string> SplitFields(string s)
+        {
+            var sb = new StringBuilder(); bool quoted = false;
+            foreach (char c in s)
+            {
+                if (c == '"') quoted = !quoted;
+                if (c == ',' && !quoted) { yield return sb.ToString(); sb.Clear(); } else sb.Append(c);
+            }
+            if (sb.Length > 0) yield return sb.ToString();
+        }
+
+        static string Md5(string s)
+        {
+            using (var md5 = MD5.Create())
+                return string.Concat(md5.ComputeHash(Encoding.UTF8.GetBytes(s)).Select(b => b.ToString("x2")));
+        }
+
+        static string ReadHead(Stream s)
+        {
+            var sb = new StringBuilder();
+            int b;
+            while ((b = s.ReadByte()) >= 0)
+            {
+                sb.Append((char)b);
+                if (sb.Length >= 4 && sb[sb.Length - 1] == '\n' && sb[sb.Length - 2] == '\r' && sb[sb.Length - 3] == '\n' && sb[sb.Length - 4] == '\r')
+                    return sb.ToString(0, sb.Length - 4);
+            }
+            return null;
+        }
+
+        static byte[] ReadBody(Stream s, Dictionary<string, string> headers)
+        {
+            var body = new MemoryStream();
+            if (headers.TryGetValue("Content-Length", out var len)) Copy(s, body, int.Parse(len));
+            else if (headers.TryGetValue("Transfer-Encoding", out var te) && te.Contains("chunked"))
+                while (true)
+                {
+                    int size = Convert.ToInt32(ReadLine(s).Split(';')[0].Trim(), 16);
+                    if (size == 0) { ReadLine(s); break; }
+                    Copy(s, body, size); ReadLine(s);
+                }
+            return body.ToArray();
+        }
+
+        static string ReadLine(Stream s)
+        {
+            var sb = new StringBuilder(); int b;
+            while ((b = s.ReadByte()) >= 0 && b != '\n') if (b != '\r') sb.Append((char)b);
+            return sb.ToString();
+        }
+
+        static void Copy(Stream s, Stream to, int count)
+        {
+            var buf = new byte[8192];
+            while (count > 0) { int n = s.Read(buf, 0, Math.Min(buf.Length, count)); if (n <= 0) throw new EndOfStreamException(); to.Write(buf, 0, n); count -= n; }
+        }
+
+        static void Write(Stream s, string text) { var d = Encoding.ASCII.GetBytes(text); s.Write(d, 0, d.Length); s.Flush(); }
+
+        static void Main(string[] args)
+        {
+            var device = new AxisDeviceStandIn(int.Parse(args[0]), args.Length > 1 ? args[1] : "root", args.Length > 2 ? args[2] : "pass");
+            device.RequestSeen += what => Console.WriteLine(what);
+            device.Start();
+            Console.WriteLine("A1001 stand-in on 127.0.0.1:" + args[0]);
+            string line;
+            while ((line = Console.ReadLine()) != null) if (line.Trim().Length > 0) device.Emit(line);
+            Thread.Sleep(Timeout.Infinite);
+        }
+    }
+}

@@ -1,0 +1,56 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Threading;
+using AxisDevice;
+using AxisInterface;
+using IS2000Common;
+using Xunit;
+
+namespace CSharpTests.AxisInterface021
+{
+    public class AxisSoapTests
+    {
+        static bool Wait(Func<bool> done, int seconds = 40)
+        {
+            for (var end = DateTime.Now.AddSeconds(seconds); DateTime.Now < end; Thread.Sleep(200))
+                if (done()) return true;
+            return false;
+        }
+
+        // The controller comes online over CGI + SOAP (door, access point and IO lists), then a momentary unlock
+        // queued by AxisManager reaches the device as a SOAP AccessDoor, and an IO line on the event stream comes back as IO002.
+        [Fact]
+        public void OnlineUnlockAndStreamEvent_RoundTripThroughAxisManager()
+        {
+            var device = new AxisDeviceStandIn(18121, "root", "pass21");
+            device.Start();
+            var results = new List<string>();
+            ISEventHandler handler = (s, e) => { if (e.message.ControllerID == 21121u) lock (results) results.AddRange(e.message.results.Values); };
+            var manager = AxisManager.Instance;
+            manager.EventAvailable += handler;
+            try
+            {
+                Assert.True(manager.AddController("127.0.0.1", 18121, 21121u, false));
+                manager.SetCredentials(21121u, "root", "pass21");
+                manager.Start();
+                Assert.True(Wait(() => { lock (results) return results.Any(r => r.StartsWith("PO001|")); }), string.Join(";", device.Seen));
+                Assert.Contains("soap GetIoAssignmentList", device.Seen);
+
+                manager.MomentaryUnlockDoor(21121u, 0);
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap AccessDoor"); }), string.Join(";", device.Seen));
+
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Any(x => x.StartsWith("stream ")); }));
+                device.Emit(AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",
+                    "<tt:SimpleItem Name=\"port\" Value=\"0\"/>", "<tt:SimpleItem Name=\"state\" Value=\"1\"/>"));
+                Assert.True(Wait(() => { lock (results) return results.Any(r => r.StartsWith("IO002|") && r.EndsWith("|IO|1|1")); }, 10));
+            }
+            finally
+            {
+                manager.EventAvailable -= handler;
+                manager.RemoveController(21121u);
+                device.Stop();
+            }
+        }
+    }
+}
