@@ -265,7 +265,7 @@ err_IILogEvent:
                     ' The file is filled in LocalPath and copied into \events only after all six
                     ' keys are written, so a component polling that folder never sees a partly
                     ' written file.
-                    FileCopy(LocalPath & "\" & FN, LocalPath & "\events\" & FN)
+                    FileCopy(LocalPath & "\" & FN, LocalPath & "\Events\" & FN)
                     Kill(LocalPath & "\" & FN)
                 End If
             Case (101) To (103)
@@ -293,7 +293,7 @@ err_IILogEvent:
                     Write_Info2("OS", "3", c, LocalPath & "\" & FN)
                     Write_Info2("OS", "4", Str(OneShot), LocalPath & "\" & FN)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & FN)
-                    FileCopy(LocalPath & "\" & FN, LocalPath & "\events\" & FN)
+                    FileCopy(LocalPath & "\" & FN, LocalPath & "\Events\" & FN)
                     Kill(LocalPath & "\" & FN)
                 End If
             Case 999

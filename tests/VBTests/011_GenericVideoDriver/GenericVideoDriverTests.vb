@@ -1,0 +1,99 @@
+Imports System.IO
+Imports System.Threading
+Imports MySqlConnector
+Imports Xunit
+Imports GenericVideoDriver
+
+Namespace GenericVideoDriver011
+
+    ''' <summary>Runs 011's main loop in-process, behind its licence check, for driver 3304 against video server stand-ins on 127.0.0.1.</summary>
+    Public Class VideoDriverFixture
+        Implements IDisposable
+
+        Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "gvd011-" & Guid.NewGuid().ToString("N"))
+
+        Public Sub New()
+            Sql("delete from controllers where driver_id=3304; delete from sub_controllers where address like '3304.%'; " &
+                "delete from devices where address like '3304.%'; delete from controller_commands where address like '3304.%'; " &
+                "insert into controllers (address,driver_id,controller_address,poll,controller_type,EC_1_Name,baud_rate,ec_1_physical_address,password) values " &
+                "('3304.1',3304,1,1,30308,'127.0.0.1',47312,'admin','pw'), ('3304.2',3304,2,1,30301,'127.0.0.1',47313,'admin','pw')")
+            For Each d In {"Events", "Status", "Commands", "CBuffer"}
+                Directory.CreateDirectory(Path.Combine(Folder, d))
+            Next
+            DriverState.Start_Main()
+            DriverState.Set_ConneX(1)
+            DriverState.Driver_ID = 3304 : DriverState.RemotePath = Folder : DriverState.LocalPath = Folder
+            SystemHelper.IS2_Lib.RemotePath = Folder
+            ReDim DriverState.Controller(254) : ReDim DriverState.Write_Status(254) : ReDim DriverState.PollDriver(254) : ReDim DriverState.ava_ram(254)
+            SystemHelper.Features.CctvLevel = 1   ' the state after a passed licence check
+            AddHandler ISVideoInterface.GeneralVideoManager.Instance.EventAvailable, AddressOf DriverState.HandleVideoEvent
+            Dim t As New Thread(AddressOf DriverState.Main_Process) With {.IsBackground = True}
+            t.Start()
+        End Sub
+
+        Public Shared Sub Sql(text As String)
+            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000"), cmd = c.CreateCommand()
+                c.Open()
+                cmd.CommandText = text
+                cmd.ExecuteNonQuery()
+            End Using
+        End Sub
+
+        Public Shared Function Q(text As String) As String
+            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000"), cmd = c.CreateCommand()
+                c.Open()
+                cmd.CommandText = text
+                Return "" & cmd.ExecuteScalar()
+            End Using
+        End Function
+
+        ''' <summary>The event inserts the driver handed on, as .evn files in RemotePath\Events.</summary>
+        Public Function Logged() As List(Of String)
+            Return Directory.GetFiles(Path.Combine(Folder, "Events"), "*.evn").Select(Function(f) CStr(SystemHelper.IS2_Lib.xKeyShow(File.ReadAllText(f).Trim(), "IMY"))).ToList()
+        End Function
+
+        Public Shared Function WaitFor(done As Func(Of Boolean), seconds As Integer) As Boolean
+            Dim t = DateTime.Now.AddSeconds(seconds)
+            While DateTime.Now < t
+                If done() Then Return True
+                Thread.Sleep(200)
+            End While
+            Return done()
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            DriverState.Shutdown_Flag = True
+        End Sub
+    End Class
+
+    Public Class GenericVideoDriverTests
+        Implements IClassFixture(Of VideoDriverFixture)
+        Private ReadOnly f As VideoDriverFixture
+
+        Public Sub New(fixture As VideoDriverFixture)
+            f = fixture
+        End Sub
+
+        <Fact>
+        Public Sub PollRowAddsServerWhoseCamerasStateAndAccessEventsLand()
+            Dim server As New VideoServer.Server(47312, "Lobby", "Dock")
+            VideoDriverFixture.Sql("insert into controller_commands (address,cmd) values ('3304.1','POLL 1 1')")
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select count(*) from devices where address like '3304.1.%.C1' and alarm_mm in ('cam1','cam2')") = "2", 20))
+            Assert.Equal("Dock", VideoDriverFixture.Q("select s.description from sub_controllers s join devices d on d.sub_controller_address=s.address where d.alarm_mm='cam2' and s.controller_address='3304.1'"))
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.1'") = "1", 10))
+            server.AddEvent("RO009", 0, "12345")
+            Assert.True(VideoDriverFixture.WaitFor(Function() f.Logged().Any(Function(l) l.Contains("'RO009'") AndAlso l.Contains("'3304.1.0.D1'")), 15))
+            server.Stop()
+        End Sub
+
+        <Fact>
+        Public Sub CommandFilePollBringsServerOnlineAndItsLossOffline()
+            Dim server As New VideoServer.Server(47313, "Gate")
+            File.WriteAllText(Path.Combine(f.Folder, "Commands", "p.cm0"), "POLL 2 1" & vbCrLf)
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.2'") = "1", 15))
+            server.Stop()
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.2'") = "0", 15))
+            Assert.True(VideoDriverFixture.WaitFor(Function() f.Logged().Any(Function(l) l.Contains("'PO003'") AndAlso l.Contains("'3304.2'")), 15))
+        End Sub
+    End Class
+End Namespace
