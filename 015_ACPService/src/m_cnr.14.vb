@@ -151,13 +151,13 @@ Partial Module m_cnr
         SQL_Server = Val(String.Concat("0", OS.IS2_Lib.ReadSys1("OS", "SQL_Server")))
         SQL_AppRole = Val(String.Concat("0", OS.IS2_Lib.ReadSys1("OS", "SQL_AppRole")))
         DB_AppName = OS.IS2_Lib.ReadSys1("OS", "Database_AppName")
-        DB_AppPassword = OS.IS2_Lib.xKeyShow(OS.IS2_Lib.ReadSys1("OS", "Database_AppPassword"), "IMY")
+        DB_AppPassword = OS.IS2_Lib.xKeyShow(OS.IS2_Lib.ReadSys1("OS", "Database_AppPassword"), "KEY_PLACEHOLDER")
 
         ' A user name and password are read only in SQL Server mode; otherwise they are cleared.
         If SQL_Server <> 0 Then
             DB_UserName = OS.IS2_Lib.ReadSys1("OS", "Database_UserName")
             DB_Password = OS.IS2_Lib.ReadSys1("OS", "Database_Passwordn")
-            DB_Password = OS.IS2_Lib.xKeyShow(DB_Password, "IMY")
+            DB_Password = OS.IS2_Lib.xKeyShow(DB_Password, "KEY_PLACEHOLDER")
         Else
             DB_UserName = ""
             DB_Password = ""
