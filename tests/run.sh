@@ -2,9 +2,9 @@
 # Builds the solution and runs both xunit projects under Mono; the last line is "N passed, N failed".
 cd "$(dirname "$0")/.." || exit 1
 export MONO_IOMAP=all
-# Native stand-ins: kernel32's INI functions (libkernel32.so on the library path), scpd_net, and the shim that lets
+# Native stand-ins: kernel32's INI functions (libkernel32.so on the library path), scpd_net, plcommpro, and the shim that lets
 # SerialPort open the serial receiver stand-in's pseudo-terminal (preloaded for the tests).
-bash stubs/kernel32/build.sh && bash stubs/scpd_net/build.sh && bash stubs/InovonicsReceiver/build.sh || { echo "0 passed, 1 failed"; exit 1; }
+bash stubs/kernel32/build.sh && bash stubs/scpd_net/build.sh && bash stubs/plcommpro/build.sh && bash stubs/InovonicsReceiver/build.sh || { echo "0 passed, 1 failed"; exit 1; }
 dotnet build IS2000.slnx -nologo -v q 2>&1 | grep -E ' error |rror\(s\)' | sort -u
 [ "${PIPESTATUS[0]}" = 0 ] || { echo "0 passed, 1 failed"; exit 1; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
