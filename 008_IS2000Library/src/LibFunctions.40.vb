@@ -348,7 +348,6 @@ BadFile:
             myInboundRule.Name = name
             myInboundRule.ApplicationName = path
 
-            myFirewallType = Type.GetTypeFromProgID("HNetCfg.FwPolicy2")
             Dim myWindowsFirewallInstance As NetFwTypeLib.INetFwPolicy2
             myWindowsFirewallInstance = CreateObject("HNetCfg.FwPolicy2")
             ' Failures are swallowed here too, and a repeated name adds a second rule.
@@ -375,7 +374,6 @@ BadFile:
             myInboundRule.Protocol = protocol
             myInboundRule.LocalPorts = ports
 
-            myFirewallType = Type.GetTypeFromProgID("HNetCfg.FwPolicy2")
             Dim myWindowsFirewallInstance As NetFwTypeLib.INetFwPolicy2
             myWindowsFirewallInstance = CreateObject("HNetCfg.FwPolicy2")
             ' Any failure, such as lacking rights to change the firewall policy, is swallowed and
