@@ -8,7 +8,8 @@ public enum DriverNumberEnum
     ZKBioSecurity = 20000,
     Zenitel = 1234,
     Torus = 5678,
-    ILoq = 88888
+    ILoq = 88888,
+    Alocity = 3463453
 }
 /// <summary>
 /// Each member is a separate bit, so services combine with bitwise OR. None (0) means no service is
@@ -26,5 +27,11 @@ public enum EnabledService
     Axis = 1 << 5,
     ZKBioSecurity = 1 << 6,
     Zenitel = 1 << 7,
-    ILoq = 1 << 8
+    ILoq = 1 << 8,
+    Alocity = 1 << 9,
+    // Names the driver programs pass (002, 003, 005, 012) for the flags above.
+    ADR = Z9OpenSDK,
+    AssaDsr = AssaDSR,
+    MilestoneDriver = Milestone,
+    WebVideoDriver = WebVideo
 }

@@ -36,7 +36,7 @@ namespace DalleMex
         private int SqlAppRole { get; set; }
         private int DBTimeout { get; set; }
         private string DBConnString { get; set; } = string.Empty;
-        private UCommon.Enum.DatabaseType DBType { get; set; } = UCommon.Enum.DatabaseType.MariaDb;
+        private UCommon.Enum.DatabaseType DBType { get; set; } = UCommon.Enum.DatabaseType.MariaDB;
         private List<UBaseService> RunningServices { get; set; } = new List<UBaseService>();
 
         private int DriverId { get; set; }
@@ -97,11 +97,11 @@ namespace DalleMex
             bool dbAuth = int.Parse(IS2Lib.ReadSys1("OS", "Database_Auth")) != 0;
             string sqlAppRole = IS2Lib.ReadSys1("OS", "SQL_AppRole");
             string dbUserName = IS2Lib.ReadSys1("OS", "Database_UserName");
-            string sqlPassword = IS2Lib.xKeyShow(ref sqlPwdCrypt, "IMY");
+            string sqlPassword = IS2Lib.xKeyShow(ref sqlPwdCrypt, "KEY_PLACEHOLDER");
 
 
             DBAppUsername = IS2Lib.ReadSys1("OS", "Database_AppName");
-            DBAppPassword = IS2Lib.xKeyShow(ref sqlAppPwdCrypt, "IMY");
+            DBAppPassword = IS2Lib.xKeyShow(ref sqlAppPwdCrypt, "KEY_PLACEHOLDER");
 
             string connString = IS2Lib.ReadSys1("OS", "Cxn_Access_Control");
             SqlServer = int.Parse(IS2Lib.ReadSys1("OS", "SQL_Server"));
@@ -111,7 +111,7 @@ namespace DalleMex
             // SQL_Server holds the numeric DatabaseType; any value other than MariaDb or SqlServer
             // leaves DbFactory null and the lookup below fails into the catch.
             DBType = (UCommon.Enum.DatabaseType) SqlServer;
-            if (DBType == UCommon.Enum.DatabaseType.MariaDb)
+            if (DBType == UCommon.Enum.DatabaseType.MariaDB)
             {
                 Logger.Info("Detected using MariaDB.");
                 DbFactory = MySqlConnector.MySqlConnectorFactory.Instance;
@@ -223,12 +223,12 @@ namespace DalleMex
             {
                 IS2Lib.AddProgramToFirewall(DriverName,
                     string.Format(@"{0}\Drivers\{1}.exe", UCommon.UConstants.LocalPath, DriverNumber),
-                    IS2000_Library.LibFunctions.FirewallDirection.In,
+                    IS2000_Library.LibFunctions.FirewallDirection.Inbound,
                     true);
 
                 IS2Lib.AddProgramToFirewall(DriverName,
                     string.Format(@"{0}\Drivers\{1}.exe", UCommon.UConstants.LocalPath, DriverNumber),
-                    IS2000_Library.LibFunctions.FirewallDirection.Out,
+                    IS2000_Library.LibFunctions.FirewallDirection.Outbound,
                     true);
             }
         }
@@ -275,14 +275,17 @@ namespace DalleMex
                 bool blnStartZK = (ServicesToStart & EnabledService.ZKBioSecurity) == EnabledService.ZKBioSecurity;
                 bool blnStartZenitel = (ServicesToStart & EnabledService.Zenitel) == EnabledService.Zenitel;
                 bool blnStartILoq = (ServicesToStart & EnabledService.ILoq) == EnabledService.ILoq;
+                bool blnStartAlocity = (ServicesToStart & EnabledService.Alocity) == EnabledService.Alocity;
                 
 
+#if !PENDING_Z9SDK
                 if (blnStartOpenSdk == true)
                 {
                     service = new DalleMex.Z9SDK.DrateLixDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
+#endif
 
                 if (blnStartTorus == true)
                 {
@@ -291,12 +294,14 @@ namespace DalleMex
                     service.StartDriver();
                 }
 
+#if !PENDING_ASSADSR
                 if (blnStartAssaDsr == true)
                 {
                     service = new DalleMex.AssaDSR.AssaDSRDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
+#endif
 
                 if (blnStartMilestone == true)
                 {
@@ -312,19 +317,23 @@ namespace DalleMex
                     service.StartDriver();
                 }
 
+#if !PENDING_AXIS
                 if (blnStartAxis == true)
                 {
                     service = new DalleMex.Axis.AxisDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
+#endif
 
+#if !PENDING_ZK
                 if (blnStartZK == true)
                 {
                     service = new DalleMex.ZK.ZKBioSecurityDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
+#endif
 
                 if (blnStartZenitel == true)
                 {
@@ -336,6 +345,13 @@ namespace DalleMex
                 if (blnStartILoq == true)
                 {
                     service = new DalleMex.iLoq.ILoqDriver();
+                    RunningServices.Add(service);
+                    service.StartDriver();
+                }
+
+                if (blnStartAlocity == true)
+                {
+                    service = new DalleMex.Alocity.AlocityDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
@@ -611,12 +627,14 @@ namespace DalleMex
                             {
                                 // Only 22000 maps to a driver type; for other numbers "start"
                                 // passes a null type to Activator and fails into the catch.
+#if !PENDING_Z9SDK
                                 case 22000:
                                     {
                                         targetType = typeof(DalleMex.Z9SDK.DrateLixDriver);
                                         ss = this.RunningServices.FirstOrDefault(x => x.GetType() == targetType);
                                     }
                                     break;
+#endif
                                 default:
                                     break;
                             }

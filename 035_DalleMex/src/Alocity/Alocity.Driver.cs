@@ -6,8 +6,6 @@ using UCommon.AccessControl;
 using UCommon.Base;
 using UCommon.Enum;
 using UCommon.Interfaces;
-using UCommon.Licensing.AccessControl;
-using UCommon.Utility;
 
 namespace DalleMex.Alocity
 {

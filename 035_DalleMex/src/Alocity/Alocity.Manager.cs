@@ -8,7 +8,6 @@ using UCommon.AccessControl;
 using UCommon.Base;
 using UCommon.Enum;
 using UCommon.Interfaces;
-using UCommon.Utility;
 
 namespace DalleMex.Alocity
 {

@@ -5,8 +5,6 @@ using System.ServiceModel;
 using UCommon;
 using UCommon.Base;
 using UCommon.Enum;
-using UCommon.Torus;
-using DalleMex.Torus.Proto;
 
 namespace DalleMex.Torus
 {

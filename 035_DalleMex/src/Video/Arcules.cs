@@ -12,7 +12,6 @@ using System.Security.Cryptography.X509Certificates;
 using UCommon.Base;
 using UCommon;
 using UCommon.Enum;
-using UCommon.Framework;
 using System.Data.Common;
 
 namespace DalleMex.Video

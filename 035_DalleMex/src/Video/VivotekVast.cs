@@ -5,7 +5,6 @@ using Newtonsoft.Json.Linq;
 
 using Chilkat;
 using UCommon.Base;
-using UCommon.Framework;
 using UCommon.Enum;
 using UCommon;
 using System.Net.WebSockets;

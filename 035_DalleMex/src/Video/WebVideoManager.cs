@@ -5,7 +5,6 @@ using System.Data.Common;
 using System.Threading;
 using System.Threading.Tasks;
 using UCommon;
-using UCommon.Action;
 using UCommon.Base;
 
 namespace DalleMex.Video

@@ -12,7 +12,6 @@ using UCommon;
 using UCommon.AccessControl;
 using UCommon.Base;
 using UCommon.Enum;
-using UCommon.Utilities;
 
 namespace DalleMex.Zenitel
 {

@@ -3,7 +3,6 @@ using System.Collections.Concurrent;
 using System.Collections.Generic;
 using UCommon.AccessControl;
 using UCommon.Base;
-using UCommon.Utilities;
 
 namespace DalleMex.Zenitel
 {

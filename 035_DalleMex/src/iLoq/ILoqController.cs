@@ -69,7 +69,7 @@ namespace DalleMex.iLoq
                 int statusCode = -1;
                 // An empty response leaves the controller not connected, and no exception is
                 // raised. Connected stays false, so ProcessQueues will not run commands.
-                var tResp = this.ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/CreateSession", UConstants.CONTENT_TYPE_APP_JSON, tPostObj.ToString(), ref statusCode);
+                var tResp = this.ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/CreateSession", UConstants.CONTENT_TYPE_APP_JSON, tPostObj.ToString(), out statusCode);
                 if (!string.IsNullOrEmpty(tResp))
                 {
                     var tParsed = JObject.Parse(tResp);
@@ -84,7 +84,7 @@ namespace DalleMex.iLoq
 
                         // This call reuses tHttp, so it sends the SessionID header added just
                         // above.
-                        tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/LockGroups", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                        tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/LockGroups", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                         if (!string.IsNullOrEmpty(tResp))
                         {
                             // Indexing [0] throws on an empty array. The outer catch then logs it,
@@ -98,7 +98,7 @@ namespace DalleMex.iLoq
                                 { "LockGroup_ID", tGUID }
                             };
 
-                            var tResp2 = this.ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/SetLockgroup", UConstants.CONTENT_TYPE_APP_JSON, tObj.ToString(), ref statusCode);
+                            var tResp2 = this.ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/SetLockgroup", UConstants.CONTENT_TYPE_APP_JSON, tObj.ToString(), out statusCode);
                             ConsoleLogger.Info($"Controller : [{ControllerID}]; LockGroup : [{tGUID}]; Has Rights [{tResp2}]");
 
                             // GetLockList opens its own Http and adds the header again from
@@ -107,7 +107,7 @@ namespace DalleMex.iLoq
                         }
 
                         //Get the RealEstate GUID for all future requests
-                        tResp = this.ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/RealEstates", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                        tResp = this.ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/RealEstates", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                         if (!string.IsNullOrEmpty(tResp))
                         {
                             // Only the first real estate is used. With several real estates, every
@@ -123,7 +123,7 @@ namespace DalleMex.iLoq
                        Connected = true;
 
                         //Get the All Access Zone ID
-                        tResp = this.ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Zones", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                        tResp = this.ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Zones", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                         try
                         {
                             if (!string.IsNullOrEmpty(tResp))
@@ -163,7 +163,7 @@ namespace DalleMex.iLoq
                 // Any failure here is swallowed, so Disconnect never throws.
                 tHttp.AddQuickHeader("SessionId", AccessToken);
                 int statusCode = -1;
-                ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/KillSession", ref statusCode);
+                ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/KillSession", out statusCode);
             }
             catch (Exception)
             {
@@ -248,7 +248,7 @@ namespace DalleMex.iLoq
 
                 //Get all locks
                 int statusCode = -1;
-                var tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Locks", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                var tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Locks", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     var tResult = JArray.Parse(tResp);
@@ -377,21 +377,21 @@ namespace DalleMex.iLoq
                 tHttp.AddQuickHeader("SessionID", AccessToken);
 
                 int statusCode = -1;
-                string tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                string tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     tLocalSecAccesses = JsonConvert.DeserializeObject<List<ILoqSecurityAccess>>(tResp);
                 }
 
                 //For each lock, create a list of security accesses
-                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Locks", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Locks", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     tLocalLocks = JsonConvert.DeserializeObject<List<ILoqLockInfo>>(tResp);
                 }
                 foreach (var tLock in tLocalLocks)
                 {
-                    tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Locks/{tLock.FLockId}/SecurityAccesses?mode=1", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                    tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Locks/{tLock.FLockId}/SecurityAccesses?mode=1", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                     // Only the status is checked here. A 200 with an empty body or with no
                     // "SecurityAccesses" array throws, and that ends the whole method.
                     if (statusCode == 200)
@@ -435,7 +435,7 @@ namespace DalleMex.iLoq
                             {"SecurityAccess", tPostObj }
                         };
 
-                        var tResp2 = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, tSecObj.ToString(), ref statusCode);
+                        var tResp2 = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, tSecObj.ToString(), out statusCode);
                         if (statusCode == 200)
                         {
                             //Add the created security access to the local list
@@ -536,7 +536,7 @@ namespace DalleMex.iLoq
                 int statusCode = -1;
                 var tLocaltimeTitles = new List<ILoqTimeTitle>();
                 var tObsoleteTimeTitles = new List<string>();
-                string tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                string tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     tLocaltimeTitles = JsonConvert.DeserializeObject<List<ILoqTimeTitle>>(tResp);
@@ -569,7 +569,7 @@ namespace DalleMex.iLoq
                         }
                         else
                         {
-                            tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles/{tCurTimeSched.TimeLimitTitleId}/TimeLimitData", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                            tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles/{tCurTimeSched.TimeLimitTitleId}/TimeLimitData", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                             if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                             {
                                 tCurIntervals.AddRange(JsonConvert.DeserializeObject<List<ILoqTimeInterval>> (tResp));
@@ -640,13 +640,13 @@ namespace DalleMex.iLoq
 
                         if (isNew)
                         {
-                             tResp = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), ref statusCode);
+                             tResp = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), out statusCode);
                         }
                         else
                         {
                              // A new title is POSTed and an existing one is PUT. Both count as
                              // success only on 204, and any other status sets SE065.
-                             tResp = ChilkatHttpPut(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), ref statusCode);
+                             tResp = ChilkatHttpPut(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), out statusCode);
                         }
                         
                         tObsoleteTimeTitles.Remove(tCurTimeSched.TimeLimitTitleId);
@@ -660,12 +660,12 @@ namespace DalleMex.iLoq
                 //Delete Obsolete Schedules 
                 foreach(var obs in tObsoleteTimeTitles)
                 {
-                    tResp = this.ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles/{obs}/CanDelete", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                    tResp = this.ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles/{obs}/CanDelete", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                     // CanDelete returns a bare integer, and only 0 allows the delete. int.Parse
                     // throws on an empty or non-numeric body, which skips the remaining deletions.
                     if(int.Parse(tResp) == 0)
                     {
-                        this.ChilkatHttpDelete(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles/{obs}", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                        this.ChilkatHttpDelete(tHttp, $"{ServerURI}/api/v2/TimeLimitTitles/{obs}", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                     }
                 }
             }
@@ -704,14 +704,14 @@ namespace DalleMex.iLoq
                 List<ILoqSecurityAccess> tLocalSecAccess = null;
 
                 //Get local users
-                var tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                var tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     tLocalPersons = JsonConvert.DeserializeObject<List<ILoqPerson>>(tResp);
                 }
                 
                 //Get keys and specificall card based - 0110 = 6 (Type:Access|Card)
-                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     var tObjs = JsonConvert.DeserializeObject<List<ILoqKey>>(tResp);
@@ -721,7 +721,7 @@ namespace DalleMex.iLoq
                 }
 
                 //Need all security accesses to determine access level for a user
-                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     tLocalSecAccess = JsonConvert.DeserializeObject<List<ILoqSecurityAccess>>(tResp);
@@ -756,7 +756,7 @@ namespace DalleMex.iLoq
 
                         // The create response is ignored. The Person_ID generated on the client is
                         // used for the keys that follow, even if the POST failed.
-                        tResp = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), ref statusCode);
+                        tResp = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), out statusCode);
                     }
                     else
                     {
@@ -772,7 +772,7 @@ namespace DalleMex.iLoq
                             {"Person", JObject.FromObject(tUser)}
                         };
 
-                        tResp = ChilkatHttpPut(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), ref statusCode);
+                        tResp = ChilkatHttpPut(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), out statusCode);
                     }
 
                     var tSecIds = new List<string>();
@@ -827,7 +827,7 @@ namespace DalleMex.iLoq
                                     {"ZoneIds", JArray.FromObject(new List<string>{ZoneID })}
                                 };
 
-                                var tResp2 = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Keys", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), ref statusCode);
+                                var tResp2 = ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Keys", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), out statusCode);
                                 if (statusCode == 200)
                                 {
                                     var tKeyObject = JsonConvert.DeserializeObject<ILoqKey>(tResp2);
@@ -836,7 +836,7 @@ namespace DalleMex.iLoq
                             else
                             {
                                 // Need to get security accesses from a key
-                                var tResp3 = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/SecurityAccesses?mode=1", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                                var tResp3 = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/SecurityAccesses?mode=1", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                                 var tJl = ((JObject.Parse(tResp3)["SecurityAccesses"] as JArray).ToObject<List<ILoqSecurityAccess>>()).Select(z => z.SecurityAccessId).ToList();
 
                                 // The key is updated only when the two sets of security access IDs
@@ -855,13 +855,13 @@ namespace DalleMex.iLoq
                                        { "SecurityAccessIds", JArray.FromObject(tSecIds) },
                                        { "TimeLimitSlots", null },
                                     };
-                                    var tResp2 = ChilkatHttpPut(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), ref statusCode);
+                                    var tResp2 = ChilkatHttpPut(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/SecurityAccesses", UConstants.CONTENT_TYPE_APP_JSON, tObject.ToString(), out statusCode);
                                     // The PUT only changes the stored accesses. After a 204, the
                                     // Order call is what pushes the change to the key.
                                     if (statusCode == 204)
                                     {
                                         //Force an update
-                                        ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/Order", UConstants.CONTENT_TYPE_APP_JSON, string.Empty, ref statusCode);
+                                        ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/Order", UConstants.CONTENT_TYPE_APP_JSON, string.Empty, out statusCode);
                                     }
                                 }
                             }
@@ -897,7 +897,7 @@ namespace DalleMex.iLoq
                 List<ILoqKey> tLocalKeys = null;
 
                 //Get local users
-                var tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                var tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Persons", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     // The persons list is parsed but the result is discarded, so the call only
@@ -906,7 +906,7 @@ namespace DalleMex.iLoq
                 }
 
                 //Get keys and specificall card based - 0110 = 6 (Type:Access|Card)
-                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                 if (!string.IsNullOrEmpty(tResp) && statusCode == 200)
                 {
                     tLocalKeys = JsonConvert.DeserializeObject<List<ILoqKey>>(tResp);
@@ -926,7 +926,7 @@ namespace DalleMex.iLoq
                         foreach (var tKey in tUnknownKeys)
                         {
                             //Delete or return the key
-                            tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/CanDelete", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                            tResp = ChilkatHttpGet(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/CanDelete", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                             // CanDelete code 0 means delete, and codes 2 or 3 mean return the key
                             // instead. Any other value leaves the key alone. An empty body gives 0
                             // through Convert.ToInt32(null) only when tResp is null. A non-numeric
@@ -934,11 +934,11 @@ namespace DalleMex.iLoq
                             var delete = Convert.ToInt32(tResp);
                             if (delete == 0)
                             {
-                                ChilkatHttpDelete(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}", UConstants.CONTENT_TYPE_APP_JSON, ref statusCode);
+                                ChilkatHttpDelete(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}", UConstants.CONTENT_TYPE_APP_JSON, out statusCode);
                             }
                             else if (delete == 2 || delete == 3) 
                             {
-                                ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/Return", UConstants.CONTENT_TYPE_APP_JSON, string.Empty, ref statusCode);
+                                ChilkatHttpPostJson(tHttp, $"{ServerURI}/api/v2/Keys/{tKey.FNKey_ID}/Return", UConstants.CONTENT_TYPE_APP_JSON, string.Empty, out statusCode);
                             }
                         }
                     }

@@ -45,10 +45,8 @@ namespace DalleMex.iLoq
                     string password = parameters.ContainsKey("password") ? (string)parameters["password"] : string.Empty;
                     string username = parameters.ContainsKey("username") ? (string)parameters["username"] : string.Empty;
                     string servicecode = parameters.ContainsKey("serviceCode") ? (string)parameters["serviceCode"] : string.Empty;
-                    ILoqController iLoqController = new ILoqController()
+                    ILoqController iLoqController = new ILoqController(controllerID, ipAddress, port, UBaseService.DriverId)
                     {
-                        MyId = controllerID,
-                        DriverId = UBaseService.DriverId,
                         Username = username,
                         AdminPassword = password,
                         ServiceCode = servicecode,
