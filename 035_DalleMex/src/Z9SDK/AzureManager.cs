@@ -495,6 +495,12 @@ namespace DalleMex.Z9SDK
             }
         }
 
+        public void ChangeReaderMode(uint controllerID, ushort pointID, ReaderMode mode) => ChangeDoorMode(controllerID, pointID.ToString(), mode);
+
+        public void RemoveHoliday(uint controllerID, ushort pointID, List<Holiday> holidays) { }
+
+        public void RemoveTimeSchedule(uint controllerID, ushort pointID, List<TimeSchedule> timeSchedules) { }
+
         public void ChangeDoorMode(uint controllerID, string doorId, ReaderMode mode)
         {
             try
