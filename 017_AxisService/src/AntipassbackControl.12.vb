@@ -26,14 +26,14 @@ Partial Module AntipassbackControl
         SQL_Server = Val("0" & IS2_Lib.ReadSys1("OS", "SQL_Server"))
         SQL_AppRole = Val("0" & IS2_Lib.ReadSys1("OS", "SQL_AppRole"))
         DB_AppName = IS2_Lib.ReadSys1("OS", "Database_AppName")
-        DB_AppPassword = IS2_Lib.xKeyShow(IS2_Lib.ReadSys1("OS", "Database_AppPassword"), "IMY")
+        DB_AppPassword = IS2_Lib.xKeyShow(IS2_Lib.ReadSys1("OS", "Database_AppPassword"), "KEY_PLACEHOLDER")
         If SQL_Server = 0 Then
             DB_UserName = ""
             DB_Password = ""
         Else
             DB_UserName = IS2_Lib.ReadSys1("OS", "Database_UserName")
             DB_Password = IS2_Lib.ReadSys1("OS", "Database_Passwordn")
-            DB_Password = IS2_Lib.xKeyShow(DB_Password, "IMY")
+            DB_Password = IS2_Lib.xKeyShow(DB_Password, "KEY_PLACEHOLDER")
         End If
         IS2_Lib.SQL_Server = SQL_Server
         DB_Timeout = Val("0" & IS2_Lib.ReadSys1("OS", "Database_Timeout"))
