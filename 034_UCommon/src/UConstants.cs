@@ -1,5 +1,6 @@
 using System;
 using System.Data.Common;
+using System.Linq;
 using System.Net;
 using NLog;
 using UCommon.Enum;
@@ -22,6 +23,61 @@ namespace UCommon
         public static readonly string SQLSERVER_MAX_TIMESTAMP = "9999-12-31 23:59:59:999";
         public static readonly string SQLSERVER_MIN_DATETIME = SQLSERVER_MIN_TIMESTAMP;
         public static readonly string SQLSERVER_MAX_DATETIME = SQLSERVER_MAX_TIMESTAMP;
+
+        /// <summary>
+        /// Key of the hidden passwords (database passwords in the registry, "~~~" device passwords).
+        /// </summary>
+        public static readonly string KEYWORD = "KEY_PLACEHOLDER";
+
+        /// <summary>
+        /// Loads the database and folder settings that IS2000_Library keeps in the registry (OS
+        /// section), built the way the driver host builds them, so every driver that copies them
+        /// reaches the database and its folders.
+        /// </summary>
+        static UConstants()
+        {
+            try
+            {
+                var lib = new IS2000_Library.LibFunctions();
+                lib.init();
+                LocalPath = lib.ReadSys1("OS", "LocalPath");
+                RemotePath = lib.ReadSys1("OS", "RemotePath");
+                var password = lib.ReadSys1("OS", "Database_Passwordn");
+                var appPassword = lib.ReadSys1("OS", "Database_AppPassword");
+                DBAppUsername = lib.ReadSys1("OS", "Database_AppName");
+                DBAppPassword = lib.xKeyShow(ref appPassword, KEYWORD);
+                SqlAppRole = int.TryParse(lib.ReadSys1("OS", "SQL_AppRole"), out var role) ? role : 0;
+                DBTimeout = int.TryParse(lib.ReadSys1("OS", "Database_Timeout"), out var timeout) ? timeout : 0;
+                DBType = (DatabaseType)int.Parse(lib.ReadSys1("OS", "SQL_Server"));
+
+                // The stored string starts with the ODBC/OLE DB provider, which ADO.NET does not take.
+                var parts = lib.ReadSys1("OS", "Cxn_Access_Control").Split(';').Skip(1).Where(x => x.Length > 0).ToList();
+                if (DBType == DatabaseType.MariaDB)
+                {
+                    DbFactory = MySqlConnector.MySqlConnectorFactory.Instance;
+                    parts = parts.Where(x => !x.StartsWith("Option=")).Select(x => x.StartsWith("DB=") ? "Database=" + x.Substring(3) : x).ToList();
+                    parts.Add("ConvertZeroDateTime=true");
+                    parts.Add("Allow User Variables=True");
+                    SqlMinDateTime = MYSQL_MIN_DATETIME;
+                    SqlMaxDateTime = MYSQL_MAX_DATETIME;
+                }
+                else if (DBType == DatabaseType.SqlServer)
+                {
+                    DbFactory = System.Data.SqlClient.SqlClientFactory.Instance;
+                    parts.RemoveAll(x => x.StartsWith("OLE DB Services"));
+                    parts.Add(SqlAppRole != 0 ? "Pooling=false" : "Pooling=true");
+                    SqlMinDateTime = SQLSERVER_MIN_DATETIME;
+                    SqlMaxDateTime = SQLSERVER_MAX_DATETIME;
+                }
+                DBConnString = string.Join(";", parts);
+                if (DBType != DatabaseType.SqlServer || lib.ReadSys1("OS", "Database_Auth") == "0")
+                    DBConnString += $";UID={lib.ReadSys1("OS", "Database_UserName")};PWD={lib.xKeyShow(ref password, KEYWORD)}";
+            }
+            catch (Exception e)
+            {
+                Logger.Error(e);
+            }
+        }
 
         public static string SqlMinDateTime { get; private set; }
         public static string SqlMaxDateTime { get; private set; }

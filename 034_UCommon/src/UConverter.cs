@@ -235,7 +235,7 @@ namespace UCommon
                 TZConvert.TryIanaToWindows(timezoneName, out tzName);
                 if (!String.IsNullOrEmpty(tzName))
                 {
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById(tzName);
+                    tzi = TZConvert.GetTimeZoneInfo(tzName);
                 }
             }
             catch (Exception e)
@@ -256,175 +256,175 @@ namespace UCommon
             switch (index)
             {
                 case 0:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("UTC-11");
+                    tzi = TZConvert.GetTimeZoneInfo("UTC-11");
                     break;
                 case 1:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Hawaiian Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Hawaiian Standard Time");
                     break;
                 case 2:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Alaskan Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Alaskan Standard Time");
                     break;
                 case 3:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Pacific Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Pacific Standard Time");
                     break;
                 case 4:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Mountain Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Mountain Standard Time");
                     break;
                 case 5:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Central Standard Time");
                     break;
                 case 6:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Central Standard Time (Mexico)");
+                    tzi = TZConvert.GetTimeZoneInfo("Central Standard Time (Mexico)");
                     break;
                 case 7:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("SA Pacific Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("SA Pacific Standard Time");
                     break;
                 case 8:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Eastern Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Eastern Standard Time");
                     break;
                 case 9:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Venezuela Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Venezuela Standard Time");
                     break;
                 case 10:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Paraguay Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Paraguay Standard Time");
                     break;
                 case 11:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Pacific SA Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Pacific SA Standard Time");
                     break;
                 case 12:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Atlantic Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Atlantic Standard Time");
                     break;
                 case 13:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("SA Western Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("SA Western Standard Time");
                     break;
                 case 14:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Newfoundland Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Newfoundland Standard Time");
                     break;
                 case 15:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("E. South America Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("E. South America Standard Time");
                     break;
                 case 16:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("UTC-02");
+                    tzi = TZConvert.GetTimeZoneInfo("UTC-02");
                     break;
                 case 17:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Azores Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Azores Standard Time");
                     break;
                 case 18:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Cape Verde Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Cape Verde Standard Time");
                     break;
                 case 19:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("GMT Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("GMT Standard Time");
                     break;
                 case 20:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("W. Europe Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("W. Europe Standard Time");
                     break;
                 case 21:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Central European Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Central European Standard Time");
                     break;
                 case 22:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("GTB Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("GTB Standard Time");
                     break;
                 case 23:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Turkey Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Turkey Standard Time");
                     break;
                 case 24:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("FLE Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("FLE Standard Time");
                     break;
                 case 25:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Egypt Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Egypt Standard Time");
                     break;
                 case 26:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Israel Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Israel Standard Time");
                     break;
                 case 27:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("South Africa Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("South Africa Standard Time");
                     break;
                 case 28:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Middle East Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Middle East Standard Time");
                     break;
                 case 29:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Syria Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Syria Standard Time");
                     break;
                 case 30:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Russian Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Russian Standard Time");
                     break;
                 case 31:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Arab Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Arab Standard Time");
                     break;
                 case 32:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Arabic Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Arabic Standard Time");
                     break;
                 case 33:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Iran Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Iran Standard Time");
                     break;
                 case 34:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Arabian Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Arabian Standard Time");
                     break;
                 case 35:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Afghanistan Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Afghanistan Standard Time");
                     break;
                 case 36:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Pakistan Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Pakistan Standard Time");
                     break;
                 case 37:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("West Asia Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("West Asia Standard Time");
                     break;
                 case 38:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("India Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("India Standard Time");
                     break;
                 case 39:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Nepal Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Nepal Standard Time");
                     break;
                 case 40:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("N. Central Asia Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("N. Central Asia Standard Time");
                     break;
                 case 41:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Myanmar Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Myanmar Standard Time");
                     break;
                 case 42:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("SE Asia Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("SE Asia Standard Time");
                     break;
                 case 43:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("China Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("China Standard Time");
                     break;
                 case 44:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("W. Australia Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("W. Australia Standard Time");
                     break;
                 case 45:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Tokyo Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Tokyo Standard Time");
                     break;
                 case 46:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Korea Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Korea Standard Time");
                     break;
                 case 47:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("AUS Central Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("AUS Central Standard Time");
                     break;
                 case 48:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Cen. Australia Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Cen. Australia Standard Time");
                     break;
                 case 49:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("AUS Eastern Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("AUS Eastern Standard Time");
                     break;
                 case 50:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Central Pacific Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Central Pacific Standard Time");
                     break;
                 case 51:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("New Zealand Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("New Zealand Standard Time");
                     break;
                 case 52:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Fiji Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Fiji Standard Time");
                     break;
                 case 53:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Russia Time Zone 11");
+                    tzi = TZConvert.GetTimeZoneInfo("Russia Time Zone 11");
                     break;
                 case 54:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("UTC+12");
+                    tzi = TZConvert.GetTimeZoneInfo("UTC+12");
                     break;
                 case 55:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Samoa Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Samoa Standard Time");
                     break;
                 case 56:
-                    tzi = TimeZoneInfo.FindSystemTimeZoneById("Tonga Standard Time");
+                    tzi = TZConvert.GetTimeZoneInfo("Tonga Standard Time");
                     break;
             }
 

@@ -202,6 +202,8 @@ namespace UCommon.AccessControl
         SimulatedKeypress = 0x1C,  
         DelayMS = 0x7E,    
         DelayS = 0x7F,
+        ExeucteDOSCommandFile = 0x1F,
+        SendEmail = 0x21,
     }
     /// <summary>
     /// Implicit values 0..3. The zero member, NormallyClosed, is what an unset Supervision holds.

@@ -1023,7 +1023,7 @@ namespace UCommon.Base
                                     case (int)CommandType.SetIOBrdContctMask:
                                         controllerId = UInt32.Parse(line[1]);
                                         ushort maskedInput = ushort.Parse(line[2]);
-                                        Enum.DoorMaskType maskType = int.Parse(line[3]) > 0 ? Enum.DoorMaskType.AlarmMasked : Enum.DoorMaskType.AlarmNormal;
+                                        Enum.DoorMaskType maskType = int.Parse(line[3]) > 0 ? Enum.DoorMaskType.MaskDoorForced : Enum.DoorMaskType.UnmaskDoorForced;
 
                                         // Actual Call to Mask
                                         ProcessMaskContact(controllerId, maskedInput, maskType);
@@ -1187,7 +1187,7 @@ namespace UCommon.Base
                                             int actionId = Int32.Parse(line[4]);
                                             MacroActionType action = (MacroActionType)(Int32.Parse(line[4]));
 
-                                            if (action == MacroActionType.DeleteProcedure)
+                                            if (action == MacroActionType.ClearAction)
                                             {
                                                 deleteProcedures.Add(procedureId);
                                                 continue;
@@ -1721,6 +1721,34 @@ namespace UCommon.Base
                     break;
             }
             return temp;
+        }
+
+        /// <summary>
+        /// Starts the driver behind the door licence: when the polled controllers need more doors
+        /// than licensed, nothing else starts and the service stops. Otherwise the driver's
+        /// manager (its Manager field) is started, its controllers are loaded, and the command
+        /// folder and database are watched.
+        /// </summary>
+        public override void StartDriver()
+        {
+            base.StartDriver();
+            DriverEventAvailable += HandleSingleEvent;
+            LicenseCheck();
+            if (StopService)
+                return;
+
+            UBaseManager manager = GetType().GetField("Manager", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(this) as UBaseManager;
+            if (manager != null)
+            {
+                manager.ManagerEventAvailable += HandleSingleEvent;
+                manager.ControllerEventAvailable += HandleControllerEventList;
+                manager.DebugEventAvailable += HandleDebugEvent;
+                manager.Start();
+            }
+            PopulateInitialControllers();
+            CommandFolderPath = $@"{LocalDriverPath}\Commands\";
+            StartCommandWatcher();
+            OnDriverEventAvailable(new UEventArgs { Source = EventSource.Driver, EventCode = "HS001", EventTime = DateTime.Now, ControllerID = (uint)DriverId });
         }
 
         /// <summary>

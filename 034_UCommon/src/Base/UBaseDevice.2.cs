@@ -6,7 +6,7 @@ namespace UCommon.Base
     /// The strings default to null. DeviceClusterType defaults to Undefined, and Priority defaults
     /// to 0.
     /// </summary>
-    public class UBaseDevice : IUBaseDevice
+    public partial class UBaseDevice : IUBaseDevice
     {
         public uint DeviceClusterID { get; set; }
         public DatabaseType DeviceClusterType { get; set; }

@@ -5,7 +5,7 @@ namespace UCommon.Base
     /// <summary>
     /// Locates a device by controller, subcontroller and device address.
     /// </summary>
-    public class UBaseDevice
+    public partial class UBaseDevice
     {
         public int ControllerAddress { get; set; }
         public int SubController { get; set; }

@@ -18,14 +18,16 @@ namespace UCommon.Enum
     }
    
     /// <summary>
-    /// Values are implicit, 0 to 3.
+    /// Values are implicit, 0 to 5.
     /// </summary>
     public enum DoorMaskType : int
     {
         MaskDoorForced,
         UnmaskDoorForced,
         MaskDoorHeld,
-        UnmaskDoorHeld
+        UnmaskDoorHeld,
+        StrikeMasked,
+        StrikeNormal
     }
     
 }
