@@ -874,7 +874,7 @@ namespace DalleMex.Milestone
 				}
 				foreach (DataRow row in ds.Rows)
 				{
-					double driverAddress = row["Driver_ID"] is DBNull ? 0 : (double)row["Driver_ID"];
+					double driverAddress = row["Driver_ID"] is DBNull ? 0 : Convert.ToDouble(row["Driver_ID"]);
 					string driverType = row["Driver_Type"] is DBNull ? string.Empty : (string)row["Driver_Type"];
 					if (driverAddress != 0d && !string.IsNullOrEmpty(driverType))
 					{
