@@ -18,7 +18,7 @@ namespace DalleMex.Axis
         private bool UniversalCardFormat { get; set; }
         private AxisManager Manager = AxisManager.Instance; 
 
-        public AxisDriver() : base(29000, "Axis Communications Driver") 
+        public AxisDriver() : base(26000, "Axis Communications Driver") 
         {
             SetDriverProperties();
         }
