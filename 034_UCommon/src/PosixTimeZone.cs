@@ -19,11 +19,13 @@ namespace TimeZoneConverter.Posix
             result += Abbreviation(tz.DaylightName, "DST");
             if (rule.DaylightDelta != TimeSpan.FromHours(1))
                 result += Offset(-(tz.BaseUtcOffset + rule.DaylightDelta));
-            return result + "," + Transition(rule.DaylightTransitionStart) + "," + Transition(rule.DaylightTransitionEnd);
+            return result + "," + Transition(rule.DaylightTransitionStart, rule.DateStart.Year) + "," + Transition(rule.DaylightTransitionEnd, rule.DateStart.Year);
         }
 
         private static string Abbreviation(string name, string fallback)
         {
+            if (name.Length >= 3 && name.All(char.IsLetter))
+                return name;
             var letters = new string(name.Split(' ').Where(w => w.Length > 0 && char.IsLetter(w[0])).Select(w => char.ToUpperInvariant(w[0])).ToArray());
             return letters.Length >= 3 ? "<" + letters + ">" : fallback;
         }
@@ -34,12 +36,16 @@ namespace TimeZoneConverter.Posix
             return offset.Minutes != 0 ? s + ":" + Math.Abs(offset.Minutes).ToString("00") : s;
         }
 
-        private static string Transition(TimeZoneInfo.TransitionTime t)
+        private static string Transition(TimeZoneInfo.TransitionTime t, int year)
         {
-            var time = t.TimeOfDay.TimeOfDay == TimeSpan.FromHours(2) ? "" : "/" + (int)t.TimeOfDay.TimeOfDay.TotalHours + (t.TimeOfDay.Minute != 0 ? ":" + t.TimeOfDay.Minute.ToString("00") : "");
-            if (t.IsFixedDateRule)
-                return "J" + new DateTime(2001, t.Month, t.Day).DayOfYear + time;
-            return $"M{t.Month}.{t.Week}.{(int)t.DayOfWeek}{time}";
+            var at = TimeSpan.FromMinutes(Math.Round(t.TimeOfDay.TimeOfDay.TotalMinutes));
+            var time = at == TimeSpan.FromHours(2) ? "" : "/" + (int)at.TotalHours + (at.Minutes != 0 ? ":" + at.Minutes.ToString("00") : "");
+            if (!t.IsFixedDateRule)
+                return $"M{t.Month}.{t.Week}.{(int)t.DayOfWeek}{time}";
+            // A rule of one year's dates (as Mono gives them) becomes the weekday rule it follows.
+            var date = new DateTime(year, t.Month, t.Day);
+            var week = t.Day + 7 > DateTime.DaysInMonth(year, t.Month) ? 5 : (t.Day - 1) / 7 + 1;
+            return $"M{t.Month}.{week}.{(int)date.DayOfWeek}{time}";
         }
     }
 }

@@ -32,6 +32,7 @@ namespace UCommon
 				using (Aes aesAlgorithm = Aes.Create())
 				{
 					aesAlgorithm.Key = GenerateKey(key);
+					aesAlgorithm.IV = new byte[16];
 
 					ICryptoTransform encryptor = aesAlgorithm.CreateEncryptor(aesAlgorithm.Key, aesAlgorithm.IV);
 
@@ -76,6 +77,7 @@ namespace UCommon
 				using (Aes aesAlgorithm = Aes.Create())
 				{
 					aesAlgorithm.Key = GenerateKey(key);
+					aesAlgorithm.IV = new byte[16];
 
 					ICryptoTransform decryptor = aesAlgorithm.CreateDecryptor(aesAlgorithm.Key, aesAlgorithm.IV);
 
@@ -84,11 +86,9 @@ namespace UCommon
 
 						using (CryptoStream csEncrypt = new CryptoStream(msEncrypt, decryptor, CryptoStreamMode.Write))
 						{
-							using (System.IO.StreamWriter swEncrypt = new System.IO.StreamWriter(csEncrypt))
-							{
-								//Write all data to the stream.
-								swEncrypt.Write(encryptedText);
-							}
+							byte[] cipherBytes = UConverter.HexStringToByteArray(encryptedText);
+							csEncrypt.Write(cipherBytes, 0, cipherBytes.Length);
+							csEncrypt.FlushFinalBlock();
 
 							decryptBytes = msEncrypt.ToArray();
 						}

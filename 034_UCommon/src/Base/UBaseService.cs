@@ -503,7 +503,7 @@ namespace UCommon.Base
 
                         AddParameter(dbCmd, "@address", address);
                         AddParameter(dbCmd, "@status", status);
-                        AddParameter(dbCmd, "@lastUpdated", dt);
+                        AddParameter(dbCmd, "@lastUpdated", evtTime);
                         dbCmd.CommandText = sqlText;
                         dbCmd.ExecuteNonQuery();
                     }
@@ -810,7 +810,7 @@ namespace UCommon.Base
                             dbCmd.CommandText = "SELECT COUNT(*) FROM states_ts WHERE address = @address;";
                             var count = Convert.ToInt32(dbCmd.ExecuteScalar());
                             AddParameter(dbCmd, "@state", dStatus.ToString());
-                            AddParameter(dbCmd, "@lastUpdated", DateTime.Now.ToString(UConstants.DATE_FORMAT_STRING));
+                            AddParameter(dbCmd, "@lastUpdated", DateTime.Now);
                             if (count > 0)
                             {
                                 dbCmd.CommandText = "UPDATE states_ts SET state = @state, last_updated = @lastUpdated WHERE address = @address;";
@@ -872,7 +872,7 @@ namespace UCommon.Base
 
                     AddParameter(dbCmd, "@address", address);
                     AddParameter(dbCmd, "@status", status);
-                    AddParameter(dbCmd, "@lastUpdated", dt);
+                    AddParameter(dbCmd, "@lastUpdated", evtTime);
                     dbCmd.CommandText = sqlText;
                     dbCmd.ExecuteNonQuery();
                 }
@@ -904,9 +904,7 @@ namespace UCommon.Base
             {
                 alarmMessage = evtInfo.IsNull("Alarm_Message") ? string.Empty : (string)evtInfo["Alarm_Message"];
                 mail = evtInfo.IsNull("Email") ? string.Empty : (string)evtInfo["Email"];
-                // The (byte) unbox needs the provider to return Log_Type as a byte. Any other CLR
-                // type throws InvalidCastException out of RecordEvent.
-                logType = (byte)evtInfo["Log_Type"];
+                logType = Convert.ToInt32(evtInfo["Log_Type"]);
             }
             #endregion retrieve event config
 

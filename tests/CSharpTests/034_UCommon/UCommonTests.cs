@@ -1,0 +1,201 @@
+using System;
+using System.Collections.Concurrent;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Threading;
+using MySqlConnector;
+using UCommon;
+using UCommon.AccessControl;
+using UCommon.Base;
+using UCommon.Enum;
+using UCommon.Interfaces;
+using UCommon.Miscellaneous;
+using Xunit;
+
+namespace CSharpTests.UCommon034
+{
+    // Needs db/setup.sh (database IS2000 and the registry settings UConstants loads).
+    public class UCommonTests
+    {
+        internal static object Sql(string sql, params object[] values)
+        {
+            using (var c = new MySqlConnection("Server=127.0.0.1;Database=IS2000;UID=is2000;PWD=is2000"))
+            using (var cmd = new MySqlCommand(sql, c))
+            {
+                c.Open();
+                for (int i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i]);
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        class Driver : UBaseService
+        {
+            public List<string> Lines = new List<string>();
+            public Driver() : base(34001, "UCommon test driver") { CommandFolderPath = LocalDriverPath + "\\Commands\\"; }
+            public string Folder => LocalDriverPath;
+            public void Watch() => StartCommandWatcher();
+            public bool Record(string code, string address) =>
+                RecordEvent(new UEventArgs { EventCode = code, Data2 = "test" }, address, "Door 1", "D1", "tester", 1, "Group 1", 0, "Door");
+            protected override void LicenseCheck() { }
+            protected override ConcurrentQueue<UEventArgs> GetControllerMessageQueue(uint id) => null;
+            protected override void ProcessSingleEvent(UEventArgs msg) { }
+            protected override void ExecuteCommand(List<string> lines) { lock (Lines) Lines.AddRange(lines); }
+            protected override void PollController(uint id, bool start) { }
+        }
+
+        [Fact]
+        public void DriverFindsRowFoldersCommandsAndRecordsEventAlarmState()
+        {
+            Sql("REPLACE INTO drivers (driver_id, computer_name, driver_type) VALUES (341, @p0, '34001')", Dns.GetHostName());
+            Sql("REPLACE INTO event_descriptions (event_id, log_type, description) VALUES ('IO002', 50, 'Output on')");
+            Sql("DELETE FROM events WHERE address = '341.1.0.O2'; DELETE FROM alarms WHERE address = '341.1.0.O2'; DELETE FROM states WHERE address = '341.1.0.O2'");
+            var d = new Driver();
+            Assert.Equal(341, UBaseService.DriverId);
+            Assert.True(Directory.Exists(d.Folder.Replace('\\', '/') + "/Commands"));
+
+            Sql("INSERT INTO controller_commands (address, cmd) VALUES ('341.1', 'from database')");
+            File.WriteAllText(d.Folder.Replace('\\', '/') + "/Commands/test.cm0", "from file\n");
+            d.Watch();
+            for (int i = 0; i < 200 && d.Lines.Count < 2; i++) Thread.Sleep(100);
+            d.StopService = true;
+            Assert.Contains("from database", d.Lines);
+            Assert.Contains("from file", d.Lines);
+            Assert.Equal(0L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM controller_commands WHERE address = '341.1'")));
+
+            Assert.True(d.Record("IO002", "341.1.0.O2"));
+            Assert.Equal(1L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM events WHERE address = '341.1.0.O2' AND event_id = 'IO002'")));
+            Assert.Equal("Active", Sql("SELECT status FROM alarms WHERE address = '341.1.0.O2'"));
+            Assert.Equal(1, Convert.ToInt32(Sql("SELECT state FROM states WHERE address = '341.1.0.O2'")));
+        }
+
+        class AccessDriver : UBaseAccessControlService, IAccessControlService
+        {
+            public List<string> Calls = new List<string>();
+            public AccessDriver() : base(34002, "UCommon access test") { }
+            public static int Licensed => LicensedDoorCount;
+            public void Run(params string[] lines) => ExecuteCommand(lines.ToList());
+            public void Halt() { DatabaseCommandWatcherTimer.Dispose(); CommandFolderWatcherTimer.Dispose(); FileCommandWatcherTimer.Dispose(); }
+            void Log(string s) { lock (Calls) Calls.Add(s); }
+            protected override ConcurrentQueue<UEventArgs> GetControllerMessageQueue(uint id) => null;
+            protected override void PollController(uint id, bool start) { }
+            protected override void ExecuteReaderCommand(uint c, string door, int mode) => Log($"reader {c} {door} {mode}");
+            protected override void MomentaryUnlock(uint c, string door) => Log($"unlock {c} {door}");
+            protected override void ExecuteControlPointCommand(uint c, uint sub, string dev, RelayMode mode, int pulse) => Log($"output {c} {dev} {mode} {pulse}");
+            protected override void PopulateInitialControllers() => Log("populate");
+            protected override void LoadAdditionalSettings() { }
+            protected override void ProcessUpgradeFirmware(uint c, uint sub, string file) => Log($"firmware {c} {sub} {file}");
+            protected override void ProcessResetController(uint c) => Log($"reset {c}");
+            protected override void ProcessRebootController(uint c) => Log($"reboot {c}");
+            protected override void ProcessExecuteMacro(uint c, int macro) => Log($"macro {c} {macro}");
+            protected override void ProcessTimeScheduleCommand(uint c, uint ts, ScheduleCommand cmd) => Log($"schedule {c} {ts} {cmd}");
+            protected override void ProcessSetControllerTime(uint c, bool dst, bool ntp, List<string> servers) => Log($"time {c}");
+            protected override void ProcessMaskInput(uint c, int input, bool mask) => Log($"maskinput {c} {input} {mask}");
+            protected override void ProcessMaskContact(uint c, ushort input, DoorMaskType mask) => Log($"maskcontact {c} {input} {mask}");
+            protected override void SetDriverProperties() { }
+            public void ProcessDownloadCardFormat(uint c, List<CardFormat> f) => Log($"formats {f[0].ID} {f[0].NumBits}");
+            public void ProcessDownloadPersonnel(uint c, List<Personnel> u, bool full) => Log($"users {u[0].Credentials[0].CardNumber} {u[0].Credentials[0].PIN}");
+            public void ProcessDownloadSchedule(uint c, List<TimeSchedule> t, bool full) => Log($"schedules {t[0].ScheduleID} {t[0].Intervals.Count}");
+            public void ProcessDownloadACL(uint c, List<AccessLevel> a, bool full) => Log($"acls {a[0].AccessLevelID}");
+            public void ProcessDownloadHardware(uint c, List<Input> i, List<Output> o, List<Reader> r, List<AccessPoint> d, List<SubController> s, bool full) =>
+                Log($"hardware {i.Count} {o.Count} {r.Count} {d.Count}");
+            public void ProcessDownloadHoliday(uint c, List<Holiday> h) => Log($"holidays {h.Count}");
+            public void ProcessDownloadTriggersAndMacros(uint c, List<Trigger> t, List<Procedure> p, List<int> clear) => Log($"triggers {t[0].TriggerId} {p[0].ProcedureId}");
+            public void ProcessDeleteCredential(uint c, List<Personnel> u) => Log($"delete {u[0].ID} {u[0].Credentials[0].CardNumber}");
+        }
+
+        static string Line(int code, int length, params (int index, string value)[] set)
+        {
+            var f = Enumerable.Repeat("0", length).ToArray();
+            f[0] = code.ToString();
+            foreach (var (i, v) in set) f[i] = v;
+            return string.Join(" ", f);
+        }
+
+        [Fact]
+        public void CommandFileLinesBecomeObjectsAndDriverCalls()
+        {
+            Sql("REPLACE INTO drivers (driver_id, computer_name, driver_type) VALUES (342, @p0, '34002')", Dns.GetHostName());
+            var d = new AccessDriver();
+            // Download lines are gathered, then handed over per kind.
+            d.Run(Line(304, 48, (1, "7"), (3, "1"), (4, "12345"), (6, "\"1234\""), (7, "5")),
+                Line(1102, 17, (3, "2"), (8, "26"), (15, "16")),
+                "1103 0 1 3 2 1 127 800 1700",
+                Line(1104, 9, (3, "1"), (4, "2025"), (5, "12"), (6, "25"), (8, "1")),
+                "116 0 1 5 3",
+                "110 0 1 0 1 1 5 5", "111 0 1 0 1 1", "112 0 1 0 1 R1 0 7 1",
+                Line(115, 38, (2, "1"), (3, "1"), (7, "1"), (9, "-1"), (14, "-1"), (17, "-1"), (19, "-1")),
+                Line(117, 19, (3, "9"), (5, "3")),
+                "118 0 1 3 6 1 2");
+            Assert.Equal(new[] { "hardware 1 1 1 1", "formats 2 26", "schedules 3 1", "holidays 1", "acls 5", "users 12345 1234", "triggers 9 3" }, d.Calls);
+            d.Calls.Clear();
+            // Device lines call the driver at once.
+            d.Run("307 1 1.0.O1 3 5", "308 1 1.0.R1 2", "309 1 4 1", "310 1 4 0", "311 1 D1", "306 1 2 1", "314 1 7",
+                "313 1 2 4", "301 1", "322 1", "206 1 0 fw.bin", "302 1", "2305 1 12345 7 9");
+            Assert.Equal(new[] { "output 1 1.0.O1 Momentary 5", "reader 1 1.0.R1 2", "maskcontact 1 4 MaskDoorForced", "maskcontact 1 4 StrikeNormal",
+                "unlock 1 D1", "maskinput 1 2 True", "macro 1 7", "schedule 1 2 Enabled", "reboot 1", "reset 1", "firmware 1 0 fw.bin", "time 1",
+                "delete 9 12345" }, d.Calls);
+        }
+
+        [Fact]
+        public void LicenceCheckStopsDriverWhenDoorsExceedLicence()
+        {
+            Sql("REPLACE INTO drivers (driver_id, computer_name, driver_type) VALUES (342, @p0, '34002')", Dns.GetHostName());
+            Sql("DELETE FROM controllers WHERE address LIKE '342.%'");
+            var d = new AccessDriver();
+            // Two doors per download-dialect panel: one panel more than the licence allows.
+            Sql("INSERT INTO controllers (address, poll, dialect) SELECT CONCAT('342.', seq), 1, 0 FROM seq_1_to_" + (AccessDriver.Licensed / 2 + 1));
+            try
+            {
+                d.StartDriver();
+                Assert.True(d.StopService);
+                Assert.DoesNotContain("populate", d.Calls);
+            }
+            finally { Sql("DELETE FROM controllers WHERE address LIKE '342.%'"); }
+            var ok = new AccessDriver();
+            ok.StartDriver();
+            ok.Halt();
+            Assert.Contains("populate", ok.Calls);
+        }
+
+        [Fact]
+        public void SocketExchangesFrames()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var received = new ManualResetEventSlim();
+            var s = new USocket("127.0.0.1", ((IPEndPoint)listener.LocalEndpoint).Port);
+            s.DataAvailable += (o, e) => { if (s.ReceivedDataBuffer.Count >= 3) received.Set(); };
+            using (var peer = listener.AcceptTcpClient())
+            {
+                s.BeginRead();
+                s.Enqueue(new byte[] { 0x42, 0x01, 0x62 });
+                var buf = new byte[3];
+                peer.GetStream().Read(buf, 0, 3);
+                Assert.Equal(new byte[] { 0x42, 0x01, 0x62 }, buf);
+                peer.GetStream().Write(new byte[] { 0x42, 0x02, 0x62 }, 0, 3);
+                Assert.True(received.Wait(5000));
+                Assert.Equal(new byte[] { 0x42, 0x02, 0x62 }, s.ReceivedDataBuffer.Take(3));
+            }
+            s.Close();
+            listener.Stop();
+        }
+
+        [Fact]
+        public void SecurityAndTimeZones()
+        {
+            var secret = USecurity.Aes256CbcEncrypt("door 12 code", "pass phrase");
+            Assert.NotEqual("door 12 code", secret);
+            Assert.Equal("door 12 code", USecurity.Aes256CbcDecrypt(secret, "pass phrase"));
+
+            // Windows zone ids, as the panels' GMT offset field gives them.
+            var eastern = UConverter.GMTOffsetFieldToTimezone(8);
+            var utc = UConverter.SpecificTimezoneToUTC(new DateTime(2024, 7, 1, 12, 0, 0), eastern);
+            Assert.Equal(new DateTime(2024, 7, 1, 16, 0, 0), utc);
+            Assert.Equal("America/New_York", UConverter.WindowsTimeZoneToIANA("Eastern Standard Time"));
+            Assert.Equal("EST5EDT,M3.2.0,M11.1.0", UConverter.WindowsTimezoneToPosix("Eastern Standard Time"));
+        }
+    }
+}
