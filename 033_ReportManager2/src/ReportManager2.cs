@@ -61,7 +61,7 @@ namespace ReportManager2
                 // We can alter Database Type if necessary in the OS.INI
                 switch ((DatabaseType)SqlServer)
                 {
-                    case DatabaseType.MySql:
+                    case DatabaseType.MariaDB:
                         DbFactory = MySqlConnector.MySqlConnectorFactory.Instance;
                         List<string> ConnectList = new List<string>(AccessControlDB.Split(new char[] { ';' }));
                         ConnectList.RemoveAt(0); // Remove DataSource - MySql uses Server=;
@@ -69,7 +69,7 @@ namespace ReportManager2
                         ConnectList[1] = ConnectList[1].Replace("DB", "Database");
                         AccessControlDB = string.Join(";", ConnectList);
                         break;
-                    case DatabaseType.MsSqlServer:
+                    case DatabaseType.SqlServer:
                         DbFactory = OleDbFactory.Instance;
                         break;
                 }

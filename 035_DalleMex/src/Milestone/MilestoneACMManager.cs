@@ -1113,7 +1113,7 @@ namespace DalleMex.Milestone
 								cn.Open();
 								SetAppRole(cmd);
 
-								cmd.CommandText = DBType == DatabaseType.SQL ? "SELECT BLOBData from personnel_photos where personnel_photos.[file] = @file" : "SELECT BLOBData from personnel_photos where personnel_photos.file = @file";
+								cmd.CommandText = DBType == DatabaseType.SqlServer ? "SELECT BLOBData from personnel_photos where personnel_photos.[file] = @file" : "SELECT BLOBData from personnel_photos where personnel_photos.file = @file";
 								DbParameter fileParameter = cmd.CreateParameter();
 								fileParameter.ParameterName = "@file";
 								fileParameter.Value = p.PhotoFilename;
@@ -1610,8 +1610,8 @@ namespace DalleMex.Milestone
 		}
 		protected void SetAppRole(DbCommand cmd)
 		{
-			// should only be accessed by DatabaseType.SQL
-			if (SqlAppRole != 0 && DBType == DatabaseType.SQL)
+			// should only be accessed by DatabaseType.SqlServer
+			if (SqlAppRole != 0 && DBType == DatabaseType.SqlServer)
 			{
 				try
 				{
