@@ -16,5 +16,15 @@ namespace DalleMex.Z9SDK
         /// </summary>
         public int SubControllerID { get; set; }
         public int DeviceID { get; set; }
+        public DevSubControllerTypes SubControllerType { get; set; }
+    }
+
+    /// <summary>
+    /// Kind of sub-controller a decoded unid belongs to; DecodeZ9Id leaves it Unknown.
+    /// </summary>
+    public enum DevSubControllerTypes
+    {
+        Unknown = 0,
+        CreaderOut
     }
 }

@@ -461,7 +461,7 @@ namespace DalleMex.Z9SDK
         /// pending command and sends it. A section whose ToString throws is logged by index only,
         /// and the loop continues with the next entry.
         /// </summary>
-        protected void QueueDbChange(Spcore.DbChange dbChange, UCommandType cmdType)
+        protected void QueueDbChange(Spcore.DbChange dbChange, UCommandType cmdType = UCommandType.None)
         {
             if (dbChange.DevDeleteAll)
             {
@@ -761,14 +761,14 @@ namespace DalleMex.Z9SDK
         /// example, DeviceID 5, a type byte of 3 and sub-controller 1 give bytes 05 00 03 01, which
         /// is 0x01030005 (16973829).
         /// </summary>
-        protected int GetZ9Id(Z9AddressUnid unid)
+        protected int GetZ9Id(Z9AddressUnid az)
         {
             byte[] id = new byte[4];
             // The cast to ushort keeps only the low 16 bits. A DeviceID of 70000 becomes 4464, and
             // -1 becomes 65535, so different IDs can map to the same unid.
-            byte[] idBytes = System.BitConverter.GetBytes((ushort)unid.DeviceID);
-            id[2] = (byte)unid.DeviceType;
-            id[3] = (byte)unid.SubControllerID;
+            byte[] idBytes = System.BitConverter.GetBytes((ushort)az.DeviceID);
+            id[2] = (byte)az.DeviceType;
+            id[3] = (byte)az.SubControllerID;
             // This copy has to run after bytes 2 and 3 are set. It only writes bytes 0-1, so the
             // order is safe, but copying more than two bytes would overwrite the type and
             // sub-controller.
