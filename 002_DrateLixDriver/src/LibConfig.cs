@@ -1,0 +1,2 @@
+// Program.cs imports this namespace, which holds no types of its own.
+namespace LibConfig { }
