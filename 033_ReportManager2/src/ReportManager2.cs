@@ -53,7 +53,7 @@ namespace ReportManager2
                 AccessControlDB = _functions.ReadSys1("OS", "Cxn_Access_Control");
                 DBUserName = _functions.ReadSys1("OS", "Database_UserName");
                 string DBPassowrd = _functions.ReadSys1("OS", "Database_Passwordn");
-                DBPassword = _functions.xKeyShow(ref DBPassowrd, "IMY");
+                DBPassword = _functions.xKeyShow(ref DBPassowrd, "KEY_PLACEHOLDER");
                 SqlServer = int.Parse(_functions.ReadSys1("OS", "SQL_Server"));
 
                 AbsolutePath = Path.Combine(Filename, databaseName);
