@@ -11,7 +11,11 @@ namespace UCommon
         Door = 0x04,
         Monitor = 0x05,
         Control = 0x06,
-        Camera = 0x07
+        Camera = 0x07,
+        Manager = 0x08,
+        System = Driver,
+        SubControllerVideo = Controller,
+        Device = SubController,
     }
 
     /// <summary>
@@ -25,5 +29,11 @@ namespace UCommon
         LOG = 0x0001,
         DISPLAY = 0x0002,
         ALARM = 0x0004,
+        Unknown = NONE,
+        LogToDatabase = LOG,
+        EVENT = LOG,
+        DisplayInEventManager = DISPLAY,
+        INFORMATIONAL = DISPLAY,
+        LogAlarm = ALARM,
     }
 }

@@ -141,5 +141,8 @@ namespace UCommon
         }
 
         public static readonly int DOOR_FLAG_TREAT_ALL_ACCESS_GRANT_AS_USED = 0x00000001;
+        public static readonly string RemoteRootFolder = "Data";
+        public static readonly string RemoteDriversFolder = "Drivers";
+        public static readonly string EVT_HARDWARESERVER_DRIVER_START = "HS001";
     }
 }

@@ -151,7 +151,17 @@ namespace UCommon.AccessControl
         Panic_Off = 0x14,       
         Face = 0x015,          
         Face_And_Card = 0x16,     
-        Default = 0x17
+        Default = 0x17,
+        NoAccess = Disabled,
+        Unlock = Unlocked,
+        Lockdown = Locked,
+        Card = Card_Only,
+        Card_PIN = CardAndPIN,
+        FirstCard = First_Person_In,
+        FirstCardUnlock = 0x18,
+        Toggle = 0x19,
+        AccessGranted = 0x1A,
+        AccessDenied = 0x1B,
     }
     public enum ReaderInterfaceType
     {

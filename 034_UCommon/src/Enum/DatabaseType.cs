@@ -9,6 +9,7 @@ namespace UCommon.Enum
         Undefined = 0,
         SqlServer = 1,
         MariaDB = 4,
-        PostgreSql = 5
+        PostgreSql = 5,
+        Access = 2,
     }
 }

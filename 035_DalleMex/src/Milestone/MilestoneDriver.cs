@@ -107,7 +107,7 @@ namespace DalleMex.Milestone
 
             UEventArgs eventArgs = new UEventArgs
             {
-                Source = EventSource.DRIVER,
+                Source = EventSource.Driver,
                 EventCode = UConstants.EVT_HARDWARESERVER_DRIVER_START,
                 EventTime = DateTime.Now,
                 ControllerID = (uint)DriverId
@@ -207,7 +207,7 @@ namespace DalleMex.Milestone
             try
             {
                 ConsoleLogger.Trace($"ProcessSingleEvent - ControllerID [{msg.ControllerID}] - Event Code: [{msg.EventCode}] - EventId : [{msg.EventID}]");
-                if (msg.Source == EventSource.DRIVER)
+                if (msg.Source == EventSource.Driver)
                 {
                     hostName = DriverId.ToString();
                     var driverInfoRow = GetDriverInfo(hostName);

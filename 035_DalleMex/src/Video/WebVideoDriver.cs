@@ -486,7 +486,7 @@ namespace DalleMex.Video
                                 // An event from a sub-controller inserts or updates a camera
                                 // device under the sub-controller whose comms_setup matches
                                 // subcontrollerUnid.
-                                case EventSource.Subcontroller:
+                                case EventSource.SubController:
                                     {
                                         string readerDescription = evt.ExtraData["description"];
                                         string cameraModel = evt.ExtraData.ContainsKey("cameraModel") ? evt.ExtraData["cameraModel"] : string.Empty;
@@ -662,7 +662,7 @@ namespace DalleMex.Video
                                 }
                             }
                             break;
-                        case EventSource.Subcontroller:
+                        case EventSource.SubController:
                             controllerId = string.Format($"{DriverId}.{msg.ControllerID}.{msg.SubControllerID}.C{msg.DeviceID}");
                             GetDeviceInfo(controllerId);
                             break;
