@@ -121,5 +121,10 @@ namespace UCommon.Base
         SetManualOperation = 83,
         SetDayMode = 84,
         SetGeneralSetting = 85,
+        CredentialPresented = 86,
+        FloorAccess = CredentialPresented,
+        SetMap = 87,
+        SendFloorMap = SetMap,
+        Keepalive = ControllerHeartbeatRequest,
     }
 }
