@@ -16,6 +16,8 @@ namespace UCommon
         System = Driver,
         SubControllerVideo = Controller,
         Device = SubController,
+        EntryReader = Reader,
+        AuxInput = Monitor,
     }
 
     /// <summary>

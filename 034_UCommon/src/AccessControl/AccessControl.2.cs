@@ -162,6 +162,7 @@ namespace UCommon.AccessControl
         Toggle = 0x19,
         AccessGranted = 0x1A,
         AccessDenied = 0x1B,
+        Open = Momentary,
     }
     public enum ReaderInterfaceType
     {

@@ -100,6 +100,26 @@ namespace UCommon.Base
         TimeScheduleCommand = 75,
 
         Lockdown = 76,
+
+        // Names the ZK manager and controller use for the commands above. The ZK controller sends a whole
+        // schedule list either way, so the full and the partial schedule download are one command.
+        GetDoorsConfig = GetHardwareList,
+        AddModifyTimeschedule = ModifyTimeSchedule,
+        DeleteTimeschedule = RemoveTimeSchedule,
+        AddModifyHoliday = AddHoliday,
+        AddMobileCredential = AddOrModifyUser,
+        AddPersonnel = FullDownloadUsers,
+        AccessLevelConfigChanged = AddOrModifyAccessLevel,
+        AddCardFormat = UpdateCardFormat,
+        DeletePersonnel = RemoveUser,
+        ZKDownloadHoliday = AddHoliday,
+        ZKDownloadSchedule = ModifyTimeSchedule,
+        ZKDownloadFullSchedule = ModifyTimeSchedule,
+        ZKDownloadPersonnel = AddOrModifyUser,
+        ZKDownloadFullPersonnel = FullDownloadUsers,
+        ZKRemovePersonnel = RemoveUser,
+        ZKChangeDoorMode = ChangeDoorMode,
+        ZKDownloadAccessLevels = AddOrModifyAccessLevel,
         AddUser = AddOrModifyUser,
         UpdateUser = AddOrModifyUser,
         AddOrModifyMultipleEmployeeInformation = AddOrModifyUser,
