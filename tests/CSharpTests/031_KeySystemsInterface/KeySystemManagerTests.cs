@@ -21,7 +21,7 @@ namespace CSharpTests.KeySystems031
             var cab = new KeyCabinet.Cabinet(0, 4) { PanelId = "T031-" + id };
             KeySystemManager.Instance.EventAvailable += (s, e) => { if (e.message.ControllerID == id) lock (events) events.AddRange(e.message.results.Values); };
             Assert.True(KeySystemManager.Instance.AddController(id, "127.0.0.1", cab.Port, "admin", "pw"));
-            Wait(() => cab.Received.Any(l => l.StartsWith("<panel type=set name=datetime>")));
+            Wait(() => { lock (cab.Received) return cab.Received.Any(l => l.StartsWith("<panel type=set name=datetime>")); });
             return cab;
         }
 
@@ -54,9 +54,9 @@ namespace CSharpTests.KeySystems031
             KeySystemManager.Instance.SetKeyProperties(3102, new List<KeySystemKey> { new KeySystemKey { KeyNumber = 3, MaxTimeout = 90 } });
             Wait(() => Event("SE060"), 40);
             Assert.Equal("1,3", cab.Groups["Access_Level_2"]);
-            Assert.Contains("<user type=add userid=77 priv=0001 sc=5 extid=1234 group=Access_Level_2 activate=1>Ann Lee</user>", cab.Received);
-            Assert.Contains("<group type=add  priv=0001 tzlist=s1-08-30-e1-17-15 keylist=1,3>Access_Level_2</group>", cab.Received);
-            Assert.Contains("<panel type=set name=c_id>10-25</panel>", cab.Received);
+            lock (cab.Received) Assert.Contains("<user type=add userid=77 priv=0001 sc=5 extid=1234 group=Access_Level_2 activate=1>Ann Lee</user>", cab.Received);
+            lock (cab.Received) Assert.Contains("<group type=add  priv=0001 tzlist=s1-08-30-e1-17-15 keylist=1,3>Access_Level_2</group>", cab.Received);
+            lock (cab.Received) Assert.Contains("<panel type=set name=c_id>10-25</panel>", cab.Received);
             Assert.Equal("90", cab.KeyTimeouts["3"]);
             Assert.True(Event("SE068") && Event("SE062"));
             KeySystemManager.Instance.RemoveController(3102);
