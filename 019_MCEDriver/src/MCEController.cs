@@ -13,7 +13,7 @@ using System.Threading;
 
 namespace MCEDriver
 {
-    public class MCEController : UBaseController
+    public class MCEController : MCEControllerBase
     {
         static readonly int VENDOR_ID = 190;
         static readonly int MAX_SEND_ATTEMPTS = 3;

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.ComponentModel;
 using System.Data;
-using System.Data.OleDb;
+using System.Data.Common;
 using System.Diagnostics;
 using System.IO;
 using System.Linq;
@@ -17,7 +17,7 @@ using NLog;
 
 namespace MCEDriver
 {
-    public partial class MCEDriver : UBaseService
+    public partial class MCEDriver : MCEServiceBase
     {
         /// <summary>
         /// Both timers first fire this many milliseconds after the command watcher starts, and each
@@ -46,7 +46,7 @@ namespace MCEDriver
         /// Manager is the process-wide singleton, so every MCEDriver instance built in this process
         /// shares the same controllers and queue.
         /// </summary>
-        public MCEDriver()
+        public MCEDriver() : base(31000, "MCE Driver")
         {
             DriverNumber = 31000;
             DriverName = "MCE Driver";
@@ -65,7 +65,7 @@ namespace MCEDriver
             // Handlers are attached before Manager.Start so that events raised while controllers
             // are first connecting are not lost.
             DriverEventAvailable += this.HandleEvent;
-            Manager.EventAvailable += this.HandleEvent;
+            Manager.ControllerEventAvailable += this.HandleEvent;
 
             // Start main driver thread
             Manager.Start();
@@ -79,7 +79,7 @@ namespace MCEDriver
             StartCommandWatcher();
 
             var args2 = new UEventArgs();
-            args2.EventCode = UBaseController.EventCode.HS001_SERVICE_STARTED;
+            args2.EventCode = EventCode.HS001_SERVICE_STARTED;
             args2.Source = EventSource.Driver;
             args2.ControllerID = (uint)DriverNumber;
             args2.EventTime = DateTime.Now;
@@ -95,14 +95,14 @@ namespace MCEDriver
             Manager.Stop();
 
             var args = new UEventArgs();
-            args.EventCode = UBaseController.EventCode.HS002_SERVICE_STOPPED;
+            args.EventCode = EventCode.HS002_SERVICE_STOPPED;
             args.ControllerID = (uint)DriverNumber;
             args.Source = EventSource.Driver;
             args.EventTime = DateTime.Now;
             OnDriverEventAvailable(args);
             // Handlers are detached only after the stopped event has been raised, so that event is
             // still handled here.
-            Manager.EventAvailable -= this.HandleEvent;
+            Manager.ControllerEventAvailable -= this.HandleEvent;
             DriverEventAvailable -= this.HandleEvent;
         }
 
@@ -113,10 +113,10 @@ namespace MCEDriver
         /// </summary>
         protected override void PopulateInitialControllers()
         {
-            using (OleDbConnection dbConnection = new OleDbConnection(DBConnString))
+            using (DbConnection dbConnection = CreateConnection())
             {
                 // Create the command and set its properties.
-                using (OleDbCommand readCommand = new OleDbCommand())
+                using (DbCommand readCommand = DbFactory.CreateCommand())
                 {
                     try
                     {
@@ -125,7 +125,7 @@ namespace MCEDriver
                         // DriverId is formatted straight into the SQL text, so it must be a plain
                         // numeric value.
                         readCommand.CommandText = string.Format("select* from controllers join channels on controllers.driver_id = channels.driver_id AND controllers.physical_address = channels.Channel where controllers.driver_id = {0} order by controller_address", DriverId);
-                        OleDbDataReader dataRow = readCommand.ExecuteReader();
+                        DbDataReader dataRow = readCommand.ExecuteReader();
 
                         while (dataRow.Read())
                         {
@@ -331,10 +331,10 @@ namespace MCEDriver
         /// </summary>
         private void GetControllerMaps(String address)
         {
-            using (OleDbConnection dbConnection = new OleDbConnection(DBConnString))
+            using (DbConnection dbConnection = CreateConnection())
             {
                 // Create the command and set its properties.
-                using (OleDbCommand readCommand = new OleDbCommand())
+                using (DbCommand readCommand = DbFactory.CreateCommand())
                 {
                     try
                     {
@@ -342,7 +342,7 @@ namespace MCEDriver
                         readCommand.Connection = dbConnection;
                         readCommand.CommandText = "select * from veldadex_mask where controller_address = ? order by controller_address";
                         readCommand.Parameters.AddWithValue("@ControllerAddress", address);
-                        OleDbDataReader dataRow = readCommand.ExecuteReader();
+                        DbDataReader dataRow = readCommand.ExecuteReader();
 
                         while (dataRow.Read())
                         {
@@ -427,10 +427,10 @@ namespace MCEDriver
                             var side = tempEventArgs.ExtraData["Side"];
                             var unityFloorId = tempEventArgs.ExtraData["FloorId"];
 
-                            using (OleDbConnection dbConnection = new OleDbConnection(DBConnString))
+                            using (DbConnection dbConnection = CreateConnection())
                             {
                                 // Create the command and set its properties.
-                                using (OleDbCommand readCommand = new OleDbCommand())
+                                using (DbCommand readCommand = DbFactory.CreateCommand())
                                 {
                                     dbConnection.Open();
                                     readCommand.Connection = dbConnection;
@@ -438,7 +438,7 @@ namespace MCEDriver
                                     readCommand.Parameters.AddWithValue("@SF", unityReaderID);
                                     readCommand.Parameters.AddWithValue("@FloorId", unityFloorId);
 
-                                    OleDbDataReader dataRow = readCommand.ExecuteReader(CommandBehavior.SingleRow);
+                                    DbDataReader dataRow = readCommand.ExecuteReader(CommandBehavior.SingleRow);
                                     if (dataRow.Read())
                                     {
                                         mceAddress = dataRow["Address"].ToString();
@@ -546,10 +546,9 @@ namespace MCEDriver
                                                                              controlUnit, ControlPoint, cardFormat2, facilityCode,
                                                                               card, issueCode);
 
-                                        // The INSERT fills the table's columns by position, so
-                                        // Controller_Commands must have exactly two columns in the
-                                        // order address, command.
-                                        readCommand.CommandText = "INSERT INTO Controller_Commands Values (?, ?)";
+                                        // The INSERT names the address and command columns; the
+                                        // row id is left to the table.
+                                        readCommand.CommandText = "INSERT INTO Controller_Commands (Address, cmd) Values (?, ?)";
                                         readCommand.Parameters.Clear();
                                         readCommand.Parameters.AddWithValue("@Address", hexSerialReaderAddress);
                                         readCommand.Parameters.AddWithValue("@Command", formattedCommand);

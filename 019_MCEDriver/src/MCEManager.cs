@@ -7,7 +7,7 @@ using UCommon.Base;
 
 namespace MCEDriver
 {
-    public class MCEManager : UBaseManager
+    public class MCEManager : MCEManagerBase
     {
         /// <summary>
         /// The instance is created eagerly when the type is initialised; Instance always returns
