@@ -23,7 +23,7 @@ namespace DalleMex.ZK
         internal string SerialNumber { get; set; }
         internal string DoorID { get; set; }
         internal string DeviceID { get; set; }
-        internal int DriverId { get; set; }
+        internal int DriverId { get; set; } = UBaseService.DriverId;
         internal uint ControllerID { get; set; }
         internal uint SubcontrollerAddress { get; set; }
         internal string ZKType { get; set; } = string.Empty;

@@ -48,7 +48,7 @@ namespace DalleMex.ZK
                     
                     
                     // The password is used both as AdminPassword and as AccessToken.
-                    var tController = new ZKBioSecurityController(controllerID, ipAddress, port) { Username = username, AdminPassword = password, AccessToken = password };
+                    var tController = new ZKBioSecurityController(controllerID, ipAddress, port, false) { Username = username, AdminPassword = password, AccessToken = password };
                     // Handlers are attached before the controller is registered and started, so
                     // events raised during CompleteStartup are not lost.
                     tController.EventAvailable += HandleControllerEvent;
@@ -330,7 +330,7 @@ namespace DalleMex.ZK
 
                     if (cmd != null && _controllers.ContainsKey(cmd.ControllerID))
                     {
-                        (_controllers[cmd.ControllerID] as ZKBioSecurityController).QueueCommand(cmd);
+                        (_controllers[cmd.ControllerID] as ZKBioSecurityController).QueueCommand(cmd, false);
                     }
                 }
 
