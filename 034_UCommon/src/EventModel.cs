@@ -18,6 +18,7 @@ namespace UCommon
         Device = SubController,
         EntryReader = Reader,
         AuxInput = Monitor,
+        Host = Driver,
     }
 
     /// <summary>

@@ -163,6 +163,22 @@ namespace UCommon.AccessControl
         AccessGranted = 0x1A,
         AccessDenied = 0x1B,
         Open = Momentary,
+        // Names the door service router driver (AssaDSR) uses.
+        UNKNOWN = 0xFF,
+        LOCK = Locked,
+        ACCESS1_MODE = PrimaryCredential,
+        OR_MODE = Primary_Or_Secondary,
+        AND_MODE = Primary_Then_Secondary,
+        TWO_READER_UNLOCK_MODE = Primary_And_Secondary,
+        FIRST_PERSON_THROUGH = First_Person_In,
+        FIRST_IN = First_Person_In,
+        UNLOCKONCE = Momentary,
+        SECURE = 0x40,
+        BADGE_READ_ONLY = 0x41,
+        FREEZE = 0x42,
+        ACCESS = 0x43,
+        TEMP_UNLOCK = 0x44,
+        TEMP_LOCK = 0x45,
     }
     public enum ReaderInterfaceType
     {

@@ -146,5 +146,18 @@ namespace UCommon.Base
         SetMap = 87,
         SendFloorMap = SetMap,
         Keepalive = ControllerHeartbeatRequest,
+        // Names the door service router driver (AssaDSR) manager and controller use.
+        DownloadAccessLevels = FullDownloadAccessLevel,
+        DownloadTimeSchedules = BulkDownloadTimeSchedule,
+        AddOrModifyTimeSchedules = ModifyTimeSchedule,
+        SetOptionValue = SetData,
+        SyncDoor = ReloadControllerMemory,
+        RemoveDoor = RemoveSubcontroller,
+        DownloadCredentials = FullDownloadUsers,
+        AddOrModifyCredentials = AddOrModifyCredential,
+        RemoveCredentials = RemoveCredential,
+        AddOrModifySubtractiveSchedules = AddOrModifySubtractiveSchedule,
+        AssaDsrSetUnlockSchedule = AddOrModifyDoorSchedule,
+        AssaDsrRefreshSchedule = RefreshDoorSchedule,
     }
 }
