@@ -391,11 +391,11 @@ Err_Write_Info:
 
         Dim i As Integer
         ' Logs only when Debug_Mode is above 0; with Driver_ID 5 the file is "26000-5.log" under
-        ' RemotePath\drivers. Errors are ignored.
+        ' RemotePath\Drivers. Errors are ignored.
         If Debug_Mode > 0 Then
             i = FreeFile()
 
-            FileOpen(i, RemotePath & "\drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
+            FileOpen(i, RemotePath & "\Drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
             If ZULU_Time = 0 Then
                 PrintLine(i, "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  " & m)
             Else
