@@ -74,8 +74,8 @@ namespace MCEDriver
             PopulateInitialControllers();
 
             // The watcher path is set here, so StartCommandWatcher must not run before this
-            // assignment.
-            CommandFolderPath = LocalDriverPath + "\\Commands\\";
+            // assignment. The file watcher takes the path as the system writes it (no backslash mapping).
+            CommandFolderPath = (LocalDriverPath + "\\Commands\\").Replace('\\', Path.DirectorySeparatorChar);
             StartCommandWatcher();
 
             var args2 = new UEventArgs();
