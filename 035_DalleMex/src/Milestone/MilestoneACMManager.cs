@@ -695,7 +695,7 @@ namespace DalleMex.Milestone
 					double data1 = !row["Data"].Equals(DBNull.Value) ? Convert.ToDouble(row["Data"]) : 0;
 					string data2 = !row["Data2"].Equals(DBNull.Value) ? Convert.ToString(row["Data2"]) : string.Empty;
 					data2 = data2.Trim('\0');
-					long id = (long)row["ID"];
+					long id = Convert.ToInt64(row["ID"]);
 
 					if (new_lastEvt < id)
 					{
@@ -814,9 +814,9 @@ namespace DalleMex.Milestone
 								string[] timeArray = ((string)row["Time_String"]).Split(':');
 								string controllerAddress = (string)row["Address"];
 								DateTime eventTime = new DateTime(logDate.Year, logDate.Month, logDate.Day, Int32.Parse(timeArray[0]), Int32.Parse(timeArray[1]), Int32.Parse(timeArray[2]));
-								double data1 = !row["Data"].Equals(DBNull.Value) ? (double)row["Data"] : 0;
+								double data1 = !row["Data"].Equals(DBNull.Value) ? Convert.ToDouble(row["Data"]) : 0;
 								string data2 = !row["Data2"].Equals(DBNull.Value) ? (string)row["Data2"] : string.Empty;
-								long id = (long)row["ID"];
+								long id = Convert.ToInt64(row["ID"]);
 								if (alarmID < id)
 								{
 									alarmID = id;
@@ -1166,7 +1166,7 @@ namespace DalleMex.Milestone
 			foreach (DataRow row in ds.Rows)
 			{
 				string controllerAddress = (string)row["Address"];
-				string controllerName = (string)row["Description"];
+				string controllerName = Convert.ToString(row["Description"]);
 				status = ISLibFunctions.Get_Controller_Status3(controllerAddress);
 				string s = string.Format("{0}|{1}|{2}|{3}||{4}|", "RR001", DateTime.Now.ToString(ACM_DATE_TIME_STRING), controllerAddress, controllerName, status);
 				SendToACM(s);
@@ -1192,7 +1192,7 @@ namespace DalleMex.Milestone
 			foreach (DataRow row in ds.Rows)
 			{
 				string controllerAddress = (string)row["Address"];
-				string controllerName = (string)row["Description"];
+				string controllerName = Convert.ToString(row["Description"]);
 				status = ISLibFunctions.Get_Controller_Status3(controllerAddress);
 				string s = string.Format("{0}|{1}|{2}|{3}||{4}|", "RR001", DateTime.Now.ToString(ACM_DATE_TIME_STRING), controllerAddress, controllerName, status);
 				SendToACM(s);
@@ -1218,7 +1218,7 @@ namespace DalleMex.Milestone
 			foreach (DataRow row in ds.Rows)
 			{
 				string controllerAddress = (string)row["Address"];
-				string controllerName = (string)row["Description"];
+				string controllerName = Convert.ToString(row["Description"]);
 				status = ISLibFunctions.Get_Controller_Status3(controllerAddress);
 				string s = string.Format("{0}|{1}|{2}|{3}||{4}|", "RR001", DateTime.Now.ToString(ACM_DATE_TIME_STRING), controllerAddress, controllerName, status);
 				SendToACM(s);
@@ -1250,7 +1250,7 @@ namespace DalleMex.Milestone
 			foreach (DataRow row in ds.Rows)
 			{
 				string subControllerAddress = (string)row["Address"];
-				string subControllerName = (string)row["Description"];
+				string subControllerName = Convert.ToString(row["Description"]);
 				string controllerAddress = (string)row["Controller_Address"];
 				string s = string.Format("{0}|{1}|{2}|{3}|{4}|", "RR002", DateTime.Now.ToString(ACM_DATE_TIME_STRING), controllerAddress, subControllerAddress, subControllerName);
 				SendToACM(s);

@@ -238,8 +238,7 @@ namespace DalleMex.Milestone
                 {
                     emailText = drEvtInfo.IsNull("Alarm_Message") ? string.Empty : (string)drEvtInfo["Alarm_Message"];
                     mailTo = drEvtInfo.IsNull("Email") ? string.Empty : (string)drEvtInfo["Email"];
-                    // Log_Type is read as a byte, so the column must hold values in 0..255.
-                    logType = (byte)drEvtInfo["Log_Type"];
+                    logType = Convert.ToInt32(drEvtInfo["Log_Type"]);
                 }
                 // Log type ranges: 101 and 103 log and display, 102 logs only, 999 keeps the
                 // default, 1..99 log and raise an alarm, 111..208 log, display and alarm. Other

@@ -677,9 +677,8 @@ namespace DalleMex.Video
                     {
                         alarmMessage = (dr.IsNull("Alarm_Message")) ? string.Empty : (string)dr["Alarm_Message"];
                         sendEmailTo = (dr.IsNull("Email")) ? string.Empty : (string)dr["Email"];
-                        // Log_Type must be a byte column; any other type fails the cast. Without a
-                        // row, logType stays 0 and logging is off.
-                        logType = (byte)dr["Log_Type"];
+                        // Without a row, logType stays 0 and logging is off.
+                        logType = Convert.ToInt32(dr["Log_Type"]);
                     }
                     switch (logType)
                     {
