@@ -31,13 +31,13 @@ namespace DalleMex.AssaAbloyManagementInterface8
         [System.ServiceModel.MessageBodyMemberAttribute(Namespace="http://xml.assaabloy.com/dsr/2.0", Order=0)]
         [System.Xml.Serialization.XmlArrayAttribute(Form=System.Xml.Schema.XmlSchemaForm.Unqualified)]
         [System.Xml.Serialization.XmlArrayItemAttribute("credentialFormatList", Form=System.Xml.Schema.XmlSchemaForm.Unqualified, IsNullable=false)]
-        public CredentialFormat[] @return;
+        public AssaAbloyAccessControlInterface8.CredentialFormat[] @return;
 
         public getSupportedCredentialFormatsResponse()
         {
         }
 
-        public getSupportedCredentialFormatsResponse(CredentialFormat[] @return)
+        public getSupportedCredentialFormatsResponse(AssaAbloyAccessControlInterface8.CredentialFormat[] @return)
         {
             this.@return = @return;
         }

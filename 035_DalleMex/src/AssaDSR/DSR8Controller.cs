@@ -2255,7 +2255,7 @@ namespace DalleMex.AssaDSR
                 switch (readerMode)
                 {
                     //Door unlock
-                    case ReaderMode.UNLOCK:
+                    case ReaderMode.Unlock:
                         // UNLOCK and the lock-type modes remove the whole mode, not just this
                         // door, and then send a direct unlock or lock command.
                         if (!newEntry)
@@ -2269,7 +2269,7 @@ namespace DalleMex.AssaDSR
                     //Door Lock
                     case ReaderMode.LOCK:
                     //Door card only
-                    case ReaderMode.CARD_ONLY:
+                    case ReaderMode.Card_Only:
                     //Door secure
                     case ReaderMode.SECURE:
                     //Door AuthenticationOnly mode

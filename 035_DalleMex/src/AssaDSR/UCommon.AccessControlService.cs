@@ -399,10 +399,10 @@ namespace DalleMex.AssaDSR
                         nMode = ReaderMode.SECURE;
                         break;
                     case (int)UDLGuiCommands.DISARM_SCHEDULE:
-                        nMode = ReaderMode.LOCKDOWN;
+                        nMode = ReaderMode.Lockdown;
                         break;
                     case (int)UDLGuiCommands.UNLOCK_SCHEDULE:
-                        nMode = ReaderMode.UNLOCK;
+                        nMode = ReaderMode.Unlock;
                         break;
                     case (int)UDLGuiCommands.ARM:
                         nMode = ReaderMode.FREEZE;
