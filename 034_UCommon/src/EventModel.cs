@@ -19,6 +19,13 @@ namespace UCommon
         EntryReader = Reader,
         AuxInput = Monitor,
         Host = Driver,
+        // Names the Axis driver uses.
+        CONTROLLER = Controller,
+        AccessController = Controller,
+        READER = Reader,
+        AUX_IO = Monitor,
+        OUTPUT = Control,
+        SYSTEM_EVENT = Driver,
     }
 
     /// <summary>

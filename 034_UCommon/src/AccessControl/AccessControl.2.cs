@@ -179,11 +179,38 @@ namespace UCommon.AccessControl
         ACCESS = 0x43,
         TEMP_UNLOCK = 0x44,
         TEMP_LOCK = 0x45,
+        // Names the Axis driver uses: IS2000 reader-mode codes (AxisDriver) and the panel modes they select (AxisController).
+        Undefined = UNKNOWN,
+        UnlockedNormal = Unlocked,
+        UnlockedExtended = Unlocked,
+        FacilityCode1 = Facility,
+        SiteCode = Facility,
+        CardOnly = CardRaw_Only,
+        CardPlusPIN = CardRaw_And_PIN,
+        DualCredentialOnly = Primary_And_Secondary,
+        MomentaryUnlockNormal = Momentary,
+        DIR_TO_READER = Momentary,
+        UNLOCKED = Unlocked,
+        DISABLED = Disabled,
+        CARD_RAW = CardRaw_Only,
+        CARD_RAW_AND_PIN = CardRaw_And_PIN,
+        CARD_RAW_OR_PIN = CardRaw_Or_PIN,
+        FACILITY_CODE = Facility,
+        DOOR_PROPEXIT = Rex_Only,
+        KEYPAD_ONLY = 0x50,
+        KEYPAD_ONLY_OR_VIP = 0x51,
+        CARD_WITH_VIP_OVERRIDE = 0x52,
+        CARD_WITH_VIP_OVERRIDE_AND_PIN = 0x53,
     }
     public enum ReaderInterfaceType
     {
         Wiegand = 0,
-        OSDP = 1
+        OSDP = 1,
+        // Names the Axis driver uses (RS-485 half duplex is the OSDP line).
+        WIEGAND = Wiegand,
+        RS485HD = OSDP,
+        RS485_HALF = OSDP,
+        RS485HD_READER = OSDP,
     }
     /// <summary>
     /// Values are implicit, 0 to 4, so inserting a member shifts every later value.
@@ -240,7 +267,13 @@ namespace UCommon.AccessControl
         NormallyClosed,
         NormallyOpen,
         NormallyClosed1k_2k,
-        NormallyOpen1k_2k
+        NormallyOpen1k_2k,
+        // Names the Axis driver uses.
+        NORMAL_CLOSED = NormallyClosed,
+        NORMAL_OPEN = NormallyOpen,
+        SPST = NormallyClosed,
+        SPST_NO = NormallyOpen,
+        NONE = 4,
     }
     /// <summary>
     /// Intervals starts as an empty list, never null. Dates start at DateTime.MinValue until they

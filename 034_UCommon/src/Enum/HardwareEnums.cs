@@ -14,7 +14,10 @@ namespace UCommon.Enum
         Elevator_Otis,
         Elevator_Veldadex,
         Elevator_TyssenKrupp,
-        Elevator_Mitsubishi
+        Elevator_Mitsubishi,
+        // Names the Axis driver uses: a door of its own, and a reader that only monitors its master door.
+        DOOR = Single,
+        MONITOR_ONLY = Secondary,
     }
    
     /// <summary>

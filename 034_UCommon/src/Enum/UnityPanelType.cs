@@ -30,6 +30,16 @@ namespace UCommon.Enum
 
         MdiITrust = 22502,
 
-        AperioAH40 = 22600
+        AperioAH40 = 22600,
+        // Names the Axis driver uses: IS2100 selects the A16x controller, IS2200 the A12x one. The one-door
+        // variants below only need to differ from each other (their model numbers are not in the repository).
+        IS2100 = A1610,
+        AxisA1601 = A1610,
+        IS2200 = A1210,
+        A1210Network = A1210,
+        A1010P = 29010,
+        A1020P = 29020,
+        AXIS_A1SL1 = 29301,
+        AXIS_A1SK1 = 29302,
     }
 }

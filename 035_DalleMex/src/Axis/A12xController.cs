@@ -4,12 +4,12 @@ using System.Collections.Generic;
 using System.Linq;
 using UCommon.AccessControl;
 using UCommon.Enum;
-using UCommon.UWebRequest;
+//using UCommon.UWebRequest;
 using DalleMex.AxisDoorControlService;
 using DalleMex.AxisIdPointService;
 using DalleMex.AxisIOService;
 using DalleMex.PACSAxisService;
-using static UCommon.Base.UConfigGlobalData;
+//using static UCommon.Base.UConfigGlobalData;
 
 namespace DalleMex.Axis
 {
@@ -203,7 +203,7 @@ namespace DalleMex.Axis
 
                 // A REX device changes which authentication profiles are chosen. When the lookup
                 // returns null, the access point is sent without a profile list.
-                string[] doorAuthProfiles = GetReaderAuthProfile(mode: onlyDoor.ReaderIn.DefaultReaderMode, isRexDevice: (onlyDoor.Rex1 != null));
+                string[] doorAuthProfiles = GetReaderAuthProfile(mode: onlyDoor.ReaderIn.DefaultReaderMode, containsREX: (onlyDoor.Rex1 != null));
                 if (doorAuthProfiles != null)
                 {
                     sc.AuthenticationProfile = doorAuthProfiles;

@@ -45,7 +45,7 @@ namespace DalleMex.Axis
       /// <param name="doors"></param>
       /// <param name="programmables"></param>
       /// <param name="subcontrollers"></param>
-      protected override void DownloadHardware(List<Input> inputs, List<Output> outputs, List<Reader> readers, List<AccessPoint> doors, List<Programmable> programmables, List<SubController> subcontrollers)
+      protected override void DownloadHardware(List<Input> inputs, List<Output> outputs, List<Reader> readers, List<UCommon.AccessControl.AccessPoint> doors, List<Programmable> programmables, List<SubController> subcontrollers)
       {
          // The event starts as SE060 (success) and becomes SE061 only in the catch, so the finally
          // block always raises exactly one of the two.
@@ -310,7 +310,7 @@ namespace DalleMex.Axis
             _pacsAxisService.SetAccessProfile(new AccessProfile[] { accessProfile });
             // The controller name combines the driver ID and the controller ID. Its token is keyed
             // by the lower-cased serial number.
-            var accessControllerName = $"{UBaseService.DriverId}.{base.ControllerID}";
+            var accessControllerName = $"{UCommon.Base.UBaseService.DriverId}.{base.ControllerID}";
             var accessController = new AccessController
             {
                AccessPoint = _accessPoints.Select(x => x.token).ToArray(),

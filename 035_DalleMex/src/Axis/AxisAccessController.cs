@@ -11,10 +11,10 @@ using System.Text;
 using System.Threading;
 using UCommon;
 using UCommon.Base;
-using UCommon.Configuration;
+//using UCommon.Configuration;
 using UCommon.Enum;
 using UCommon.AccessControl;
-using UCommon.Extensions;
+//using UCommon.Extensions;
 
 namespace DalleMex.Axis
 {
@@ -483,6 +483,15 @@ namespace DalleMex.Axis
             // An empty format list, since a REX point reads no card data.
             idpointconfig.IdDataConfiguration = new string[0];
             return idpointconfig;
+        }
+
+        // Masking is not sent to Axis panels (as with the other web drivers).
+        protected override void InputMasking(Input input, bool masking)
+        {
+        }
+
+        protected override void MaskDoorContact(int doorID, DoorMaskType maskType)
+        {
         }
     }
 

@@ -2566,7 +2566,7 @@ namespace DalleMex.Axis
                     }
                     break;
 
-                case ReaderMode.CARD:
+                case ReaderMode.Card:
                     ret = (containsREX) ? new string[] { AxisConstants.CARD_RAW_ONLY.token
                         , AxisConstants.REX.token } : new string[] { AxisConstants.CARD_RAW_ONLY.token };
                     break;

@@ -246,11 +246,11 @@ namespace DalleMex.Axis
                             using (DbDataAdapter adapter = DbFactory.CreateDataAdapter())
                             {
                                 adapter.SelectCommand = sqlCommand;
-                                dbConnection.ConnectionString = this.DBConnString;
+                                dbConnection.ConnectionString = DBConnString;
                                 dbConnection.Open();
                                 sqlCommand.Connection = dbConnection;
                                 this.SetAppRole(sqlCommand);
-                                sqlCommand.CommandText = string.Format("select * from controllers as c left join channels on c.driver_id = channels.driver_id AND cast(c.controller_address AS INT) = channels.Channel left join sub_controllers as sc ON c.address = sc.controller_address where c.address = '{0}.{1}'  AND sc.sub_controller_address = '0000' order by c.controller_address;", this.DriverId, controllerId)
+                                sqlCommand.CommandText = string.Format("select * from controllers as c left join channels on c.driver_id = channels.driver_id AND cast(c.controller_address AS INT) = channels.Channel left join sub_controllers as sc ON c.address = sc.controller_address where c.address = '{0}.{1}'  AND sc.sub_controller_address = '0000' order by c.controller_address;", DriverId, controllerId)
                                     + string.Format("SELECT address, propName, stringVal FROM hardware_properties WHERE address = '{0}.{1}' AND propName = 'LastReceivedEvent';", DriverId, controllerId);
 
                                 DataSet ds = new DataSet();
@@ -308,12 +308,12 @@ namespace DalleMex.Axis
                     {
                         using (DbDataAdapter adapter = DbFactory.CreateDataAdapter())
                         {
-                            sqlConnection.ConnectionString = this.DBConnString;
+                            sqlConnection.ConnectionString = DBConnString;
                             sqlConnection.Open();
                             sqlCommand.Connection = sqlConnection;
                             this.SetAppRole(sqlCommand);
-                            sqlCommand.CommandText = string.Format("select * from controllers as c left join channels on c.driver_id = channels.driver_id AND cast(c.controller_address AS INT) = channels.Channel left join sub_controllers as sc ON c.address = sc.controller_address where c.driver_id = {0} AND sc.sub_controller_address = '0000' order by c.controller_address;", this.DriverId) 
-                                + string.Format("SELECT address, propName, stringVal FROM hardware_properties WHERE address LIKE '{0}.%' AND propName = 'LastReceivedEvent';", this.DriverId);
+                            sqlCommand.CommandText = string.Format("select * from controllers as c left join channels on c.driver_id = channels.driver_id AND cast(c.controller_address AS INT) = channels.Channel left join sub_controllers as sc ON c.address = sc.controller_address where c.driver_id = {0} AND sc.sub_controller_address = '0000' order by c.controller_address;", DriverId) 
+                                + string.Format("SELECT address, propName, stringVal FROM hardware_properties WHERE address LIKE '{0}.%' AND propName = 'LastReceivedEvent';", DriverId);
 
                             adapter.SelectCommand = sqlCommand;
                             DataSet ds = new DataSet();

@@ -157,7 +157,7 @@ namespace DalleMex.Axis
                     //Make sure the controller is still present
                     if (command != null && _controllers.ContainsKey(command.ControllerID))
                     {
-                        (_controllers[command.ControllerID] as AxisController).QueueCommand(command);
+                        (_controllers[command.ControllerID] as AxisController).QueueCommand(command, false);
                     }
                 }
 

@@ -1,5 +1,6 @@
 namespace DalleMex.AxisDoorControlService
 {
+#if AIRWS_DOORCONTROL // the same contract in the airws namespace; Reference.2.cs (vapix namespace) is the one built
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")]
     [System.ServiceModel.ServiceContractAttribute(Namespace="http://www.airws.org/doorcontrol/service", ConfigurationName="AxisDoorControlService.AxisDoorControlPort")]
     public interface AxisDoorControlPort
@@ -177,6 +178,7 @@ namespace DalleMex.AxisDoorControlService
         [System.ServiceModel.OperationContractAttribute(Action="http://www.airws.org/doorcontrol/service/ReleaseDoor", ReplyAction="http://www.airws.org/doorcontrol/service/AxisDoorControlPort/ReleaseDoorResponse")]
         System.Threading.Tasks.Task ReleaseDoorAsync(string Token, string PriorityLevel, ReleaseDoorExtension Extension);
     }
+#endif
 
     public interface AxisDoorControlPortChannel : AxisDoorControlPort, System.ServiceModel.IClientChannel
     {
