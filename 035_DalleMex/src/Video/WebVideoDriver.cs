@@ -280,10 +280,8 @@ namespace DalleMex.Video
                             string EC1PhysicalAddress = Convert.ToString(dr["ec_1_physical_address"]);
                             string model = Convert.ToString(dr["Model"]);
                             string username = Convert.ToString(dr["card_format1"]);
-                            // A leading '~' is removed from the stored password before it is
-                            // decrypted.
-                            string password = Convert.ToString(dr["password"]).TrimStart('~');
-                            string decryptedPassword = _functions.xKeyShow(ref password, "DECRYPTION_KEY_PLACEHOLDER");
+                            // The stored password is read as at start-up ("~~~" marks a hidden one).
+                            string decryptedPassword = DecryptPassword(Convert.ToString(dr["password"]));
                             VmsType cameraType = VmsType.UNKNOWN;
                             switch (model.ToLower())
                             {

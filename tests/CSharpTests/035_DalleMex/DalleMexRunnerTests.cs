@@ -22,20 +22,23 @@ namespace CSharpTests.DalleMex035
     {
         internal const string Db = "Server=127.0.0.1;Database=IS2000;User ID=is2000;Password=is2000";
 
-        static ServiceRunner StartRunner(int port)
+        /// <summary>Drivers row <paramref name="id"/> of this host for the program's number, then the runner's OnStart.</summary>
+        internal static ServiceRunner StartRunner(EnabledService flag, int number, int id, int port = 0)
         {
-            Sql($@"DELETE FROM drivers WHERE driver_type = '30302' OR driver_id = 35;
-                INSERT INTO drivers (driver_id, computer_name, driver_type, tcp_listen_port, description) VALUES (35, @p, '30302', {port}, 'DalleMex 35');
-                DELETE FROM states WHERE address = '35'; DELETE FROM controller_commands WHERE address = '35'", Environment.MachineName);
-            var runner = new ServiceRunner(EnabledService.MilestoneDriver, 30302);
+            Sql($@"DELETE FROM drivers WHERE driver_type = '{number}' OR driver_id = {id};
+                INSERT INTO drivers (driver_id, computer_name, driver_type, tcp_listen_port, description) VALUES ({id}, @p, '{number}', {port}, 'DalleMex {id}');
+                DELETE FROM states WHERE address = '{id}'; DELETE FROM controller_commands WHERE address = '{id}' OR address LIKE '{id}.%'", Environment.MachineName);
+            var runner = new ServiceRunner(flag, number);
             typeof(ServiceBase).GetMethod("OnStart", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(runner, new object[] { new string[0] });
             return runner;
         }
 
-        static bool Fin()
+        static ServiceRunner StartRunner(int port) => StartRunner(EnabledService.MilestoneDriver, 30302, 35, port);
+
+        internal static bool Fin(int id = 35)
         {
-            Sql("INSERT INTO controller_commands (address, cmd) VALUES ('35', 'fin')");
-            return ACPluginHost.WaitFor(() => Convert.ToInt32(Scalar("SELECT COUNT(*) FROM controller_commands WHERE address = '35'")) == 0, 30000);
+            Sql($"INSERT INTO controller_commands (address, cmd) VALUES ('{id}', 'fin')");
+            return ACPluginHost.WaitFor(() => Convert.ToInt32(Scalar($"SELECT COUNT(*) FROM controller_commands WHERE address = '{id}'")) == 0, 30000);
         }
 
         [Fact]
@@ -69,6 +72,32 @@ namespace CSharpTests.DalleMex035
             {
                 Fin();
                 Sql("DELETE FROM devices WHERE address = '35.1.1.D1'; DELETE FROM sub_controllers WHERE address = '35.1.1'; DELETE FROM controllers WHERE address = '35.1'");
+            }
+        }
+
+        [Fact]
+        public void WebVideoRunner_LogsInToTheVms_AndListsItsCameras()
+        {
+            using (var vms = new VmsRest.VmsServer(0, "admin", "pw"))
+            {
+                string server = vms.AddServer("NVR 36");
+                vms.AddCamera(server, "Lobby", "XNO-36");
+                StartRunner(EnabledService.WebVideoDriver, 30300, 36);
+                try
+                {
+                    // A controller added while the driver runs is taken up by `pol <id> 1`.
+                    Sql($@"REPLACE INTO controllers (address, driver_id, controller_address, EC_1_Name, model, card_format1, password, port2, description)
+                        VALUES ('36.1', 36, 1, '127.0.0.1', 'Wisenet', 'admin', 'pw', {vms.Port}, 'VMS 36');
+                        INSERT INTO controller_commands (address, cmd) VALUES ('36.1', 'pol 1 1')");
+                    Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT description FROM devices WHERE address = '36.1.0.C1' AND device_type = 'Camera'") as string == "Lobby", 45000));
+                    Assert.Equal("NVR 36", Scalar($"SELECT description FROM sub_controllers WHERE address = '36.1.0' AND comms_setup = '{server}'"));
+                    Assert.Equal(1, vms.Logins);
+                }
+                finally
+                {
+                    Fin(36);
+                    Sql("DELETE FROM devices WHERE address LIKE '36.1.%'; DELETE FROM sub_controllers WHERE address LIKE '36.1.%'; DELETE FROM controllers WHERE address = '36.1'; DELETE FROM hardware_properties WHERE address = '36.1'");
+                }
             }
         }
 
