@@ -26,7 +26,10 @@ namespace DalleMex.Torus
 
         protected Timer _eventWatcherTimer;
 
-        private static readonly string TORUS_API_ENDPOINT = "https://apim-au.torus-technology.com/generic/api/";
+        /// <summary>
+        /// The cloud API; a 'TorusApiEndpoint' hardware property of the driver points it elsewhere (e.g. a stand-in).
+        /// </summary>
+        private static string TORUS_API_ENDPOINT = "https://apim-au.torus-technology.com/generic/api/";
 
         private static int TORUS_HARDWARE_TYPE = 29000;
 
@@ -225,6 +228,9 @@ namespace DalleMex.Torus
 
                     conn.Open();
                     SetAppRole(cmd);
+
+                    cmd.CommandText = $"SELECT stringval FROM hardware_properties where Address = '{UBaseService.DriverId}' AND propName = 'TorusApiEndpoint'";
+                    TORUS_API_ENDPOINT = Convert.ToString(cmd.ExecuteScalar() ?? TORUS_API_ENDPOINT);
 
                     cmd.CommandText = $"SELECT stringval FROM hardware_properties where Address = '{UBaseService.DriverId}' AND propName = 'LastTorusEvent'";
                     object obj = cmd.ExecuteScalar();

@@ -101,6 +101,29 @@ namespace CSharpTests.DalleMex035
             }
         }
 
+        [Fact]
+        public void TorusRunner_AddsTheCloudsNewCabinet()
+        {
+            using (var cloud = new TorusCloud.CloudServer(FreePort()))
+            {
+                string torusId = cloud.AddCabinet("Cabinet 37", 2);
+                Sql("DELETE FROM devices WHERE address LIKE '37.%'; DELETE FROM sub_controllers WHERE address LIKE '37.%'; DELETE FROM controllers WHERE address LIKE '37.%';" +
+                    "DELETE FROM hardware_properties WHERE address LIKE '37%'; INSERT INTO hardware_properties (address, propname, stringval) VALUES ('37', 'TorusApiEndpoint', @p)", cloud.Endpoint);
+                StartRunner(EnabledService.Torus, 5678, 37);
+                try
+                {
+                    Assert.Equal("Cabinet 37|29000|TORUS 2", Scalar("SELECT CONCAT(description, '|', controller_type, '|', model) FROM controllers WHERE address = '37.0'"));
+                    Assert.Equal(torusId.ToLower(), Scalar("SELECT stringval FROM hardware_properties WHERE address = '37.0' AND propname = 'TorusId'"));
+                    Assert.Equal(5L, Scalar("SELECT COUNT(*) FROM devices WHERE sub_controller_address = '37.0.0'"));
+                }
+                finally
+                {
+                    Fin(37);
+                    Sql("DELETE FROM devices WHERE address LIKE '37.%'; DELETE FROM sub_controllers WHERE address LIKE '37.%'; DELETE FROM controllers WHERE address LIKE '37.%'; DELETE FROM hardware_properties WHERE address LIKE '37%'");
+                }
+            }
+        }
+
         internal static int FreePort()
         {
             var l = new TcpListener(IPAddress.Loopback, 0);
