@@ -8,6 +8,9 @@
 //   add<I>[s]To<T>(iId*, tId) / remove<I>[s]From<T>(...)   add / drop <iId> children of the stored T
 //   registerCallback(url) / unRegisterCallback     keep / forget the callback address
 //   listAllAccessPoints()                  <return><id>..</id></return> per configured access point
+//   getAccessPointStatus(accessPointId)    for a configured access point: <return><accessPoint> (online, confirmed, synchronized)
+//   getNewLogs(accessPointId) / getLogsByDate(accessPointId, from, to)   the log entries posted by PostCallback("newEvent")
+//                                          for that lock (getNewLogs: those not read yet; getLogsByDate: those in [from, to])
 // Any other operation (pulseOpen, unlock, lock, getStatus, deviceSpecificCommand, ...) is answered with an empty
 // <opResponse/>, or by a handler set in Handlers[op]. Every request is kept in Requests (and printed by Main as
 // "<< service op"). PostCallback(op, content) posts a DsrCallbackInterface call (newEvent, notifyUpdated) to the
@@ -47,6 +50,8 @@ namespace DoorServiceRouter
         public ConcurrentDictionary<string, Func<XElement, IEnumerable<XElement>>> Handlers { get; } = new ConcurrentDictionary<string, Func<XElement, IEnumerable<XElement>>>();
         public List<string> AccessPoints { get; } = new List<string>();
         public string CallbackAddress { get; private set; }
+        readonly List<XElement> _logs = new List<XElement>();
+        readonly HashSet<XElement> _readLogs = new HashSet<XElement>();
         public int Port { get; }
         public event Action<Request> Received;
 
@@ -150,6 +155,8 @@ namespace DoorServiceRouter
 
         static XElement Returned(object content) { return new XElement("return", content); }
 
+        static XElement Attribute(string name, string value) { return new XElement("accessPointAttributes", new XAttribute("name", name), value); }
+
         IEnumerable<XElement> Answer(string op, XElement body)
         {
             Func<XElement, IEnumerable<XElement>> handler;
@@ -161,6 +168,25 @@ namespace DoorServiceRouter
                 if (op == "registerCallback") { CallbackAddress = first.Value; return new XElement[0]; }
                 if (op == "unRegisterCallback") { CallbackAddress = null; return new XElement[0]; }
                 if (op == "listAllAccessPoints") return AccessPoints.Select(a => Returned(new XElement("id", a)));
+                if (op == "getAccessPointStatus" && AccessPoints.Contains(first?.Value))
+                {
+                    return new[] { Returned(new XElement("accessPoint", new XElement("id", first.Value), new XElement("serialNumber", "SN-" + first.Value),
+                        new XElement("accessPointType", new XElement("id", "PoE")), new XElement("confirmed", "true"), new XElement("online", "true"),
+                        new XElement("syncStatus", "SYNCHRONIZED"), Attribute("DESCRIPTION", "Lock " + first.Value), Attribute("FIRMWARE_VERSION", "1.0.1"),
+                        Attribute("BATTERY_LEVEL", "90"), Attribute("LOCK_STATE", "LOCKED"), Attribute("DOOR_STATE", "CLOSED"))) };
+                }
+                if (op == "getNewLogs" || op == "getLogsByDate")
+                {
+                    string lockId = first?.Value;
+                    List<XElement> logs = _logs.Where(l => (string)l.Element("origin")?.Element("originId") == lockId).ToList();
+                    if (op == "getNewLogs") logs = logs.Where(_readLogs.Add).ToList();
+                    else
+                    {
+                        DateTime from = (DateTime)body.Element("from"), to = (DateTime)body.Element("to");
+                        logs = logs.Where(l => (DateTime)l.Element("timeStamp") >= from && (DateTime)l.Element("timeStamp") <= to).ToList();
+                    }
+                    return logs.Select(l => Returned(l.Elements())).ToList();
+                }
                 if ((m = Regex.Match(op, @"^get(\w+)Ids$")).Success) return Kind(m.Groups[1].Value).Keys.Select(k => Returned(k)).ToList();
                 if ((m = Regex.Match(op, @"^find(\w+)s$")).Success)
                 {
@@ -207,18 +233,23 @@ namespace DoorServiceRouter
         public string PostCallback(string operation, params XElement[] content)
         {
             if (CallbackAddress == null) throw new InvalidOperationException("no callback registered");
+            if (operation == "newEvent") lock (_lock) _logs.AddRange(content.Where(c => c.Name == "logEntry"));
             string action = string.Format("{0}/DsrCallbackInterface/{1}", DSR.NamespaceName, operation);
-            using (WebClient client = new WebClient())
-            {
-                client.Headers[HttpRequestHeader.ContentType] = "application/soap+xml; charset=utf-8";
-                return client.UploadString(CallbackAddress.TrimEnd('/') + "/", Envelope(action, new XElement(DSR + operation, content)).ToString(SaveOptions.DisableFormatting));
-            }
+            // Posted from the router's own address (127.0.0.1), which the driver matches to its controller.
+            HttpWebRequest request = (HttpWebRequest)WebRequest.Create(CallbackAddress.TrimEnd('/') + "/");
+            request.ServicePoint.BindIPEndPointDelegate = (sp, remote, retry) => new IPEndPoint(IPAddress.Loopback, 0);
+            request.Method = "POST";
+            request.ContentType = "application/soap+xml; charset=utf-8";
+            byte[] bytes = Encoding.UTF8.GetBytes(Envelope(action, new XElement(DSR + operation, content)).ToString(SaveOptions.DisableFormatting));
+            using (Stream s = request.GetRequestStream()) s.Write(bytes, 0, bytes.Length);
+            using (WebResponse response = request.GetResponse())
+            using (StreamReader reader = new StreamReader(response.GetResponseStream())) return reader.ReadToEnd();
         }
 
         /// <summary>A newEvent log entry of one lock.</summary>
         public static XElement LogEntry(string lockId, string code, DateTime time, params XElement[] logData)
         {
-            return new XElement("logEntry", new XElement("code", code), new XElement("timeStamp", time.ToString("s")),
+            return new XElement("logEntry", new XElement("code", code), new XElement("family", "GENERAL"), new XElement("timeStamp", time.ToString("s")),
                 new XElement("origin", new XElement("originId", lockId)), logData);
         }
 
