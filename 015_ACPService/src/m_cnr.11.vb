@@ -312,7 +312,7 @@ ErrHandler:
                     ' Str adds a leading space for positive numbers, so TN 5 is written as " 5".
                     Write_Info2("OS", "4", Str(TN), LocalPath & "\" & D1)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & D1)
-                    FileCopy(LocalPath & "\" & D1, LocalPath & "\events\" & D1)
+                    FileCopy(LocalPath & "\" & D1, LocalPath & "\Events\" & D1)
                     Kill(LocalPath & "\" & D1)
                 End If
             Case 101 To 103
@@ -325,7 +325,7 @@ ErrHandler:
                     Write_Info2("OS", "3", c, LocalPath & "\" & D1)
                     Write_Info2("OS", "4", Str(TN), LocalPath & "\" & D1)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & D1)
-                    FileCopy(LocalPath & "\" & D1, LocalPath & "\events\" & D1)
+                    FileCopy(LocalPath & "\" & D1, LocalPath & "\Events\" & D1)
                     Kill(LocalPath & "\" & D1)
                 End If
             Case 999

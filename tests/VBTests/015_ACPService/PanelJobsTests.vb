@@ -13,12 +13,53 @@ Namespace ACPService015
             ReDim m_cnr.Controller(511) : ReDim m_cnr.Write_Status(511) : ReDim m_cnr.hAdr(512)
             m_cnr.Controller(1).IP = Ip
             m_cnr.Controller(1).Model = "inBIO460"
-            ReDim m_cnr.Controller(1).Doors(5) : ReDim m_cnr.Controller(1).Sensors(5) : ReDim m_cnr.Controller(1).Inputs(5)
+            ReDim m_cnr.Controller(1).Doors(5) : ReDim m_cnr.Controller(1).Sensors(5) : ReDim m_cnr.Controller(1).Inputs(5) : ReDim m_cnr.Controller(1).InOut(5)
             m_cnr.Controller(1).CommandBuffer = New List(Of String)
             ' The handle as Connect_Controller opens it for a TCP panel (its DB lookups left out).
             m_cnr.hAdr(1) = ZK.Connect("protocol=TCP,ipaddress=" & Ip & ",port=4370,timeout=2000,passwd=")
             Return 1
         End Function
+
+        ' As START_UP sets them: settings and DB (Start_Main, Set_ConneX), driver 1500, its folders (here under Dir).
+        Private Shared Function Logged() As Func(Of List(Of String))
+            m_cnr.Start_Main() : m_cnr.Set_ConneX(1)
+            m_cnr.Driver_ID = 1500
+            m_cnr.RemotePath = IO.Path.Combine(Dir, "data")
+            m_cnr.LocalPath = m_cnr.RemotePath & "\Drivers\1500"
+            IO.Directory.CreateDirectory(IO.Path.Combine(Dir, "data", "Events"))
+            IO.Directory.CreateDirectory(IO.Path.Combine(Dir, "data", "Drivers", "1500", "Events"))
+            Return Function()
+                       m_cnr.Process_Evt_Files()
+                       Return IO.Directory.GetFiles(IO.Path.Combine(Dir, "data", "Events"), "1500_*.evn").Select(Function(f) CStr(OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY"))).ToList()
+                   End Function
+        End Function
+
+        ' A card line of the panel's real-time log becomes an IS2000 event (RO001 at the door's reader).
+        <Fact>
+        Public Sub RealtimeCardLineBecomesEvent()
+            Dim ca = Panel(), events = Logged()
+            IO.File.WriteAllText(IO.Path.Combine(Dir, Ip, "rtlog.txt"), "2024-05-06 07:08:09,4711,4711,1,0,0,1" & vbCrLf)
+            m_cnr.RTLog(ca)
+            Assert.Contains(events(), Function(l) l.Contains("'1500.1.1.R1'") And l.Contains("'RO001'"))
+        End Sub
+
+        ' Middleware mode: a panel's push on port 8089 reaches the service's event handler and becomes an event.
+        <Fact>
+        Public Sub MiddlewarePushBecomesEvent()
+            Dim ca = Panel(), events = Logged()
+            m_cnr.Middleware_Flag = 1
+            m_cnr.Start_Middleware()
+            ZKInterface.ZKManager.Instance.AddController(Ip, 4370, ca, "SN1500")
+            Using w As New Net.WebClient()
+                Assert.Equal("OK", w.UploadString("http://127.0.0.1:8089/push?SN=SN1500", "2024-05-06 07:08:10,4712,4712,2,0,0,1" & vbCrLf))
+            End Using
+            Dim t = Date.Now.AddSeconds(10)
+            While Not events().Any(Function(l) l.Contains("'1500.1.1.R2'")) And Date.Now < t
+                Threading.Thread.Sleep(200)
+            End While
+            m_cnr.Middleware_Flag = 0
+            Assert.Contains(events(), Function(l) l.Contains("'1500.1.1.R2'") And l.Contains("'RO001'"))
+        End Sub
 
         <Fact>
         Public Sub UserDownloadReachesThePanel()
