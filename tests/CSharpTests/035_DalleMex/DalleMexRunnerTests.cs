@@ -124,6 +124,29 @@ namespace CSharpTests.DalleMex035
             }
         }
 
+        [Fact]
+        public void ILoqRunner_ListsTheCloudsLocksAsSubControllers()
+        {
+            // The driver logs in with the service code and user it sets for every controller.
+            using (var cloud = new ILoqCloud.CloudServer(FreePort(), "<service-code>", "Alex.Sample", "<password>"))
+            {
+                cloud.AddLock("SN-38", "Store Room");
+                Sql("DELETE FROM devices WHERE address LIKE '38.%'; DELETE FROM sub_controllers WHERE address LIKE '38.%';" +
+                    "REPLACE INTO controllers (address, driver_id, controller_address, controller_type, EC_1_Name, poll, dialect) VALUES ('38.1', 38, 1, 88888, @p, 1, 1)", cloud.ServerUri);
+                StartRunner(EnabledService.ILoq, 88888, 38);
+                try
+                {
+                    Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT description FROM sub_controllers WHERE address = '38.1.1' AND serial_number = 'SN-38'") as string == "Lock Store Room", 30000));
+                    Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM devices WHERE sub_controller_address = '38.1.1'"));
+                }
+                finally
+                {
+                    Fin(38);
+                    Sql("DELETE FROM devices WHERE address LIKE '38.%'; DELETE FROM sub_controllers WHERE address LIKE '38.%'; DELETE FROM controllers WHERE address = '38.1'");
+                }
+            }
+        }
+
         internal static int FreePort()
         {
             var l = new TcpListener(IPAddress.Loopback, 0);
