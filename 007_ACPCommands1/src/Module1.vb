@@ -390,7 +390,7 @@ anyError:
                     ' All six keys are written outside the events folder, and only the finished
                     ' file is copied in before the working copy is deleted. Because of Resume
                     ' Next, a failed copy still reaches Kill, so that event is lost.
-                    FileCopy(LocalPath & "\" & filename, LocalPath & "\events\" & filename)
+                    FileCopy(LocalPath & "\" & filename, LocalPath & "\Events\" & filename)
                     Kill(LocalPath & "\" & filename)
                 End If
             Case 101 To 103 'we "acknowledge these events so they get saved"
@@ -403,7 +403,7 @@ anyError:
                     Write_Info2("OS", "3", c, LocalPath & "\" & filename)
                     Write_Info2("OS", "4", Str(lt), LocalPath & "\" & filename)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & filename)
-                    FileCopy(LocalPath & "\" & filename, LocalPath & "\events\" & filename)
+                    FileCopy(LocalPath & "\" & filename, LocalPath & "\Events\" & filename)
                     Kill(LocalPath & "\" & filename)
                 End If
             Case Is = 999 'info on standard Output channel
