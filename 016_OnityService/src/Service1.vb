@@ -264,7 +264,7 @@ Public Class Service1
         ' This deletes the previous log for this driver, for example
         ' "C:\Site\drivers\24000-7.log". Kill raises an error when the file is absent; the handler
         ' reports it and startup continues.
-        Kill(m_cnr.RemotePath & "\drivers\" & 24000 & "-" & m_cnr.Driver_ID & ".log")
+        Kill(m_cnr.RemotePath & "\Drivers\" & 24000 & "-" & m_cnr.Driver_ID & ".log")
         If m_cnr.Driver_ID = 0 Then
             m_cnr.Log_Error_Events("ERROR:  Driver ID is 0, could not find Computername:  " & OS.ComputerName & " in drivers table.")
         End If

@@ -274,7 +274,7 @@ Partial Module m_cnr
                                             For i As Integer = 1 To 5
                                                 ' zbuf is closed after each interval so the same
                                                 ' Recordset can be opened for the next one.
-                                                zbuf.Open(OS.TSQL("select * from timeschedules where timeschedule_ID =" & Val("0" & mbuf2(4)) & " and interval=" & i & " and region_id =" & lsnID))
+                                                zbuf.Open(OS.TSQL("select * from timeschedules where timeschedule_ID =" & Val("0" & mbuf2(4)) & " and [interval]=" & i & " and region_id =" & lsnID))
                                                 If Not zbuf.EOF Then
                                                     ' Times are padded to four digits before being
                                                     ' split, so 830 becomes "0830": hour 8, minute 30.

@@ -143,7 +143,7 @@ Partial Module m_cnr
         On Error Resume Next
         If Debug_Mode <= 0 Then Exit Sub
         fnum = FreeFile()
-        FileOpen(fnum, RemotePath & "\drivers\" & 24000 & "-" & Driver_ID & ".log", OpenMode.Append)
+        FileOpen(fnum, RemotePath & "\Drivers\" & 24000 & "-" & Driver_ID & ".log", OpenMode.Append)
         If ZULU_Time = 0 Then
             PrintLine(fnum, "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  " & m)
         Else

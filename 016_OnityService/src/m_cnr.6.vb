@@ -292,7 +292,7 @@ err_label:
                     Write_Info2("OS", "3", c, LocalPath & "\" & fn)
                     Write_Info2("OS", "4", Str(logt), LocalPath & "\" & fn)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & fn)
-                    FileCopy(LocalPath & "\" & fn, LocalPath & "\events\" & fn)
+                    FileCopy(LocalPath & "\" & fn, LocalPath & "\Events\" & fn)
                     Kill(LocalPath & "\" & fn)
                 End If
                 Exit Sub
@@ -318,7 +318,7 @@ err_label:
                     Write_Info2("OS", "3", c, LocalPath & "\" & fn)
                     Write_Info2("OS", "4", Str(logt), LocalPath & "\" & fn)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & fn)
-                    FileCopy(LocalPath & "\" & fn, LocalPath & "\events\" & fn)
+                    FileCopy(LocalPath & "\" & fn, LocalPath & "\Events\" & fn)
                     Kill(LocalPath & "\" & fn)
                 End If
                 Exit Sub

@@ -47,7 +47,7 @@ Partial Module m_cnr
 				For NextTimeschedule = 1 To 5
 					' Prefixing "0" makes an empty or non-numeric field read as 0, so the query
 					' still runs. For example, "12" becomes "012", which is 12.
-					.Open(OS.TSQL("select * from timeschedules where timeschedule_ID =" & Val("0" & PDA_Parts(4)) & " and interval=" & NextTimeschedule & " and region_id =" & PDA_drive_id))
+					.Open(OS.TSQL("select * from timeschedules where timeschedule_ID =" & Val("0" & PDA_Parts(4)) & " and [interval]=" & NextTimeschedule & " and region_id =" & PDA_drive_id))
 					If Not .EOF Then
 						'UPGRADE_WARNING: Couldn't resolve default property of object Auto_Lock_Sched_RS.Fields().Value. Click for more: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
 						Lock_Mode_A = Right("0000" & Auto_Lock_Sched_RS.Fields("begin_time").Value, 4)

@@ -63,8 +63,8 @@ Module m_data
                         PID = CSng(rsPerson.Fields("ID").Value)
                         Select Case evt
                             Case "RO001", "RO002", "RO020", "RO021", "RO024", "RO025", "RO044", "RO045", "RO071", "RO074", "RO075"
-                                DB_Access.Execute("update Personnel set [last_reader] = '" & Replace(Padr, "'", "''") & "' where id = " & PID)
-                                DB_Access.Execute("update Personnel set [last_used] = " & dt & " where id = " & PID)
+                                DB_Access.Execute(OS.TSQL("update Personnel set [last_reader] = '" & Replace(Padr, "'", "''") & "' where id = " & PID))
+                                DB_Access.Execute(OS.TSQL("update Personnel set [last_used] = " & dt & " where id = " & PID))
                                 Select Case evt
                                     Case "RO001", "RO002", "RO024", "RO025", "RO074", "RO075"
                                         aiId = Val("0" & rsPerson.Fields("ai_id").Value)

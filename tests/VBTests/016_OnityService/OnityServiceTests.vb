@@ -1,8 +1,9 @@
+Imports System.IO
 Imports Xunit
 Imports IS2000Common
 Imports Onity_Service
 
-Namespace VBTests.OnityService016
+Namespace OnityService016
     Public Class OnityServiceTests
         Private Shared Function Msg(ByVal c As UInteger, ByVal line As String) As ISMessage
             Dim m As New ISMessage With {.ControllerID = c}
@@ -32,6 +33,21 @@ Namespace VBTests.OnityService016
             Assert.Equal("15", m_cnr.Controller(2).Lock_Battery_Level(32))
             Assert.Equal(3S, m_cnr.STAT_CNTRL(2, 32, 2))
             Assert.Equal(3S, m_cnr.Write_Status(2))
+        End Sub
+
+        <Fact>
+        Public Sub AuditLineOfALockBecomesAnEvent()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "onity016-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir & "/Events")
+            m_cnr.Start_Main()
+            m_cnr.Set_ConneX(1)
+            m_cnr.Driver_ID = 1601 : m_cnr.LocalPath = dir : m_cnr.RemotePath = dir
+            ReDim m_cnr.Controller(254)
+            ' The WAP line goes to the driver's Events folder as a file; the next pass logs it as an IS2000 event.
+            m_cnr.Handle_WAP_Message(Msg(1, "AUDIT 1 event=FORCED_ENTRY"))
+            m_cnr.Process_Evt_Files()
+            Dim logged = Directory.GetFiles(dir & "/Events", "*.evn").Select(Function(f) CStr(OS.IS2_Lib.xKeyShow(File.ReadAllText(f), "IMY"))).ToList()
+            Assert.Contains(logged, Function(l) l.Contains("'1601.1.1.I1'") And l.Contains("'IO008'"))
         End Sub
     End Class
 End Namespace
