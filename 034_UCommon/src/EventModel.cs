@@ -26,6 +26,18 @@ namespace UCommon
         AUX_IO = Monitor,
         OUTPUT = Control,
         SYSTEM_EVENT = Driver,
+        // Names the Z9 controllers use.
+        ControllerSystem = Controller,
+        Database = Controller,
+        EC = Controller,
+        Gateway = Controller,
+        Hardware = Controller,
+        SoftwareInstallationConfiguration = Controller,
+        esPanel = SubController,
+        esInput = Monitor,
+        IO = Monitor,
+        esOutput = Control,
+        MOS = Door,
     }
 
     /// <summary>

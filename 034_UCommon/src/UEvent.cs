@@ -29,6 +29,10 @@ namespace UCommon
         public string PersonnelID { get; set; } = string.Empty;
         public EventSource Source { get; set; } = EventSource.Reader;
         public Dictionary<string, string> ExtraData { get; set; } = new Dictionary<string, string>();
+        /// <summary>
+        /// The name some drivers give ExtraData: the same dictionary.
+        /// </summary>
+        public Dictionary<string, string> Parameters { get => ExtraData; set => ExtraData = value; }
 
         /// <summary>
         /// Performs this class deep copy. Use this to perform true copy rather than new reference

@@ -73,7 +73,19 @@ namespace UCommon.AccessControl
         tranSrcIPS = 0x16,   
         tranSrcSioEmg = 0x17,
         tranSrcLoginService = 0x18,
-        UNKNOWN = 0xFF
+        UNKNOWN = 0xFF,
+        // Names the Z9 controller uses for the sources above (SCP = controller, SIO = expansion board,
+        // ACR = reader, MP = monitor point).
+        Controller = tranSrcScpLcl,
+        ExpansionBoard = tranSrcSioCom,
+        PowerSupply = tranSrcSioPwr,
+        Supervisory = tranSrcSioTmpr,
+        Door = tranSrcAcrDoor,
+        ValidCard = tranSrcACR,
+        PartitionArm = tranSrcArea,
+        TimeZone = tranSrcTimeZone,
+        Sensor = tranSrcMP,
+        BadCard = 0x100,
     }
     /// <summary>
     /// Numbering has gaps, for example 0x1C, 0x1E and 0x1F. UNKNOWN (0xFF) is the default used by
@@ -119,7 +131,12 @@ namespace UCommon.AccessControl
         tranTypeAcrExtFeatureStls = 0x40,   
         tranTypeAcrExtFeatureCoS = 0x41, 
         tranTypeI64CardFullAAM = 0x45,
-        UNKNOWN = 0xFF
+        UNKNOWN = 0xFF,
+        // Names the Z9 controller uses.
+        AcrMode = tranTypeAcr,
+        Door = tranTypeCoSDoor,
+        AcrAccess = tranTypeCardFull,
+        AcrBroken = 0x100,
     }
 
     /// <summary>
@@ -201,6 +218,16 @@ namespace UCommon.AccessControl
         KEYPAD_ONLY_OR_VIP = 0x51,
         CARD_WITH_VIP_OVERRIDE = 0x52,
         CARD_WITH_VIP_OVERRIDE_AND_PIN = 0x53,
+        // Names the Z9 controllers use: door modes they convert from the IS2000 reader modes.
+        CardMore = CardAndPIN,
+        CardThenPin = CardAndPIN,
+        SinglePinOnly = PIN,
+        PinOnly = PIN,
+        Denied = Disabled,
+        CardAndFacilityCode = Facility,
+        PinThenCard = 0x54,
+        FreeAccess = 0x55,
+        DOOR_TIMED = 0x56,
     }
     public enum ReaderInterfaceType
     {
@@ -211,6 +238,9 @@ namespace UCommon.AccessControl
         RS485HD = OSDP,
         RS485_HALF = OSDP,
         RS485HD_READER = OSDP,
+        // Names the Z9 controllers use.
+        HID = Wiegand,
+        RS485Standard = OSDP,
     }
     /// <summary>
     /// Values are implicit, 0 to 4, so inserting a member shifts every later value.
@@ -221,7 +251,12 @@ namespace UCommon.AccessControl
         On,       
         Off,        
         Momentary,        
-        Repeating
+        Repeating,
+        // Names the Z9 controller uses, by the action each sends: STRIKE energises (on), OVERRIDE_ON
+        // de-energises (off), PULSE pulses for the output's pulse time.
+        STRIKE = On,
+        OVERRIDE_ON = Off,
+        PULSE = Momentary,
     }
     /// <summary>
     /// Codes skip 0x0C, 0x15, 0x16 and 0x1A, and jump to 0x7E/0x7F for the delays. The member
@@ -258,6 +293,27 @@ namespace UCommon.AccessControl
         DelayS = 0x7F,
         ExeucteDOSCommandFile = 0x1F,
         SendEmail = 0x21,
+        // Names the Z9 controller uses for the IS2000 macro codes above; the rest are its own steps, which
+        // no IS2000 code carries (0x100 and up).
+        WriteOut = ControlPointCommand,
+        Delay = DelayS,
+        ReadInput = MonitorPointMask,
+        PartitionDisarm = MomentaryUnlock,
+        Door = ReaderMode,
+        SetVariable = TriggerVariable,
+        RunTrigger = MacroControl,
+        Accelerate = 0x100,
+        PartitionArm = 0x101,
+        Comment = 0x102,
+        PartitionBypass = 0x103,
+        UpdateAccessLevel = 0x104,
+        Stop = 0x105,
+        Start = 0x106,
+        UpdateDeviceLabel = 0x107,
+        SendEvent = 0x108,
+        SendApiMessage = 0x109,
+        SendPdf = 0x10A,
+        Remote = 0x10B,
     }
     /// <summary>
     /// Implicit values 0..3. The zero member, NormallyClosed, is what an unset Supervision holds.
@@ -274,6 +330,15 @@ namespace UCommon.AccessControl
         SPST = NormallyClosed,
         SPST_NO = NormallyOpen,
         NONE = 4,
+        // Names the Z9 controllers use (double-balanced = end-of-line resistor supervision).
+        NormalClosed = NormallyClosed,
+        NormalClose = NormallyClosed,
+        NC = NormallyClosed,
+        NormalOpen = NormallyOpen,
+        NO = NormallyOpen,
+        DoubleBalancedSeries = NormallyClosed1k_2k,
+        DoubleBalancedParallel = NormallyOpen1k_2k,
+        Both = 5,
     }
     /// <summary>
     /// Intervals starts as an empty list, never null. Dates start at DateTime.MinValue until they

@@ -64,7 +64,7 @@ namespace UCommon.Base
         /// <summary>
         /// isPriority has no effect here; every command joins the same queue in arrival order.
         /// </summary>
-        public void QueueCommand(UCommand cmd, bool isPriority)
+        public void QueueCommand(UCommand cmd, bool isPriority = false)
         {
             _commandQueue.Enqueue(cmd);
         }

@@ -22,5 +22,11 @@ namespace UCommon.Enum
         None = 0,
         Reader = 1,
         Area = 2,
+        // Names the Z9 controllers use: soft/local passback is kept per reader, hard/global per area.
+        Local = Reader,
+        SoftAPB = Reader,
+        AntiPassback = Reader,
+        Global = Area,
+        HardAPB = Area,
     }
 }

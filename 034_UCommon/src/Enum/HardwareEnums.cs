@@ -18,6 +18,10 @@ namespace UCommon.Enum
         // Names the Axis driver uses: a door of its own, and a reader that only monitors its master door.
         DOOR = Single,
         MONITOR_ONLY = Secondary,
+        // Names the Z9 controllers use for an access point paired with a master (MasterAP).
+        Slave = Secondary,
+        APGroup1 = Secondary,
+        Exclusive = Secondary,
     }
    
     /// <summary>
@@ -30,7 +34,12 @@ namespace UCommon.Enum
         MaskDoorHeld,
         UnmaskDoorHeld,
         StrikeMasked,
-        StrikeNormal
+        StrikeNormal,
+        // Names the Z9 controller uses: door reader-mode changes and unlock sent through door masking.
+        CardOnly = 6,
+        Both = 7,
+        PinOnly = 8,
+        Unlock = 9,
     }
     
 }

@@ -10,6 +10,11 @@ namespace UCommon.Enum
         Disabled = 0x03, 
         Enabled = 0x04, 
         Release = 0x05, 
-        Reset = 0x06 
+        Reset = 0x06,
+        // Names the Z9 controller uses.
+        EnableSchedule = Enabled,
+        DisableSchedule = Disabled,
+        UnlockSchedule = EnabledUntilNextSchedule,
+        LockSchedule = DisabledUntilNextSchedule,
     }
 }

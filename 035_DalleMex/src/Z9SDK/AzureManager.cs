@@ -352,7 +352,7 @@ namespace DalleMex.Z9SDK
                     {
                         ControllerID = controllerID,
                         IPAddress = task.Address,
-                        CommandType = UCommandType.Reset
+                        CommandType = UCommandType.RebootController
                     };
                     QueueCommand(c);
 

@@ -170,7 +170,7 @@ namespace DalleMex.Z9SDK
             // Clears the panel before the download so the new configuration replaces the old one
             // and is not merged with it.
             ClearPanel();
-            QueueDbChange(dbChange, UCommon.Base.UCommandType.Download);
+            QueueDbChange(dbChange, UCommon.Base.UCommandType.DownloadHardware);
         }
 
         /// <summary>
@@ -207,7 +207,7 @@ namespace DalleMex.Z9SDK
                     // initialised defaults.
                     switch (supervision)
                     {
-                        case SupervisionType.None:
+                        case SupervisionType.NONE:
                             z9Input.SensorConfig.Invert = false;
                             break;
                         case SupervisionType.Both:
@@ -496,7 +496,7 @@ namespace DalleMex.Z9SDK
             {
                 Logger.Error(ex);
             }
-            QueueDbChange(dbChange, UCommon.Base.UCommandType.Download);
+            QueueDbChange(dbChange, UCommon.Base.UCommandType.DownloadHardware);
         }
 
         /// <summary>

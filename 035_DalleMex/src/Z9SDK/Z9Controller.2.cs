@@ -182,7 +182,7 @@ namespace DalleMex.Z9SDK
                                                             subCtrlInfo.PanelType = UnityPanelType.UnityExtenderSupervision;
                                                             break;
                                                         default:
-                                                            subCtrlInfo.PanelType = UnityPanelType.Undefined;
+                                                            subCtrlInfo.PanelType = UnityPanelType.UNDEFINED;
                                                             break;
                                                     }
                                                 }

@@ -364,7 +364,7 @@ namespace DalleMex.Z9SDK
                             RestartController();
                         }
                         break;
-                    case UCommandType.RESET:
+                    case UCommandType.ResetController:
                         {
                             ResetController();
                         }

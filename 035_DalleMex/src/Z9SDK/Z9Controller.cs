@@ -249,7 +249,7 @@ namespace DalleMex.Z9SDK
                     ConsoleLogger.Debug($"Controller [{ControllerID}] - Card Format Downloaded Successful : [{success}]");
                     break;
                 case UCommandType.DownloadTimeSchedule:
-                case UCommandType.DeleteTimeSchedule:
+                case UCommandType.RemoveTimeSchedule:
                     ConsoleLogger.Info($"Controller [{ControllerID}] - Timeschedule Downloaded Successful : [{success}]");
                     eventArgs.EventCode = success ? "SE064" : "SE065";
                     DBQueryHelper(commandType);
@@ -288,7 +288,7 @@ namespace DalleMex.Z9SDK
                     eventArgs.EventCode = success ? "SE072" : "SE073";
                     DBQueryHelper(commandType);
                     break;
-                case UCommandType.Reset:
+                case UCommandType.ResetController:
                     ConsoleLogger.Debug($"Controller [{ControllerID}] - Factory Reset of controller Successful : [{success}]");
                     break;
                 case UCommandType.DeleteAccessLevels:

@@ -1076,7 +1076,7 @@ namespace DalleMex.Z9SDK
                 Logger.Error(ex);
             }
             // The change is queued whether or not conversion threw.
-            QueueDbChange(dbChange, UCommandType.DOWNLOAD);
+            QueueDbChange(dbChange, UCommandType.DownloadHardware);
         }
 
         /// <summary>
