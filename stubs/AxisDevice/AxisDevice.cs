@@ -5,14 +5,20 @@
 // namespace, with a minimal response holding one door, its access point and its reader/relay assignment,
 // and the event stream /axis-media/media.amp?...event=on, one metadata XML document per line.
 // Each line typed on stdin (or passed to Emit) is sent to the connected event streams.
-// Every request seen is printed as "cgi <path>" or "soap <Operation>".
-// Usage: mono AxisDevice.exe <port> [user] [password]
+// POST /vapix/eventlogger (JSON FetchEvents) answers from the device's event log: each JSON line typed on stdin
+// (or passed to Log) is one logged event ({"UtcTime":..., "KeyValues":[{"Key":..,"Value":..}]}), numbered by rowid.
+// With a PKCS#12 file (as the DalleMex driver, which always uses https) every connection is TLS.
+// Every request seen is printed as "cgi <path>", "soap <Operation>" or "json <Operation>".
+// Usage: mono AxisDevice.exe <port> [user] [password] [cert.pfx]
 using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
+using System.Net.Security;
 using System.Net.Sockets;
+using System.Security.Authentication;
+using System.Security.Cryptography.X509Certificates;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
@@ -29,6 +35,8 @@ namespace AxisDevice
         readonly List<Stream> _streams = new List<Stream>();
         readonly string _nonce = Guid.NewGuid().ToString("N");
         public readonly List<string> Seen = new List<string>();
+        public X509Certificate2 Certificate;
+        readonly List<Newtonsoft.Json.Linq.JObject> _eventLog = new List<Newtonsoft.Json.Linq.JObject>();
         public readonly Dictionary<string, string> Params = new Dictionary<string, string>
         {
             { "root.Properties.System.SerialNumber", "ACCC8E000001" },
@@ -96,10 +104,16 @@ namespace AxisDevice
 
         void Serve(TcpClient client)
         {
-            var stream = client.GetStream();
+            Stream stream = client.GetStream();
             bool keep = false;
             try
             {
+                if (Certificate != null)
+                {
+                    var ssl = new SslStream(stream, false);
+                    ssl.AuthenticateAsServer(Certificate, false, SslProtocols.Tls12, false);
+                    stream = ssl;
+                }
                 while (true)
                 {
                     string head = ReadHead(stream);
@@ -126,7 +140,9 @@ namespace AxisDevice
                         return;
                     }
                     string type = "text/plain", answer;
-                    if (path.StartsWith("/vapix/")) { answer = SoapAnswer(Encoding.UTF8.GetString(body).TrimStart((char)0xFEFF)); type = "application/soap+xml; charset=utf-8"; }
+                    if (path == "/vapix/eventlogger") { answer = JsonAnswer(Encoding.UTF8.GetString(body)); type = "application/json"; }
+                    else if (path.StartsWith("/vapix/")) { answer = SoapAnswer(Encoding.UTF8.GetString(body).TrimStart((char)0xFEFF)); type = "application/soap+xml; charset=utf-8"; }
+                    else if (path == "/axis-cgi/time.cgi" && body.Length > 0) { answer = TimeAnswer(Encoding.UTF8.GetString(body)); type = "application/json"; }
                     else { Note("cgi " + target); answer = CgiAnswer(path, target.Contains("?") ? target.Substring(target.IndexOf('?') + 1) : ""); }
                     byte[] data = Encoding.UTF8.GetBytes(answer);
                     Write(stream, "HTTP/1.1 200 OK\r\nContent-Type: " + type + "\r\nContent-Length: " + data.Length + "\r\n\r\n");
@@ -172,6 +188,53 @@ namespace AxisDevice
             string inner = Lists.TryGetValue(op.Name.LocalName, out var l) ? l : "";
             var response = XElement.Parse("<" + op.Name.LocalName + "Response xmlns=\"" + ns + "\">" + inner + "</" + op.Name.LocalName + "Response>");
             return new XDocument(new XElement(Soap + "Envelope", new XAttribute(XNamespace.Xmlns + "SOAP-ENV", Soap), new XElement(Soap + "Body", response))).ToString(SaveOptions.DisableFormatting);
+        }
+
+        /// <summary>The JSON time API (time.cgi): getDateTimeInfo answers the clock and the IANA zone; setDateTime/setTimeZone keep what is sent.</summary>
+        string TimeAnswer(string request)
+        {
+            var req = Newtonsoft.Json.Linq.JObject.Parse(request);
+            string method = (string)req["method"];
+            Note("json time.cgi " + method);
+            var data = new Newtonsoft.Json.Linq.JObject();
+            lock (Params)
+            {
+                if (method == "setTimeZone" && req["params"]?["timeZone"] != null) Params["root.Time.TimeZone"] = (string)req["params"]["timeZone"];
+                if (method == "getDateTimeInfo")
+                {
+                    data["localDateTime"] = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ss");
+                    data["timeZone"] = Params.TryGetValue("root.Time.TimeZone", out var tz) ? tz : "Etc/UTC";
+                }
+            }
+            return new Newtonsoft.Json.Linq.JObject { { "apiVersion", "1.0" }, { "method", method }, { "data", data } }.ToString();
+        }
+
+        /// <summary>Adds one event to the device's event log (what FetchEvents returns).</summary>
+        public void Log(string json)
+        {
+            var e = Newtonsoft.Json.Linq.JObject.Parse(json);
+            lock (_eventLog)
+            {
+                e["rowid"] = _eventLog.Count + 1;
+                if (e["UtcTime"] == null) e["UtcTime"] = DateTime.UtcNow.ToString("yyyy-MM-ddTHH:mm:ssZ");
+                _eventLog.Add(e);
+            }
+        }
+
+        string JsonAnswer(string request)
+        {
+            var req = Newtonsoft.Json.Linq.JObject.Parse(request);
+            var op = req.Properties().First();
+            Note("json " + op.Name);
+            var p = (Newtonsoft.Json.Linq.JObject)op.Value;
+            long after = (long?)p["RowID"] ?? 0;
+            int limit = (int?)p["Limit"] ?? 100;
+            DateTime start = (DateTime?)p["Start"] ?? DateTime.MinValue;
+            lock (_eventLog)
+            {
+                var found = _eventLog.Where(e => (long)e["rowid"] > after && ((DateTime)e["UtcTime"]).ToUniversalTime() >= start.ToUniversalTime()).ToList();
+                return new Newtonsoft.Json.Linq.JObject { { "Event", new Newtonsoft.Json.Linq.JArray(found.Take(limit)) }, { "More", found.Count > limit } }.ToString();
+            }
         }
 
         bool Authorized(string method, string target, Dictionary<string, string> headers)
@@ -247,11 +310,13 @@ namespace AxisDevice
         static void Main(string[] args)
         {
             var device = new AxisDeviceStandIn(int.Parse(args[0]), args.Length > 1 ? args[1] : "root", args.Length > 2 ? args[2] : "pass");
+            if (args.Length > 3) device.Certificate = new X509Certificate2(args[3], "");
             device.RequestSeen += what => Console.WriteLine(what);
             device.Start();
             Console.WriteLine("A1001 stand-in on 127.0.0.1:" + args[0]);
             string line;
-            while ((line = Console.ReadLine()) != null) if (line.Trim().Length > 0) device.Emit(line);
+            while ((line = Console.ReadLine()) != null)
+                if (line.Trim().StartsWith("{")) device.Log(line); else if (line.Trim().Length > 0) device.Emit(line);
             Thread.Sleep(Timeout.Infinite);
         }
     }

@@ -263,6 +263,15 @@ namespace DalleMex.Axis
             _scheduleService.ClientCredentials.HttpDigest.AllowedImpersonationLevel = TokenImpersonationLevel.Impersonation;
             _eventService.ClientCredentials.HttpDigest.AllowedImpersonationLevel = TokenImpersonationLevel.Impersonation;
             _onvifDoorControlService.ClientCredentials.HttpDigest.AllowedImpersonationLevel = TokenImpersonationLevel.Impersonation;
+            // Mono's HTTP channel takes the digest account from ClientCredentials.UserName only: copy it across on open.
+            foreach (ChannelFactory factory in new ChannelFactory[] { _pacsAxisService.ChannelFactory, _axisDoorService.ChannelFactory, _axisIOService.ChannelFactory,
+                _axisIDpointService.ChannelFactory, _scheduleService.ChannelFactory, _eventService.ChannelFactory, _onvifDoorControlService.ChannelFactory })
+                factory.Opening += (s, e) =>
+                {
+                    var credentials = ((ChannelFactory)s).Credentials;
+                    credentials.UserName.UserName = credentials.HttpDigest.ClientCredential.UserName;
+                    credentials.UserName.Password = credentials.HttpDigest.ClientCredential.Password;
+                };
 
             #endregion Setup Services
 
