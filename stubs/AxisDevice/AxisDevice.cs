@@ -2,7 +2,8 @@
 // port of the controller's row (controllers.baud_rate) and asks for HTTP digest auth (user/password given
 // on the command line). It answers the CGI calls (param.cgi list/update, date.cgi, io/port.cgi, restart ...),
 // the SOAP 1.2 operations posted to /vapix/services (and /vapix/axrio), matched by operation name in any
-// namespace, with a minimal response holding one door, its access point and its reader/relay assignment,
+// namespace, with a minimal response holding one door, its access point and its reader/relay assignment;
+// Set* operations keep the objects sent and answer their tokens (GetCredentialStatistics counts the credentials),
 // and the event stream /axis-media/media.amp?...event=on, one metadata XML document per line.
 // Each line typed on stdin (or passed to Emit) is sent to the connected event streams.
 // POST /vapix/eventlogger (JSON FetchEvents) answers from the device's event log: each JSON line typed on stdin
@@ -47,11 +48,16 @@ namespace AxisDevice
             { "root.Time.POSIXTimeZone", "GMT0" },
         };
         // Inner XML of the list answers: one door, its access point (reader IdPoint1) and the IO assignment.
+        /// <summary>The objects sent by Set* operations, by kind (Credential, Schedule, ...) and token.</summary>
+        public readonly Dictionary<string, Dictionary<string, XElement>> Stored = new Dictionary<string, Dictionary<string, XElement>>();
+        Dictionary<string, XElement> Objects(string kind) { if (!Stored.ContainsKey(kind)) Stored[kind] = new Dictionary<string, XElement>(); return Stored[kind]; }
         static readonly Dictionary<string, string> Lists = new Dictionary<string, string>
         {
             { "GetDoorList", "<Door token=\"Door1\"/>" },
             { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
-            { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token></IoUser></IoAssignment>" },
+            { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token><Usage>IdPoint</Usage></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token><Usage>DoorLock</Usage></IoUser></IoAssignment>" },
+            { "GetCredentialStatistics", "<CredentialStatistics><NumberOfCredentials>0</NumberOfCredentials><NumberOfDisabledCredentials>0</NumberOfDisabledCredentials></CredentialStatistics>" },
+            { "GetDoorState", "<DoorState><DoorPhysicalState>Closed</DoorPhysicalState><DoorMode>Locked</DoorMode></DoorState>" },
         };
 
         public AxisDeviceStandIn(int port, string user, string password)
@@ -185,8 +191,25 @@ namespace AxisDevice
             var op = XDocument.Parse(request).Root.Element(Soap + "Body").Elements().First();
             Note("soap " + op.Name.LocalName);
             XNamespace ns = op.Name.Namespace;
-            string inner = Lists.TryGetValue(op.Name.LocalName, out var l) ? l : "";
-            var response = XElement.Parse("<" + op.Name.LocalName + "Response xmlns=\"" + ns + "\">" + inner + "</" + op.Name.LocalName + "Response>");
+            string name = op.Name.LocalName, inner = Lists.TryGetValue(name, out var l) ? l : "";
+            var response = XElement.Parse("<" + name + "Response xmlns=\"" + ns + "\">" + inner + "</" + name + "Response>");
+            lock (Stored)
+            {
+                // Set<Kind> keeps each object sent under its token (made when empty) and answers the tokens; Remove<Kind> drops them.
+                if (name.StartsWith("Set"))
+                    foreach (var item in op.Elements().Where(e => e.HasElements || e.HasAttributes))
+                    {
+                        string token = (string)item.Attribute("token") ?? (string)item.Elements().FirstOrDefault(e => e.Name.LocalName == "token");
+                        if (string.IsNullOrEmpty(token)) token = Guid.NewGuid().ToString("N");
+                        Objects(name.Substring(3))[token] = item;
+                        response.Add(new XElement(ns + "Token", token));
+                    }
+                if (name.StartsWith("Remove"))
+                    foreach (var token in op.Elements().Where(e => e.Name.LocalName == "Token")) Objects(name.Substring(6)).Remove(token.Value);
+                if (name == "GetCredentialStatistics")
+                    response.Add(new XElement(ns + "CredentialStatistics", new XElement(ns + "NumberOfCredentials", Objects("Credential").Count),
+                        new XElement(ns + "NumberOfDisabledCredentials", Objects("Credential").Values.Count(c => c.Elements().Any(e => e.Name.LocalName == "Enabled" && e.Value == "false")))));
+            }
             return new XDocument(new XElement(Soap + "Envelope", new XAttribute(XNamespace.Xmlns + "SOAP-ENV", Soap), new XElement(Soap + "Body", response))).ToString(SaveOptions.DisableFormatting);
         }
 

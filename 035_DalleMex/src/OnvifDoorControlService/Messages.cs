@@ -4,8 +4,10 @@ namespace DalleMex.OnvifDoorControlService {
     [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
     public interface DoorControlPort {
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/GetServiceCapabilities", ReplyAction="*")]
+        [return: System.ServiceModel.MessageParameterAttribute(Name="Capabilities")]
         ServiceCapabilities GetServiceCapabilities();
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/GetServiceCapabilities", ReplyAction="*")]
+        [return: System.ServiceModel.MessageParameterAttribute(Name="Capabilities")]
         System.Threading.Tasks.Task<ServiceCapabilities> GetServiceCapabilitiesAsync();
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/GetDoorInfoList", ReplyAction="*")]
         GetDoorInfoListResponse GetDoorInfoList(GetDoorInfoListRequest request);
@@ -16,8 +18,10 @@ namespace DalleMex.OnvifDoorControlService {
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/GetDoorInfo", ReplyAction="*")]
         System.Threading.Tasks.Task<GetDoorInfoResponse> GetDoorInfoAsync(GetDoorInfoRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/GetDoorState", ReplyAction="*")]
+        [return: System.ServiceModel.MessageParameterAttribute(Name="DoorState")]
         DoorState GetDoorState(string Token);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/GetDoorState", ReplyAction="*")]
+        [return: System.ServiceModel.MessageParameterAttribute(Name="DoorState")]
         System.Threading.Tasks.Task<DoorState> GetDoorStateAsync(string Token);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.onvif.org/ver10/doorcontrol/wsdl/AccessDoor", ReplyAction="*")]
         AccessDoorResponse AccessDoor(AccessDoorRequest request);
