@@ -20,9 +20,7 @@ namespace UCommon
         AuxInput = Monitor,
         Host = Driver,
         // Names the Axis driver uses.
-        CONTROLLER = Controller,
         AccessController = Controller,
-        READER = Reader,
         AUX_IO = Monitor,
         OUTPUT = Control,
         SYSTEM_EVENT = Driver,

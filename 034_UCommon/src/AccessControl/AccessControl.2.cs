@@ -207,8 +207,6 @@ namespace UCommon.AccessControl
         DualCredentialOnly = Primary_And_Secondary,
         MomentaryUnlockNormal = Momentary,
         DIR_TO_READER = Momentary,
-        UNLOCKED = Unlocked,
-        DISABLED = Disabled,
         CARD_RAW = CardRaw_Only,
         CARD_RAW_AND_PIN = CardRaw_And_PIN,
         CARD_RAW_OR_PIN = CardRaw_Or_PIN,
@@ -234,7 +232,6 @@ namespace UCommon.AccessControl
         Wiegand = 0,
         OSDP = 1,
         // Names the Axis driver uses (RS-485 half duplex is the OSDP line).
-        WIEGAND = Wiegand,
         RS485HD = OSDP,
         RS485_HALF = OSDP,
         RS485HD_READER = OSDP,

@@ -2,7 +2,8 @@ namespace UCommon.Base
 {
     /// <summary>
     /// The underlying type is byte, so codes must stay within 0..255. Values run 0..76 with no
-    /// gaps. Hex notation stops after 0x09 and decimal takes over from 10.
+    /// gaps. Hex notation stops after 0x09 and decimal takes over from 10. The names the drivers
+    /// add take 77..89, 120 and 121, or are another name of an existing command.
     /// </summary>
     public enum UCommandType : byte
     {

@@ -25,7 +25,7 @@ namespace UCommon.Enum
     }
    
     /// <summary>
-    /// Values are implicit, 0 to 5.
+    /// Values are implicit, 0 to 5; the Z9 names take 6 to 9.
     /// </summary>
     public enum DoorMaskType : int
     {

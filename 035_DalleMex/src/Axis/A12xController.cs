@@ -233,10 +233,10 @@ namespace DalleMex.Axis
                 // A Wiegand reader takes priority. RS-485 half-duplex readers are configured only
                 // when no reader in the list uses Wiegand, so both kinds are never configured
                 // together.
-                bool isReader1Wiegand = readers.Any(z => z.ReaderInterface == ReaderInterfaceType.WIEGAND);
+                bool isReader1Wiegand = readers.Any(z => z.ReaderInterface == ReaderInterfaceType.Wiegand);
                 foreach (Reader reader in readers)
                 {
-                    if (reader.ReaderInterface == ReaderInterfaceType.WIEGAND ||
+                    if (reader.ReaderInterface == ReaderInterfaceType.Wiegand ||
                         (reader.ReaderInterface == ReaderInterfaceType.RS485_HALF && !isReader1Wiegand))
                     {
 

@@ -590,7 +590,7 @@ namespace DalleMex.Axis
                     UEventArgs e = new UEventArgs()
                     {
                         ControllerID = ControllerID,
-                        Source = EventSource.CONTROLLER,
+                        Source = EventSource.Controller,
                         EventTime = panelTime,
                         EventCode = "SE100"
                     };
@@ -713,7 +713,7 @@ namespace DalleMex.Axis
                         SubControllerID = 0,
                         EventCode = "SE099", // Panel Information Retrieved
                         EventTime = timestamp,
-                        Source = EventSource.CONTROLLER,
+                        Source = EventSource.Controller,
                         UnixTimeMillis = (long)UConverter.DateTimeToEpochTime(timestamp)
                     };
 
@@ -843,7 +843,7 @@ namespace DalleMex.Axis
                         {
                             // Reader descriptions have the form "R<n>". For example, "R3" gives 3.
                             uint readerNumber = UInt32.Parse(reader.Description.TrimStart(new char[] { 'R' }));
-                            RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.READER, "RI902", String.Empty, DateTime.Now);
+                            RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.Reader, "RI902", String.Empty, DateTime.Now);
                         }
                     }
                     else
@@ -858,27 +858,27 @@ namespace DalleMex.Axis
                             // reader matching none of these reports no mode.
                             if (reader.AuthenticationProfile.Contains(AxisConstants.CARD_AND_PIN.token) || reader.AuthenticationProfile.Contains(AxisConstants.CARD_AND_PIN_NO_FACILITY.token))
                             {
-                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.READER, "RI907", String.Empty, DateTime.Now);
+                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.Reader, "RI907", String.Empty, DateTime.Now);
                             }
                             else if (reader.AuthenticationProfile.Contains(AxisConstants.CARD_ONLY.token) || reader.AuthenticationProfile.Contains(AxisConstants.CARD_ONLY_NO_FACILITY.token))
                             {
                                 if (reader.AuthenticationProfile.Contains(AxisConstants.PIN_ONLY.token))
                                 {
-                                    RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.READER, "RI908", String.Empty, DateTime.Now);
+                                    RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.Reader, "RI908", String.Empty, DateTime.Now);
                                     continue;
                                 }
                             }
                             if (reader.AuthenticationProfile.Contains(AxisConstants.CARD_ONLY.token) || reader.AuthenticationProfile.Contains(AxisConstants.CARD_ONLY_NO_FACILITY.token))
                             {
-                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.READER, "RI905", String.Empty, DateTime.Now);
+                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.Reader, "RI905", String.Empty, DateTime.Now);
                             }
                             else if (reader.AuthenticationProfile.Contains(AxisConstants.PIN_ONLY.token))
                             {
-                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.READER, "RI906", String.Empty, DateTime.Now);
+                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.Reader, "RI906", String.Empty, DateTime.Now);
                             }
                             else if (reader.AuthenticationProfile.Contains(AxisConstants.FACILITY_CODE.token))
                             {
-                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.READER, "RI904", String.Empty, DateTime.Now);
+                                RaiseSingleEvent(ControllerID, 0, readerNumber, EventSource.Reader, "RI904", String.Empty, DateTime.Now);
                             }
                         }
                     }
@@ -903,7 +903,7 @@ namespace DalleMex.Axis
                 SubControllerID = 0,
                 EventCode = "SE068",
                 EventTime = DateTime.Now,
-                Source = EventSource.CONTROLLER
+                Source = EventSource.Controller
             };
             var defaultSchedule = new string[] { "standard_always" };
             
@@ -1045,7 +1045,7 @@ namespace DalleMex.Axis
             {
                 ControllerID = ControllerID,
                 SubControllerID = 0,
-                Source = EventSource.CONTROLLER,
+                Source = EventSource.Controller,
                 EventCode = "SE066"
             };
 
@@ -1206,7 +1206,7 @@ namespace DalleMex.Axis
             {
                 ControllerID = ControllerID,
                 SubControllerID = 0,
-                Source = EventSource.CONTROLLER,
+                Source = EventSource.Controller,
                 EventCode = "SE064"
             };
             StringBuilder timescheduleDefinition;
@@ -1414,7 +1414,7 @@ namespace DalleMex.Axis
             {
                 ControllerID = ControllerID,
                 SubControllerID = 0,
-                Source = EventSource.CONTROLLER,
+                Source = EventSource.Controller,
                 EventCode = string.Empty
             };
 
@@ -1610,7 +1610,7 @@ namespace DalleMex.Axis
                     ControllerID = ControllerID,
                     SubControllerID = 0,
                     IPAddress = Address,
-                    Source = EventSource.READER
+                    Source = EventSource.Reader
                 };
 
                 string[] authProfiles = null;
@@ -1628,7 +1628,7 @@ namespace DalleMex.Axis
                     switch (mode)
                     {
                         case ReaderMode.DIR_TO_READER:
-                        case ReaderMode.UNLOCKED:
+                        case ReaderMode.Unlocked:
                             break;
 
                         // Every mode except momentary access and unlock locks the door first,
@@ -1687,7 +1687,7 @@ namespace DalleMex.Axis
                             _onvifDoorControlService.AccessDoor(tDoor.token, false, null, null, null, null);
                             break;
 
-                        case ReaderMode.UNLOCKED:
+                        case ReaderMode.Unlocked:
                             _onvifDoorControlService.UnlockDoor(tDoor.token, string.Empty, null);
                             chgReaderArgs.EventCode = "RI002";
                             break;
@@ -1729,7 +1729,7 @@ namespace DalleMex.Axis
                     SubControllerID = 0,
                     EventCode = "CREDSTAT", //Send Credential Stats
                     EventTime = DateTime.Now,
-                    Source = EventSource.CONTROLLER,
+                    Source = EventSource.Controller,
                     Data1 = result.NumberOfCredentials.ToString(),
                     Data2 = result.NumberOfDisabledCredentials.ToString()
                 };
@@ -1926,7 +1926,7 @@ namespace DalleMex.Axis
             string ret = string.Empty;
             switch (type)
             {
-                case ReaderInterfaceType.WIEGAND:
+                case ReaderInterfaceType.Wiegand:
                     ret = "Wiegand";
                     break;
 
@@ -2239,7 +2239,7 @@ namespace DalleMex.Axis
                                 switch (eventTopic)
                                 {
                                     case "Device/Casing/Open":
-                                        args.Source = EventSource.CONTROLLER;
+                                        args.Source = EventSource.Controller;
                                         // Open = 0 means the casing is closed (PO010). Any other
                                         // value reports it open (PO011).
                                         args.EventCode = (int)keyValues.FirstOrDefault(x => x["Key"].ToString().Equals("Open"))["Value"] == 0 ? "PO010" : "PO011"; 
@@ -2288,7 +2288,7 @@ namespace DalleMex.Axis
                                         var on1data = (string.IsNullOrEmpty(on1resource) || !LastCredentialPresent.ContainsKey(on1resource)) ? null : LastCredentialPresent[on1resource];
                                         var on1cardnumber = on1data == null ? null : on1data.FirstOrDefault(z => z["Key"].ToString().Equals("CardNr"));                                   
 
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
                                         args.EventCode = "RO022";
                                         args.DeviceID = readerNumber;
                                         args.Data2 = on1cardnumber == null ? string.Empty : on1cardnumber["Value"].ToString();
@@ -2306,7 +2306,7 @@ namespace DalleMex.Axis
                                         
                                         var data = (string.IsNullOrEmpty(resource) || !LastCredentialPresent.ContainsKey(resource)) ? null : LastCredentialPresent[resource];
                                         var cardnumber = data == null ? null : data.FirstOrDefault(z => z["Key"].ToString().Equals("CardNr"));
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
                                         args.EventCode = "RO024";
                                         args.DeviceID = readerNumber;
                                         args.Data2 = cardnumber == null ? string.Empty : cardnumber["Value"].ToString();
@@ -2316,7 +2316,7 @@ namespace DalleMex.Axis
                                     // Granted carries no event code, so it is never raised. The
                                     // taken or not-taken event that follows is reported instead.
                                     case "AccessControl/AccessGranted/Credential":
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
                                         break;
 
                                     case "AccessControl/Denied/Credential":
@@ -2325,7 +2325,7 @@ namespace DalleMex.Axis
                                         var resourceEntity = apoinEntity == null ? null : apoinEntity.IdPointDevice[0].IdPoint;
                                         var dataEntity = (string.IsNullOrEmpty(resourceEntity) || !LastCredentialPresent.ContainsKey(resourceEntity)) ? null : LastCredentialPresent[resourceEntity];
                                         var cardnumberEntity = dataEntity == null ? null : dataEntity.FirstOrDefault(z => z["Key"].ToString().Equals("CardNr"));
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
                                         args.DeviceID = readerNumber;
                                         args.Data2 = cardnumberEntity == null ? string.Empty : cardnumberEntity["Value"].ToString();
                                         args.CredentialID = credToken["Value"].ToString();
@@ -2355,7 +2355,7 @@ namespace DalleMex.Axis
                                         var tresourceEntity = apointEntity == null ? null : apointEntity.IdPointDevice[0].IdPoint;
                                         var tdataEntity = (string.IsNullOrEmpty(tresourceEntity) || !LastCredentialPresent.ContainsKey(tresourceEntity)) ? null : LastCredentialPresent[tresourceEntity];
                                         var tcardnumberEntity = tdataEntity == null ? null : tdataEntity.FirstOrDefault(z => z["Key"].ToString().Equals("CardNr"));
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
                                         args.EventCode = "RO040";
                                         args.DeviceID = readerNumber;
                                         args.Data2 = tcardnumberEntity == null ? string.Empty : tcardnumberEntity["Value"].ToString();
@@ -2366,7 +2366,7 @@ namespace DalleMex.Axis
                                         JToken credentialNumber = keyValues.FirstOrDefault(x => x["Key"].ToString().Equals("CardNr"));
                                         JToken cardData = keyValues.FirstOrDefault(x => x["Key"].ToString().Equals("Card"));
                                         args.DeviceID = readerNumber; 
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
 
                                         var deniedCardNumber = string.Empty;
                                         if (cardData != null && !string.IsNullOrEmpty(cardData["Value"].ToString()))
@@ -2400,7 +2400,7 @@ namespace DalleMex.Axis
 
                                     case "AccessControl/Denied/Anonymous":
                                         
-                                        args.Source = EventSource.READER;
+                                        args.Source = EventSource.Reader;
                                         args.EventCode = "RO017";
                                         args.DeviceID = readerNumber;
                                         break;
@@ -2481,7 +2481,7 @@ namespace DalleMex.Axis
                                                 case "Accessed": args.EventCode = "OO006"; break;
                                                 // Blocked is reported as a reader event rather than
                                                 // an output event.
-                                                case "Blocked": args.Source = EventSource.READER; args.EventCode = "RI010"; break;
+                                                case "Blocked": args.Source = EventSource.Reader; args.EventCode = "RI010"; break;
                                                 case "LockedDown": args.EventCode = "OO007"; break;
                                                 case "LockedOpen": args.EventCode = "OO008"; break;
                                                 case "DoubleLocked": args.EventCode = "OO009"; break;
@@ -2553,7 +2553,7 @@ namespace DalleMex.Axis
             switch (mode)
             {
 
-                case ReaderMode.DISABLED:
+                case ReaderMode.Disabled:
                     // A disabled reader keeps only REX, or no profiles at all.
                     ret = (containsREX) ? new string[] { AxisConstants.REX.token } : new string[0];
                     break;

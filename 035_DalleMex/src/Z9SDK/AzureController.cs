@@ -1035,7 +1035,7 @@ namespace DalleMex.Z9SDK
       DoorMode mode = null;
       switch (uDoorMode)
       {
-        case ReaderMode.CardOnly:
+        case ReaderMode.Card_Only:
         case ReaderMode.PinOnly:
         case ReaderMode.CardThenPin:
         case ReaderMode.PinThenCard:

@@ -132,7 +132,7 @@ namespace DalleMex.Z9SDK
             catch (Exception ex)
             {
                 Logger.Error(ex);
-                this.RaiseSingleEvent(ControllerID, 0, 0, UCommon.EventSource.CONTROLLER, "SE065", string.Empty);
+                this.RaiseSingleEvent(ControllerID, 0, 0, UCommon.EventSource.Controller, "SE065", string.Empty);
             }
         }
 
@@ -229,7 +229,7 @@ namespace DalleMex.Z9SDK
                 Logger.Error(ex);
                 if (isFullDownload)
                 {
-                    this.RaiseSingleEvent(ControllerID, 0, 0, UCommon.EventSource.CONTROLLER, "SE062", string.Empty);
+                    this.RaiseSingleEvent(ControllerID, 0, 0, UCommon.EventSource.Controller, "SE062", string.Empty);
                 }
             }
 
@@ -641,7 +641,7 @@ namespace DalleMex.Z9SDK
 
             // The RESET event is raised before the reset is queued, so it is reported even if the
             // queued action later fails.
-            this.RaiseSingleEvent(ControllerID, 0, 0, UCommon.EventSource.CONTROLLER, "RESET", string.Empty);
+            this.RaiseSingleEvent(ControllerID, 0, 0, UCommon.EventSource.Controller, "RESET", string.Empty);
             QueueDevAction(req, UCommandType.RESET_CONTROLLER);
         }
 

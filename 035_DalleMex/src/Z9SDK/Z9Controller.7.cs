@@ -401,7 +401,7 @@ namespace DalleMex.Z9SDK
 			Z9.Spcore.Proto.DoorMode stateSpecficationObject = null;
 			switch (uDoorMode)
 			{
-				case ReaderMode.CardOnly:
+				case ReaderMode.Card_Only:
 					stateSpecficationObject = CommonDoorModes.CARD_ONLY();
 					break;
 				case ReaderMode.CardMore:
