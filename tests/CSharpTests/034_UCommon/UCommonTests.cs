@@ -131,11 +131,12 @@ namespace CSharpTests.UCommon034
                 "118 0 1 3 6 1 2");
             Assert.Equal(new[] { "hardware 1 1 1 1", "formats 2 26", "schedules 3 1", "holidays 1", "acls 5", "users 12345 1234", "triggers 9 3" }, d.Calls);
             d.Calls.Clear();
-            // Device lines call the driver at once.
+            // Device lines call the driver at once. Enum values print by their own name, which one of
+            // several names of a value ToString gives is not fixed.
             d.Run("307 1 1.0.O1 3 5", "308 1 1.0.R1 2", "309 1 4 1", "310 1 4 0", "311 1 D1", "306 1 2 1", "314 1 7",
                 "313 1 2 4", "301 1", "322 1", "206 1 0 fw.bin", "302 1", "2305 1 12345 7 9");
-            Assert.Equal(new[] { "output 1 1.0.O1 Momentary 5", "reader 1 1.0.R1 2", "maskcontact 1 4 MaskDoorForced", "maskcontact 1 4 StrikeNormal",
-                "unlock 1 D1", "maskinput 1 2 True", "macro 1 7", "schedule 1 2 Enabled", "reboot 1", "reset 1", "firmware 1 0 fw.bin", "time 1",
+            Assert.Equal(new[] { $"output 1 1.0.O1 {RelayMode.Momentary} 5", "reader 1 1.0.R1 2", $"maskcontact 1 4 {DoorMaskType.MaskDoorForced}", $"maskcontact 1 4 {DoorMaskType.StrikeNormal}",
+                "unlock 1 D1", "maskinput 1 2 True", "macro 1 7", $"schedule 1 2 {ScheduleCommand.Enabled}", "reboot 1", "reset 1", "firmware 1 0 fw.bin", "time 1",
                 "delete 9 12345" }, d.Calls);
         }
 
