@@ -23,8 +23,8 @@ Public Class DoorDeck
 	Private Property DoorDeckAdminID As String = String.Empty
 	Private Property PublicKey As New Chilkat.PublicKey
 	Private Property PrivateKey As New Chilkat.PrivateKey
-	Private ReadOnly DOORDECK_ADDRESS As String = "api.doordeck.com"
-	Private ReadOnly DOORDECK_PORT As Integer = 443
+	Private ReadOnly DOORDECK_ADDRESS As String = LibFunctions.SettingOr("DoorDeck_Server", "api.doordeck.com")
+	Private ReadOnly DOORDECK_PORT As Integer = CInt(LibFunctions.SettingOr("DoorDeck_Port", "443"))
 	Public Property Username As String = String.Empty
 	Public Property Password As String = String.Empty
 

@@ -17,12 +17,12 @@ Public Class LibFunctions
 
     Public Declare Unicode Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As String, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     Public Declare Unicode Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringW" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Private Const API_DOMAIN As String = "stidmobile-id.com"
-    Private Const API_PORT As Integer = 9090
-    Private Const OAUTH_API_PORT As Integer = 9092
+    Private ReadOnly API_DOMAIN As String = SettingOr("STID_Server", "stidmobile-id.com")
+    Private ReadOnly API_PORT As Integer = CInt(SettingOr("STID_Port", "9090"))
+    Private ReadOnly OAUTH_API_PORT As Integer = CInt(SettingOr("STID_OAuth_Port", "9092"))
     Private Const API_BASE_PATH As String = "/api/"
-    Private Const API_ENDPOINT As String = "https://" & API_DOMAIN & ":9090/api"
-    Private Const OAUTH_API_ENDPOINT As String = "https://" & API_DOMAIN & ":9092/api"
+    Private ReadOnly API_ENDPOINT As String = $"https://{API_DOMAIN}:{API_PORT}/api"
+    Private ReadOnly OAUTH_API_ENDPOINT As String = $"https://{API_DOMAIN}:{OAUTH_API_PORT}/api"
 
     Private CPU_Counter As PerformanceCounter
     Private Memory_Counter As PerformanceCounter
@@ -70,6 +70,12 @@ Public Class LibFunctions
     Protected Shared ReadOnly DOOR_DECK_TIMER_SYNC_INTERVAL As Integer = 300000
     Friend Shared Property IS2Lib As New IS2000_Library.LibFunctions
 
+    ''' <summary>The registry setting OS\key (a service address that points elsewhere), or dflt when it is empty.</summary>
+    Friend Shared Function SettingOr(key As String, dflt As String) As String
+        Dim value As String = IS2Lib.ReadSys1("OS", key)
+        Return If(String.IsNullOrEmpty(value), dflt, value)
+    End Function
+
     Private ReadOnly SAFR_PAGE_SIZE As Integer = 100
     Private _username As String = String.Empty
     Private _password As String = String.Empty
@@ -79,7 +85,7 @@ Public Class LibFunctions
     Private _virgaEndpoint As Integer = 8084
     Private _cvosEndpoint As Integer = 8086
     Private _isSafrLocalServer As Boolean = False
-    Private ReadOnly SafrCoviCloudServer As String = "covi.real.com"
+    Private ReadOnly SafrCoviCloudServer As String = SettingOr("SAFR_Cloud_Server", "covi.real.com")
     Private InternalToken As String
     Private InternalTokenExpiration As DateTime = DateTime.MinValue
     Private BearerClientId As String = String.Empty

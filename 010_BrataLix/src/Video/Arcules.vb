@@ -13,20 +13,20 @@ Namespace Video
     Class Arcules
         Inherits BaseWebVms
 
-        Const ARCULES_SERVER As String = "https://msapi.arcules.com/v1"
-        Const ARCULES_SERVER_WSS As String = "wss://msapi.arcules.com/v1"
-        Const JWT_URI As String = ARCULES_SERVER & "/login"
-        Const ORG_URI As String = ARCULES_SERVER & "/organizations"
-        Const SITE_URI As String = ARCULES_SERVER & "/sites"
-        Const CAMERA_URI As String = ARCULES_SERVER & "/devices?type=video"
-        Const SEQUENCE_URI As String = ARCULES_SERVER & "/channels/{0}/sequences?from={1}&to={2}&type=recording"
+        Shared ReadOnly ARCULES_SERVER As String = $"https://{LibFunctions.SettingOr("Arcules_Server", "msapi.arcules.com")}/v1"
+        Shared ReadOnly ARCULES_SERVER_WSS As String = $"wss://{LibFunctions.SettingOr("Arcules_Server", "msapi.arcules.com")}/v1"
+        Shared ReadOnly JWT_URI As String = ARCULES_SERVER & "/login"
+        Shared ReadOnly ORG_URI As String = ARCULES_SERVER & "/organizations"
+        Shared ReadOnly SITE_URI As String = ARCULES_SERVER & "/sites"
+        Shared ReadOnly CAMERA_URI As String = ARCULES_SERVER & "/devices?type=video"
+        Shared ReadOnly SEQUENCE_URI As String = ARCULES_SERVER & "/channels/{0}/sequences?from={1}&to={2}&type=recording"
         ''' <summary>
         ''' The placeholders are {0} the camera's LocationId, {1} the access token and {2} the
         ''' controller's ec_1_physical_address, which is sent as org_id. PLAYBACK_URI uses the same
         ''' order.
         ''' </summary>
-        Const LIVE_URI As String = ARCULES_SERVER_WSS & "/channels/{0}/live?token={1}&org_id={2}&format=json&payload_format=default"
-        Const PLAYBACK_URI As String = ARCULES_SERVER_WSS & "/channels/{0}/playback?token={1}&org_id={2}&format=json&payload_format=default"
+        Shared ReadOnly LIVE_URI As String = ARCULES_SERVER_WSS & "/channels/{0}/live?token={1}&org_id={2}&format=json&payload_format=default"
+        Shared ReadOnly PLAYBACK_URI As String = ARCULES_SERVER_WSS & "/channels/{0}/playback?token={1}&org_id={2}&format=json&payload_format=default"
 
         Private Property AccessToken As String = String.Empty
 

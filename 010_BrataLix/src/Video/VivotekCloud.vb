@@ -18,7 +18,7 @@ Friend Class VivotekCloud
 	Private Property RefreshToken As String = String.Empty
 	Private Property ExpirationTime As DateTime = DateTime.MinValue
 
-	Private ReadOnly Property VIVOTEK_VORTEX_ENDPOINT As String = "https://api.dev.vortexcloud.com/v1"
+	Private ReadOnly Property VIVOTEK_VORTEX_ENDPOINT As String = $"https://{LibFunctions.SettingOr("Vortex_Server", "api.dev.vortexcloud.com")}/v1"
 
 	Public Function GetVortextAuthToken() As String
 		Dim retVal As String = String.Empty
