@@ -5,6 +5,7 @@ Imports Newtonsoft.Json.Linq
 Imports Xunit
 
 ''' <summary>010_BrataLix jobs through LibFunctions against MariaDB (db/setup.sh) and peers on 127.0.0.1.</summary>
+<Collection("BrataLix010")>
 Public Class BrataLixTests
     Private ReadOnly brx As New BrataLix.LibFunctions()
     Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "bratalix-" & Guid.NewGuid().ToString("N"))
@@ -13,16 +14,16 @@ Public Class BrataLixTests
         Directory.CreateDirectory(dir)
     End Sub
 
-    Private Shared Sub Sql(text As String, ParamArray values As Object())
+    Friend Shared Function Sql(text As String, ParamArray values As Object()) As Object
         Using c As New MySqlConnection("Server=localhost;Database=IS2000;User ID=is2000;Password=is2000"), cmd = c.CreateCommand()
             c.Open()
             cmd.CommandText = text
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
-            cmd.ExecuteNonQuery()
+            Return cmd.ExecuteScalar()
         End Using
-    End Sub
+    End Function
 
     <Fact>
     Public Sub WisenetCameraInfoAndPtz()
