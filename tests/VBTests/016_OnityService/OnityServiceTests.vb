@@ -49,5 +49,29 @@ Namespace OnityService016
             Dim logged = Directory.GetFiles(dir & "/Events", "*.evn").Select(Function(f) CStr(OS.IS2_Lib.xKeyShow(File.ReadAllText(f), "IMY"))).ToList()
             Assert.Contains(logged, Function(l) l.Contains("'1601.1.1.I1'") And l.Contains("'IO008'"))
         End Sub
+
+        <Fact>
+        Public Sub EncodeCommandWritesTheCardOnTheEncoder()
+            Dim root As String = AppDomain.CurrentDomain.BaseDirectory
+            Do Until Directory.Exists(Path.Combine(root, "stubs/OnityWAP")) : root = Path.GetDirectoryName(root.TrimEnd("/"c)) : Loop
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "onity016-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir & "/Commands")
+            ' The encoder stand-in's pseudo-terminal stands at COM97 in the working directory (opened under LD_PRELOAD of libptyline).
+            Using enc = Process.Start(New ProcessStartInfo("python3", root & "/stubs/OnityWAP/encoder.py " & Path.GetFullPath("COM97")) With {.RedirectStandardOutput = True, .UseShellExecute = False})
+                Try
+                    enc.StandardOutput.ReadLine()
+                    m_cnr.LocalPath = dir : m_cnr.Driver_ID = 1601
+                    ReDim m_cnr.Controller(254)
+                    File.WriteAllText(dir & "/Commands/enc.cm0", "34304 97 1 123456 1 2027-12-31 2026-12-15 1 0" & vbCrLf)
+                    m_cnr.Exec_CMDs()
+                    Dim card = enc.StandardOutput.ReadLineAsync()
+                    Assert.True(card.Wait(5000), "no card line reached the encoder")
+                    Assert.StartsWith("<< CARD site=1 BadgeID=123456 SequenceID=1", card.Result)
+                Finally
+                    enc.Kill()
+                End Try
+            End Using
+            File.Delete("COM97")
+        End Sub
     End Class
 End Namespace
