@@ -12,8 +12,15 @@ namespace Z9.Protobuf
     {
         private static readonly DateTime Epoch = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc);
 
-        // The stand-in's messages hold no required fields, so there is nothing to fill in.
-        public static T InitRequired<T>(this T message, bool withInit = true) where T : IMessage { return message; }
+        // With withInit, the message's unset message fields (outside oneofs) are created empty, so callers can fill their members.
+        public static T InitRequired<T>(this T message, bool withInit = true) where T : IMessage
+        {
+            if (withInit)
+                foreach (var f in message.Descriptor.Fields.InFieldNumberOrder())
+                    if (!f.IsRepeated && f.FieldType == Google.Protobuf.Reflection.FieldType.Message && f.ContainingOneof == null && f.Accessor.GetValue(message) == null)
+                        f.Accessor.SetValue(message, f.MessageType.Parser.ParseFrom(ByteString.Empty));
+            return message;
+        }
 
         public static DateTimeData ToDateTimeData(DateTime value)
         {

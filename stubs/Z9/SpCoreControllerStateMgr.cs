@@ -248,7 +248,7 @@ namespace Z9.Protobuf
             {
                 Directory.CreateDirectory(dir);
                 Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=spcore -keyout \"{dir}/key.pem\" -out \"{dir}/cert.pem\"");
-                Run("openssl", $"pkcs12 -export -passout pass:spcore -inkey \"{dir}/key.pem\" -in \"{dir}/cert.pem\" -out \"{pfx}\"");
+                Run("openssl", $"pkcs12 -export -passout pass:spcore -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1 -inkey \"{dir}/key.pem\" -in \"{dir}/cert.pem\" -out \"{pfx}\"");
             }
             return _cert = new X509Certificate2(pfx, "spcore");
         }

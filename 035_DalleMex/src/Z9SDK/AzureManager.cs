@@ -522,6 +522,19 @@ namespace DalleMex.Z9SDK
 
         }
 
+        public void MomentaryUnlock(uint controllerID, string doorId)
+        {
+            try
+            {
+                if (_controllers.ContainsKey(controllerID))
+                    ((Z9Controller)_controllers[controllerID]).MomentaryUnlock(uint.Parse(doorId));
+            }
+            catch (Exception ex)
+            {
+                Logger.Error(ex);
+            }
+        }
+
         public void ModifyCardFormat(uint controllerID, ushort pointID, List<CardFormat> format)
         {
             try

@@ -64,16 +64,15 @@ namespace DalleMex.Z9SDK
 
         protected override void MomentaryUnlock(uint controllerID, string doorID)
         {
-            // A door unlock is a reader mode change, as in the other drivers.
-            ExecuteReaderCommand(controllerID, doorID, 100);
+            Manager.MomentaryUnlock(controllerID, doorID);
         }
 
         protected override ConcurrentQueue<UEventArgs> GetControllerMessageQueue(uint controllerId) { return Manager.GetEventQueue(controllerId); }
 
+        // StartDriver starts the manager (the Manager field) after the licence check.
         protected override void LoadAdditionalSettings()
         {
             Manager.DriverID = DriverId;
-            Manager.Start();
         }
 
         protected override void PollController(uint controllerId, bool startPolling)

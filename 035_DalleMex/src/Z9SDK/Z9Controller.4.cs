@@ -485,6 +485,15 @@ namespace DalleMex.Z9SDK
         }
 
 
+        /// <summary>
+        /// Unlocks the door for its strike time, as the panel's own door action (the one macros use).
+        /// </summary>
+        internal void MomentaryUnlock(uint doorId)
+        {
+            int z9Id = GetZ9Id(new Z9AddressUnid() { DeviceType = Z9.Spcore.Proto.DevType.EXP_DOOR, DeviceID = (int)doorId });
+            Controller.DevActionReq(new DevActionReq() { DevUnid = z9Id, DevActionType = DevActionType.DoorMomentaryUnlock });
+        }
+
         protected void AddOrModifyCardFormats(List<CardFormat> formats)
         {
             List<DataFormat> dataFormats = new List<DataFormat>();
