@@ -15,8 +15,9 @@ using Xunit;
 namespace CSharpTests.DalleMex035
 {
     /// <summary>
-    /// The 005 runner (Milestone flag, driver type 30302) on drivers row 35 of this host with a free ACM port: it updates
-    /// the driver's time, serves 030's plug-in (in the host stand-in) the doors of an Axis controller 35.1, and stops on `fin`.
+    /// The driver programs' runner (005 Milestone, 012 web video, DalleMex Torus/ILoq) on drivers rows 35-38 of this host,
+    /// each against its stand-in; `fin` in controller_commands stops it. UBaseService.DriverId and the managers are static,
+    /// so one runner per driver type per process, and the web video command goes through the driver's own command folder.
     /// </summary>
     public class DalleMexRunnerTests
     {
@@ -42,36 +43,32 @@ namespace CSharpTests.DalleMex035
         }
 
         [Fact]
-        public void Runner_UpdatesDriverTime_AndStopsOnFin()
-        {
-            StartRunner(FreePort());
-            Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT state FROM states WHERE address = '35'") != null, 30000));
-            Assert.Equal(1, Convert.ToInt32(Scalar("SELECT status FROM drivers WHERE driver_id = 35")));
-            Assert.True(Fin());
-        }
-
-        [Fact]
-        public void MilestoneServer_ListsTheAxisDoorToThePlugin()
+        public void MilestoneRunner_ServesTheAcmPlugin_UpdatesDriverTime_AndStopsOnFin()
         {
             int port = FreePort();
             Sql(@"REPLACE INTO controllers (address, driver_id, controller_type, description, dialect, cstatus) VALUES ('35.1', 35, 26000, 'DalleMex Axis', 0, 1);
                 REPLACE INTO sub_controllers (address, controller_address, description, sub_controller_type) VALUES ('35.1.1', '35.1', 'DalleMex Sub', '26100');
-                REPLACE INTO devices (address, sub_controller_address, description, device_type) VALUES ('35.1.1.D1', '35.1.1', 'DalleMex Door', 'Door')");
+                REPLACE INTO devices (address, sub_controller_address, description, device_type) VALUES ('35.1.1.D1', '35.1.1', 'DalleMex Door', 'Door');
+                REPLACE INTO personnel (id, first_name, last_name) VALUES (35035, 'Dalle', 'Mex')");
             StartRunner(port);
             try
             {
                 using (var host = ACPluginHost.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SyteDex.dll"),
                     new Dictionary<string, string> { { "address", "127.0.0.1" }, { "port", port.ToString() } }))
                 {
-                    var units = host.FetchConfiguration(60000).ACElements.OfType<ACUnit>().Select(u => u.Id + ":" + u.InstanceTypeId).ToList();
+                    // The link's start-up (identification, holder list) comes before the host fetches the configuration.
+                    Assert.True(ACPluginHost.WaitFor(() => host.System.CredentialHolderManager.GetCredentialHolder("35035") != null, 40000));
+                    var units = host.FetchConfiguration(30000).ACElements.OfType<ACUnit>().Select(u => u.Id + ":" + u.InstanceTypeId).ToList();
                     Assert.Contains("35.1:Controller", units);
                     Assert.Contains("35.1.1.D1:Door", units);
                 }
+                Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT state FROM states WHERE address = '35'") != null, 30000));
+                Assert.Equal(1, Convert.ToInt32(Scalar("SELECT status FROM drivers WHERE driver_id = 35")));
             }
             finally
             {
-                Fin();
-                Sql("DELETE FROM devices WHERE address = '35.1.1.D1'; DELETE FROM sub_controllers WHERE address = '35.1.1'; DELETE FROM controllers WHERE address = '35.1'");
+                Assert.True(Fin());
+                Sql("DELETE FROM devices WHERE address = '35.1.1.D1'; DELETE FROM sub_controllers WHERE address = '35.1.1'; DELETE FROM controllers WHERE address = '35.1'; DELETE FROM personnel WHERE id = 35035");
             }
         }
 
@@ -85,10 +82,10 @@ namespace CSharpTests.DalleMex035
                 StartRunner(EnabledService.WebVideoDriver, 30300, 36);
                 try
                 {
-                    // A controller added while the driver runs is taken up by `pol <id> 1`.
+                    // A controller added while the driver runs is taken up by `pol <id> 1` in a command file of the driver.
                     Sql($@"REPLACE INTO controllers (address, driver_id, controller_address, EC_1_Name, model, card_format1, password, port2, description)
-                        VALUES ('36.1', 36, 1, '127.0.0.1', 'Wisenet', 'admin', 'pw', {vms.Port}, 'VMS 36');
-                        INSERT INTO controller_commands (address, cmd) VALUES ('36.1', 'pol 1 1')");
+                        VALUES ('36.1', 36, 1, '127.0.0.1', 'Wisenet', 'admin', 'pw', {vms.Port}, 'VMS 36')");
+                    File.WriteAllText(Path.Combine(UCommon.UConstants.LocalPath, "Data", "Drivers", "36", "Commands", "pol.cm0"), "pol 1 1\r\n");
                     Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT description FROM devices WHERE address = '36.1.0.C1' AND device_type = 'Camera'") as string == "Lobby", 45000));
                     Assert.Equal("NVR 36", Scalar($"SELECT description FROM sub_controllers WHERE address = '36.1.0' AND comms_setup = '{server}'"));
                     Assert.Equal(1, vms.Logins);
