@@ -16,8 +16,8 @@ namespace UCommon
         // MySQL stores time using the 24-hour clock! I.e., NO AM/PM.
         public static readonly string MYSQL_MIN_TIMESTAMP = "1970-01-01 00:00:00";
         public static readonly string MYSQL_MAX_TIMESTAMP = "2038-01-18 22:59:59";
-        public static readonly string MYSQL_MIN_DATETIME = "1900-01-01 12:00:00:000";
-        public static readonly string MYSQL_MAX_DATETIME = "2099-12-31 23:59:59:999";
+        public static readonly string MYSQL_MIN_DATETIME = "1900-01-01 12:00:00.000";
+        public static readonly string MYSQL_MAX_DATETIME = "2099-12-31 23:59:59.999";
 
         public static readonly string SQLSERVER_MIN_TIMESTAMP = "1753-01-01 12:00:00:000";
         public static readonly string SQLSERVER_MAX_TIMESTAMP = "9999-12-31 23:59:59:999";

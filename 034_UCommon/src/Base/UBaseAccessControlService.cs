@@ -103,8 +103,8 @@ namespace UCommon.Base
                 RegCode = regCode[0];
                 LicensedDoorCount = regCode.Length >= 2 ? Convert.ToInt32(regCode[1]) : 2048;
 
-                ClearLogFiles();
                 CheckAppConfig();
+                ClearLogFiles();
                 //Get Driver Info
                 using (DbConnection conn = DbFactory.CreateConnection())
                 {
@@ -1485,7 +1485,8 @@ namespace UCommon.Base
                                                             cmd.Connection = conn;
 
                                                             SetAppRole(cmd);
-                                                            cmd.CommandText = $"UPDATE PERSONNEL set last_used='{msg.EventTime.ToString(UConstants.DATE_FORMAT_STRING)}', last_reader='{gndSourceId}' WHERE id={personnelIdEvnt}";
+                                                            cmd.CommandText = $"UPDATE PERSONNEL set last_used=@lastUsed, last_reader='{gndSourceId}' WHERE id={personnelIdEvnt}";
+                                                            AddParameter(cmd, "@lastUsed", msg.EventTime);
                                                             cmd.ExecuteNonQuery();
                                                         }
                                                     }
@@ -1823,7 +1824,8 @@ namespace UCommon.Base
             {
                 string exefile = Assembly.GetEntryAssembly().Location;
                 string configFile = exefile + ".config";
-                if (!File.Exists(configFile))
+                // The build's own exe.config (binding redirects) holds no nlog section: NLog then has no configuration.
+                if (NLog.LogManager.Configuration == null)
                 {
                     Logger.Warn("Config file {0} does not exist. Creating default one.", configFile);
 
@@ -1845,10 +1847,11 @@ namespace UCommon.Base
                     builder.Append(@"<logger name = ""*"" minlevel = ""Info"" writeTo = ""console""/>");
                     builder.Append("\n\t\t\t</rules>\n\t\t</nlog>\n\t</configuration>");
 
-                    string configString = builder.ToString().Replace("{DriverNum}", DriverNumber.ToString());
+                    string configString = builder.ToString().Replace("{DriverNum}", DriverNumber.ToString()).Replace(@"..\logs\", Path.Combine(UConstants.LocalPath, "Logs") + Path.DirectorySeparatorChar);
 
                     Logger.Info("Basic Config : {0}", configString);
-                    File.WriteAllText(configFile, configString);
+                    if (!File.Exists(configFile)) File.WriteAllText(configFile, configString);
+                    NLog.LogManager.Configuration = NLog.Config.XmlLoggingConfiguration.CreateFromXmlString(configString);
                 }
             }
             catch (Exception x)

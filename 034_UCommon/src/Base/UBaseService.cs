@@ -1783,7 +1783,7 @@ namespace UCommon.Base
             }
         }
 
-        private static void AddParameter(DbCommand cmd, string name, object value)
+        protected static void AddParameter(DbCommand cmd, string name, object value)
         {
             var param = cmd.CreateParameter();
             param.ParameterName = name;

@@ -77,6 +77,7 @@ namespace CSharpTests.UCommon034
             public AccessDriver() : base(34002, "UCommon access test") { }
             public static int Licensed => LicensedDoorCount;
             public void Run(params string[] lines) => ExecuteCommand(lines.ToList());
+            public void Event(UEventArgs e) => ProcessSingleEvent(e);
             public void Halt() { DatabaseCommandWatcherTimer.Dispose(); CommandFolderWatcherTimer.Dispose(); FileCommandWatcherTimer.Dispose(); }
             void Log(string s) { lock (Calls) Calls.Add(s); }
             protected override ConcurrentQueue<UEventArgs> GetControllerMessageQueue(uint id) => null;
@@ -159,6 +160,24 @@ namespace CSharpTests.UCommon034
             ok.StartDriver();
             ok.Halt();
             Assert.Contains("populate", ok.Calls);
+        }
+
+        [Fact]
+        public void GrantedCardIsRecordedWithLastUsedAndOfflineResetsStates()
+        {
+            Sql("REPLACE INTO drivers (driver_id, computer_name, driver_type) VALUES (342, @p0, '34002')", Dns.GetHostName());
+            Sql("REPLACE INTO event_descriptions (event_id, log_type, description) VALUES ('PO002', 50, 'Offline')");
+            Sql("REPLACE INTO controllers (address, poll, description) VALUES ('342.1', 0, 'Panel 1'); REPLACE INTO devices (address, device_type, description) VALUES ('342.1.0.R1', 'Reader', 'Reader 1')");
+            Sql("REPLACE INTO personnel (id, name) VALUES (34201, 'Card Holder'); REPLACE INTO credentials (record_id, record_number, credential_number) VALUES (34201, 1, '342001')");
+            Sql("DELETE FROM events WHERE address = '342.1.0.R1'; REPLACE INTO states (address, state) VALUES ('342.1.0.R1', 1)");
+            var d = new AccessDriver();
+            var at = new DateTime(2026, 12, 15, 8, 28, 48);
+            d.Event(new UEventArgs { Source = EventSource.Reader, ControllerID = 1, DeviceID = 1, EventCode = "RO001", Data2 = "342001", EventTime = at });
+            Assert.Equal("Card Holder", Sql("SELECT name FROM events WHERE address = '342.1.0.R1' AND event_id = 'RO001'"));
+            Assert.Equal(at, Sql("SELECT last_used FROM personnel WHERE id = 34201"));
+            // A panel going offline sets its devices' states to 0 at the minimum date.
+            d.Event(new UEventArgs { Source = EventSource.Controller, ControllerID = 1, EventCode = "PO002", EventTime = at });
+            Assert.Equal(new DateTime(1900, 1, 1, 12, 0, 0), Sql("SELECT last_updated FROM states WHERE address = '342.1.0.R1' AND state = 0"));
         }
 
         [Fact]
