@@ -1477,7 +1477,7 @@ namespace DalleMex.AssaDSR
                                 string RI002Unid = $"{DriverId}.{evt.ControllerID}.{evt.SubControllerID}.D1";
                                 // RI002 sets the door state to 1, while the other RI codes reset
                                 // it to 0. In both cases the event stops here.
-                                command.CommandText = "UPDATE STATES set STATE = '1', last_updated='" + evt.EventTime.ToString(UConstants.DATE_FORMAT_STRING) + "' WHERE ADDRESS = '" + RI002Unid + "'";
+                                command.CommandText = "UPDATE STATES set STATE = '1', last_updated='" + evt.EventTime.ToString("yyyy-MM-dd HH:mm:ss") + "' WHERE ADDRESS = '" + RI002Unid + "'";
                                 command.ExecuteNonQuery();
                                 continueProcessing = false;
                                 break;
@@ -1499,7 +1499,7 @@ namespace DalleMex.AssaDSR
                         case "RI014":
                             {
                                 string RI001Unid = $"{DriverId}.{evt.ControllerID}.{evt.SubControllerID}.D1";
-                                command.CommandText = "UPDATE STATES set STATE = '0', last_updated='" + evt.EventTime.ToString(UConstants.DATE_FORMAT_STRING) + "'  WHERE ADDRESS = '" + RI001Unid + "'";
+                                command.CommandText = "UPDATE STATES set STATE = '0', last_updated='" + evt.EventTime.ToString("yyyy-MM-dd HH:mm:ss") + "'  WHERE ADDRESS = '" + RI001Unid + "'";
                                 command.ExecuteNonQuery();
                                 continueProcessing = false;
                                 break;
