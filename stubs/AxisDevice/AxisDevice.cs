@@ -53,8 +53,8 @@ namespace AxisDevice
         Dictionary<string, XElement> Objects(string kind) { if (!Stored.ContainsKey(kind)) Stored[kind] = new Dictionary<string, XElement>(); return Stored[kind]; }
         static readonly Dictionary<string, string> Lists = new Dictionary<string, string>
         {
-            { "GetDoorList", "<Door token=\"Door1\"/>" },
-            { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
+            { "GetDoorList", "<Door token=\"Door1\"><Name>Door 1</Name></Door>" },
+            { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Description>R1</Description><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
             { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token><Usage>IdPoint</Usage></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token><Usage>DoorLock</Usage></IoUser></IoAssignment>" },
             { "GetCredentialStatistics", "<CredentialStatistics><NumberOfCredentials>0</NumberOfCredentials><NumberOfDisabledCredentials>0</NumberOfDisabledCredentials></CredentialStatistics>" },
             { "GetDoorState", "<DoorState><DoorPhysicalState>Closed</DoorPhysicalState><DoorMode>Locked</DoorMode></DoorState>" },
@@ -64,6 +64,7 @@ namespace AxisDevice
         {
             _user = user; _password = password;
             _listener = new TcpListener(IPAddress.Loopback, port);
+            Objects("Schedule")["standard_always"] = new XElement("Schedule", new XElement("token", "standard_always"), new XElement("Name", "Always"));
         }
 
         public event Action<string> RequestSeen;
@@ -206,6 +207,10 @@ namespace AxisDevice
                     }
                 if (name.StartsWith("Remove"))
                     foreach (var token in op.Elements().Where(e => e.Name.LocalName == "Token")) Objects(name.Substring(6)).Remove(token.Value);
+                // Get<Kind>List / Get<Kind>InfoList answer the objects kept (the device's own schedule standard_always included).
+                var list = System.Text.RegularExpressions.Regex.Match(name, "^Get(\\w+?)(Info)?List$");
+                if (list.Success && inner == "")
+                    foreach (var o in Objects(list.Groups[1].Value).Values) response.Add(new XElement(ns + (list.Groups[1].Value + list.Groups[2].Value), o.Attributes(), o.Elements().Select(e => new XElement(ns + e.Name.LocalName, e.Attributes(), e.Nodes()))));
                 if (name == "GetCredentialStatistics")
                     response.Add(new XElement(ns + "CredentialStatistics", new XElement(ns + "NumberOfCredentials", Objects("Credential").Count),
                         new XElement(ns + "NumberOfDisabledCredentials", Objects("Credential").Values.Count(c => c.Elements().Any(e => e.Name.LocalName == "Enabled" && e.Value == "false")))));
