@@ -10,7 +10,7 @@ namespace AxisInterface
     {
         internal AxisController(uint controllerID, string address, int port, int streamPort, bool SSLFlag, string serialNumber)
         {
-            _controllerID = controllerID;
+            ControllerID = _controllerID = controllerID;
             Address = address;
             Port = port;
             StreamPort = streamPort;

@@ -29,6 +29,12 @@ namespace AxisInterface
             T client = make(binding, new EndpointAddress(url));
             // Mono's HTTP channel takes the digest user from ClientCredentials.UserName only; the callers set HttpDigest.
             var factory = (ChannelFactory)client.GetType().GetProperty("ChannelFactory").GetValue(client, null);
+            // Mono takes [XmlSerializerFormat] from each operation only, not from the contract: hand it to the operations.
+            var format = (XmlSerializerFormatAttribute)Attribute.GetCustomAttribute(factory.Endpoint.Contract.ContractType, typeof(XmlSerializerFormatAttribute));
+            if (format != null)
+                foreach (var op in factory.Endpoint.Contract.Operations)
+                    if (op.Behaviors.Find<System.ServiceModel.Description.XmlSerializerOperationBehavior>() == null)
+                        op.Behaviors.Add(new System.ServiceModel.Description.XmlSerializerOperationBehavior(op, format));
             factory.Opening += (s, e) =>
             {
                 var digest = factory.Credentials.HttpDigest.ClientCredential;

@@ -47,16 +47,15 @@ namespace AxisDevice
             { "root.Brand.ProdFullName", "A1001 Network Door Controller (stand-in)" },
             { "root.Time.POSIXTimeZone", "GMT0" },
         };
-        // Inner XML of the list answers: one door, its access point (reader IdPoint1) and the IO assignment.
         /// <summary>The objects sent by Set* operations, by kind (Credential, Schedule, ...) and token.</summary>
         public readonly Dictionary<string, Dictionary<string, XElement>> Stored = new Dictionary<string, Dictionary<string, XElement>>();
         Dictionary<string, XElement> Objects(string kind) { if (!Stored.ContainsKey(kind)) Stored[kind] = new Dictionary<string, XElement>(); return Stored[kind]; }
+        // Inner XML of the list answers: one door, its access point (reader IdPoint1) and the IO assignment.
         static readonly Dictionary<string, string> Lists = new Dictionary<string, string>
         {
             { "GetDoorList", "<Door token=\"Door1\"><Name>Door 1</Name></Door>" },
             { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Description>R1</Description><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
             { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token><Usage>IdPoint</Usage></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token><Usage>DoorLock</Usage></IoUser></IoAssignment>" },
-            { "GetCredentialStatistics", "<CredentialStatistics><NumberOfCredentials>0</NumberOfCredentials><NumberOfDisabledCredentials>0</NumberOfDisabledCredentials></CredentialStatistics>" },
             { "GetDoorState", "<DoorState><DoorPhysicalState>Closed</DoorPhysicalState><DoorMode>Locked</DoorMode></DoorState>" },
         };
 
@@ -197,13 +196,14 @@ namespace AxisDevice
             lock (Stored)
             {
                 // Set<Kind> keeps each object sent under its token (made when empty) and answers the tokens; Remove<Kind> drops them.
+                // A client that wraps arrays (Mono's WCF: <X><X>..</X></X>) reads the tokens wrapped too: <Token><string>..</string></Token>.
                 if (name.StartsWith("Set"))
-                    foreach (var item in op.Elements().Where(e => e.HasElements || e.HasAttributes))
+                    foreach (var sent in op.Elements().Where(e => e.HasElements || e.HasAttributes))
                     {
-                        string token = (string)item.Attribute("token") ?? (string)item.Elements().FirstOrDefault(e => e.Name.LocalName == "token");
-                        if (string.IsNullOrEmpty(token)) token = Guid.NewGuid().ToString("N");
-                        Objects(name.Substring(3))[token] = item;
-                        response.Add(new XElement(ns + "Token", token));
+                        bool wrapped = sent.Elements().All(e => e.Name == sent.Name) && !sent.HasAttributes;
+                        var tokens = (wrapped ? sent.Elements() : new[] { sent }).Select(item => Keep(name.Substring(3), item)).ToList();
+                        if (wrapped) response.Add(new XElement(ns + "Token", tokens.Select(t => new XElement(ns + "string", t))));
+                        else response.Add(tokens.Select(t => new XElement(ns + "Token", t)));
                     }
                 if (name.StartsWith("Remove"))
                     foreach (var token in op.Elements().Where(e => e.Name.LocalName == "Token")) Objects(name.Substring(6)).Remove(token.Value);
@@ -235,6 +235,14 @@ namespace AxisDevice
                 }
             }
             return new Newtonsoft.Json.Linq.JObject { { "apiVersion", "1.0" }, { "method", method }, { "data", data } }.ToString();
+        }
+
+        string Keep(string kind, XElement item)
+        {
+            string token = (string)item.Attribute("token") ?? (string)item.Elements().FirstOrDefault(e => e.Name.LocalName == "token");
+            if (string.IsNullOrEmpty(token)) token = Guid.NewGuid().ToString("N");
+            Objects(kind)[token] = item;
+            return token;
         }
 
         /// <summary>Adds one event to the device's event log (what FetchEvents returns).</summary>

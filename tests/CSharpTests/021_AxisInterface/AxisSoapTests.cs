@@ -19,7 +19,7 @@ namespace CSharpTests.AxisInterface021
         }
 
         // The controller comes online over CGI + SOAP (door, access point and IO lists), then a momentary unlock
-        // queued by AxisManager reaches the device as a SOAP AccessDoor, and an IO line on the event stream comes back as IO002.
+        // queued by AxisManager reaches the device as a SOAP AccessDoor, a user download completes, and an IO line on the event stream comes back as IO002.
         [Fact]
         public void OnlineUnlockAndStreamEvent_RoundTripThroughAxisManager()
         {
@@ -39,6 +39,14 @@ namespace CSharpTests.AxisInterface021
 
                 manager.MomentaryUnlockDoor(21121u, 0);
                 Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap AccessDoor"); }), string.Join(";", device.Seen));
+
+                // A user download sends the credential (token = card number) and completes with the device's count (SE100).
+                var user = new ISUser();
+                user.AccessLevels.Add(1);
+                user.Credentials.Add(new ISCredential { CardNumber = 21001, PIN = "1234" });
+                manager.AddOrModifyUser(21121u, new List<ISUser> { user });
+                Assert.True(Wait(() => { lock (results) return results.Any(r => r.StartsWith("SE100|") && r.EndsWith("|21121|1|0||")); }, 15), string.Join(";", results));
+                Assert.True(device.Stored["Credential"].ContainsKey("21001"));
 
                 Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Any(x => x.StartsWith("stream ")); }));
                 device.Emit(AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",

@@ -58,7 +58,7 @@ Namespace AxisService017
         End Sub
 
         ' A user file (304 line: card 17001, PIN 1234, access level 1) goes to the A1001 as SOAP, and a
-        ' controller_commands row "311 1 0" unlocks door 0 momentarily (AccessDoor).
+        ' controller_commands row "311 1 0" unlocks door 0 momentarily (AccessDoor); the device's count of credentials comes back.
         <Fact>
         Public Sub UserFileAndUnlockCommandReachTheController()
             StartDriver()
@@ -70,6 +70,8 @@ Namespace AxisService017
             Sql("INSERT INTO controller_commands (address, cmd) VALUES ('1700.1', '311 1 0')")
             AntipassbackControl.Exec_dbCMDs()
             Assert.True(WaitFor(Function() Seen("soap SetCredential") AndAlso Seen("soap AccessDoor")), String.Join(";", Device.Seen))
+            ' The download completes: the device's credential count comes back (SE100) as the controller's loaded cards.
+            Assert.True(WaitFor(Function() AntipassbackControl.Controller(1).Num_Users = "1", 15), String.Join(";", Device.Seen))
         End Sub
 
         ' The controller's online event and an IO line on the device's event stream become IS2000 events.
