@@ -556,10 +556,13 @@ namespace DalleMex.Milestone
 
 			lock (_connectedACMClientsLock)
 			{
-				if (_connectedACMClients.ContainsKey(socket.RemoteAddress)
-					&& (!_connectedACMClients[socket.RemoteAddress].Connected))
+				// Clients are kept under the name they log on with; a closed socket has no remote address.
+				foreach (string id in new List<string>(_connectedACMClients.Keys))
 				{
-					_connectedACMClients.Remove(socket.RemoteAddress);
+					if (_connectedACMClients[id] == socket && !socket.Connected)
+					{
+						_connectedACMClients.Remove(id);
+					}
 				}
 			}
 			_sentUserPhotos.Clear();
