@@ -2,6 +2,7 @@
 -- event codes the Axis controllers raise (without an event_descriptions row an event is not logged).
 CREATE TABLE IF NOT EXISTS acl_descriptions (region_id INT, acl_id INT, description VARCHAR(100), PRIMARY KEY (region_id, acl_id));
 ALTER TABLE acl ADD COLUMN IF NOT EXISTS id INT AUTO_INCREMENT UNIQUE;
+ALTER TABLE timeschedules ADD COLUMN IF NOT EXISTS description VARCHAR(100);
 INSERT IGNORE INTO event_descriptions (event_id, log_type) VALUES ('PO010', 103), ('PO011', 103), ('RO003', 103), ('RO005', 103),
   ('RO009', 103), ('RO013', 103), ('RO017', 103), ('RO022', 103), ('RO024', 103), ('RO026', 103), ('RO028', 103), ('RO030', 103),
   ('RO040', 103), ('IO008', 103), ('IO009', 103), ('IO011', 103), ('IO012', 103), ('IO013', 103), ('IO014', 103), ('OO003', 103),

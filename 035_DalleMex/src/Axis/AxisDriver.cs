@@ -822,7 +822,7 @@ namespace DalleMex.Axis
                                         holiday.Intervals.Add(interval);
                                     }
 
-                                    Manager.AddOrModifySubtractiveSchedule(controllerId, addSchedules, subtractSchedules);
+                                    Manager.AddOrModifySubtractiveSchedule(controllerId, subtractSchedules, addSchedules);
                                 }
                             }
                         }

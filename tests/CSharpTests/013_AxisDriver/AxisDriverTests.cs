@@ -64,7 +64,9 @@ namespace CSharpTests.AxisDriver013
                 REPLACE INTO personnel (id, first_name, last_name, name, user_flag, modified_date) VALUES (1318, 'Ada', 'Axis', 'Axis, Ada', 1, NOW());
                 DELETE FROM credentials WHERE id = 1318; INSERT INTO credentials (id, record_id, record_number, credential_number, facility_code, mobile) VALUES (1318, 1318, 1, '13131', '0', 0);
                 REPLACE INTO regions (address, region_id) VALUES ('1300.1', 1300); DELETE FROM acl WHERE region_id = 1300;
-                INSERT INTO acl (acl_id, region_id, device_address, time_schedule) VALUES (5, 1300, '1300.1.0.R1', 3); REPLACE INTO acl_descriptions VALUES (1300, 5, 'Axis staff')",
+                INSERT INTO acl (acl_id, region_id, device_address, time_schedule) VALUES (5, 1300, '1300.1.0.R1', 3); REPLACE INTO acl_descriptions VALUES (1300, 5, 'Axis staff');
+                DELETE FROM timeschedules WHERE region_id = 1300; DELETE FROM holidays WHERE region_id = 1300; INSERT INTO holidays VALUES (1300, 1, '2026-12-25', 0, 1);
+                INSERT INTO timeschedules (region_id, timeschedule_id, `interval`, begin_time, end_time, holiday, description) VALUES (1300, 3, 1, 800, 1700, 1, 'Office')",
                 Environment.MachineName);
             var device = new AxisDeviceStandIn(port, "root", "pass13") { Certificate = MakeCertificate() };
             device.Start();
@@ -76,14 +78,15 @@ namespace CSharpTests.AxisDriver013
                 Assert.True(WaitFor(() => Events("PO001") > 0));
                 Assert.Equal("ACCC8E000001", Sql("SELECT serial_number FROM controllers WHERE address = '1300.1'"));
 
-                // Schedule 3, access level 5 (reader R1, schedule 3) and the user holding it reach the device.
+                // Schedule 3 (with its holiday exception), access level 5 (reader R1, schedule 3) and the user holding it reach the device.
                 var user = Enumerable.Repeat("0", 48).ToArray();
                 user[0] = "304"; user[1] = "1318"; user[2] = "1"; user[3] = "1"; user[4] = "13131"; user[6] = "\"1234\""; user[7] = "5";
-                File.WriteAllText(Path.Combine(Commands, "dl013.cm0"), string.Join("\n", "1103 0 1 3 0 1 127 0 1439", "fullacl 1", string.Join(" ", user)) + "\n");
+                File.WriteAllText(Path.Combine(Commands, "dl013.cm0"), string.Join("\n", "1103 0 1 3 0 1 127 0 1439", "1106 0 1", "fullacl 1", string.Join(" ", user)) + "\n");
                 Assert.True(WaitFor(() => { lock (device.Stored) return device.Stored.ContainsKey("Credential") && device.Stored["Credential"].ContainsKey("1318"); }), string.Join(";", device.Seen));
                 lock (device.Stored)
                 {
                     Assert.Contains("time_schedule_3", device.Stored["Schedule"].Keys);
+                    Assert.Contains("20261225", device.Stored["Schedule"]["holiday_time_schedule_3"].Value);
                     Assert.Contains("Access_Level_5", device.Stored["AccessProfile"].Keys);
                     Assert.Contains("CardNr13131", device.Stored["Credential"]["1318"].Value);
                 }
