@@ -124,5 +124,52 @@ namespace CSharpTests.SecurityLib037
                 Sec.SetActiveProfile(1);
             }
         }
+
+        [Fact]
+        public void TwoManRuleLoginNeedsOneUserOfEachPool()
+        {
+            lock (s_lock)
+            {
+                CUserGroupBase pool1, pool2;
+                var a = NewUserInGroup("pw-a", out pool1);
+                var b = NewUserInGroup("pw-b", out pool2);
+                var c = Users.CreateUser(pool1);
+                c.Name = a.Name + "c";
+                c.Password = "pw-c";
+                var guarded = Users.CreateUser(Users.RootGroup);
+                guarded.Name = a.Name + "t";
+                guarded.TwoManRuleUserGroupPool1ID = pool1.SecurityId;
+                guarded.TwoManRuleUserGroupPool2ID = pool2.SecurityId;
+                Users.SaveChanges(false);
+
+                Assert.NotEqual(Guid.Empty, Sec.Authenticate(new Credentials(guarded.Name, ""), new Credentials(b.Name, "pw-b"), new Credentials(a.Name, "pw-a")));
+                Assert.Throws<UnauthorizedAccessException>(() => Sec.Authenticate(new Credentials(guarded.Name, "")));
+                Assert.Throws<UnauthorizedAccessException>(() => Sec.Authenticate(new Credentials(guarded.Name, ""), new Credentials(a.Name, "pw-a"), new Credentials(c.Name, "pw-c")));
+                Assert.Throws<UnauthorizedAccessException>(() => Sec.Authenticate(new Credentials(guarded.Name, ""), new Credentials(a.Name, "pw-a"), new Credentials(b.Name, "wrong")));
+            }
+        }
+
+        [Fact]
+        public void ClientLogsInAndChecksRightsThroughTheWebService()
+        {
+            lock (s_lock)
+            {
+                CUserGroupBase group;
+                var user = NewUserInGroup("pw-5", out group);
+                using (var host = new SeerWSHost(Sec, 50370))
+                {
+                    var client = SecurityLib.Client.CSecurityManager.CreateSecurityManager(host, host, TimeSpan.FromSeconds(30), null);
+                    host.Credential = new System.Net.NetworkCredential(user.Name, "wrong");
+                    Assert.Throws<System.Web.Services.Protocols.SoapException>(() => client.Initialize());
+
+                    host.Credential = new System.Net.NetworkCredential(user.Name, "pw-5");
+                    client.Initialize();
+                    Assert.Equal(user.Name, client.GetCurrentPrincipal().Identity.Name);
+                    Assert.Equal(Sec.ActiveSecurityProfile.ID, client.ActiveSecurityProfile.ID);
+                    Assert.True(client.HasRight(user, UserRight.ViewUser));
+                    Assert.Throws<UnauthorizedAccessException>(() => client.DemandRight(user, UserRight.DeleteUser));
+                }
+            }
+        }
     }
 }
