@@ -12,7 +12,7 @@ passed=0; failed=0
 # Forms and ActiveX hosts need a display.
 xvfb=""; command -v xvfb-run >/dev/null && xvfb="xvfb-run -a"
 for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/Debug/net48/VBTests.dll; do
-  out=$($xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none "$@" 2>&1); echo "$out" | grep -vE '^\s*$' | grep -v 'Discovering\|Discovered\|Starting:\|Finished:'
+  out=$(timeout 1500 $xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none "$@" 2>&1); echo "$out" | grep -vE '^\s*$' | grep -v 'Discovering\|Discovered\|Starting:\|Finished:'
   line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
   t=$(echo "$line" | sed -nE 's/.*Total: ([0-9]+).*/\1/p'); f=$(echo "$line" | sed -nE 's/.*Failed: ([0-9]+).*/\1/p')
   [ -z "$t" ] && { failed=$((failed+1)); continue; }
