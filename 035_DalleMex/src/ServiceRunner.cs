@@ -278,14 +278,12 @@ namespace DalleMex
                 bool blnStartAlocity = (ServicesToStart & EnabledService.Alocity) == EnabledService.Alocity;
                 
 
-#if !PENDING_Z9SDK
                 if (blnStartOpenSdk == true)
                 {
                     service = new DalleMex.Z9SDK.DrateLixDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
-#endif
 
                 if (blnStartTorus == true)
                 {
@@ -294,14 +292,12 @@ namespace DalleMex
                     service.StartDriver();
                 }
 
-#if !PENDING_ASSADSR
                 if (blnStartAssaDsr == true)
                 {
                     service = new DalleMex.AssaDSR.AssaDSRDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
-#endif
 
                 if (blnStartMilestone == true)
                 {
@@ -317,23 +313,19 @@ namespace DalleMex
                     service.StartDriver();
                 }
 
-#if !PENDING_AXIS
                 if (blnStartAxis == true)
                 {
                     service = new DalleMex.Axis.AxisDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
-#endif
 
-#if !PENDING_ZK
                 if (blnStartZK == true)
                 {
                     service = new DalleMex.ZK.ZKBioSecurityDriver();
                     RunningServices.Add(service);
                     service.StartDriver();
                 }
-#endif
 
                 if (blnStartZenitel == true)
                 {
@@ -627,14 +619,12 @@ namespace DalleMex
                             {
                                 // Only 22000 maps to a driver type; for other numbers "start"
                                 // passes a null type to Activator and fails into the catch.
-#if !PENDING_Z9SDK
                                 case 22000:
                                     {
                                         targetType = typeof(DalleMex.Z9SDK.DrateLixDriver);
                                         ss = this.RunningServices.FirstOrDefault(x => x.GetType() == targetType);
                                     }
                                     break;
-#endif
                                 default:
                                     break;
                             }
