@@ -1,5 +1,6 @@
 #!/bin/bash
-# Builds the solution and runs both xunit projects under Mono; the last line is "N passed, N failed".
+# Builds the solution and runs every test class of both xunit projects under Mono, each class in a process of its own
+# (the drivers keep state in static members); the last line is "N passed, N failed".
 cd "$(dirname "$0")/.." || exit 1
 export MONO_IOMAP=all
 # Native stand-ins: kernel32's INI functions (libkernel32.so on the library path), scpd_net, plcommpro, and the shim that lets
@@ -12,12 +13,18 @@ passed=0; failed=0
 # Forms and ActiveX hosts need a display.
 xvfb=""; command -v xvfb-run >/dev/null && xvfb="xvfb-run -a"
 for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/Debug/net48/VBTests.dll; do
-  out=$(timeout 1500 $xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none "$@" 2>&1); echo "$out" | grep -vE '^\s*$' | grep -v 'Discovering\|Discovered\|Starting:\|Finished:'
-  line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
-  t=$(echo "$line" | sed -nE 's/.*Total: ([0-9]+).*/\1/p'); f=$(echo "$line" | sed -nE 's/.*Failed: ([0-9]+).*/\1/p')
-  [ -z "$t" ] && { failed=$((failed+1)); continue; }
-  sk=$(echo "$line" | sed -nE 's/.*Skipped: ([0-9]+).*/\1/p')
-  passed=$((passed+t-${f:-0}-${sk:-0})); failed=$((failed+${f:-0}))
+  dir=$(dirname "$dll")
+  classes=$(TEST_DLL="$dll" MONO_PATH="$dir" csharp tests/classes.cs) || { failed=$((failed+1)); continue; }
+  for cls in $classes; do
+    out=$(timeout 900 $xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none -class "$cls" "$@" 2>&1)
+    line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
+    t=$(echo "$line" | sed -nE 's/.*Total: ([0-9]+).*/\1/p'); f=$(echo "$line" | sed -nE 's/.*Failed: ([0-9]+).*/\1/p')
+    sk=$(echo "$line" | sed -nE 's/.*Skipped: ([0-9]+).*/\1/p')
+    if [ -z "$t" ]; then echo "$out" | tail -30; echo "$cls: no result"; failed=$((failed+1)); continue; fi
+    [ "${f:-0}" = 0 ] || echo "$out" | grep -A25 '\[FAIL\]'
+    echo "$cls: $t tests, ${f:-0} failed"
+    passed=$((passed+t-${f:-0}-${sk:-0})); failed=$((failed+${f:-0}))
+  done
 done
 echo "$passed passed, $failed failed"
 [ "$failed" = 0 ]
