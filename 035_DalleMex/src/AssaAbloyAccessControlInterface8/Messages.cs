@@ -1308,7 +1308,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public Schedule[] @findSchedules(string[] @id)
         {
-            return base.Channel.@findSchedules(new @findSchedules(@id)).@return;
+            return base.Channel.@findSchedules(new @findSchedules(@id)).@return ?? new Schedule[0];
         }
 
         public void @removeAccessPointMode(string @accessPointModeId, DsrUUID @requestId)
@@ -1328,7 +1328,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public Authorization[] @findAuthorizations(string[] @id)
         {
-            return base.Channel.@findAuthorizations(new @findAuthorizations(@id)).@return;
+            return base.Channel.@findAuthorizations(new @findAuthorizations(@id)).@return ?? new Authorization[0];
         }
 
         public void @removeAuthorization(string @authorizationId, DsrUUID @requestId)
@@ -1343,12 +1343,12 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public LogEntry[] @getLogsByDate(string @accessPointId, System.DateTime @from, System.DateTime @to)
         {
-            return base.Channel.@getLogsByDate(new @getLogsByDate(@accessPointId, @from, @to)).@return;
+            return base.Channel.@getLogsByDate(new @getLogsByDate(@accessPointId, @from, @to)).@return ?? new LogEntry[0];
         }
 
         public LogEntry[] @getNewLogs(string @accessPointId)
         {
-            return base.Channel.@getNewLogs(new @getNewLogs(@accessPointId)).@return;
+            return base.Channel.@getNewLogs(new @getNewLogs(@accessPointId)).@return ?? new LogEntry[0];
         }
 
         public void @modifyAccessPointMode(AccessPointMode @accessPointMode, DsrUUID @requestId)
@@ -1358,7 +1358,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public DayExceptionGroup[] @findDayExceptionGroups(string[] @id)
         {
-            return base.Channel.@findDayExceptionGroups(new @findDayExceptionGroups(@id)).@return;
+            return base.Channel.@findDayExceptionGroups(new @findDayExceptionGroups(@id)).@return ?? new DayExceptionGroup[0];
         }
 
         public void @removeDayException(string @dayExceptionId, DsrUUID @requestId)
@@ -1368,17 +1368,17 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public DayPeriod[] @findDayPeriods(string[] @id)
         {
-            return base.Channel.@findDayPeriods(new @findDayPeriods(@id)).@return;
+            return base.Channel.@findDayPeriods(new @findDayPeriods(@id)).@return ?? new DayPeriod[0];
         }
 
         public AccessPointMode[] @findAccessPointModes(string[] @id)
         {
-            return base.Channel.@findAccessPointModes(new @findAccessPointModes(@id)).@return;
+            return base.Channel.@findAccessPointModes(new @findAccessPointModes(@id)).@return ?? new AccessPointMode[0];
         }
 
         public User[] @findUsers(string[] @id)
         {
-            return base.Channel.@findUsers(new @findUsers(@id)).@return;
+            return base.Channel.@findUsers(new @findUsers(@id)).@return ?? new User[0];
         }
 
         public void @deviceSpecificCommand(string @accessPointId, DeviceSpecificCommandType @deviceSpecificCommand)
@@ -1413,7 +1413,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public string[] @getAuthorizationIds()
         {
-            return base.Channel.@getAuthorizationIds(new @getAuthorizationIds()).@return;
+            return base.Channel.@getAuthorizationIds(new @getAuthorizationIds()).@return ?? new string[0];
         }
 
         public void @addUsersToAuthorization(string[] @userId, string @authorizationId, DsrUUID @requestId)
@@ -1433,7 +1433,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public string[] @getDayExceptionIds()
         {
-            return base.Channel.@getDayExceptionIds(new @getDayExceptionIds()).@return;
+            return base.Channel.@getDayExceptionIds(new @getDayExceptionIds()).@return ?? new string[0];
         }
 
         public void @addDayExceptionGroup(DayExceptionGroup @dayExceptionGroup, DsrUUID @requestId)
@@ -1443,7 +1443,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public string[] @getUserIds()
         {
-            return base.Channel.@getUserIds(new @getUserIds()).@return;
+            return base.Channel.@getUserIds(new @getUserIds()).@return ?? new string[0];
         }
 
         public void @modifyDayException(DayException @dayException, DsrUUID @requestId)
@@ -1453,12 +1453,12 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public string[] @getScheduleIds()
         {
-            return base.Channel.@getScheduleIds(new @getScheduleIds()).@return;
+            return base.Channel.@getScheduleIds(new @getScheduleIds()).@return ?? new string[0];
         }
 
         public string[] @getAccessPointModeIds()
         {
-            return base.Channel.@getAccessPointModeIds(new @getAccessPointModeIds()).@return;
+            return base.Channel.@getAccessPointModeIds(new @getAccessPointModeIds()).@return ?? new string[0];
         }
 
         public void @modifySchedule(Schedule @schedule, DsrUUID @requestId)
@@ -1483,7 +1483,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public string[] @getDayExceptionGroupIds()
         {
-            return base.Channel.@getDayExceptionGroupIds(new @getDayExceptionGroupIds()).@return;
+            return base.Channel.@getDayExceptionGroupIds(new @getDayExceptionGroupIds()).@return ?? new string[0];
         }
 
         public void @modifyUser(User @user, DsrUUID @requestId)
@@ -1503,7 +1503,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public DayException[] @findDayExceptions(string[] @id)
         {
-            return base.Channel.@findDayExceptions(new @findDayExceptions(@id)).@return;
+            return base.Channel.@findDayExceptions(new @findDayExceptions(@id)).@return ?? new DayException[0];
         }
 
         public void @lock(string @accessPointId)
@@ -1513,7 +1513,7 @@ namespace DalleMex.AssaAbloyAccessControlInterface8
 
         public string[] @getDayPeriodIds()
         {
-            return base.Channel.@getDayPeriodIds(new @getDayPeriodIds()).@return;
+            return base.Channel.@getDayPeriodIds(new @getDayPeriodIds()).@return ?? new string[0];
         }
     }
 }

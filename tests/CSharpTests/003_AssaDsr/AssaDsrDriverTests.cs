@@ -47,7 +47,9 @@ namespace CSharpTests.AssaDsr003
                 DELETE FROM controllers WHERE driver_id = 283; DELETE FROM sub_controllers WHERE address LIKE '283.%'; DELETE FROM devices WHERE address LIKE '283.%';
                 DELETE FROM events WHERE address LIKE '283%'; DELETE FROM hardware_properties WHERE address LIKE '283.%'; DELETE FROM states WHERE address LIKE '283%'; DELETE FROM controller_commands WHERE address LIKE '283%';
                 INSERT INTO controllers (address, driver_id, controller_address, controller_type, poll, EC_1_Name, baud_rate, model)
-                   VALUES ('283.1', 283, 1, 28000, 1, '127.0.0.1', 18083, 8);", Environment.MachineName);
+                   VALUES ('283.1', 283, 1, 28000, 1, '127.0.0.1', 18083, 8);
+                REPLACE INTO personnel (id, first_name, last_name, name, user_flag, modified_date) VALUES (2831, 'Dora', 'Dsr', 'Dsr, Dora', 1, NOW());
+                DELETE FROM credentials WHERE id = 2831; INSERT INTO credentials (id, record_id, record_number, credential_number, facility_code, mobile) VALUES (2831, 2831, 1, '28313', '0', 0);", Environment.MachineName);
             var router = new DoorServiceRouter.Router(18083, Lock);
             router.Start();
             // The manager's callback listener: port 19083 on 127.0.0.1 (the router stand-in posts from there).
@@ -72,6 +74,20 @@ namespace CSharpTests.AssaDsr003
                 // A log entry the router pushes becomes an IS2000 event.
                 router.PostCallback("newEvent", DoorServiceRouter.Router.LogEntry(Lock, "ACCESS_GRANTED", DateTime.Now));
                 Assert.True(WaitFor(() => Events("RO001") > 0));
+
+                // Access level 7 (door 1 on schedule 3; this driver's 116 row: level in column 3, door i's schedule in column 5 + i)
+                // and a user holding it (this driver's 304 row: levels in columns 7-38, card type 119, facility code 120, personnel id 123)
+                // from a command file reach the router as an authorization and a user in it.
+                var acl = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Repeat("0", 517));
+                acl[0] = "116"; acl[2] = "1"; acl[3] = "7"; acl[6] = "3";
+                var user = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Repeat("0", 130));
+                user[0] = "304"; user[1] = "2831"; user[2] = "1"; user[3] = "1"; user[4] = "28313"; user[6] = "1234"; user[7] = "7"; user[123] = "2831";
+                Directory.CreateDirectory(Commands);
+                File.WriteAllText(Path.Combine(Commands, "dl003.cm0"), string.Join(" ", acl) + "\n" + string.Join(" ", user) + "\n");
+                Assert.True(WaitFor(() => router.Entities("User").Count > 0
+                    && System.Linq.Enumerable.Any(router.Entities("Authorization"), a => System.Linq.Enumerable.Any(a.Elements("userId")))), Seen(router));
+                var held = System.Linq.Enumerable.First(router.Entities("Authorization"), a => System.Linq.Enumerable.Any(a.Elements("userId")));
+                Assert.Equal(Lock, (string)held.Element("accessPointId"));
             }
             finally
             {
