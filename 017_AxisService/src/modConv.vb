@@ -6,6 +6,9 @@ Module modConv
     Public Const DEFAULT_SEPARATOR As String = "." 'Seperator above Number
     Public Const COMMA_SEPARATOR As String = ","
 
+    ' The card numbers m_data reads (014 keeps them in its m_cnr).
+    Public C1 As String, C2 As String
+
     ''' <summary>
     ''' Builds the bits least significant first by repeated halving, then reverses them; for example
     ''' 6 gives "011", which reverses to "110". Returns "" for input with a fractional separator.
