@@ -1,7 +1,7 @@
 Imports ADODB
 
 ''' <summary>
-''' Database look-ups of the DMP service.
+''' Database look-ups of the panel services (009, and 006 compiles this file too).
 ''' </summary>
 Module m_data
 
