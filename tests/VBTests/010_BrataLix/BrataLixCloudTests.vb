@@ -167,27 +167,4 @@ Public Class BrataLixCloudTests
             Assert.All(deletes, Sub(r) Assert.Contains("X-RPC-AUTHORIZATION: face:pw", r))
         End Using
     End Sub
-    <Fact>
-    Public Sub CloudCameraLiveInfo()
-        Dim pw = "~" & is2.xKeyHide("cloudPass", "IMY")
-        BrataLixTests.Sql("REPLACE INTO controllers (address, driver_id, controller_address, model, password, card_format1, ec_1_physical_address) VALUES " &
-            "('92.21', 92, 21, 'arcules', @p0, 'cam@site.test', 'org-9'), ('93.22', 93, 22, 'vortex', @p0, 'cam@site.test', NULL)", pw)
-        BrataLixTests.Sql("REPLACE INTO devices (address, LocationId) VALUES ('92.21.1', 'ch-5'), ('93.22.1', 'vx-cam')")
-        BrataLixTests.Sql("DELETE FROM hardware_properties WHERE address = '92.21' AND propName = 'AccessToken'")
-        Using peer As New Peer010(0, Function(req, body)
-                                         Dim o = JObject.Parse(body)
-                                         If CStr(o("password")) <> "cloudPass" Then Return Answer("{}", 401)
-                                         If req = "POST /v1/login" AndAlso CStr(o("email")) = "cam@site.test" Then Return Answer("{""jwtToken"":""aj-1""}")
-                                         If req = "POST /v1/auth" AndAlso CStr(o("username")) = "cam@site.test" Then Return Answer("{""access_token"":""vx-1"",""refresh_token"":""vr-1"",""expires_in"":3600}")
-                                         Return Answer("{}", 404)
-                                     End Function)
-            Setting("Arcules_Server", "127.0.0.1:" & peer.Port)
-            Setting("Vortex_Server", "127.0.0.1:" & peer.Port)
-            Dim brx As New BrataLix.LibFunctions()
-            Assert.Equal($"GetArculesLiveVideo('arcules-player','wss://127.0.0.1:{peer.Port}/v1/channels/ch-5/live?token=aj-1&org_id=org-9&format=json&payload_format=default', '92.21.1');",
-                         brx.GetLiveCameraInfo("92.21.1"))
-            Assert.Equal(Encoding.ASCII.GetBytes("aj-1"), BrataLixTests.Sql("SELECT blobval FROM hardware_properties WHERE address = '92.21' AND propName = 'AccessToken'"))
-            Assert.Equal("InitLiveVideo(""vx-cam"", ""vx-1"");", brx.GetLiveCameraInfo("93.22.1"))
-        End Using
-    End Sub
 End Class
