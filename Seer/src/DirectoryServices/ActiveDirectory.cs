@@ -5,6 +5,8 @@ using System.Collections.Generic;
 using System.DirectoryServices;
 using System.Linq;
 using System.Security.Principal;
+using System.Text.RegularExpressions;
+using Seer.BaseLibCS;
 
 namespace Seer.BaseLibCS
 {
@@ -22,13 +24,20 @@ namespace Seer.BaseLibCS
             }
         }
 
-        /// <summary>Binds as the user; returns the account name (without a domain part) or throws.</summary>
+        /// <summary>Finds the account's entry (as the service user), then binds with its distinguished name and the password;
+        /// returns the account name (without a domain part) or throws. An empty password would be an anonymous bind: refused.</summary>
         public string Authenticate(string userName, string password)
         {
             var account = userName.Contains("\\") ? userName.Substring(userName.IndexOf('\\') + 1) : userName;
-            using (var entry = new DirectoryEntry(m_path, userName, password))
+            if (string.IsNullOrEmpty(password)) throw new UnauthorizedAccessException("No password for " + account);
+            SearchResult found;
+            using (var searcher = new DirectorySearcher(Root, "(sAMAccountName=" + Seer.DirectoryServices.ActiveDirectory.Directory.Escape(account) + ")"))
+                found = searcher.FindOne();
+            if (found == null || found.Properties["distinguishedName"].Count == 0)
+                throw new UnauthorizedAccessException("No directory account " + account);
+            using (var entry = new DirectoryEntry(m_path, found.Properties["distinguishedName"][0].ToString(), password))
             {
-                var native = entry.NativeObject;
+                entry.RefreshCache();
             }
             return account;
         }
@@ -75,7 +84,7 @@ namespace Seer.DirectoryServices.ActiveDirectory
         public int MaxSize { get; set; }
         public DirectoryEntryInfo[] Entries { get { return m_entries.ToArray(); } }
 
-        private static string Escape(string s)
+        internal static string Escape(string s)
         {
             return (s ?? string.Empty).Replace("\\", "\\5c").Replace("*", "\\2a").Replace("(", "\\28").Replace(")", "\\29");
         }
@@ -98,6 +107,14 @@ namespace Seer.DirectoryServices.ActiveDirectory
         /// <summary>Adds the entries that the LDAP filter finds; returns how many were added.</summary>
         public int Populate(DirectoryEntry root, string filter)
         {
+            // A SID given in its text form (S-1-5-...) is matched by its binary value, which every LDAP server compares.
+            filter = Regex.Replace(filter, @"\(objectSid=(S-[0-9-]+)\)", m =>
+            {
+                var sid = new SecurityIdentifier(m.Groups[1].Value);
+                var bytes = new byte[sid.BinaryLength];
+                sid.GetBinaryForm(bytes, 0);
+                return "(objectSid=" + string.Concat(bytes.Select(b => "\\" + b.ToString("x2"))) + ")";
+            });
             int added = 0;
             using (var searcher = new DirectorySearcher(root, filter) { SizeLimit = MaxSize })
             {
@@ -115,12 +132,29 @@ namespace Seer.DirectoryServices.ActiveDirectory
                     };
                     int pg;
                     if (int.TryParse(First(r, "primaryGroupID"), out pg)) info.PrimaryGroupId = pg;
-                    var sid = r.Properties["objectSid"].Count > 0 ? r.Properties["objectSid"][0] as byte[] : null;
+                    var raw = r.Properties["objectSid"].Count > 0 ? r.Properties["objectSid"][0] : null;
+                    var sid = raw is string ? ReadBinary(root, info.DistinguishedName, "objectSid") : raw as byte[];
                     if (sid != null) info.SID = new SecurityIdentifier(sid, 0).Value;
                     if (GetEntry(info.DistinguishedName) == null) { m_entries.Add(info); added++; }
                 }
             }
             return added;
+        }
+
+        /// <summary>Mono's DirectorySearcher hands binary values back as UTF-8 text, which loses bytes: read the value again
+        /// through the LDAP library beneath it, as the service user of the settings ActiveDirectory/User and Password.</summary>
+        private static byte[] ReadBinary(DirectoryEntry root, string distinguishedName, string attribute)
+        {
+            var uri = new Uri(root.Path);
+            var cn = new Novell.Directory.Ldap.LdapConnection();
+            try
+            {
+                cn.Connect(uri.Host, uri.Port > 0 ? uri.Port : 389);
+                cn.Bind(root.Username, ConfigUtils.GetSettingGlobal("ActiveDirectory", "Password", null));
+                var value = cn.Read(distinguishedName, new[] { attribute }).getAttribute(attribute);
+                return value == null ? null : (byte[])(Array)value.ByteValue;
+            }
+            finally { cn.Disconnect(); }
         }
 
         private static string First(SearchResult r, string name)
