@@ -1,7 +1,11 @@
 // Stand-in for a video management server's REST v2 API (a vendor server, not rebuilt), as 035's web video driver
-// (Video/HanwhaWisenet.cs) calls it: HTTPS on 127.0.0.1:<port> with a self-signed certificate made at start.
+// (Video/HanwhaWisenet.cs) and 010's Wisenet adapter call it: HTTPS (self-signed certificate made at start) and plain
+// HTTP on one port of 127.0.0.1.
 //   POST /rest/v2/login/sessions {username,password} -> {token, ageS, expiresInS} (401 on other credentials)
 //   GET  /rest/v2/login/sessions/current, /rest/v2/servers, /rest/v2/devices -> need "Authorization: Bearer <token>"
+//   GET  /api/getNonce (HTTP Basic login) -> {reply:{nonce, realm}}; nonces are kept to check media auth= keys (AuthKeyValid)
+//   GET  /api/ptz?cameraId=&command=GetPresetsPtzCommand | RelativeMovePtzCommand&pan=&tilt=&zoom= |
+//        ActivatePresetPtzCommand&presetId={id} (bearer) -> {reply:...}; each camera keeps its pan/tilt/zoom position
 // Servers and cameras are what the caller adds. Run: VmsRest.exe <port> <user> <password> <server> <camera>[,<camera>...]
 using System;
 using System.Collections.Generic;
@@ -29,6 +33,12 @@ namespace VmsRest
         public List<Dictionary<string, object>> Devices { get; } = new List<Dictionary<string, object>>();
         public int Port { get; }
         public int Logins { get; private set; }
+        public const string Realm = "VMS";
+        readonly HashSet<string> _nonces = new HashSet<string>();
+        /// <summary>Per camera id (no braces): pan, tilt, zoom.</summary>
+        public Dictionary<string, double[]> Positions { get; } = new Dictionary<string, double[]>();
+        /// <summary>Per camera id: preset id (no braces) -> name and position.</summary>
+        public Dictionary<string, Dictionary<string, Tuple<string, double[]>>> Presets { get; } = new Dictionary<string, Dictionary<string, Tuple<string, double[]>>>();
 
         public VmsServer(int port, string user, string password)
         {
@@ -53,7 +63,32 @@ namespace VmsRest
             string id = Guid.NewGuid().ToString();
             Devices.Add(new Dictionary<string, object> { { "id", "{" + id + "}" }, { "deviceType", "Camera" }, { "model", model }, { "name", name },
                 { "serverId", "{" + serverId + "}" }, { "parameters", new Dictionary<string, object>() } });
+            lock (Positions) { Positions[id] = new double[3]; Presets[id] = new Dictionary<string, Tuple<string, double[]>>(); }
             return id;
+        }
+
+        /// <summary>Stores the camera's current position under a new preset.</summary>
+        public string AddPreset(string cameraId, string name)
+        {
+            string id = Guid.NewGuid().ToString();
+            lock (Positions) Presets[cameraId][id] = Tuple.Create(name, (double[])Positions[cameraId].Clone());
+            return id;
+        }
+
+        /// <summary>True for a media auth= key: Base64 of "user:nonce:md5(md5(lower(user):realm:password):nonce:md5("GET:"))" with a nonce given out.</summary>
+        public bool AuthKeyValid(string key)
+        {
+            string[] p = Encoding.UTF8.GetString(Convert.FromBase64String(key)).Split(':');
+            if (p.Length != 3 || p[0] != _user) return false;
+            lock (_nonces) if (!_nonces.Contains(p[1])) return false;
+            string ha1 = Md5($"{_user.ToLower()}:{Realm}:{_password}");
+            return p[2] == Md5($"{ha1}:{p[1]}:{Md5("GET:")}");
+        }
+
+        static string Md5(string s)
+        {
+            using (var md5 = MD5.Create())
+                return string.Concat(md5.ComputeHash(Encoding.UTF8.GetBytes(s)).Select(b => b.ToString("x2")));
         }
 
         void Accept()
@@ -74,9 +109,16 @@ namespace VmsRest
             try
             {
                 using (client)
-                using (var ssl = new SslStream(client.GetStream()))
                 {
-                    ssl.AuthenticateAsServer(_cert, false, System.Security.Authentication.SslProtocols.Tls12, false);
+                    var first = new byte[1];
+                    client.Client.Receive(first, SocketFlags.Peek);
+                    Stream ssl = client.GetStream();
+                    if (first[0] == 0x16)
+                    {
+                        var tls = new SslStream(ssl);
+                        tls.AuthenticateAsServer(_cert, false, System.Security.Authentication.SslProtocols.Tls12, false);
+                        ssl = tls;
+                    }
                     var head = new StringBuilder();
                     while (!head.ToString().EndsWith("\r\n\r\n"))
                     {
@@ -92,9 +134,10 @@ namespace VmsRest
                     headers.TryGetValue("authorization", out string auth);
                     int status = Answer(request[0], request[1], auth, Encoding.UTF8.GetString(body), out string answer);
                     byte[] data = Encoding.UTF8.GetBytes(answer);
-                    byte[] top = Encoding.ASCII.GetBytes($"HTTP/1.1 {status} {(status == 200 ? "OK" : "Unauthorized")}\r\nContent-Type: application/json\r\nContent-Length: {data.Length}\r\nConnection: close\r\n\r\n");
-                    ssl.Write(top);
-                    ssl.Write(data);
+                    string challenge = status == 401 && request[1] == "/api/getNonce" ? $"WWW-Authenticate: Basic realm=\"{Realm}\"\r\n" : "";
+                    byte[] top = Encoding.ASCII.GetBytes($"HTTP/1.1 {status} {(status == 200 ? "OK" : status == 404 ? "Not Found" : "Unauthorized")}\r\n{challenge}Content-Type: application/json\r\nContent-Length: {data.Length}\r\nConnection: close\r\n\r\n");
+                    ssl.Write(top, 0, top.Length);
+                    ssl.Write(data, 0, data.Length);
                     ssl.Flush();
                 }
             }
@@ -114,14 +157,50 @@ namespace VmsRest
                 answer = _json.Serialize(new Dictionary<string, object> { { "token", token }, { "ageS", 0 }, { "expiresInS", 3600 } });
                 return 200;
             }
+            if (method == "GET" && path == "/api/getNonce")
+            {
+                if (auth != "Basic " + Convert.ToBase64String(Encoding.UTF8.GetBytes(_user + ":" + _password))) return 401;
+                string nonce = Guid.NewGuid().ToString("N");
+                lock (_nonces) _nonces.Add(nonce);
+                answer = _json.Serialize(new { reply = new { nonce, realm = Realm } });
+                return 200;
+            }
             bool known;
             lock (_tokens) known = auth != null && auth.StartsWith("Bearer ") && _tokens.Contains(auth.Substring(7));
             if (!known) return 401;
+            if (path.StartsWith("/api/ptz?")) return Ptz(path.Substring(9), ref answer);
             switch (path)
             {
                 case "/rest/v2/login/sessions/current": return 200;
                 case "/rest/v2/servers": answer = _json.Serialize(Servers); return 200;
                 case "/rest/v2/devices": answer = _json.Serialize(Devices); return 200;
+            }
+            return 404;
+        }
+
+        int Ptz(string query, ref string answer)
+        {
+            var q = query.Split('&').Select(p => p.Split(new[] { '=' }, 2)).ToDictionary(p => p[0], p => Uri.UnescapeDataString(p.Length > 1 ? p[1] : ""));
+            string camera = q.TryGetValue("cameraId", out string c) ? c.Trim('{', '}') : "";
+            q.TryGetValue("command", out string command);
+            lock (Positions)
+            {
+                if (!Positions.TryGetValue(camera, out double[] at)) return 404;
+                switch (command)
+                {
+                    case "GetPresetsPtzCommand":
+                        answer = _json.Serialize(new { reply = Presets[camera].Select(p => new { id = "{" + p.Key + "}", name = p.Value.Item1 }) });
+                        return 200;
+                    case "RelativeMovePtzCommand":
+                        string[] axes = { "pan", "tilt", "zoom" };
+                        for (int i = 0; i < 3; i++)
+                            at[i] += double.Parse(q[axes[i]], System.Globalization.CultureInfo.InvariantCulture);
+                        return 200;
+                    case "ActivatePresetPtzCommand":
+                        if (!Presets[camera].TryGetValue(q["presetId"].Trim('{', '}'), out var preset)) return 404;
+                        Array.Copy(preset.Item2, at, 3);
+                        return 200;
+                }
             }
             return 404;
         }

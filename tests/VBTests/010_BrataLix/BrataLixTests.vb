@@ -26,31 +26,81 @@ Public Class BrataLixTests
     End Function
 
     <Fact>
-    Public Sub WisenetCameraInfoAndPtz()
+    Public Sub WisenetCameraInfoPresetsAndPtz()
         Dim pw = New IS2000_Library.LibFunctions().xKeyHide("camPass", "IMY")
-        Sql("REPLACE INTO controllers (address, driver_id, controller_address, model, password, card_format1, EC_1_Name) VALUES ('90.7', 90, 7, 'wisenet', @p0, 'Admin', '127.0.0.1')", "~" & pw)
-        Sql("REPLACE INTO channels (driver_id, Channel) VALUES (90, 7)")
-        Sql("REPLACE INTO devices (address, LocationId) VALUES ('90.7.1', 'cam-1')")
-        Sql("REPLACE INTO hardware_properties (address, propName, stringval) VALUES ('90.7.1', 'ptzCapabilities', 'Pan, Tilt')")
-        Sql("DELETE FROM hardware_properties WHERE address = '90.7' AND propName = 'AccessToken'")
-        Using peer As New Peer010(7001, Function(req, body)
-                                            If req.Contains("/api/getNonce") Then Return Tuple.Create(200, "{""reply"":{""nonce"":""n1"",""realm"":""VMS""}}")
-                                            If req.StartsWith("POST /rest/v2/login/sessions") Then
-                                                Return If(JObject.Parse(body)("password").ToString() = "camPass", Tuple.Create(200, "{""token"":""tok-1""}"), Tuple.Create(401, "{}"))
-                                            End If
-                                            If req.Contains("GetPresetsPtzCommand") Then Return Tuple.Create(200, "{""reply"":[{""id"":""{p-1}"",""name"":""Gate""}]}")
-                                            Return Tuple.Create(200, "{}")
-                                        End Function)
+        Using vms As New VmsRest.VmsServer(7001, "Admin", "camPass")
+            Dim cam = vms.AddCamera(vms.AddServer("nvr"), "Gate cam", "PTZ")
+            Dim gate = vms.AddPreset(cam, "Gate")
+            Sql("REPLACE INTO controllers (address, driver_id, controller_address, model, password, card_format1, EC_1_Name) VALUES ('90.7', 90, 7, 'wisenet', @p0, 'Admin', '127.0.0.1')", "~" & pw)
+            Sql("REPLACE INTO channels (driver_id, Channel) VALUES (90, 7)")
+            Sql("REPLACE INTO devices (address, LocationId) VALUES ('90.7.1', @p0)", cam)
+            Sql("REPLACE INTO hardware_properties (address, propName, stringval) VALUES ('90.7.1', 'ptzCapabilities', 'Pan, Tilt')")
+            Sql("REPLACE INTO hardware_properties (address, propName, blobval) VALUES ('90.7', 'AccessToken', 'stale')")
+            ' A stored token the server no longer knows leads to a new login, and the new token is stored.
             Dim info = brx.GetLiveCameraInfo("90.7.1")
-            Assert.StartsWith("InitLivePlayer(""https://127.0.0.1:7001/media/cam-1.mp4?stream=secondary&auth=", info)
+            Assert.Equal(1, vms.Logins)
+            Assert.NotEqual("stale", System.Text.Encoding.ASCII.GetString(CType(Sql("SELECT blobval FROM hardware_properties WHERE address = '90.7' AND propName = 'AccessToken'"), Byte())))
+            Dim url = $"https://127.0.0.1:7001/media/{cam}.mp4?stream=secondary&auth="
+            Assert.StartsWith("InitLivePlayer(""" & url, info)
+            Assert.True(vms.AuthKeyValid(info.Split(""""c)(1).Substring(url.Length)))
             Dim meta = JObject.Parse(System.Text.Encoding.ASCII.GetString(Convert.FromBase64String(info.Split(""""c)(3))))
             Assert.True(CBool(meta("pan")))
             Assert.False(CBool(meta("zoom")))
-            Assert.Equal("p-1", meta("presets")(0)("presetId").ToString())
+            Assert.Equal(gate, meta("presets")(0)("presetId").ToString())
+            Assert.Equal("Gate=" & gate, brx.GetPresetList("90.7.1"))
+            Assert.StartsWith("{""refreshUrl"": """ & url, brx.RefreshLiveCamera("90.7.1"))
             brx.PtzCommand("90.7.1", "right")
-            Dim ptz = peer.Seen.Where(Function(r) r.Contains("RelativeMovePtzCommand")).Single()
-            Assert.Contains("cameraId=cam-1&pan=", ptz)
-            Assert.Contains("Bearer tok-1", ptz)
+            brx.PtzCommand("90.7.1", "upperleft")
+            Assert.Equal({0.0, -0.02, 0.0}, vms.Positions(cam))
+            brx.PtzPreset("90.7.1", gate)
+            Assert.Equal({0.0, 0.0, 0.0}, vms.Positions(cam))
+            Assert.Equal(1, vms.Logins)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CloudCameraLiveInfo()
+        Dim is2 As New IS2000_Library.LibFunctions()
+        Dim pw = "~" & is2.xKeyHide("cloudPass", "IMY")
+        Dim keys = {"Arcules_Server", "Vortex_Server"}, saved = keys.Select(Function(k) is2.ReadSys1("OS", k)).ToList()
+        Sql("REPLACE INTO controllers (address, driver_id, controller_address, model, password, card_format1, ec_1_physical_address, EC_1_Name) VALUES " &
+            "('92.21', 92, 21, 'arcules', @p0, 'cam@site.test', 'org-9', NULL), ('93.22', 93, 22, 'vortex', @p0, 'cam@site.test', NULL, NULL), " &
+            "('94.23', 94, 23, 'vast', @p0, 'cam@site.test', NULL, '127.0.0.1')", pw)
+        Sql("REPLACE INTO devices (address, LocationId) VALUES ('92.21.1', 'ch-5'), ('93.22.1', 'vx-cam'), ('94.23.1', 'vast-cam')")
+        Sql("REPLACE INTO hardware_properties (address, propName, blobval) VALUES ('92.21', 'AccessToken', 'stale')")
+        ' The on-site recorder is reached at its fixed port 3443; the cloud services through the settings that name them.
+        Using cloud As New CloudVideo.CloudVideoServer(3443) With {.ExpiresIn = 5}
+            cloud.AddAccount("cam@site.test", "cloudPass", "org-9")
+            Try
+                keys.ToList().ForEach(Sub(k) is2.WriteSys1("OS", k, "127.0.0.1:3443"))
+                Dim live = brx.GetLiveCameraInfo("92.21.1")
+                Dim jwt = System.Text.Encoding.ASCII.GetString(CType(Sql("SELECT blobval FROM hardware_properties WHERE address = '92.21' AND propName = 'AccessToken'"), Byte()))
+                Assert.True(cloud.TokenValid(jwt))
+                Assert.Equal($"GetArculesLiveVideo('arcules-player','wss://127.0.0.1:3443/v1/channels/ch-5/live?token={jwt}&org_id=org-9&format=json&payload_format=default', '92.21.1');", live)
+                Assert.Equal($"{{""refreshUrl"": ""wss://127.0.0.1:3443/v1/channels/ch-5/live?token={jwt}&org_id=org-9&format=json&payload_format=default""}}", brx.RefreshLiveCamera("92.21.1"))
+                Assert.Equal(1, cloud.Requests.Where(Function(r) r = "POST /v1/login").Count())
+                Assert.Equal("", brx.GetPresetList("92.21.1"))
+                ' Vortex: the token of the sign-in is past its (5 s less 10 s) expiry at once, so the next call refreshes it.
+                Dim first = brx.GetLiveCameraInfo("93.22.1"), second = brx.GetLiveCameraInfo("93.22.1")
+                Assert.Equal({"POST /v1/auth", "POST /v1/refresh"}, cloud.Requests.Where(Function(r) r.StartsWith("POST /v1/auth") OrElse r.StartsWith("POST /v1/refresh")))
+                Dim vx = second.Split(""""c)(3)
+                Assert.Equal($"InitLiveVideo(""vx-cam"", ""{vx}"");", second)
+                Assert.True(cloud.TokenValid(vx))
+                Assert.NotEqual(first, second)
+                ' VAST: a recorder session per call; PTZ and presets are not offered.
+                Dim vast = brx.GetLiveCameraInfo("94.23.1")
+                Assert.StartsWith("InitLiveVideo(""wss://127.0.0.1:3443"",""Media/Live/Normal?camera=vast-cam&streamindex=1"", ""cam@site.test"", """, vast)
+                Assert.True(cloud.TokenValid(vast.Split(""""c)(7)))
+                Assert.Contains("HNAME=vast-cam&STIME=19700102_000000_000", brx.GetRecordedCameraInfo("94.23.1", "86400000", 30))
+                brx.PtzCommand("94.23.1", "left")
+                Assert.Equal("", brx.GetPresetList("94.23.1"))
+                Assert.True(cloud.TokenValid(brx.GetVivotekSessionId("127.0.0.1:3443", "cam@site.test", "cloudPass")))
+                Assert.Equal("", brx.GetVivotekSessionId("127.0.0.1:3443", "cam@site.test", "wrong"))
+            Finally
+                For i = 0 To keys.Length - 1
+                    is2.WriteSys1("OS", keys(i), saved(i))
+                Next
+            End Try
         End Using
     End Sub
 
@@ -97,17 +147,26 @@ Public Class BrataLixTests
     End Sub
 
     <Fact>
-    Public Sub MailSent()
-        Dim seen As New Concurrent.BlockingCollection(Of String)
-        Dim att = Path.Combine(dir, "report.txt")
+    Public Sub MailSentAndAttachmentScan()
+        Dim att = Path.Combine(dir, "report.txt"), inbox = Path.Combine(dir, "inbox")
         File.WriteAllText(att, "door report")
-        Using peer As New Peer010(0, Sub(s As Stream) Peer010.Smtp(s, seen))
-            brx.Send_Mail("ops@site.test;guard@site.test", "is2000@site.test", "Door forced", "Door 3 forced open", "", "127.0.0.1|mailer|secret|" & peer.Port, att)
-            Dim msg As String = Nothing
-            Assert.True(seen.TryTake(msg, 10000))
+        ' IMAP is reached at the fixed port 993 (implicit TLS), SMTP at the port the mail settings name.
+        Using mail As New MailServer.MailHost(0, 993)
+            mail.AddAccount("mailer", "secret")
+            mail.AddAccount("ops@site.test", "inbox-pw")
+            brx.Send_Mail("ops@site.test;guard@site.test", "is2000@site.test", "Door forced", "Door 3 forced open", "", "127.0.0.1|mailer|wrong|" & mail.SmtpPort, att)
+            Assert.Empty(mail.Mailbox("guard@site.test"))
+            brx.Send_Mail("ops@site.test;guard@site.test", "is2000@site.test", "Door forced", "Door 3 forced open", "", "127.0.0.1|mailer|secret|" & mail.SmtpPort, att)
+            Dim msg = mail.Mailbox("guard@site.test").Single().Text
             Assert.Contains("Subject: Door forced", msg)
-            Assert.Contains("guard@site.test", msg)
             Assert.Contains("report.txt", msg)
+            brx.ScanAndSaveAttachment(inbox, "127.0.0.1", "ops@site.test", "inbox-pw")
+            Assert.Equal("door report", File.ReadAllText(Path.Combine(inbox, "report.txt")))
+            Assert.Contains("Seen", mail.Mailbox("ops@site.test").Single().Flags)
+            ' A mail once scanned is seen, so the next scan saves nothing.
+            File.Delete(Path.Combine(inbox, "report.txt"))
+            brx.ScanAndSaveAttachment(inbox, "127.0.0.1", "ops@site.test", "inbox-pw")
+            Assert.Empty(Directory.GetFiles(inbox))
         End Using
     End Sub
 End Class
