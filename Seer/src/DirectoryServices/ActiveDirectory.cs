@@ -33,9 +33,9 @@ namespace Seer.BaseLibCS
             SearchResult found;
             using (var searcher = new DirectorySearcher(Root, "(sAMAccountName=" + Seer.DirectoryServices.ActiveDirectory.Directory.Escape(account) + ")"))
                 found = searcher.FindOne();
-            if (found == null || found.Properties["distinguishedName"].Count == 0)
-                throw new UnauthorizedAccessException("No directory account " + account);
-            using (var entry = new DirectoryEntry(m_path, found.Properties["distinguishedName"][0].ToString(), password))
+            var dn = found == null ? null : Seer.DirectoryServices.ActiveDirectory.Directory.Values(found, "distinguishedName").FirstOrDefault();
+            if (dn == null) throw new UnauthorizedAccessException("No directory account " + account);
+            using (var entry = new DirectoryEntry(m_path, dn.ToString(), password))
             {
                 entry.RefreshCache();
             }
@@ -127,12 +127,12 @@ namespace Seer.DirectoryServices.ActiveDirectory
                         CommonName = First(r, "cn"),
                         AccountName = First(r, "sAMAccountName"),
                         Description = First(r, "description"),
-                        Parents = r.Properties["memberOf"].Cast<object>().Select(o => o.ToString()).ToArray(),
-                        IsGroup = r.Properties["objectClass"].Cast<object>().Any(o => o.ToString() == "group"),
+                        Parents = Values(r, "memberOf").Select(o => o.ToString()).ToArray(),
+                        IsGroup = Values(r, "objectClass").Any(o => o.ToString() == "group"),
                     };
                     int pg;
                     if (int.TryParse(First(r, "primaryGroupID"), out pg)) info.PrimaryGroupId = pg;
-                    var raw = r.Properties["objectSid"].Count > 0 ? r.Properties["objectSid"][0] : null;
+                    var raw = Values(r, "objectSid").FirstOrDefault();
                     var sid = raw is string ? ReadBinary(root, info.DistinguishedName, "objectSid") : raw as byte[];
                     if (sid != null) info.SID = new SecurityIdentifier(sid, 0).Value;
                     if (GetEntry(info.DistinguishedName) == null) { m_entries.Add(info); added++; }
@@ -154,12 +154,24 @@ namespace Seer.DirectoryServices.ActiveDirectory
                 var value = cn.Read(distinguishedName, new[] { attribute }).getAttribute(attribute);
                 return value == null ? null : (byte[])(Array)value.ByteValue;
             }
-            finally { cn.Disconnect(); }
+            finally
+            {
+                try { cn.Disconnect(); }
+                catch (NullReferenceException) { } // Mono's LDAP library may fail while closing a connection that is already done with
+            }
+        }
+
+        /// <summary>The values of an attribute; none where the entry lacks it (Mono then gives no collection at all).</summary>
+        internal static object[] Values(SearchResult r, string name)
+        {
+            var values = r.Properties.Contains(name) ? r.Properties[name] : null;
+            return values == null ? new object[0] : values.Cast<object>().ToArray();
         }
 
         private static string First(SearchResult r, string name)
         {
-            return r.Properties[name].Count > 0 ? r.Properties[name][0].ToString() : null;
+            var value = Values(r, name).FirstOrDefault();
+            return value == null ? null : value.ToString();
         }
 
         public DirectoryEntryInfo GetEntry(string distinguishedName)

@@ -372,6 +372,7 @@ namespace UserModel.Server
                         }
                         synchronizer.AssociateAndSynchronizeUsers();
                         synchronizer.SynchronizeGroupMembership();
+                        synchronizer.SaveChanges();
                     }
                 }
             }
@@ -653,17 +654,17 @@ namespace UserModel.Server
                     forceADMappingDone = AdministratorGroup.ID.Equals(groupId);                    
                 }
 
-                // For a membership row whose user was already removed, GetUser can return null,
-                // and AnalyzeChange then throws on user.ID.
+                // For a membership row whose user was already removed, GetUser returns null: no change
+                // is reported for it.
                 CUserModelBase user = GetUser(userId);
-                AnalyzeChange(user, changes, Status.MembershipChanged, PrincipalChangeType.None);
+                if (user != null) AnalyzeChange(user, changes, Status.MembershipChanged, PrincipalChangeType.None);
             }
             foreach (DataRow row in userData.Tables[TABLE_GROUPTOGROUP].Rows)
             {
                 bool deleted;
                 Guid groupId = GetIdFromRow(row, userData.Tables[TABLE_GROUPTOGROUP].Columns["GroupID"], out deleted);
                 CUserModelBase user = GetGroup(groupId);
-                AnalyzeChange(user, changes, Status.MembershipChanged, PrincipalChangeType.None);
+                if (user != null) AnalyzeChange(user, changes, Status.MembershipChanged, PrincipalChangeType.None);
             }
             if (changes.Count > 0)
             {
