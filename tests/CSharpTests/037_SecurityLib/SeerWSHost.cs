@@ -59,6 +59,20 @@ namespace CSharpTests.SecurityLib037
                     case "GetPrincipalClaims": result = m_sec.GetPrincipalClaims(ids(), int.Parse(arg("profileId"))); break;
                     case "GetResourcePermissions": result = m_sec.GetResourcePermissions(ids(), int.Parse(arg("profileId"))); break;
                     case "GetSerializedToken": result = m_sec.GetSerializedToken(m_sec.Authenticate(new Credentials(user.Name, user.Password))); break;
+                    case "MakeClaims":
+                        var maker = new SecurityLib.Server.ClaimMaker();
+                        foreach (var c in ((SecurityLib.SecurityClaimDS.ClaimTableDataTable)new XmlSerializer(typeof(SecurityLib.SecurityClaimDS.ClaimTableDataTable),
+                            new XmlRootAttribute("claimTable") { Namespace = ns }).Deserialize(call.Element(XName.Get("claimTable", ns)).CreateReader())).GetRows())
+                            maker.MakeClaim(c.PrincipalID, c.ResourceID, c.ProfileID, c.RightID, (SecurityLib.Permission)c.Permission);
+                        maker.Save();
+                        break;
+                    case "GetUserModel": result = UserModel.Server.CUserManager.GetUserManager().GetUserModel(); break;
+                    case "UpdateUserModel":
+                        var changes = (System.Data.DataSet)new XmlSerializer(typeof(System.Data.DataSet), new XmlRootAttribute("changes") { Namespace = ns })
+                            .Deserialize(call.Element(XName.Get("changes", ns)).CreateReader());
+                        UserModel.Server.CUserManager.GetUserManager().UpdateUserModel(changes);
+                        result = true;
+                        break;
                     default: throw new NotSupportedException(method);
                 }
             }
