@@ -131,6 +131,28 @@ Public Class BrataLixTests
     End Sub
 
     <Fact>
+    Public Sub BadgeLayoutSavedAndPhotoSize()
+        Dim idb = Path.Combine(dir, "badge.idb"), jpg = Path.Combine(dir, "photo.jpg")
+        brx.Save_IDB(idb, "{""front"":{""height"":324,""width"":204,""objects"":[{""name"":""nm"",""type"":""textbox"",""left"":10,""top"":20,""width"":100," &
+            """height"":30,""angle"":0,""fill"":""#000000"",""opacity"":1,""backgroundColor"":"""",""fontFamily"":""Arial"",""fontStyle"":""bold"",""text"":""Name""}]}," &
+            """back"":{""height"":324,""width"":204,""objects"":[]}}")
+        Dim lines = File.ReadAllLines(idb)
+        Assert.Equal("[S1Object0]", lines(0))
+        Assert.Contains("Type=textbox", lines)
+        Assert.Contains("Caption=Name", lines)
+        Assert.Contains("FontBold=true", lines)
+        Assert.Contains("Tag=nm", lines)
+        ' A photo's size and its EXIF orientation (tag 274, here 6: turned 90 degrees).
+        Dim ms As New MemoryStream()
+        Using bmp As New Bitmap(40, 20)
+            bmp.Save(ms, Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim j = ms.ToArray(), exif As Byte() = {&HFF, &HE1, 0, 34, 69, 120, 105, 102, 0, 0, 73, 73, 42, 0, 8, 0, 0, 0, 1, 0, &H12, 1, 3, 0, 1, 0, 0, 0, 6, 0, 0, 0, 0, 0, 0, 0}
+        File.WriteAllBytes(jpg, j.Take(2).Concat(exif).Concat(j.Skip(2)).ToArray())
+        Assert.Equal("40|20|6", brx.Image_Dim(jpg))
+    End Sub
+
+    <Fact>
     Public Sub QrCodePng()
         Dim png = Path.Combine(dir, "qr.png")
         Assert.True(brx.GenerateQRCode("VC-1234", png))

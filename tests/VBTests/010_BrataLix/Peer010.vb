@@ -8,7 +8,7 @@ Imports System.Text
 
 ''' <summary>
 ''' Test peer for 010_BrataLix on 127.0.0.1: answers HTTP and HTTPS (self-signed certificate) on one port through
-''' a handler, or takes mail as a plain SMTP server. Requests and messages are kept in Seen.
+''' a handler. Requests are kept in Seen.
 ''' </summary>
 Public Class Peer010
     Implements IDisposable
@@ -21,10 +21,6 @@ Public Class Peer010
     Public Sub New(port As Integer, handler As Func(Of String, String, Tuple(Of Integer, String)))
         probeTls = True
         Start(port, Sub(s As Stream) Http(s, handler))
-    End Sub
-
-    Public Sub New(port As Integer, serve As Action(Of Stream))
-        Start(port, serve)
     End Sub
 
     Private Sub Start(port As Integer, serve As Action(Of Stream))
@@ -91,38 +87,6 @@ Public Class Peer010
         s.Write(head, 0, head.Length)
         s.Write(data, 0, data.Length)
         s.Flush()
-    End Sub
-
-    ''' <summary>Plain SMTP: takes any login and keeps each message's text.</summary>
-    Public Shared Sub Smtp(s As Stream, seen As BlockingCollection(Of String))
-        Dim say = Sub(l As String)
-                      Dim b = Encoding.ASCII.GetBytes(l & vbCrLf)
-                      s.Write(b, 0, b.Length)
-                  End Sub
-        say("220 peer")
-        Do
-            Dim l = ReadLine(s)
-            Dim verb = l.Split(" "c)(0).ToUpperInvariant()
-            If verb = "EHLO" Then
-                say("250-peer") : say("250 AUTH PLAIN LOGIN")
-            ElseIf verb = "AUTH" Then
-                say("235 ok")
-            ElseIf verb = "DATA" Then
-                say("354 go")
-                Dim msg As New StringBuilder
-                Do
-                    Dim d = ReadLine(s)
-                    If d = "." Then Exit Do
-                    msg.AppendLine(d)
-                Loop
-                seen.Add(msg.ToString())
-                say("250 ok")
-            ElseIf verb = "QUIT" OrElse l = "" Then
-                say("221 bye") : Exit Do
-            Else
-                say("250 ok")
-            End If
-        Loop
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
