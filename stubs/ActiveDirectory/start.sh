@@ -1,10 +1,11 @@
 #!/bin/bash
 # Stand-in for the Active Directory domain controller (LDAP) that the Seer base library binds to: OpenLDAP's slapd run as a
 # plain process from a temp dir on 127.0.0.1:<port> with the AD-shaped schema ad.schema, suffix <base>, admin cn=admin,<base>
-# (password <adminpw>), loaded with the caller's LDIF. Prints slapd's pid; stop it with kill <pid>.
-# Usage: start.sh <port> <base, e.g. DC=example,DC=com> <adminpw> <ldif file>
+# (password <adminpw>), loaded with the caller's LDIF. Prints slapd's pid; stop it with kill <pid>, or give the pid of a
+# process whose end stops it.
+# Usage: start.sh <port> <base, e.g. DC=example,DC=com> <adminpw> <ldif file> [owner pid]
 set -e
-port=$1 base=$2 pw=$3 ldif=$4
+port=$1 base=$2 pw=$3 ldif=$4 owner=$5
 here=$(cd "$(dirname "$0")" && pwd)
 dir=$(mktemp -d /tmp/ad-standin.XXXXXX)
 mkdir -p "$dir/db"
@@ -27,4 +28,6 @@ CONF
 slapadd -f "$dir/slapd.conf" -l "$ldif" >/dev/null 2>&1 || { slapadd -f "$dir/slapd.conf" -l "$ldif"; exit 1; }
 slapd -f "$dir/slapd.conf" -h "ldap://127.0.0.1:$port/" -u "$(id -un)"
 for i in $(seq 50); do [ -s "$dir/slapd.pid" ] && ldapsearch -x -H "ldap://127.0.0.1:$port" -b "$base" -s base >/dev/null 2>&1 && break; sleep 0.1; done
-cat "$dir/slapd.pid"
+pid=$(cat "$dir/slapd.pid")
+[ -n "$owner" ] && setsid bash -c "while kill -0 $owner 2>/dev/null; do sleep 1; done; kill $pid" </dev/null >/dev/null 2>&1 &
+echo "$pid"

@@ -1,5 +1,5 @@
 // Active Directory jobs of 037_SecurityLib against the LDAP directory stand-in (stubs/ActiveDirectory/start.sh, slapd on
-// 127.0.0.1:50371), and the client user manager through the in-test SeerWS host.
+// 127.0.0.1:50371, stopped when the test process ends).
 using System;
 using System.Diagnostics;
 using System.IO;
@@ -45,13 +45,9 @@ namespace CSharpTests.SecurityLib037
                       "userPassword: alice-pw", "primaryGroupID: 513", "memberOf: CN=Managers," + Base) +
                 Entry("user", "Bob", "bob" + Run, 1106, "name: Bob Jones", "objectCategory: person", "userPassword: bob-pw", "memberOf: CN=Staff," + Base));
             var script = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../../stubs/ActiveDirectory/start.sh");
-            var p = Process.Start(new ProcessStartInfo("bash", string.Join(" ", script, "50371", Base, "ad-037", ldif))
-                { UseShellExecute = false, RedirectStandardOutput = true });
-            var pid = int.Parse(p.StandardOutput.ReadToEnd().Trim());
+            var p = Process.Start(new ProcessStartInfo("bash", string.Join(" ", script, "50371", Base, "ad-037", ldif, Process.GetCurrentProcess().Id))
+                { UseShellExecute = false });
             p.WaitForExit();
-            EventHandler stop = (s, e) => { try { Process.GetProcessById(pid).Kill(); } catch (Exception) { } };
-            AppDomain.CurrentDomain.DomainUnload += stop;
-            AppDomain.CurrentDomain.ProcessExit += stop;
             DbUtils.SetSettingGlobal("ActiveDirectory", "Path", "LDAP://127.0.0.1:50371/" + Base);
             DbUtils.SetSettingGlobal("ActiveDirectory", "User", "cn=admin," + Base);
             DbUtils.SetSettingGlobal("ActiveDirectory", "Password", "ad-037");
