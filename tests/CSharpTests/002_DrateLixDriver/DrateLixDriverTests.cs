@@ -108,6 +108,13 @@ namespace CSharpTests.DrateLix002
         }
 
         [Fact]
+        public void DoorUnlockedEvent_IsRecordedAsRI003()
+        {
+            F.Panel.SendEvt(new Evt { EvtCodeNum = (int)EvtCode.EvcDoorUnlocked, EvtDevRef = new EvtDevRef { Unid = 1 } });
+            Assert.True(DrateLixFixture.WaitFor(() => DrateLixFixture.Scalar("SELECT COUNT(*) FROM events WHERE address LIKE '220.1%' AND event_id = 'RI003'").ToString() != "0"));
+        }
+
+        [Fact]
         public void FirmwareCommand_PushesTheFileInChunks_ThenUpgrades()
         {
             string dir = Path.Combine(Path.GetTempPath(), "z9fw002");
