@@ -864,7 +864,7 @@ Public Class DoorDeck
 			For Each row In dtAccess.Rows
 				Dim region = Convert.ToInt32(row("region"))
 				For i As Integer = 1 To 32
-					Dim ACL As Integer = emplRow($"acl{i}")
+					Dim ACL As Integer = row($"acl{i}")
 					If ACL > 0 Then
 						Dim dlRows As DataRow() = dtLocks.Select($"region_id = {region} AND acl_id = {ACL}")
 						For Each dlRow In dlRows

@@ -690,7 +690,7 @@ L0:
             Next
             qrJObj("ids") = jsonItems
             qrJObj.Add(New JProperty("siteId", siteId))
-            qrReq.Path = $"{API_BASE_PATH}/{"DeleteVirtualCardV1"}"
+            qrReq.Path = $"{API_BASE_PATH}{"DeleteVirtualCardV1"}"
             qrReq.HttpVerb = "DELETE"
             qrReq.ContentType = "application/json; charset=utf-8"
             Dim resp As Chilkat.HttpResponse
@@ -1078,7 +1078,7 @@ L0:
         Try
             Dim qrHttp As New Chilkat.Http
             Dim qrReq As New Chilkat.HttpRequest
-            qrReq.Path = $"{API_BASE_PATH}/{"UploadPhotosV2"}"
+            qrReq.Path = $"{API_BASE_PATH}{"UploadPhotosV2"}"
             qrReq.HttpVerb = "POST"
             qrReq.ContentType = "multipart/form-data"
             qrReq.AddParam("siteId", siteId)
@@ -2095,7 +2095,7 @@ L0:
             Dim safrRootPersonId As String = String.Empty
 
             Dim safrEndpointUrl As String = If(IsSafrLocalServer,
-          $"https://{SafrServer}:{SafrCOVIEndpoint}/peope/external/{recordId}",
+          $"https://{SafrServer}:{SafrCOVIEndpoint}/people/external/{recordId}",
           $"https://{SafrCoviCloudServer}/people/external/{recordId}")
             Dim sHttp = New Chilkat.Http
 
@@ -2196,7 +2196,7 @@ L0:
         Try
 
             Dim safrEndpointUrl = If(IsSafrLocalServer,
-          $"https://{SafrServer}:{SafrCOVIEndpoint}/peope/external/{recordId}",
+          $"https://{SafrServer}:{SafrCOVIEndpoint}/people/external/{recordId}",
           $"https://{SafrCoviCloudServer}/people/external/{recordId}")
 
             Dim safrPersonId As String = String.Empty
