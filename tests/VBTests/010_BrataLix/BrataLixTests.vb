@@ -49,6 +49,9 @@ Public Class BrataLixTests
             Assert.Equal(gate, meta("presets")(0)("presetId").ToString())
             Assert.Equal("Gate=" & gate, brx.GetPresetList("90.7.1"))
             Assert.StartsWith("{""refreshUrl"": """ & url, brx.RefreshLiveCamera("90.7.1"))
+            Dim rec = brx.GetRecordedCameraInfo("90.7.1", "1700000000", 60)
+            Assert.StartsWith($"InitRecordedPlayer(""https://127.0.0.1:7001/media/{cam}.mp4?stream=secondary&pos=1700000000&duration=60&auth=", rec)
+            Assert.True(vms.AuthKeyValid(rec.Substring(rec.IndexOf("&auth=") + 6).Split(""""c)(0)))
             brx.PtzCommand("90.7.1", "right")
             brx.PtzCommand("90.7.1", "upperleft")
             Assert.Equal({0.0, -0.02, 0.0}, vms.Positions(cam))
@@ -78,6 +81,8 @@ Public Class BrataLixTests
                 Assert.True(cloud.TokenValid(jwt))
                 Assert.Equal($"GetArculesLiveVideo('arcules-player','wss://127.0.0.1:3443/v1/channels/ch-5/live?token={jwt}&org_id=org-9&format=json&payload_format=default', '92.21.1');", live)
                 Assert.Equal($"{{""refreshUrl"": ""wss://127.0.0.1:3443/v1/channels/ch-5/live?token={jwt}&org_id=org-9&format=json&payload_format=default""}}", brx.RefreshLiveCamera("92.21.1"))
+                Assert.Equal($"GetArculesPlaybackVideo('arcules-player','wss://127.0.0.1:3443/v1/channels/ch-5/playback?token={jwt}&org_id=org-9&format=json&payload_format=default',1700000000, 60);",
+                             brx.GetRecordedCameraInfo("92.21.1", "1700000000", 60))
                 Assert.Equal(1, cloud.Requests.Where(Function(r) r = "POST /v1/login").Count())
                 Assert.Equal("", brx.GetPresetList("92.21.1"))
                 ' Vortex: the token of the sign-in is past its (5 s less 10 s) expiry at once, so the next call refreshes it.
