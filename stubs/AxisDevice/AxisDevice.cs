@@ -2,7 +2,7 @@
 // port of the controller's row (controllers.baud_rate) and asks for HTTP digest auth (user/password given
 // on the command line). It answers the CGI calls (param.cgi list/update, date.cgi, io/port.cgi, restart ...),
 // the SOAP 1.2 operations posted to /vapix/services (and /vapix/axrio), matched by operation name in any
-// namespace, with a minimal response holding one door, its access point and its reader/relay assignment;
+// namespace, with a minimal response holding one door (on relay1), its access point and its reader/relay assignment;
 // Set* operations keep the objects sent and answer their tokens (GetCredentialStatistics counts the credentials),
 // and the event stream /axis-media/media.amp?...event=on, one metadata XML document per line.
 // Each line typed on stdin (or passed to Emit) is sent to the connected event streams.
@@ -53,7 +53,7 @@ namespace AxisDevice
         // Inner XML of the list answers: one door, its access point (reader IdPoint1) and the IO assignment.
         static readonly Dictionary<string, string> Lists = new Dictionary<string, string>
         {
-            { "GetDoorList", "<Door token=\"Door1\"><Name>Door 1</Name></Door>" },
+            { "GetDoorList", "<Door token=\"Door1\"><Name>Door 1</Name><Description>relay1</Description></Door>" },
             { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Description>R1</Description><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
             { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token><Usage>IdPoint</Usage></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token><Usage>DoorLock</Usage></IoUser></IoAssignment>" },
             { "GetDoorState", "<DoorState><DoorPhysicalState>Closed</DoorPhysicalState><DoorMode>Locked</DoorMode></DoorState>" },

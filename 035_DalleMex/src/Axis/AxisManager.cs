@@ -35,7 +35,7 @@ namespace DalleMex.Axis
                 if (tSender == null)
                     return false;
 
-                if (_controllers.Values.Any(z => z.Address.Equals(tSender.Host)))
+                if (_controllers.Values.Any(z => z.Address.Equals(tSender.RequestUri.Host)))
                     return true;
 
                 return false; // do not simplify

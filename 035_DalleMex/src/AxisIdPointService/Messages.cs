@@ -4,84 +4,124 @@ namespace DalleMex.AxisIdPointService {
     [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
     public interface AxisIdPointPort {
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointConfigurationList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointConfigurationListResponse GetIdPointConfigurationList(GetIdPointConfigurationListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointConfigurationList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointConfigurationListResponse> GetIdPointConfigurationListAsync(GetIdPointConfigurationListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointConfigurationResponse GetIdPointConfiguration(GetIdPointConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointConfigurationResponse> GetIdPointConfigurationAsync(GetIdPointConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/SetIdPointConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         SetIdPointConfigurationResponse SetIdPointConfiguration(SetIdPointConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/SetIdPointConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<SetIdPointConfigurationResponse> SetIdPointConfigurationAsync(SetIdPointConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/RemoveIdPointConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         RemoveIdPointConfigurationResponse RemoveIdPointConfiguration(RemoveIdPointConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/RemoveIdPointConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<RemoveIdPointConfigurationResponse> RemoveIdPointConfigurationAsync(RemoveIdPointConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointConfigurationInfo", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointConfigurationInfoResponse GetIdPointConfigurationInfo(GetIdPointConfigurationInfoRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointConfigurationInfo", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointConfigurationInfoResponse> GetIdPointConfigurationInfoAsync(GetIdPointConfigurationInfoRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetLastCredential", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetLastCredentialResponse GetLastCredential(GetLastCredentialRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetLastCredential", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetLastCredentialResponse> GetLastCredentialAsync(GetLastCredentialRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdDataConfigurationList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdDataConfigurationListResponse GetIdDataConfigurationList(GetIdDataConfigurationListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdDataConfigurationList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdDataConfigurationListResponse> GetIdDataConfigurationListAsync(GetIdDataConfigurationListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdDataConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdDataConfigurationResponse GetIdDataConfiguration(GetIdDataConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdDataConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdDataConfigurationResponse> GetIdDataConfigurationAsync(GetIdDataConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/SetIdDataConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         SetIdDataConfigurationResponse SetIdDataConfiguration(SetIdDataConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/SetIdDataConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<SetIdDataConfigurationResponse> SetIdDataConfigurationAsync(SetIdDataConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/RemoveIdDataConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         RemoveIdDataConfigurationResponse RemoveIdDataConfiguration(RemoveIdDataConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/RemoveIdDataConfiguration", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<RemoveIdDataConfigurationResponse> RemoveIdDataConfigurationAsync(RemoveIdDataConfigurationRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetFeedbackMessage", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         IdPointFeedback GetFeedbackMessage(string Token);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetFeedbackMessage", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<IdPointFeedback> GetFeedbackMessageAsync(string Token);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetServiceCapabilities", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         ServiceCapabilities GetServiceCapabilities();
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetServiceCapabilities", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<ServiceCapabilities> GetServiceCapabilitiesAsync();
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointListResponse GetIdPointList(GetIdPointListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointListResponse> GetIdPointListAsync(GetIdPointListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPoint", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointResponse GetIdPoint(GetIdPointRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPoint", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointResponse> GetIdPointAsync(GetIdPointRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointInfoList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointInfoListResponse GetIdPointInfoList(GetIdPointInfoListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointInfoList", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointInfoListResponse> GetIdPointInfoListAsync(GetIdPointInfoListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointInfo", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         GetIdPointInfoResponse GetIdPointInfo(GetIdPointInfoRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointInfo", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<GetIdPointInfoResponse> GetIdPointInfoAsync(GetIdPointInfoRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/SetIdPoint", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         SetIdPointResponse SetIdPoint(SetIdPointRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/SetIdPoint", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<SetIdPointResponse> SetIdPointAsync(SetIdPointRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/RemoveIdPoint", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         RemoveIdPointResponse RemoveIdPoint(RemoveIdPointRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/RemoveIdPoint", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<RemoveIdPointResponse> RemoveIdPointAsync(RemoveIdPointRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointCapabilities", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         IdPointCapabilities GetIdPointCapabilities(string Token);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/GetIdPointCapabilities", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task<IdPointCapabilities> GetIdPointCapabilitiesAsync(string Token);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/FeedbackMessage", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         void FeedbackMessage(string Token, IdPointFeedback Profile, string OtherProfile, string Message, BinaryData Graphics, BinaryData Audio);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/IdPoint/FeedbackMessage", ReplyAction="*")]
+        [System.ServiceModel.XmlSerializerFormatAttribute(SupportFaults=true)]
         System.Threading.Tasks.Task FeedbackMessageAsync(string Token, IdPointFeedback Profile, string OtherProfile, string Message, BinaryData Graphics, BinaryData Audio);
     }
 

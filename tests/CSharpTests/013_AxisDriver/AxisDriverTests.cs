@@ -101,6 +101,14 @@ namespace CSharpTests.AxisDriver013
                 // An event in the device's log (casing opened) is fetched and recorded.
                 device.Log("{\"KeyValues\":[{\"Key\":\"topic0\",\"Value\":\"Device\"},{\"Key\":\"topic1\",\"Value\":\"Casing\"},{\"Key\":\"topic2\",\"Value\":\"Open\"},{\"Key\":\"Open\",\"Value\":\"1\"}]}");
                 Assert.True(WaitFor(() => Events("PO011") == 1));
+
+                // Hardware download (input, relay, reader, door 0 on them; no "partial": the panel is cleared first) reaches the device (SE060 on the driver).
+                var door = Enumerable.Repeat("0", 38).ToArray();
+                door[0] = "115"; door[11] = "5"; door[15] = "10"; door[16] = door[17] = door[18] = door[19] = "-1";
+                File.WriteAllText(Path.Combine(Commands, "hw013.cm0"), string.Join("\n", "110 0 1 0 0 1 0 0", "111 0 1 0 0 1", "112 0 1 0 0 R1 0 0 0", string.Join(" ", door)) + "\n");
+                Assert.True(WaitFor(() => Convert.ToInt64(Sql("SELECT COUNT(*) FROM events WHERE address = '1300' AND event_id = @p", "SE060")) > 0));
+                lock (device.Seen) Assert.Contains("soap RemoveAccessPoint", device.Seen);
+                lock (device.Stored) Assert.Contains("ACCC8E000001_Door_0", device.Stored["AccessPoint"].Values.Select(a => (string)a.Elements().First(e => e.Name.LocalName == "Entity")));
             }
             finally
             {
