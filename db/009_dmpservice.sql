@@ -15,5 +15,5 @@ CREATE TABLE IF NOT EXISTS triggers (id INT AUTO_INCREMENT PRIMARY KEY, event_id
 -- The panel events the driver logs (log type 103: log and display).
 INSERT IGNORE INTO event_descriptions (event_id, log_type, description) VALUES ('PO001', 103, 'Controller Online'),
   ('PO003', 103, 'Controller Offline'), ('SA001', 103, 'Area Armed'), ('SA002', 103, 'Area Disarmed'), ('II001', 103, 'Input Alarm'),
-  ('II002', 103, 'Input Normal'), ('OO001', 103, 'Output Off'), ('OO002', 103, 'Output On'), ('HS001', 102, 'Driver Online'),
+  ('II002', 103, 'Input Normal'), ('IO001', 103, 'Input Normal'), ('IO002', 103, 'Input On'), ('OO001', 103, 'Output Off'), ('OO002', 103, 'Output On'), ('HS001', 102, 'Driver Online'),
   ('HS002', 102, 'Driver Offline'), ('HS003', 103, 'License Exceeded');

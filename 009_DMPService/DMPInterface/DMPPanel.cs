@@ -17,7 +17,8 @@ namespace DMPInterface
     /// (!C arm, !O disarm, !Q output, !X/!Y bypass/unbypass, !T clock) with +&lt;letter&gt;...,
     /// and reports changes as *A&lt;aa&gt;,Y|N (area armed/disarmed), *Z&lt;zzz&gt;,S|N
     /// (zone tripped/normal), *B&lt;zzz&gt; (zone bypassed) and *Q&lt;ooo&gt;,1|0 (output on/off).
-    /// Each becomes an ISMessage result "Code|date|area|node|option|old" for the service.
+    /// Each becomes an ISMessage result "Code|date|area|node|option|old" for the service; a zone
+    /// change is an input state event, IO002 (on) or IO001 (normal), as IS2000_Library's Update_State reads them.
     /// </summary>
     public class DMPPanel : Controller
     {
@@ -162,7 +163,7 @@ namespace DMPInterface
                 switch (line[1])
                 {
                     case 'A': Raise(Event(state == "Y" ? "SA001" : "SA002", n)); break;
-                    case 'Z': Raise(Event(state == "S" ? "II001" : "II002", n)); break;
+                    case 'Z': Raise(Event(state == "S" ? "IO002" : "IO001", n)); break;
                     case 'B': Raise(string.Format("BypassedPoint|{0}|||||", n)); break;
                     case 'Q': Raise(Event(state == "1" ? "OO002" : "OO001", n)); break;
                 }

@@ -216,11 +216,11 @@ Partial Module m_cnr
                         Case "IO001", "IO002" 'Input On
                             Select Case Right(EventCode, 1)
                                 Case "2"
-                                    Mid(Controller(Val("0" & arrTemp(1))).Input_Status, Val("0" & Node_Desc), 1) = "S"
+                                    Mid(Controller(c).Input_Status, Val("0" & Node_Desc), 1) = "S"
                                 Case "3", "4", "5", "6", "7"
-                                    Mid(Controller(Val("0" & arrTemp(1))).Input_Status, Val("0" & Node_Desc), 1) = "L"
+                                    Mid(Controller(c).Input_Status, Val("0" & Node_Desc), 1) = "L"
                                 Case "1"
-                                    Mid(Controller(Val("0" & arrTemp(1))).Input_Status, Val("0" & Node_Desc), 1) = "O"
+                                    Mid(Controller(c).Input_Status, Val("0" & Node_Desc), 1) = "O"
                             End Select
                         Case Else
                     End Select

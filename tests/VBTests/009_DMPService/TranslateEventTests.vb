@@ -1,3 +1,4 @@
+Imports DMP_Service
 Imports Xunit
 
 Namespace DMPService009
@@ -16,5 +17,45 @@ Namespace DMPService009
             DMP_Service.m_cnr.Translate_Event_New(adr, pt, "OO002", "", "0", "3", "", "")
             Assert.Equal("1700.1.1.O3", adr)
         End Sub
+
+        ''' <summary>
+        ''' A tripped zone on the panel stand-in comes through DMPManager and the service's event
+        ''' handler as IO002 on its input: the controller's input status and an event file.
+        ''' </summary>
+        <Fact>
+        Public Sub ZoneTrippedOnThePanel_IsLoggedAsInputOn()
+            Dim panel As New DMPPanelStandIn.Panel(0, "pw")
+            panel.Start()
+            m_cnr.Start_Main()
+            m_cnr.RemotePath = OS.IS2_Lib.ReadSys2("OS", "RemotePath").TrimEnd("\"c)
+            OS.IS2_Lib.RemotePath = m_cnr.RemotePath
+            OS.IS2_Lib.LocalPath = OS.IS2_Lib.ReadSys2("OS", "LocalPath")
+            m_cnr.Set_ConneX(1)
+            m_cnr.Driver_ID = 1709
+            m_cnr.LocalPath = m_cnr.RemotePath & "\Drivers\1709"
+            IO.Directory.CreateDirectory(m_cnr.LocalPath.Replace("\", "/") & "/events")
+            ReDim m_cnr.Controller(254)
+            Dim since As Date = Date.Now.AddSeconds(-1)
+            DMPInterface.DMPManager.Instance.AddController(9, "127.0.0.1", panel.Port, "9", "pw")
+            Try
+                Assert.True(WaitFor(Function() m_cnr.Controller(9).Status = 1))
+                panel.Send("*Z005,S")
+                Assert.True(WaitFor(Function() Mid(m_cnr.Controller(9).Input_Status, 5, 1) = "S"))
+                ' The event file for the IS2000 event loader: the events row it inserts.
+                Assert.True(WaitFor(Function() IO.Directory.GetFiles(m_cnr.RemotePath.Replace("\", "/") & "/Events", "*.evn").Any(Function(f) IO.File.GetLastWriteTime(f) >= since AndAlso
+                    OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("'1709.9.0.I5'") AndAlso OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("'IO002'"))))
+            Finally
+                DMPInterface.DMPManager.Instance.RemoveController(9)
+                panel.Stop()
+            End Try
+        End Sub
+
+        Private Shared Function WaitFor(f As Func(Of Boolean)) As Boolean
+            For i As Integer = 1 To 100
+                If f() Then Return True
+                Threading.Thread.Sleep(100)
+            Next
+            Return f()
+        End Function
     End Class
 End Namespace
