@@ -1,5 +1,5 @@
 #!/bin/bash
-# Setup of what the programs read: the IS2000 database on MariaDB (db/*.sql, in name order) and the
+# Setup of what the programs read: the IS2000 database on MariaDB (db/*.sql: 008 and 034, which create the shared tables, first, then the parts in name order) and the
 # IS2000 settings in Mono's registry, written by IS2000_Library's own Init_OEM and WriteSys2
 # (db/setup.cs; more values in db/settings/*.txt: Section<TAB>Key<TAB>Value, $IS2000_HOME expanded).
 set -e
@@ -10,7 +10,7 @@ mysql -e "CREATE DATABASE IF NOT EXISTS IS2000;
   CREATE USER IF NOT EXISTS 'is2000'@'127.0.0.1' IDENTIFIED BY 'is2000';
   GRANT ALL ON IS2000.* TO 'is2000'@'localhost'; GRANT ALL ON IS2000.* TO 'is2000'@'127.0.0.1';"
 bash stubs/kernel32/build.sh
-for f in db/*.sql; do mysql IS2000 < "$f"; done
+for f in db/008_*.sql db/034_*.sql $(ls db/*.sql | grep -v '/008_\|/034_'); do mysql IS2000 < "$f"; done
 mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware,Data/graphics/photos}
 # The web server's status file in the shared data folder (Get_Driver_Status2; services check that the folder is reachable).
 [ -f "$IS2000_HOME/Data/WebServer.ini" ] || printf '[OS]\nRunning=0\n' > "$IS2000_HOME/Data/WebServer.ini"

@@ -75,6 +75,20 @@ namespace CSharpTests.SecurityLib037
             Thread.Sleep(3000);
         }
 
+        /// <summary>Back to Seer mode, then waits until no background sync holds the run (Mono aborts a thread still syncing
+        /// when the test domain unloads, and that abort kills the process).</summary>
+        static void SwitchToSeer()
+        {
+            Sec.SetAuthenticationMode(TAuthenticationMode.Seer);
+            for (int quiet = 0, i = 0; quiet < 10 && i < 300; i++)
+            {
+                bool free;
+                using (new Semaphore(0, 1, "ValbenixADSync", out free)) { }
+                quiet = free ? quiet + 1 : 0;
+                Thread.Sleep(100);
+            }
+        }
+
         [Fact]
         public void ADLoginCreatesTheUserFromTheDirectory()
         {
@@ -92,7 +106,7 @@ namespace CSharpTests.SecurityLib037
                     Assert.True(Users.IsUserInGroup(bob, staff));
                     Assert.Throws<UnauthorizedAccessException>(() => Sec.Authenticate(new Credentials("bob" + Run, "bob-pw")));
                 }
-                finally { Sec.SetAuthenticationMode(TAuthenticationMode.Seer); }
+                finally { SwitchToSeer(); }
             }
         }
 
@@ -123,7 +137,7 @@ namespace CSharpTests.SecurityLib037
                     Assert.Equal(Sid(1105), Users.GetUser("alice" + Run).ActiveDirectoryID);
                     Assert.Null(Users.GetUser("ghost" + Run));
                 }
-                finally { Sec.SetAuthenticationMode(TAuthenticationMode.Seer); }
+                finally { SwitchToSeer(); }
             }
         }
 
