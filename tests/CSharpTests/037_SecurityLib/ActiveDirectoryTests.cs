@@ -48,6 +48,7 @@ namespace CSharpTests.SecurityLib037
             var p = Process.Start(new ProcessStartInfo("bash", string.Join(" ", script, "50371", Base, "ad-037", ldif, Process.GetCurrentProcess().Id))
                 { UseShellExecute = false });
             p.WaitForExit();
+            DbUtils.SetSettingGlobal("Main", "UserModel", "Seer"); // a run that died in AD mode left it set
             DbUtils.SetSettingGlobal("ActiveDirectory", "Path", "LDAP://127.0.0.1:50371/" + Base);
             DbUtils.SetSettingGlobal("ActiveDirectory", "User", "cn=admin," + Base);
             DbUtils.SetSettingGlobal("ActiveDirectory", "Password", "ad-037");
