@@ -1021,10 +1021,10 @@ namespace DalleMex.AssaDSR
                         var tDoorIds = new List<string>();
                         foreach (var tDoorId in tempDoorIds)
                         {
-                            // Host door ids are subcontroller addresses. Doors with no known lock,
+                            // Host door ids are subcontroller addresses, given alone (116 rows) or as the
+                            // third part of a device address (fullacl). Doors with no known lock,
                             // or with an empty LockId, are left out of the authorization.
-                            // uint.Parse throws on a non-numeric door id.
-                            var door = DSRLocks.Values.FirstOrDefault(x => x.SubcontrollerAddress == uint.Parse(tDoorId));
+                            var door = DSRLocks.Values.FirstOrDefault(x => x.SubcontrollerAddress == uint.Parse(tDoorId.Contains(".") ? tDoorId.Split('.')[2] : tDoorId));
                             if (door != null && !string.IsNullOrEmpty(door.LockId))
                             {
                                 tDoorIds.Add(door.LockId);

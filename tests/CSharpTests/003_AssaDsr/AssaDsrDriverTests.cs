@@ -88,6 +88,25 @@ namespace CSharpTests.AssaDsr003
                     && System.Linq.Enumerable.Any(router.Entities("Authorization"), a => System.Linq.Enumerable.Any(a.Elements("userId")))), Seen(router));
                 var held = System.Linq.Enumerable.First(router.Entities("Authorization"), a => System.Linq.Enumerable.Any(a.Elements("userId")));
                 Assert.Equal(Lock, (string)held.Element("accessPointId"));
+
+                // Schedule 5 (this driver's 1103 row: interval 1 in columns 4-14, Monday-Saturday 08:00-17:00) reaches the router
+                // as a schedule with a day period; a full access level download ("fullacl": level 8 holds reader 283.1.1.R1
+                // on schedule 5) becomes an authorization of that lock.
+                Sql(@"REPLACE INTO regions (address, region_id) VALUES ('283.1', 283); DELETE FROM acl WHERE region_id = 283;
+                    INSERT INTO acl (acl_id, region_id, device_address, time_schedule) VALUES (8, 283, '283.1.1.R1', 5); REPLACE INTO acl_descriptions VALUES (283, 8, 'DSR staff')");
+                var ts = System.Linq.Enumerable.ToArray(System.Linq.Enumerable.Repeat("0", 136));
+                ts[0] = "1103"; ts[2] = "1"; ts[3] = "5"; ts[4] = "1"; ts[5] = "800"; ts[6] = "1700";
+                for (int i = 8; i <= 13; i++) ts[i] = "1";
+                File.WriteAllText(Path.Combine(Commands, "ts003.cm0"), string.Join(" ", ts) + "\nfullacl 1\n");
+                Assert.True(WaitFor(() => System.Linq.Enumerable.Any(router.Entities("Authorization"), a => (string)a.Element("id") == "00000000-0000-0002-0008-000000000005"
+                    && (string)a.Element("accessPointId") == Lock)), Seen(router));
+                Assert.Contains(router.Entities("Schedule"), e => (string)e.Element("id") == "00000000-0000-0006-0000-000000000005");
+                Assert.NotEmpty(router.Entities("DayPeriod"));
+
+                // Reader mode changes of door 1 (308 rows name it by reader address 2): unlock schedule (3) unlocks the lock, arm schedule (1) locks it.
+                File.WriteAllText(Path.Combine(Commands, "mode003.cm0"), "308 1 2 3\n308 1 2 1\n");
+                Assert.True(router.WaitFor("lock", 40000) != null, Seen(router));
+                Assert.Equal(Lock, (string)router.WaitFor("unlock", 0).Body.Element("accessPointId"));
             }
             finally
             {
