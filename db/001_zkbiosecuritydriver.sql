@@ -3,7 +3,7 @@
 -- with devices I1 (door contact) and R1 (reader); hardware_properties LastReceivedEvent per door.
 ALTER TABLE controllers ADD COLUMN IF NOT EXISTS EC_1_IP_Address VARCHAR(100), ADD COLUMN IF NOT EXISTS port2 INT,
   ADD COLUMN IF NOT EXISTS password VARCHAR(255), ADD COLUMN IF NOT EXISTS description VARCHAR(100);
-ALTER TABLE sub_controllers ADD COLUMN IF NOT EXISTS controller_address VARCHAR(50), ADD COLUMN IF NOT EXISTS sub_controller_address VARCHAR(10),
+ALTER TABLE sub_controllers ADD COLUMN IF NOT EXISTS controller_address VARCHAR(50), ADD COLUMN IF NOT EXISTS sub_controller_address INT,
   ADD COLUMN IF NOT EXISTS description VARCHAR(100), ADD COLUMN IF NOT EXISTS poll INT, ADD COLUMN IF NOT EXISTS serial_number VARCHAR(50);
 ALTER TABLE devices ADD COLUMN IF NOT EXISTS sub_controller_address VARCHAR(50), ADD COLUMN IF NOT EXISTS device_address VARCHAR(10),
   ADD COLUMN IF NOT EXISTS device VARCHAR(50), ADD COLUMN IF NOT EXISTS device_type VARCHAR(50), ADD COLUMN IF NOT EXISTS shunt_time INT,

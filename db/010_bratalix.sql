@@ -16,7 +16,7 @@ ALTER TABLE personnel ADD COLUMN IF NOT EXISTS first_name VARCHAR(100), ADD COLU
 CREATE TABLE IF NOT EXISTS personnel_properties (personnel_id INT NOT NULL, propName VARCHAR(100) NOT NULL, stringValue VARCHAR(255),
   PRIMARY KEY (personnel_id, propName));
 CREATE TABLE IF NOT EXISTS credentials (record_id INT NOT NULL, record_number INT NOT NULL, PRIMARY KEY (record_id, record_number));
-ALTER TABLE credentials ADD COLUMN IF NOT EXISTS credential_number VARCHAR(50), ADD COLUMN IF NOT EXISTS facility_code VARCHAR(20),
+ALTER TABLE credentials ADD COLUMN IF NOT EXISTS record_number INT, ADD COLUMN IF NOT EXISTS credential_number VARCHAR(50), ADD COLUMN IF NOT EXISTS facility_code VARCHAR(20),
   ADD COLUMN IF NOT EXISTS facility_code_flag INT, ADD COLUMN IF NOT EXISTS status INT, ADD COLUMN IF NOT EXISTS activate_date DATETIME,
   ADD COLUMN IF NOT EXISTS de_activate_date DATETIME, ADD COLUMN IF NOT EXISTS modified_date DATETIME;
 CREATE TABLE IF NOT EXISTS precision_access (personnel_id INT NOT NULL, device_Address VARCHAR(50) NOT NULL, time_schedule INT,

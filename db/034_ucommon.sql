@@ -28,6 +28,7 @@ CREATE TABLE IF NOT EXISTS regions (address VARCHAR(50) PRIMARY KEY, region_id I
 CREATE TABLE IF NOT EXISTS region_descriptions (region_id INT PRIMARY KEY, description VARCHAR(100));
 CREATE TABLE IF NOT EXISTS global_settings (gid INT NOT NULL, mField VARCHAR(100) NOT NULL, mValue VARCHAR(255), PRIMARY KEY (gid, mField));
 CREATE TABLE IF NOT EXISTS macros (id INT AUTO_INCREMENT PRIMARY KEY, controller_address VARCHAR(50), macro_id INT, command INT, message VARCHAR(100));
-CREATE TABLE IF NOT EXISTS credentials (id INT PRIMARY KEY, record_id INT, facility_code INT, mobile INT);
-CREATE TABLE IF NOT EXISTS personnel (id INT PRIMARY KEY, first_name VARCHAR(50), last_name VARCHAR(50), e_mail VARCHAR(100),
+CREATE TABLE IF NOT EXISTS credentials (id INT AUTO_INCREMENT PRIMARY KEY, record_id INT, record_number INT, facility_code INT, mobile INT,
+  UNIQUE KEY (record_id, record_number));
+CREATE TABLE IF NOT EXISTS personnel (id INT AUTO_INCREMENT PRIMARY KEY, first_name VARCHAR(50), last_name VARCHAR(50), e_mail VARCHAR(100),
   photo VARCHAR(255), user_flag INT, modified_date DATETIME, company VARCHAR(100), address1 VARCHAR(100), title VARCHAR(100));

@@ -15,8 +15,8 @@ Public Class LibFunctionsTests
             f.Init_CXN(name, 1)
         Next
         Db.Open(f.ReadSys2("OS", "Cxn_Access_Control"), "is2000", "is2000")
-        f.Execute_DB_Hardware("replace into drivers values (7, 'WS7')")
-        f.Execute_DB_Hardware("replace into regions values ('7.1', 1)")
+        f.Execute_DB_Hardware("replace into drivers (driver_id, computer_name) values (7, 'WS7')")
+        f.Execute_DB_Hardware("replace into regions (address, region_id) values ('7.1', 1)")
         f.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll, channel) values ('7.1', 7, 1, 1, 12000, 1, '10.0.0.5'), ('7.2', 7, 2, 2, 11004, 1, '')")
         Directory.CreateDirectory(f.RemotePath & "\Drivers\7\commands")
         For Each old In Directory.GetFiles(f.RemotePath & "\Drivers\7\commands") : File.Delete(old) : Next
