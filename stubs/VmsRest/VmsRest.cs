@@ -207,7 +207,12 @@ namespace VmsRest
 
         static X509Certificate2 MakeCertificate()
         {
-            var rsa = new RSACryptoServiceProvider(2048);
+            // A key part that starts with a zero byte is written into the PKCS#12 in a form Mono's TLS layer refuses (the handshake
+            // then fails now and then): such a key is drawn again.
+            RSACryptoServiceProvider rsa;
+            RSAParameters key;
+            do { rsa = new RSACryptoServiceProvider(2048); key = rsa.ExportParameters(true); }
+            while (new[] { key.D, key.P, key.Q, key.DP, key.DQ, key.InverseQ }.Any(part => part[0] == 0));
             var builder = new Mono.Security.X509.X509CertificateBuilder(3)
             {
                 SerialNumber = Guid.NewGuid().ToByteArray(),
