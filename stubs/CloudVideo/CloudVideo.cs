@@ -23,7 +23,7 @@ namespace CloudVideo
     public class CloudVideoServer : IDisposable
     {
         readonly TcpListener _listener;
-        readonly X509Certificate2 _cert = MakeCertificate();
+        readonly X509Certificate2 _cert = CloudStandIn.SelfSignedCertificate.Make();
         readonly JavaScriptSerializer _json = new JavaScriptSerializer();
         readonly Dictionary<string, string> _passwords = new Dictionary<string, string>();
         readonly Dictionary<string, string> _organisations = new Dictionary<string, string>();
@@ -158,29 +158,6 @@ namespace CloudVideo
                     return 200;
             }
             return 404;
-        }
-
-        static X509Certificate2 MakeCertificate()
-        {
-            // A key part that starts with a zero byte is written into the PKCS#12 in a form Mono's TLS layer refuses (the handshake
-            // then fails now and then): such a key is drawn again.
-            RSACryptoServiceProvider rsa;
-            RSAParameters key;
-            do { rsa = new RSACryptoServiceProvider(2048); key = rsa.ExportParameters(true); }
-            while (new[] { key.D, key.P, key.Q, key.DP, key.DQ, key.InverseQ }.Any(part => part[0] == 0));
-            var builder = new Mono.Security.X509.X509CertificateBuilder(3)
-            {
-                SerialNumber = Guid.NewGuid().ToByteArray(),
-                IssuerName = "CN=127.0.0.1",
-                SubjectName = "CN=127.0.0.1",
-                NotBefore = DateTime.UtcNow.AddDays(-1),
-                NotAfter = DateTime.UtcNow.AddYears(1),
-                SubjectPublicKey = rsa
-            };
-            var p12 = new Mono.Security.X509.PKCS12 { Password = "cv" };
-            p12.AddCertificate(new Mono.Security.X509.X509Certificate(builder.Sign(rsa)));
-            p12.AddPkcs8ShroudedKeyBag(rsa);
-            return new X509Certificate2(p12.GetBytes(), "cv");
         }
 
         public void Dispose() => _listener.Stop();

@@ -25,7 +25,7 @@ namespace VmsRest
     public class VmsServer : IDisposable
     {
         readonly TcpListener _listener = new TcpListener(IPAddress.Loopback, 0);
-        readonly X509Certificate2 _cert = MakeCertificate();
+        readonly X509Certificate2 _cert = CloudStandIn.SelfSignedCertificate.Make();
         readonly JavaScriptSerializer _json = new JavaScriptSerializer();
         readonly HashSet<string> _tokens = new HashSet<string>();
         readonly string _user, _password;
@@ -203,29 +203,6 @@ namespace VmsRest
                 }
             }
             return 404;
-        }
-
-        static X509Certificate2 MakeCertificate()
-        {
-            // A key part that starts with a zero byte is written into the PKCS#12 in a form Mono's TLS layer refuses (the handshake
-            // then fails now and then): such a key is drawn again.
-            RSACryptoServiceProvider rsa;
-            RSAParameters key;
-            do { rsa = new RSACryptoServiceProvider(2048); key = rsa.ExportParameters(true); }
-            while (new[] { key.D, key.P, key.Q, key.DP, key.DQ, key.InverseQ }.Any(part => part[0] == 0));
-            var builder = new Mono.Security.X509.X509CertificateBuilder(3)
-            {
-                SerialNumber = Guid.NewGuid().ToByteArray(),
-                IssuerName = "CN=127.0.0.1",
-                SubjectName = "CN=127.0.0.1",
-                NotBefore = DateTime.UtcNow.AddDays(-1),
-                NotAfter = DateTime.UtcNow.AddYears(1),
-                SubjectPublicKey = rsa
-            };
-            var p12 = new Mono.Security.X509.PKCS12 { Password = "vms" };
-            p12.AddCertificate(new Mono.Security.X509.X509Certificate(builder.Sign(rsa)));
-            p12.AddPkcs8ShroudedKeyBag(rsa);
-            return new X509Certificate2(p12.GetBytes(), "vms");
         }
 
         public void Dispose() => _listener.Stop();
