@@ -8,10 +8,11 @@
 //   add<I>[s]To<T>(iId*, tId) / remove<I>[s]From<T>(...)   add / drop <iId> children of the stored T
 //   registerCallback(url) / unRegisterCallback     keep / forget the callback address
 //   listAllAccessPoints()                  <return><id>..</id></return> per configured access point
-//   getAccessPointStatus(accessPointId)    for a configured access point: <return><accessPoint> (online, confirmed, synchronized)
+//   getAccessPointStatus(accessPointId)    for a configured access point: <return><accessPoint> (online, confirmed, synchronized,
+//                                          LOCK_STATE as unlock / lock / pulseOpen(accessPointId, duration ms) last set it)
 //   getNewLogs(accessPointId) / getLogsByDate(accessPointId, from, to)   the log entries posted by PostCallback("newEvent")
 //                                          for that lock (getNewLogs: those not read yet; getLogsByDate: those in [from, to])
-// Any other operation (pulseOpen, unlock, lock, getStatus, deviceSpecificCommand, ...) is answered with an empty
+// Any other operation (getStatus, deviceSpecificCommand, ...) is answered with an empty
 // <opResponse/>, or by a handler set in Handlers[op]. Every request is kept in Requests (and printed by Main as
 // "<< service op"). PostCallback(op, content) posts a DsrCallbackInterface call (newEvent, notifyUpdated) to the
 // registered callback address. Unknown ids answer a SOAP fault.
@@ -52,6 +53,8 @@ namespace DoorServiceRouter
         public string CallbackAddress { get; private set; }
         readonly List<XElement> _logs = new List<XElement>();
         readonly HashSet<XElement> _readLogs = new HashSet<XElement>();
+        // Until when each lock stays unlocked (unlock: for good, pulseOpen: for its duration, lock: no more).
+        readonly Dictionary<string, DateTime> _unlockedUntil = new Dictionary<string, DateTime>();
         public int Port { get; }
         public event Action<Request> Received;
 
@@ -144,6 +147,13 @@ namespace DoorServiceRouter
                 new XElement(SOAP + "Body", content));
         }
 
+        /// <summary>A lock's LOCK_STATE: UNLOCKED while an unlock or a pulseOpen holds it open, else LOCKED.</summary>
+        public string LockState(string accessPointId)
+        {
+            DateTime until;
+            lock (_lock) return _unlockedUntil.TryGetValue(accessPointId, out until) && until > DateTime.Now ? "UNLOCKED" : "LOCKED";
+        }
+
         Dictionary<string, XElement> Kind(string kind)
         {
             Dictionary<string, XElement> d;
@@ -168,12 +178,17 @@ namespace DoorServiceRouter
                 if (op == "registerCallback") { CallbackAddress = first.Value; return new XElement[0]; }
                 if (op == "unRegisterCallback") { CallbackAddress = null; return new XElement[0]; }
                 if (op == "listAllAccessPoints") return AccessPoints.Select(a => Returned(new XElement("id", a)));
+                if ((op == "unlock" || op == "lock" || op == "pulseOpen") && AccessPoints.Contains(first?.Value))
+                {
+                    _unlockedUntil[first.Value] = op == "lock" ? DateTime.MinValue : op == "unlock" ? DateTime.MaxValue : DateTime.Now.AddMilliseconds((double)body.Element("duration"));
+                    return new XElement[0];
+                }
                 if (op == "getAccessPointStatus" && AccessPoints.Contains(first?.Value))
                 {
                     return new[] { Returned(new XElement("accessPoint", new XElement("id", first.Value), new XElement("serialNumber", "SN-" + first.Value),
                         new XElement("accessPointType", new XElement("id", "PoE")), new XElement("confirmed", "true"), new XElement("online", "true"),
                         new XElement("syncStatus", "SYNCHRONIZED"), Attribute("DESCRIPTION", "Lock " + first.Value), Attribute("FIRMWARE_VERSION", "1.0.1"),
-                        Attribute("BATTERY_LEVEL", "90"), Attribute("LOCK_STATE", "LOCKED"), Attribute("DOOR_STATE", "CLOSED"))) };
+                        Attribute("BATTERY_LEVEL", "90"), Attribute("LOCK_STATE", LockState(first.Value)), Attribute("DOOR_STATE", "CLOSED"))) };
                 }
                 if (op == "getNewLogs" || op == "getLogsByDate")
                 {
