@@ -265,7 +265,8 @@ namespace DalleMex.AssaDSR
                 {
                     ControllerID = ControllerID,
                     SubControllerID = sub,
-                    DeviceID = sub,
+                    // Each lock is a sub-controller with one reader, R1.
+                    DeviceID = 1,
                     IPAddress = Address,
                     DeviceUnid = lockId,
                     EventCode = code,

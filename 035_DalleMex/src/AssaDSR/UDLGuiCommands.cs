@@ -3,7 +3,7 @@ namespace DalleMex.AssaDSR
     /// <summary>
     /// Numbered command lines of the IS2000 GUI that the door service router driver runs (first field of the line), and
     /// the reader mode numbers of a PULSE_READER line. The numbers the driver's comments give (108-120, 307-311, 910)
-    /// are kept; the others are numbered here.
+    /// are kept (1120: 008 writes 121 for its areas); the others are numbered here.
     /// </summary>
     enum UDLGuiCommands
     {
@@ -21,7 +21,7 @@ namespace DalleMex.AssaDSR
         CONFIRM_DOOR = 109,
         REMOVE_DOOR = 110,
         SET_UNLOCK_SCHEDULE = 120,
-        DOWNLOAD_DOOR_SCHEDULE = 121,
+        DOWNLOAD_DOOR_SCHEDULE = 1120,
         RESET_RELAY_SCHEDULES = 122,
         ACTIVATE_BUTTON = 307,
         PULSE_READER = 308,

@@ -18,7 +18,7 @@ namespace CSharpTests.AssaDsr003
         const string Commands = "/var/lib/is2000/Data/Drivers/283/Commands";
         const string Lock = "lock-283-a";
 
-        static object Sql(string sql, object p = null)
+        internal static object Sql(string sql, object p = null)
         {
             using (var c = new MySqlConnection("Server=127.0.0.1;Database=IS2000;User ID=is2000;Password=is2000"))
             using (var cmd = new MySqlCommand(sql, c))
@@ -29,7 +29,7 @@ namespace CSharpTests.AssaDsr003
             }
         }
 
-        static bool WaitFor(Func<bool> done, int seconds = 40)
+        internal static bool WaitFor(Func<bool> done, int seconds = 40)
         {
             for (int i = 0; i < seconds * 5; i++) { if (done()) return true; Thread.Sleep(200); }
             return done();
