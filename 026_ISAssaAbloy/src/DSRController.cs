@@ -281,6 +281,21 @@ namespace ISAssaAbloy
                         case ISCommandType.RefreshSchedule:
                             RefreshDoorSchedule();
                             break;
+                        case ISCommandType.RemoveTimeSchedule:
+                            DeleteTimeSchedule(cmd.PointID, (List<ISTimeSchedule>)cmd.Parameters["TimeSchedules"]);
+                            break;
+                        case ISCommandType.RemoveHoliday:
+                            RemoveHoliday((List<ISHoliday>)cmd.Parameters["Holidays"]);
+                            break;
+                        case ISCommandType.AuditTrail:
+                            GetAuditTrail(_lastEventTime);
+                            break;
+                        case ISCommandType.RebootController:
+                            RebootController();
+                            break;
+                        case ISCommandType.UpdateCardFormat:
+                            ModifyCardFormat((List<ISCardFormat>)cmd.Parameters["CardFormats"]);
+                            break;
                     }
                 }
                 return;

@@ -724,26 +724,41 @@ namespace ISAssaAbloy
             AddOrModifySubtractiveSchedule(controllerID, DSR8Controller.HolidaysToSchedules(holidays));
         }
 
-        // The DSR controllers take no reboot, holiday removal, audit trail or card format command (card formats are
-        // read from dsrCardFormats.xml; holidays are replaced by AddOrModifyHoliday).
         public override void RebootController(uint controllerID)
         {
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "RebootController: not supported by the door service router");
+            EnqueueCommand(controllerID, ISCommandType.RebootController, null, null);
         }
 
         public override void RemoveHoliday(uint controllerID, ushort pointID, List<ISHoliday> holidays)
         {
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "RemoveHoliday: not supported; send the remaining holidays with AddOrModifyHoliday");
+            EnqueueCommand(controllerID, ISCommandType.RemoveHoliday, "Holidays", holidays);
         }
 
+        /// <summary>The router numbers no events: the controller reads its logs from its last event time on.</summary>
         public override void GetAuditTrail(uint controllerID, uint lastEventID)
         {
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "GetAuditTrail: events come from the router's newEvent callbacks");
+            EnqueueCommand(controllerID, ISCommandType.AuditTrail, null, null);
         }
 
         public override void ModifyCardFormat(uint controllerID, ushort pointID, List<ISCardFormat> format)
         {
-            Logger.Instance.LoggerWriteLine(ISLoggingLevel.DebugBasic, "ModifyCardFormat: card formats are read from " + DSR_CARD_FORMAT);
+            EnqueueCommand(controllerID, ISCommandType.UpdateCardFormat, "CardFormats", format);
+        }
+
+        /// <summary>Queues a command with one parameter (none where key is null) for a known controller.</summary>
+        private void EnqueueCommand(uint controllerID, ISCommandType type, string key, object value)
+        {
+            if (_webControllers.ContainsKey(controllerID))
+            {
+                ISCommand command = new ISCommand(controllerID, 0);
+                command.CommandType = type;
+                command.IPAddress = _webControllers[controllerID].Address;
+                if (key != null) command.Parameters.Add(key, value);
+                lock (_commandLock)
+                {
+                    CommandQueue.Enqueue(command);
+                }
+            }
         }
 
         #region RUNNING_METHODS
