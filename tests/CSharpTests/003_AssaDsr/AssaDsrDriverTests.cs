@@ -112,6 +112,11 @@ namespace CSharpTests.AssaDsr003
             {
                 typeof(ServiceBase).GetMethod("OnStop", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(runner, null);
                 router.Stop();
+                Sql(@"DELETE FROM drivers WHERE driver_id = 283; DELETE FROM controllers WHERE driver_id = 283; DELETE FROM sub_controllers WHERE address LIKE '283.%';
+                    DELETE FROM devices WHERE address LIKE '283.%'; DELETE FROM events WHERE address LIKE '283%'; DELETE FROM hardware_properties WHERE address LIKE '283.%';
+                    DELETE FROM states WHERE address LIKE '283%'; DELETE FROM controller_commands WHERE address LIKE '283%'; DELETE FROM regions WHERE address = '283.1';
+                    DELETE FROM acl WHERE region_id = 283; DELETE FROM acl_descriptions WHERE region_id = 283; DELETE FROM personnel WHERE id = 2831; DELETE FROM credentials WHERE id = 2831;");
+                Directory.Delete("/var/lib/is2000/Data/Drivers/283", true);
             }
         }
     }
