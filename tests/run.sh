@@ -10,6 +10,11 @@ dotnet build IS2000.slnx -nologo -v q 2>&1 | grep -E ' error |rror\(s\)' | sort 
 [ "${PIPESTATUS[0]}" = 0 ] || { echo "0 passed, 1 failed"; exit 1; }
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 passed=0; failed=0
+# What a test class adds or changes goes after it: the IS2000 database, Mono's registry and IS2000_HOME are put back as they
+# were before the run, so that the programs started afterwards find what db/setup.sh made and what the user added.
+home=${IS2000_HOME:-/var/lib/is2000}; snap=$(mktemp -d); keep="etc/mono/registry ${HOME#/}/.mono/registry ${home#/}"
+mysqldump IS2000 > "$snap/db.sql" && (cd / && tar -cf "$snap/files.tar" --ignore-failed-read $keep 2>/dev/null) || { echo "0 passed, 1 failed"; exit 1; }
+restore() { mysql IS2000 < "$snap/db.sql"; (cd / && rm -rf $keep && tar -xf "$snap/files.tar"); }
 # Forms and ActiveX hosts need a display.
 xvfb=""; command -v xvfb-run >/dev/null && xvfb="xvfb-run -a"
 for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/Debug/net48/VBTests.dll; do
@@ -19,6 +24,7 @@ for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/D
     # Mono 6.8 now and then aborts the process itself (a native crash, e.g. while aborting the LDAP client's reader thread): once more.
     for try in 1 2; do
       out=$(timeout 900 $xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none -class "$cls" "$@" 2>&1)
+      restore
       echo "$out" | grep -q 'Native Crash Reporting' || break
       echo "$cls: Mono aborted the process (native crash)"
     done
@@ -31,5 +37,6 @@ for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/D
     passed=$((passed+t-${f:-0}-${sk:-0})); failed=$((failed+${f:-0}))
   done
 done
+rm -rf "$snap"
 echo "$passed passed, $failed failed"
 [ "$failed" = 0 ]
