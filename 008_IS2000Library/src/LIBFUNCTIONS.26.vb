@@ -159,7 +159,7 @@ Partial Public Class LibFunctions
                             Exit Sub
                         Else
                             ' Lets the form process the cancel request.
-                            System.Windows.Forms.Application.DoEvents()
+                            IS2Props_DoEvents()
                         End If
 
                         ctlr_file.MoveNext()

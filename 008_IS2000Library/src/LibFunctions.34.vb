@@ -221,7 +221,7 @@ Partial Public Class LibFunctions
 				Exit Sub
 			End If
 			' This lets the form process events, such as a cancel click, between drivers.
-			System.Windows.Forms.Application.DoEvents()
+			IS2Props_DoEvents()
 		Loop 
 		
 		RS_REG.Close()

@@ -503,7 +503,7 @@ Partial Public Class LibFunctions
                 Exit Sub
             End If
             ' Lets the form repaint and process the cancel button between controllers.
-            System.Windows.Forms.Application.DoEvents()
+            IS2Props_DoEvents()
         Loop
         Call hide_ani()
         DLMeter_MSG = ""

@@ -273,7 +273,7 @@ Partial Public Class LibFunctions
                         Exit Sub
                     End If
                     ' This keeps the form responsive and lets Cancel_Flag be set between rows.
-                    System.Windows.Forms.Application.DoEvents()
+                    IS2Props_DoEvents()
                 Loop
             End If
             FileClose(fn)

@@ -1605,6 +1605,15 @@ ErrProc:
 
     End Function
 
+    ' Lets the forms process their messages. A process with no display (a service) has no forms to
+    ' pump, and there DoEvents throws, so the call does nothing.
+    Public Sub IS2Props_DoEvents()
+        Try
+            System.Windows.Forms.Application.DoEvents()
+        Catch ex As TypeInitializationException
+        End Try
+    End Sub
+
     Public Function IS2Props_Wait(ByVal WaitTime As Double)
         Dim Start As Double
         Start = Timer

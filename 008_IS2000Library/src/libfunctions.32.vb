@@ -249,7 +249,7 @@ skip_region:
                         Exit Sub
                     End If
                     ' Lets the form repaint and lets the user set Cancel_Flag during the download.
-                    System.Windows.Forms.Application.DoEvents()
+                    IS2Props_DoEvents()
                 End While
 
             End If
