@@ -27,10 +27,12 @@ Partial Public Class LibFunctions
         Select Case SQL_Server
             Case 4
 
-                If SQL.IndexOf("l", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+                ' In a SQL literal MariaDB reads "\\" as one backslash, and a LIKE pattern reads that
+                ' one again as an escape, so a statement with LIKE gets four.
+                If SQL.IndexOf(" like ", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
                     SQL = Replace(SQL, "\", "\\\\")
                 Else
-                    SQL = Replace(SQL, "\", "\\\")
+                    SQL = Replace(SQL, "\", "\\")
                 End If
                 ' The "[dbo]." prefix has to go before the general bracket removal below, or
                 ' "dbo." would be left behind.

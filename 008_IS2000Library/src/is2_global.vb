@@ -324,10 +324,10 @@ Module is2_global
         ' and date rewrite. Any other value returns the statement unchanged.
         Select Case gSQL_Server
             Case 4 ' MYSQL
-                ' Every backslash becomes four backslashes, since VB string literals have no
-                ' escapes. Bracketed names lose their brackets, except [interval], which becomes a
-                ' backtick name.
-                SQL = Replace(SQL, "\", "\\\\")
+                ' Every backslash becomes two, since VB string literals have no escapes and MariaDB
+                ' reads "\\" in a literal as one. Bracketed names lose their brackets, except
+                ' [interval], which becomes a backtick name.
+                SQL = Replace(SQL, "\", "\\")
                 SQL = Replace(SQL, "[dbo].", "")
                 SQL = Replace(SQL, "[interval]", "`interval`")
                 SQL = Replace(SQL, "[", "")

@@ -147,7 +147,7 @@ Public Class LibFunctionsTests
     End Sub
 
     <Fact> Sub TSQL_for_MariaDB()
-        Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
-        Assert.Equal("update t set a = 'x\\\y'", L.TSQL("update t set a = 'x\y'"))
+        Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
+        Assert.Equal("update t set a = 'x\\y'", L.TSQL("update t set a = 'x\y'"))
     End Sub
 End Class
