@@ -8,6 +8,12 @@ CREATE TABLE IF NOT EXISTS drivers (driver_id INT PRIMARY KEY, computer_name VAR
 CREATE TABLE IF NOT EXISTS controllers (address VARCHAR(50) PRIMARY KEY, driver_id INT, controller_address INT, physical_address INT,
   controller_type INT, poll INT DEFAULT 1, site VARCHAR(100), channel VARCHAR(100), connection_type INT, EC_1_Name VARCHAR(100));
 CREATE TABLE IF NOT EXISTS devices (address VARCHAR(50) PRIMARY KEY, door_contact_address INT, rex1_address INT, rex2_address INT, momentary_time INT);
+-- What I_devices writes into the door (115), input (110), alarm point (113) and 151/315 lines.
+ALTER TABLE devices ADD COLUMN IF NOT EXISTS latch_mode INT, ADD COLUMN IF NOT EXISTS offline_reader_mode INT, ADD COLUMN IF NOT EXISTS led_configuration INT,
+  ADD COLUMN IF NOT EXISTS pre_alarm_time INT, ADD COLUMN IF NOT EXISTS apb_delay INT, ADD COLUMN IF NOT EXISTS apb_in_area INT,
+  ADD COLUMN IF NOT EXISTS door_strike_mode INT, ADD COLUMN IF NOT EXISTS abort_delay_time INT, ADD COLUMN IF NOT EXISTS debounce_time INT,
+  ADD COLUMN IF NOT EXISTS hold_time INT, ADD COLUMN IF NOT EXISTS entry_delay INT, ADD COLUMN IF NOT EXISTS exit_delay INT,
+  ADD COLUMN IF NOT EXISTS lpd_limit INT, ADD COLUMN IF NOT EXISTS lpd_time INT;
 CREATE TABLE IF NOT EXISTS regions (address VARCHAR(50) PRIMARY KEY, region_id INT);
 CREATE TABLE IF NOT EXISTS region_descriptions (region_id INT PRIMARY KEY, description VARCHAR(100));
 CREATE TABLE IF NOT EXISTS controller_commands (id INT AUTO_INCREMENT PRIMARY KEY, address VARCHAR(50), cmd VARCHAR(255));
