@@ -204,10 +204,10 @@ l0:
                     Case "objectguid"
                         ' objectGUID and objectSid are binary values, so they are turned into
                         ' GUID and SID text rather than printed as byte arrays.
-                        Dim value As Byte() = DeviceProperties(PropertyKey)(0)
+                        Dim value As Byte() = BinaryValue(SearchResult, PropertyKey, usr, pwd)
                         pv = New Guid(value).ToString()
                     Case "objectsid"
-                        Dim value As Byte() = DeviceProperties(PropertyKey)(0)
+                        Dim value As Byte() = BinaryValue(SearchResult, PropertyKey, usr, pwd)
                         pv = New SecurityIdentifier(value, 0).ToString()
                     Case Else
                         For Each PropertyValue As Object In DeviceProperties(PropertyKey)
@@ -227,6 +227,19 @@ l0:
 
         ADService = Result.ToString
         Exit Function
+    End Function
+
+    ' Mono's DirectorySearcher hands a binary value back as text, which loses bytes: such a value is
+    ' read again through the LDAP library beneath it, with the search's own login.
+    Private Function BinaryValue(ByVal found As SearchResult, ByVal name As String, ByVal usr As String, ByVal pwd As String) As Byte()
+        Dim value As Object = found.Properties(name)(0)
+        If Not TypeOf value Is String Then Return value
+        Dim entry As New Uri(found.Path)
+        Dim cn As New Novell.Directory.Ldap.LdapConnection()
+        cn.Connect(entry.Host, If(entry.Port > 0, entry.Port, 389))
+        cn.Bind(usr, pwd)
+        BinaryValue = DirectCast(CObj(cn.Read(Uri.UnescapeDataString(entry.AbsolutePath.Substring(1)), {name}).getAttribute(name).ByteValue), Byte())
+        cn.Disconnect()
     End Function
 
     Public Sub ADModify(ByVal domain As String, ByVal usr As String, ByVal pwd As String, ByVal ignoreSubOu As Boolean, ByVal filter As String, ByVal keyValuePairs As Dictionary(Of String, String))
