@@ -15,6 +15,8 @@ namespace DraroTia
 		{
 			try
 			{
+				// A relative folder is cut off the full names of its files, so it is made full first.
+				args[0] = Path.GetFullPath(args[0]);
 				// The trailing separator keeps that prefix length exact; "C:\data" becomes
 				// "C:\data\" (8 chars), so "C:\data\a.txt" yields "a.txt".
 				string sourceDirectory = args[0].EndsWith(Path.DirectorySeparatorChar.ToString()) ? args[0] : args[0] + Path.DirectorySeparatorChar;
