@@ -324,10 +324,10 @@ Module is2_global
         ' and date rewrite. Any other value returns the statement unchanged.
         Select Case gSQL_Server
             Case 4 ' MYSQL
-                ' Every backslash becomes four backslashes, since VB string literals have no
-                ' escapes. Bracketed names lose their brackets, except [interval], which becomes a
-                ' backtick name.
-                SQL = Replace(SQL, "\", "\\\\")
+                ' Every backslash becomes two, since VB string literals have no escapes and MariaDB
+                ' reads "\\" in a literal as one. Bracketed names lose their brackets, except
+                ' [interval], which becomes a backtick name.
+                SQL = Replace(SQL, "\", "\\")
                 SQL = Replace(SQL, "[dbo].", "")
                 SQL = Replace(SQL, "[interval]", "`interval`")
                 SQL = Replace(SQL, "[", "")
@@ -1604,6 +1604,15 @@ ErrProc:
         End If
 
     End Function
+
+    ' Lets the forms process their messages. A process with no display (a service) has no forms to
+    ' pump, and there DoEvents throws, so the call does nothing.
+    Public Sub IS2Props_DoEvents()
+        Try
+            System.Windows.Forms.Application.DoEvents()
+        Catch ex As TypeInitializationException
+        End Try
+    End Sub
 
     Public Function IS2Props_Wait(ByVal WaitTime As Double)
         Dim Start As Double
