@@ -11,7 +11,7 @@ mysql -e "CREATE DATABASE IF NOT EXISTS IS2000;
   GRANT ALL ON IS2000.* TO 'is2000'@'localhost'; GRANT ALL ON IS2000.* TO 'is2000'@'127.0.0.1';"
 bash stubs/kernel32/build.sh
 for f in db/008_*.sql db/034_*.sql $(ls db/*.sql | grep -v '/008_\|/034_'); do mysql IS2000 < "$f"; done
-mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware,Data/graphics/photos}
+mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware,Data/Graphics/Photos/Thumbnails}
 # The web server's status file in the shared data folder (Get_Driver_Status2; services check that the folder is reachable).
 [ -f "$IS2000_HOME/Data/WebServer.ini" ] || printf '[OS]\nRunning=0\n' > "$IS2000_HOME/Data/WebServer.ini"
 lib=008_IS2000Library/src/bin/Debug/net48

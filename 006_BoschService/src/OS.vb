@@ -30,10 +30,10 @@ Module OS
     End Function
 
     ''' <summary>
-    ''' Reads the driver's own settings file, RemotePath\drivers\11000.ini.
+    ''' Reads the driver's own settings file, RemotePath\Drivers\11000.ini.
     ''' </summary>
     Public Function Read_Config(ByVal mKey As String, ByVal mField As String) As String
-        Return IS2_Lib.read_info(m_cnr.RemotePath & "\drivers\" & m_cnr.Driver_Num & ".ini", mKey, mField)
+        Return IS2_Lib.read_info(m_cnr.RemotePath & "\Drivers\" & m_cnr.Driver_Num & ".ini", mKey, mField)
     End Function
 
     ''' <summary>

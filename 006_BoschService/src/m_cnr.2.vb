@@ -271,7 +271,7 @@ ERR_scrn_controller:
         Call Set_ConneX(0)
 
         ' Dir is checked first so Kill is only called when the folder has files.
-        If Dir(LocalPath & "\status\*.*", vbNormal) <> "" Then Kill(LocalPath & "\status\*.*")
+        If Dir(LocalPath & "\Status\*.*", vbNormal) <> "" Then Kill(LocalPath & "\Status\*.*")
         If Dir(LocalPath & "\Commands\*.*", vbNormal) <> "" Then Kill(LocalPath & "\Commands\*.*")
         If Dir(LocalPath & "\CBuffer\*.*", vbNormal) <> "" Then Kill(LocalPath & "\CBuffer\*.*")
 
@@ -328,10 +328,10 @@ err_scrn_driver:
         ' The file name is the driver number, then the tag, then the extension, e.g. "11000" & t &
         ' ".007".
         Dim ss As String = Driver_Num & t & "." & ext
-        FileOpen(i, p & "\commands\" & ss, OpenMode.Output)
+        FileOpen(i, p & "\Commands\" & ss, OpenMode.Output)
         PrintLine(i, msg)
         FileClose(i)
-        FileCopy(p & "\" & ss, p & "\commands\" & ss)
+        FileCopy(p & "\" & ss, p & "\Commands\" & ss)
         Kill(p & "\" & ss)
 
     End Sub

@@ -307,7 +307,7 @@ Write_Error:
         If Debug_Mode > 0 Then
 
             logID = FreeFile()
-            FileOpen(logID, RemotePath & "\drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
+            FileOpen(logID, RemotePath & "\Drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
             If ZULU_Time = 0 Then
                 PrintLine(logID, "(" & Now.ToString("MM/dd/yyyy") & "  " & Now.ToString("HH:mm:ss") & ")  " & m)
             Else

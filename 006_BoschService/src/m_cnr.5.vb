@@ -202,7 +202,7 @@ herr:
                 If filecnt > 0 Then
                     t1 = utag() & ".alm"
                     Call I_logevent(dt, src, e, c, j, cardinfo)
-                    FileCopy(LocalPath & "\" & t1, LocalPath & "\events\" & t1)
+                    FileCopy(LocalPath & "\" & t1, LocalPath & "\Events\" & t1)
                     Kill(LocalPath & "\" & t1)
                 End If
             Case 101 To 103
@@ -218,7 +218,7 @@ herr:
                     End If
                 End If
                 Call I_logevent(dt, src, e, c, j, cardinfo)
-                FileCopy(LocalPath & "\" & t1, LocalPath & "\events\" & t1)
+                FileCopy(LocalPath & "\" & t1, LocalPath & "\Events\" & t1)
                 Kill(LocalPath & "\" & t1)
             Case 999
                 err_Log("Data Error occured in F_Logevent case 999 for event " & e)

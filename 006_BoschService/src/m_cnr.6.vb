@@ -169,8 +169,8 @@ Partial Module m_cnr
                             If sCurCmd <> "" Then
                                 currentController = Val("0" & ctlarr_str(1))
 
-                                If Dir$(LocalPath & "\status\controller" & Right("000" & currentController, 3), FileAttribute.Normal) <> "" Then
-                                    Kill(LocalPath & "\status\controller" & Right("000" & currentController, 3))
+                                If Dir$(LocalPath & "\Status\controller" & Right("000" & currentController, 3), FileAttribute.Normal) <> "" Then
+                                    Kill(LocalPath & "\Status\controller" & Right("000" & currentController, 3))
                                 End If
                             End If
                             FileClose(ctl_filenum)

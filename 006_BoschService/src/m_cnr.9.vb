@@ -250,8 +250,8 @@ Partial Module m_cnr
                         Select Case Event_ID
                             Case "SE080", "SE081", "SE082", "SE083", "SE084", "SE085", "SE088", "SE089", "SE090"
                                 ' The file name pads the controller number to three digits:
-                                ' controller 7 gives "\status\controller007".
-                                Write_Info("Status_Controllers", Event_ID, "1", "\status\controller" & Right("000" & ControllerIndex, 3))
+                                ' controller 7 gives "\Status\controller007".
+                                Write_Info("Status_Controllers", Event_ID, "1", "\Status\controller" & Right("000" & ControllerIndex, 3))
                         End Select
                         F_logevent(Time_Date, ADR, Event_ID, p3, PT)
                 End Select

@@ -275,7 +275,7 @@ Partial Module m_cnr
 
                         ' message names a file under data. Each run gets its own cf<utag>.cm0 copy
                         ' in the commands folder.
-                        FileCopy(LocalPath & "\data\" & tdevname, LocalPath & "\commands\cf" & utag() & ".cm0")
+                        FileCopy(LocalPath & "\Data\" & tdevname, LocalPath & "\Commands\cf" & utag() & ".cm0")
 
                     Case 26
 

@@ -147,7 +147,7 @@ Partial Public Class LibFunctions
 
                         ' The suffix keeps only the last three digits; controller 5 gives
                         ' "mpg_D.005".
-                        If Not ctlr_file.EOF Then FileCopy(LocalPath & "\mpg" & RandNum & ".tmp", MPG_Dev_File & "\commands\" & ComputerName & "mpg_D." & Right("000" & ctlrs, 3))
+                        If Not ctlr_file.EOF Then FileCopy(LocalPath & "\mpg" & RandNum & ".tmp", MPG_Dev_File & "\Commands\" & ComputerName & "mpg_D." & Right("000" & ctlrs, 3))
                         Kill((LocalPath & "\mpg" & RandNum & ".tmp"))
 
                         ' Cancel is checked only after a controller's file is copied, so finished

@@ -168,10 +168,10 @@ L1:
         Dim myImageFormat As Imaging.ImageFormat = Imaging.ImageFormat.Jpeg
         Dim NewName As String
         Try
-            Dim image1 As New Bitmap(BMPFullPath)
+            Dim image1 As New Bitmap(BMPFullPath.Replace("\", "/"))
             ' The output is written beside the source with a .jpg extension, for example
             ' C:\img\a.bmp becomes C:\img\a.jpg.
-            NewName = System.IO.Path.GetDirectoryName(BMPFullPath) & "\" _
+            NewName = System.IO.Path.GetDirectoryName(BMPFullPath) & "/" _
                 & System.IO.Path.GetFileNameWithoutExtension(BMPFullPath) & ".jpg"
             image1.Save(NewName, myImageFormat)
             image1 = Nothing

@@ -101,7 +101,7 @@ Partial Public Class LibFunctions
                         ' The target file name is the computer name, the lastmod value and a
                         ' three-digit controller suffix; controller 7 gives ".007", and 1234 keeps
                         ' only "234".
-                        FileCopy(LocalPath & "\hol.tmp", Rad_PATH & "\commands\" & ComputerName & LastModVal & "." & Right("000" & RADNUM, 3))
+                        FileCopy(LocalPath & "\hol.tmp", Rad_PATH & "\Commands\" & ComputerName & LastModVal & "." & Right("000" & RADNUM, 3))
                         Kill(LocalPath & "\hol.tmp")
                     End If
                     Ctrl_RS.MoveNext()
@@ -241,7 +241,7 @@ HandleErrors:
                     FileClose(IFN)
                     ' The "time." part keeps this file name distinct from the holiday file for the
                     ' same controller and lastmod value.
-                    FileCopy(LocalPath & "\time.tmp", Rad_PATH & "\commands\" & ComputerName & LastModVal & "time." & Right("000" & RADNUM, 3))
+                    FileCopy(LocalPath & "\time.tmp", Rad_PATH & "\Commands\" & ComputerName & LastModVal & "time." & Right("000" & RADNUM, 3))
                     Kill(LocalPath & "\time.tmp")
                     Ctrl_RS.MoveNext()
                     If Is2_Global.Cancel_Flag = True Then Exit Do

@@ -457,7 +457,7 @@ L0:
 
                     If rs_drivers.Fields("poll").Value = 1 Then
 
-                        Kill(driver_path & "\data\data" & Interface_NUM & ".dat")
+                        Kill(driver_path & "\Data\data" & Interface_NUM & ".dat")
                         PrintLine(j, "301 " & Controller_NUM)
                     End If
 
@@ -474,7 +474,7 @@ L0:
             If Len(Dir(LocalPath & "\" & ComputerName & "reset" & RandNum & ".tmp")) > 0 Then
 
                 ' The command file name uses the last controller number read for this driver.
-                FileCopy(LocalPath & "\" & ComputerName & "reset" & RandNum & ".tmp", driver_path & "\commands\" & lastmod() & ComputerName & Right("000" & Controller_NUM, 3) & "reset.cm3")
+                FileCopy(LocalPath & "\" & ComputerName & "reset" & RandNum & ".tmp", driver_path & "\Commands\" & lastmod() & ComputerName & Right("000" & Controller_NUM, 3) & "reset.cm3")
 
                 Kill(LocalPath & "\" & ComputerName & "reset" & RandNum & ".tmp")
             End If

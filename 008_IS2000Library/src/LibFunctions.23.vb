@@ -74,7 +74,7 @@ Partial Public Class LibFunctions
                     If Val("0" & rsControllers.Fields("site").Value) = 1 Then
                         hexKey = ""
                         ' The key is padded with "0" and cut to exactly 16 characters.
-                        encKey = Left(read_info(RemotePath & "\drivers\12000.ini", "General", "Encryption_Key", False) & StrDup(16, "0"), 16)
+                        encKey = Left(read_info(RemotePath & "\Drivers\12000.ini", "General", "Encryption_Key", False) & StrDup(16, "0"), 16)
                         Randomize()
                         For idx = 1 To 16
                             ' Each character becomes two hex digits, so "A" (65) gives "41" and
@@ -99,7 +99,7 @@ Partial Public Class LibFunctions
                     If FileLen(LocalPath & "\" & ComputerName & "128bit" & RandNum & ".tmp") > 0 Then
                         ' The suffix is the controller address padded to three digits, so 7
                         ' becomes 007.
-                        FileCopy(LocalPath & "\" & ComputerName & "128bit" & RandNum & ".tmp", driverPath & "\commands\" & ComputerName & "driver128_D." & Right("000" & ctrlAddr, 3))
+                        FileCopy(LocalPath & "\" & ComputerName & "128bit" & RandNum & ".tmp", driverPath & "\Commands\" & ComputerName & "driver128_D." & Right("000" & ctrlAddr, 3))
                         Kill(LocalPath & "\" & ComputerName & "128bit" & RandNum & ".tmp")
                     End If
                 End If

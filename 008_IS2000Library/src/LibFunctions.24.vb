@@ -139,7 +139,7 @@ Partial Public Class LibFunctions
 							v_NEW = RemotePath & "\Drivers\" & v_Driver
 							PrintLine(v_CmdFile, "208 " & v_Oem & " " & v_NEWPut & " ")
 							FileClose(v_CmdFile)
-							FileCopy(LocalPath & "\" & ComputerName & "208" & v_NEWPut & RandNum & ".tmp", v_NEW & "\commands\" & lastmod() & ComputerName & "208" & v_NEWPut & "_" & Right("000" & v_Oem, 3) & ".CM1")
+							FileCopy(LocalPath & "\" & ComputerName & "208" & v_NEWPut & RandNum & ".tmp", v_NEW & "\Commands\" & lastmod() & ComputerName & "208" & v_NEWPut & "_" & Right("000" & v_Oem, 3) & ".CM1")
 							Kill(LocalPath & "\" & ComputerName & "208" & v_NEWPut & RandNum & ".tmp")
 						End If
 					Case 2 ' Sync Time
@@ -187,7 +187,7 @@ Partial Public Class LibFunctions
 				' copied into the driver's commands folder.
 				FileClose(v_CnrFile)
 				DLMeter_Val(1.0#)
-				FileCopy(LocalPath & "\" & ComputerName & "paccnr" & m & RandNum & ".tmp", v_NEW & "\commands\" & lastmod() & ComputerName & "paccnr" & m & "_" & Right("000" & v_Oem, 3) & ".CM1")
+				FileCopy(LocalPath & "\" & ComputerName & "paccnr" & m & RandNum & ".tmp", v_NEW & "\Commands\" & lastmod() & ComputerName & "paccnr" & m & "_" & Right("000" & v_Oem, 3) & ".CM1")
 				Kill(LocalPath & "\" & ComputerName & "paccnr" & m & RandNum & ".tmp")
 			End If
 		End If

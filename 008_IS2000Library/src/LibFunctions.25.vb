@@ -90,7 +90,7 @@ Partial Public Class LibFunctions
             End If
 
             DRIVER_ID = rs1.Fields("driver_id").Value
-            ' Each driver has its own folder, and the finished file is copied into its "commands"
+            ' Each driver has its own folder, and the finished file is copied into its "Commands"
             ' subfolder.
             LOCALDIR = RemotePath & "\Drivers\" & DRIVER_ID
             rs4 = New ADODB.Recordset
@@ -706,9 +706,9 @@ Partial Public Class LibFunctions
                                 ' address + "_D.". Panel 0 gets extension "cm3". Any other panel
                                 ' reuses its 3-digit address, so panel 7 gives "..007_D.007".
                                 If CD_ADR = 0 Then
-                                    FileCopy(LocalPath & "\devices" & RandNum & ".tmp", LOCALDIR & "\commands\dev" & lastmod() & ComputerName & VB.Right("000" & CStr(CD_ADR), 3) & "_D.cm3")
+                                    FileCopy(LocalPath & "\devices" & RandNum & ".tmp", LOCALDIR & "\Commands\dev" & lastmod() & ComputerName & VB.Right("000" & CStr(CD_ADR), 3) & "_D.cm3")
                                 Else
-                                    FileCopy(LocalPath & "\devices" & RandNum & ".tmp", LOCALDIR & "\commands\dev" & lastmod() & ComputerName & VB.Right("000" & CStr(CD_ADR), 3) & "_D." & VB.Right("000" & CStr(CD_ADR), 3))
+                                    FileCopy(LocalPath & "\devices" & RandNum & ".tmp", LOCALDIR & "\Commands\dev" & lastmod() & ComputerName & VB.Right("000" & CStr(CD_ADR), 3) & "_D." & VB.Right("000" & CStr(CD_ADR), 3))
                                 End If
                             End If
 

@@ -649,9 +649,9 @@ step_linestream3:
 
                 If Not rs1.EOF Then
                     ' Destination is
-                    ' "<RemotePath>\Drivers\<controller>\commands\<ComputerName>0_U.<sub as 3
+                    ' "<RemotePath>\Drivers\<controller>\Commands\<ComputerName>0_U.<sub as 3
                     ' digits>". For sub-controller 12 that ends in "0_U.012".
-                    FileCopy(LocalPath & "\devices" & RandNum & ".tmp", s_drvr & "\commands\" & ComputerName & period & "_U." & Right("000" & sub_controller_address, 3))
+                    FileCopy(LocalPath & "\devices" & RandNum & ".tmp", s_drvr & "\Commands\" & ComputerName & period & "_U." & Right("000" & sub_controller_address, 3))
                 End If
 
                 ' The local temp file is always removed once it has been copied.

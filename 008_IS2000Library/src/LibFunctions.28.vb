@@ -326,7 +326,7 @@ Partial Public Class LibFunctions
 			' The copy runs only after the file is closed, so the driver folder gets a complete
 			' file. The name is st_date, ComputerName and lp_index padded to three digits, e.g.
 			' lp_index 7 gives "007".
-			FileCopy(tmpfn, tmpdir & "\commands\" & st_date & ComputerName & Right("000" & lp_index, 3) & "_U.cm3")
+			FileCopy(tmpfn, tmpdir & "\Commands\" & st_date & ComputerName & Right("000" & lp_index, 3) & "_U.cm3")
 			Kill(tmpfn)
 			hwtest = 4095
 			DLMeter_Val(hwtest)

@@ -188,7 +188,7 @@ Partial Public Class LibFunctions
                                     ' folder never receives a file that is still being written.
                                     ' The extension is the controller number cut or padded to 3
                                     ' digits: 7 gives ".007" and 1234 gives ".234".
-                                    FileCopy(LocalPath & "\acl" & RandNum & ".tmp", LVL_STR & "\commands\" & ComputerName & "ACCESS_D." & Right("000" & CStr(CON), 3))
+                                    FileCopy(LocalPath & "\acl" & RandNum & ".tmp", LVL_STR & "\Commands\" & ComputerName & "ACCESS_D." & Right("000" & CStr(CON), 3))
                                     Kill(LocalPath & "\acl" & RandNum & ".tmp")
 
                                 Case 22000
@@ -203,7 +203,7 @@ Partial Public Class LibFunctions
 
                                     FileClose(File_Num)
 
-                                    FileCopy(LocalPath & "\acl" & RandNum & ".tmp", LVL_STR & "\commands\" & ComputerName & "ACCESS_D." & Right("000" & CStr(CON), 3))
+                                    FileCopy(LocalPath & "\acl" & RandNum & ".tmp", LVL_STR & "\Commands\" & ComputerName & "ACCESS_D." & Right("000" & CStr(CON), 3))
                                     Kill(LocalPath & "\acl" & RandNum & ".tmp")
 
                             End Select

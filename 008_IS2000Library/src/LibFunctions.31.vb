@@ -483,7 +483,7 @@ L0:
 
                         ' For region 2, level 5 and controller address 7, the target is the
                         ' computer name followed by "ACCESS_2_5_U.007".
-                        FileCopy(LocalPath & "\acl" & RandNum & ".tmp", x & "\commands\" & ComputerName & "ACCESS_" & Regs & "_" & CACL & "_U." & VB.Right("000" & tmpR2, 3))
+                        FileCopy(LocalPath & "\acl" & RandNum & ".tmp", x & "\Commands\" & ComputerName & "ACCESS_" & Regs & "_" & CACL & "_U." & VB.Right("000" & tmpR2, 3))
 
                         Kill(LocalPath & "\acl" & RandNum & ".tmp")
 

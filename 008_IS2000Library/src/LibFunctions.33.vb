@@ -117,7 +117,7 @@ Partial Public Class LibFunctions
                                 ' Name ends in the 3-digit controller number twice, e.g. j = 7
                                 ' gives "007_D.007". Numbers of 1000 or more keep only their
                                 ' last three digits.
-                                FileCopy(LocalPath & "\area" & RandNum & ".tmp", temp_path & "\commands\area" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & j, 3) & "_D." & Microsoft.VisualBasic.Right("000" & j, 3))
+                                FileCopy(LocalPath & "\area" & RandNum & ".tmp", temp_path & "\Commands\area" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & j, 3) & "_D." & Microsoft.VisualBasic.Right("000" & j, 3))
                                 Kill(LocalPath & "\area" & RandNum & ".tmp")
                             End If
 
@@ -256,7 +256,7 @@ dbErr1:
 
                         ' Each controller gets its own file ending in its 3-digit number and
                         ' "_U.cm3".
-                        FileCopy(LocalPath & "\hol" & RandNum & ".tmp", stat & "\commands\" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & k, 3) & "_U.cm3")
+                        FileCopy(LocalPath & "\hol" & RandNum & ".tmp", stat & "\Commands\" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & k, 3) & "_U.cm3")
                         Kill(LocalPath & "\hol" & RandNum & ".tmp")
                     End If
                     rs3.MoveNext()

@@ -197,7 +197,7 @@ Partial Public Class LibFunctions
 					If FileLen(LocalPath & "\time" & back_rem & RandNum & ".tmp") > 0 Then
 						' The address is zero-padded to three digits, e.g. 7 gives
 						' "time007_D.007".
-						FileCopy(LocalPath & "\time" & back_rem & RandNum & ".tmp", drv_path & "\commands\" & lastmod() & ComputerName & "time" & VB.Right("000" & back_rem, 3) & "_D." & VB.Right("000" & back_rem, 3))
+						FileCopy(LocalPath & "\time" & back_rem & RandNum & ".tmp", drv_path & "\Commands\" & lastmod() & ComputerName & "time" & VB.Right("000" & back_rem, 3) & "_D." & VB.Right("000" & back_rem, 3))
 					End If
 					Kill(LocalPath & "\time" & back_rem & RandNum & ".tmp")
 					RS_REG.MoveNext()

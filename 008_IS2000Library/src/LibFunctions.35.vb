@@ -156,7 +156,7 @@ Partial Public Class LibFunctions
                     FileClose(response)
                     ' The command file name is made of the timestamp, the computer name, the
                     ' 3-digit physical address (5 becomes "005") and "time_U.cm3".
-                    FileCopy(LocalPath & "\time" & physical_address & RandNum & ".tmp", swflash_ADDR1 & "\commands\" & lastmod() & ComputerName & Right("000" & physical_address, 3) & "time_U.cm3")
+                    FileCopy(LocalPath & "\time" & physical_address & RandNum & ".tmp", swflash_ADDR1 & "\Commands\" & lastmod() & ComputerName & Right("000" & physical_address, 3) & "time_U.cm3")
                     Kill(LocalPath & "\time" & physical_address & RandNum & ".tmp")
                     RS.Close()
                 End If

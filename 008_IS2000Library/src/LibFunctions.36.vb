@@ -491,7 +491,7 @@ Partial Public Class LibFunctions
             ' Destination name is lastmod(), then ComputerName, then the address padded to three
             ' digits. For example, SelAdr 7 gives "007_D.007". Addresses above 999 keep only their
             ' last three digits.
-            FileCopy(LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp", DSRCFN & "\commands\" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & SelAdr, 3) & "_D." & Microsoft.VisualBasic.Right("000" & SelAdr, 3))
+            FileCopy(LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp", DSRCFN & "\Commands\" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & SelAdr, 3) & "_D." & Microsoft.VisualBasic.Right("000" & SelAdr, 3))
             Kill(LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp")
             rs1.MoveNext()
             ' Cancel is checked after the copy, so the current controller's file is already

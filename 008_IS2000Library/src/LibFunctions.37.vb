@@ -562,7 +562,7 @@ Partial Public Class LibFunctions
 
             ' The destination name is lastmod(), then ComputerName, then Y padded to three digits,
             ' then "_U.cm3". For example, Y 12 gives "012_U.cm3".
-            FileCopy(LocalPath & "\" & ComputerName & "trg" & TimerBU & RandNum & ".tmp", FILENAME & "\commands\" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & Y, 3) & "_U.cm3")
+            FileCopy(LocalPath & "\" & ComputerName & "trg" & TimerBU & RandNum & ".tmp", FILENAME & "\Commands\" & lastmod() & ComputerName & Microsoft.VisualBasic.Right("000" & Y, 3) & "_U.cm3")
             Kill(LocalPath & "\" & ComputerName & "trg" & TimerBU & RandNum & ".tmp")
             DB_rstData2.MoveNext()
             ' Cancel is checked only after the copy, so the controller just handled always gets

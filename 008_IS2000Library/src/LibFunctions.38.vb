@@ -32,7 +32,7 @@ Partial Public Class LibFunctions
             End If
             d = RS.Fields.Item("driver_id").Value
             LastPath = RemotePath & "\Drivers\" & d
-            FileCopy(LocalPath & "\cancel" & RandNum & ".tmp", LastPath & "\commands\cancel.cm0")
+            FileCopy(LocalPath & "\cancel" & RandNum & ".tmp", LastPath & "\Commands\cancel.cm0")
             RS.MoveNext()
         Loop
 
@@ -75,7 +75,7 @@ Partial Public Class LibFunctions
                     Blob.Write(Blob_RS.Fields.Item("BlobData").Value)
                     ' An existing photo file of the same name is replaced. When no row matches, no
                     ' file is written.
-                    Blob.SaveToFile(LocalPath & "\data\graphics\photos\" & fn, SaveOptionsEnum.adSaveCreateOverWrite)
+                    Blob.SaveToFile(LocalPath & "\Data\graphics\photos\" & fn, SaveOptionsEnum.adSaveCreateOverWrite)
                     Blob.Close()
                 End If
                 Blob_RS.Close()

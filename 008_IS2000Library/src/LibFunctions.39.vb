@@ -101,7 +101,7 @@ Partial Public Class LibFunctions
                     If Not (ss.EOF) Then
                         ' The command file is named with rt padded to three digits, e.g. 12
                         ' becomes "012".
-                        FileCopy(String.Concat(String.Concat(LocalPath, "\devicesaa", aadr), RandNum, ".tmp"), asat & "\commands\" & lastmod() & ComputerName & "dev" & aadr & Right("000" & rt, 3) & "_U.cm3")
+                        FileCopy(String.Concat(String.Concat(LocalPath, "\devicesaa", aadr), RandNum, ".tmp"), asat & "\Commands\" & lastmod() & ComputerName & "dev" & aadr & Right("000" & rt, 3) & "_U.cm3")
                     End If
                     ' The temp file is deleted whether or not it was copied.
                     Kill(String.Concat(String.Concat(LocalPath, "\devicesaa", aadr), RandNum, ".tmp"))

@@ -501,7 +501,7 @@ RKSN_error:
 
         ' The file is this computer's s.sts. Module and ID values are stored encrypted with key
         ' "IMY".
-        Filename = RemotePath & "\workstations\" & ComputerName & "\s.sts"
+        Filename = RemotePath & "\Workstations\" & ComputerName & "\s.sts"
         section = "Status"
         Key = "Module"
         Value = iEncrypt("11039", "IMY")

@@ -302,7 +302,7 @@ Partial Public Class LibFunctions
 
             If Not rs.EOF Then
 
-                FileCopy(LocalPath + "\devicesio" + temp1 + RandNum & ".tmp", Drivers_path + "\commands\" & lastmod() & ComputerName + "dev" + temp1 & Right("000" & CStr(y1), 3) + "_U" + ".cm3")
+                FileCopy(LocalPath + "\devicesio" + temp1 + RandNum & ".tmp", Drivers_path + "\Commands\" & lastmod() & ComputerName + "dev" + temp1 & Right("000" & CStr(y1), 3) + "_U" + ".cm3")
 
 
             End If

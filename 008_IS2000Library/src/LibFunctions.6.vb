@@ -58,7 +58,7 @@ Partial Public Class LibFunctions
         ' Val strips the zero padding so the controller is looked up as "dev.ctrl", for example
         ' "3.7".
         BEP = Return_Controller_Type(search & "." & Val(S))
-        adr_file = RemotePath & "\Drivers\" & Val("0" & search) & "\status\controller" & Right("000" & S, 3)
+        adr_file = RemotePath & "\Drivers\" & Val("0" & search) & "\Status\controller" & Right("000" & S, 3)
         Select Case BEP
             Case 9000
                 OBJ_Sub = adr_parts(2)
@@ -388,8 +388,8 @@ My_Err: num = Err.Number
         If UBound(a, 1) > 0 Then
             Dev_ID = Val("0" & a(0))
             Ctrlr_ID = Val("0" & a(1))
-            ' "3.7" reads RemotePath\Drivers\3\status\controller007.
-            adr_file = RemotePath & "\Drivers\" & Dev_ID & "\status\controller" & Right("000" & Ctrlr_ID, 3)
+            ' "3.7" reads RemotePath\Drivers\3\Status\controller007.
+            adr_file = RemotePath & "\Drivers\" & Dev_ID & "\Status\controller" & Right("000" & Ctrlr_ID, 3)
             If Dir(adr_file, FileAttribute.Normal) <> "" Then
                 Read_IN_CNR_File = My.Computer.FileSystem.ReadAllText(adr_file)
             End If

@@ -51,7 +51,7 @@ Partial Public Class LibFunctions
 						
 						If sn = 0 Then
 							q = 1 + ((c - 1) \ 4)
-							dum_str = RemotePath & "\Drivers\" & Val("0" & cnr) & "\status\controller" & Right("000" & last_on, 3)
+							dum_str = RemotePath & "\Drivers\" & Val("0" & cnr) & "\Status\controller" & Right("000" & last_on, 3)
 							sdat = read_info(dum_str, "Status_Controllers", "OnBoardRelays", False)
 							If InStr(sdat, vbNullChar) Then
 								Get_Dev_Status_Old = 10
@@ -73,7 +73,7 @@ Partial Public Class LibFunctions
 							
 						Else
 							q = 1 + ((c - 1) \ 4)
-							dum_str = RemotePath & "\Drivers\" & Val("0" & cnr) & "\status\controller" & Right("000" & last_on, 3)
+							dum_str = RemotePath & "\Drivers\" & Val("0" & cnr) & "\Status\controller" & Right("000" & last_on, 3)
 							sdat = read_info(dum_str, "Status_Controllers", "OffBoardRelays", False)
 							sdat = Mid(sdat, q, 1)
 							If Asc(sdat) Then
@@ -88,7 +88,7 @@ Partial Public Class LibFunctions
 						End If
 					Case "I"
 						q = 1 + ((c - 1) \ 4)
-						dum_str = RemotePath & "\Drivers\" & Val("0" & cnr) & "\status\controller" & Right("000" & last_on, 3)
+						dum_str = RemotePath & "\Drivers\" & Val("0" & cnr) & "\Status\controller" & Right("000" & last_on, 3)
 						sdat = read_info(dum_str, "Status_Controllers", "MonitorPoints", False)
 						sdat = Mid(sdat, q, 1)
 						If Asc(sdat) > 0 Then

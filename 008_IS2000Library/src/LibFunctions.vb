@@ -117,12 +117,12 @@ Partial Public Class LibFunctions
             Dim Map As Image = Nothing
             Dim Thumb As Image = Nothing
 
-            If Not fn = String.Empty Then Map = Image.FromFile(LocalPath & "\Data\Graphics\Photos\" & fn)
+            If Not fn = String.Empty Then Map = Image.FromFile(LocalPath & "/Data/Graphics/Photos/" & fn)
             If Not Map Is Nothing Then
                 ' The thumbnail is always 100 by 100 and keeps the photo's file name. A
                 ' missing file or any other failure is ignored.
                 Thumb = Map.GetThumbnailImage(100, 100, Nothing, IntPtr.Zero)
-                Thumb.Save(LocalPath & "\Data\Graphics\Photos\Thumbnails\" & fn)
+                Thumb.Save(LocalPath & "/Data/Graphics/Photos/Thumbnails/" & fn)
             End If
         Catch ex As Exception
         End Try

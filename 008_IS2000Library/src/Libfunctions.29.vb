@@ -279,7 +279,7 @@ Partial Public Class LibFunctions
             FileClose(fn)
             ' The target name ends in the panel number padded to three digits. For example, panel
             ' 5 gives ".005". Only the last three digits are kept for larger numbers.
-            FileCopy(mac_path, path & "\commands\" & ComputerName & "mac_D." & Right("000" & CStr(macs), 3))
+            FileCopy(mac_path, path & "\Commands\" & ComputerName & "mac_D." & Right("000" & CStr(macs), 3))
             Kill(mac_path)
             con.MoveNext()
         Loop

@@ -1397,7 +1397,7 @@ ErrProc:
                             cdr = 1 + (Key - 1) \ 4
                             ' Each status character holds four points: Key 1-4 read character 1,
                             ' Key 5-8 character 2, and so on.
-                            ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\status\controller" & Right("000" & FileLine, 3)
+                            ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\Status\controller" & Right("000" & FileLine, 3)
                             ss = IS2Props_read_info(ExpDr, "Status_Controllers", "OnBoardRelays")
                             ' The value is read up to the length the profile API returns, so a
                             ' Chr(0) inside it counts as no usable status and gives 10.
@@ -1421,7 +1421,7 @@ ErrProc:
                             End If
                         Else
                             cdr = 1 + (Key - 1) \ 4
-                            ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\status\controller" & Right("000" & FileLine, 3)
+                            ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\Status\controller" & Right("000" & FileLine, 3)
                             mq = IS2Props_read_info(ExpDr, "Status_Controllers", "OffBoardRelays")
                             mq = Mid(mq, cdr, 1)
                             If Asc(mq) Then
@@ -1438,7 +1438,7 @@ ErrProc:
                         End If
                     Case "I"
                         cdr = 1 + (Key - 1) \ 4
-                        ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\status\controller" & Right("000" & FileLine, 3)
+                        ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\Status\controller" & Right("000" & FileLine, 3)
                         mq = IS2Props_read_info(ExpDr, "Status_Controllers", "MonitorPoints")
                         mq = Mid(mq, cdr, 1)
                         If Asc(mq) > 0 Then

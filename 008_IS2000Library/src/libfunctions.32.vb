@@ -231,11 +231,11 @@ Partial Public Class LibFunctions
                                 Case 12000, 16000, 24000
                                     ' The command file ends in the 3-digit controller address
                                     ' twice. Example: address 7 gives "...hol007_D.007".
-                                    FileCopy(LocalPath & "\hol" & RandNum & ".tmp", from_str & "\commands\" & lastmod() & ComputerName & "hol" & Right("000" & r_addresss, 3) & "_D." & Right("000" & r_addresss, 3))
+                                    FileCopy(LocalPath & "\hol" & RandNum & ".tmp", from_str & "\Commands\" & lastmod() & ComputerName & "hol" & Right("000" & r_addresss, 3) & "_D." & Right("000" & r_addresss, 3))
                                 Case 19000
                                     FileCopy(LocalPath & "\hol" & RandNum & ".tmp", from_str & "\Holidays_" & r_addresss)
                                 Case Else
-                                    FileCopy(LocalPath & "\hol" & RandNum & ".tmp", from_str & "\commands\" & lastmod() & ComputerName & "hol" & Right("000" & r_addresss, 3) & "_D.cm3")
+                                    FileCopy(LocalPath & "\hol" & RandNum & ".tmp", from_str & "\Commands\" & lastmod() & ComputerName & "hol" & Right("000" & r_addresss, 3) & "_D.cm3")
                             End Select
                         End If
                         Kill(LocalPath & "\hol" & RandNum & ".tmp")

@@ -13,7 +13,7 @@ Module PEL
         FileOpen(Hndl, LocalPath & "\" & scrFileName, OpenMode.Output)
         PrintLine(Hndl, msg)
         FileClose(Hndl)
-        FileCopy(LocalPath & "\" & scrFileName, p & "\commands\" & ComputerName & IS2_Lib.lastmod & ".cm0")
+        FileCopy(LocalPath & "\" & scrFileName, p & "\Commands\" & ComputerName & IS2_Lib.lastmod & ".cm0")
         Kill(LocalPath & "\" & scrFileName)
         Exit Sub
 tagError:

@@ -328,9 +328,9 @@ err_DoorCount:
         Else
             ' A controller that is not online has its status file removed, so readers never see
             ' stale data.
-            tmstr = Dir(LocalPath & "\status\controller" & Right("000" & cnr_cc, 3))
+            tmstr = Dir(LocalPath & "\Status\controller" & Right("000" & cnr_cc, 3))
             If Len(tmstr) <> 0 Then
-                Kill(LocalPath & "\status\controller" & Right("000" & cnr_cc, 3))
+                Kill(LocalPath & "\Status\controller" & Right("000" & cnr_cc, 3))
             End If
         End If
 
@@ -379,8 +379,8 @@ ERR_scrn_controller:
 
         ''''''''''''''''' DELETE STATUS Folder Files '''''''''''''''''''''''''''''''
 
-        If Dir(LocalPath & "\status\*.*", FileAttribute.Normal) <> "" Then
-            Kill(LocalPath & "\status\*.*")
+        If Dir(LocalPath & "\Status\*.*", FileAttribute.Normal) <> "" Then
+            Kill(LocalPath & "\Status\*.*")
         End If
 
         If Dir(LocalPath & "\Commands\*.*", FileAttribute.Normal) <> "" Then
@@ -473,11 +473,11 @@ err_scrn_driver:
         ' With utag() returning 42 and ext "005", the name is "1700042.005".
         filename2 = Driver_Num & unq & "." & ext
 
-        FileOpen(filehandle, p & "\commands\" & filename2, OpenMode.Output)
+        FileOpen(filehandle, p & "\Commands\" & filename2, OpenMode.Output)
         PrintLine(filehandle, msg)
         FileClose(filehandle)
 
-        FileCopy(p & "\" & filename2, p & "\commands\" & filename2)
+        FileCopy(p & "\" & filename2, p & "\Commands\" & filename2)
         Kill(p & "\" & filename2)
     End Sub
 

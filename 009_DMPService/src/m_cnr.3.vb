@@ -195,7 +195,7 @@ ERR:    Resume Next
 
             i = FreeFile
             ' The file is reopened and closed on every call, e.g. "17000-3.log" for Driver_ID 3.
-            FileOpen(i, RemotePath & "\drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
+            FileOpen(i, RemotePath & "\Drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
 
             If ZULU_Time = 0 Then
                 PrintLine(i, "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  " & m)

@@ -200,7 +200,7 @@ L3:
                 If filenum > 0 Then
                     fn = utag() & ".alm"
                     I_logevent(dt, src, e, c, rd, cardinfo)
-                    FileCopy(LocalPath & "\" & fn, LocalPath & "\events\" & fn)
+                    FileCopy(LocalPath & "\" & fn, LocalPath & "\Events\" & fn)
                     Kill(LocalPath & "\" & fn)
                 End If
             Case 101 To 103 ' event
@@ -216,7 +216,7 @@ L3:
                     End If
                 End If
                 I_logevent(dt, src, e, c, rd, cardinfo)
-                FileCopy(LocalPath & "\" & fn, LocalPath & "\events\" & fn)
+                FileCopy(LocalPath & "\" & fn, LocalPath & "\Events\" & fn)
                 Kill(LocalPath & "\" & fn)
             Case 999
                 err_Log("Data Error occured in F_Logevent case 999 for event " & e)

@@ -191,8 +191,8 @@ On Error GoTo err_exec_cmds
                             v_file_name = Trim(Mid(v_file_name, InStr(v_file_name, "POLL") + 5, 10))
                             If v_file_name <> "" Then
                                 controllerId = Val("0" & v_params(1))
-                                If Dir$(LocalPath & "\status\controller" & Microsoft.VisualBasic.Right("000" & controllerId, 3), FileAttribute.Normal) <> "" Then
-                                    Kill(LocalPath & "\status\controller" & Microsoft.VisualBasic.Right("000" & controllerId, 3))
+                                If Dir$(LocalPath & "\Status\controller" & Microsoft.VisualBasic.Right("000" & controllerId, 3), FileAttribute.Normal) <> "" Then
+                                    Kill(LocalPath & "\Status\controller" & Microsoft.VisualBasic.Right("000" & controllerId, 3))
                                 End If
                             End If
                             ' pol, ini, clr and fin close and delete the file and return, so any

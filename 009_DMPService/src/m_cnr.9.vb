@@ -198,7 +198,7 @@ Partial Module m_cnr
                     Select Case EventCode
                         Case "SE080", "SE081", "SE082", "SE083", "SE084", "SE085",
                          "SE088", "SE089", "SE090"
-                            Write_Info("Status_Controllers", EventCode, "1", "\status\controller" & Right("000" & c, 3))
+                            Write_Info("Status_Controllers", EventCode, "1", "\Status\controller" & Right("000" & c, 3))
                         Case "OO001", "OO002" 'Output On
                             Select Case Right(EventCode, 1)
                                 Case "1"

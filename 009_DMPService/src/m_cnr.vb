@@ -295,7 +295,7 @@ Partial Module m_cnr
                         End If
                         ' The message holds a file name under the data folder. utag() gives each
                         ' copy a distinct name in the commands folder.
-                        FileCopy(LocalPath & "\data\" & s, LocalPath & "\commands\cf" & utag() & ".cm0")
+                        FileCopy(LocalPath & "\Data\" & s, LocalPath & "\Commands\cf" & utag() & ".cm0")
 
 
                     Case 26

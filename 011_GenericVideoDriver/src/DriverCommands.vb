@@ -60,7 +60,7 @@ Module DriverCommands
             path = RemotePath & "\Drivers\" & x2
             ' The file name is fixed and Output mode overwrites it, so a command the server has
             ' not picked up yet is replaced.
-            FileOpen(fno, path & "\commands\it.000", OpenMode.Output)
+            FileOpen(fno, path & "\Commands\it.000", OpenMode.Output)
             PrintLine(fno, msg)
             FileClose(fno)
         End If
@@ -243,7 +243,7 @@ err_Send_InterComm:
                 End If
                 fno = FreeFile()
                 ' The file name joins the computer name, utag() and a three-digit extension.
-                FileOpen(fno, path & "\commands\" & SystemHelper.ComputerName & utag() & "." & Right("000" & drv_id, 3), OpenMode.Output)
+                FileOpen(fno, path & "\Commands\" & SystemHelper.ComputerName & utag() & "." & Right("000" & drv_id, 3), OpenMode.Output)
                 For lp = 0 To x
                     ' Any other connection type leaves the file empty.
                     Select Case dc.Connection_Type
@@ -435,7 +435,7 @@ err_Send_InterComm:
         If Left(dirx, 1) = "\" Then
             dirx = Mid(dirx, 2, 1)
         End If
-        fname = p & "\commands\" & SystemHelper.ComputerName & (SystemHelper.IS2_Lib.lastmod()) & ".cm0"
+        fname = p & "\Commands\" & SystemHelper.ComputerName & (SystemHelper.IS2_Lib.lastmod()) & ".cm0"
         fno = FreeFile()
         FileOpen(fno, LocalPath & "\" & path1, OpenMode.Output)
         PrintLine(fno, msg)

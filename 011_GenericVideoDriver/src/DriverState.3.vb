@@ -67,7 +67,7 @@ Partial Module DriverState
 			Call F_logevent("0", CStr(Driver_ID), "HS002", "", CStr(Val("0" & r_event_desc("HS002", "Log_Type"))))
 		End If
 		Call Set_ConneX(0)
-		If Dir(LocalPath & "\status\*.*") <> "" Then Kill(LocalPath & "\status\*.*")
+		If Dir(LocalPath & "\Status\*.*") <> "" Then Kill(LocalPath & "\Status\*.*")
 		If Dir(LocalPath & "\Commands\*.*") <> "" Then Kill(LocalPath & "\Commands\*.*")
 		If Dir(LocalPath & "\CBuffer\*.*") <> "" Then Kill(LocalPath & "\CBuffer\*.*")
 		ReDim TimeY(0)
@@ -152,10 +152,10 @@ err_scrn_driver:
 		' is changed.
 		ext = Left(ext & CStr(Right("000" & c, 3)), 3)
 		C_filename = CStr(30304) & CStr(tagValue) & "." & ext
-		FileOpen(DF, p & "\commands\" & C_filename, OpenMode.Output)
+		FileOpen(DF, p & "\Commands\" & C_filename, OpenMode.Output)
 		PrintLine(DF, msg)
 		FileClose(DF)
-		FileCopy(p & "\" & C_filename, p & "\commands\" & C_filename)
+		FileCopy(p & "\" & C_filename, p & "\Commands\" & C_filename)
 		Kill(p & "\" & C_filename)
 	End Sub
 	
@@ -475,7 +475,7 @@ WR_Err:
 		' driver ID.
 		If Debug_Mode > 0 Then
 			df = FreeFile()
-			FileOpen(df, RemotePath & "\drivers\" & CStr(30304) & "-" & CStr(Driver_ID) & ".log", OpenMode.Append)
+			FileOpen(df, RemotePath & "\Drivers\" & CStr(30304) & "-" & CStr(Driver_ID) & ".log", OpenMode.Append)
 			If ZULU_Time = 0 Then
 				d = "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  "
 

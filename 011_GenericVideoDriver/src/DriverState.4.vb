@@ -176,7 +176,7 @@ Partial Module DriverState
 									If source_dev_drv <> Driver_ID Then
 										' Both texts are padded or cut to 16 characters, giving a
 										' fixed 32-character quoted field.
-										Send_Driver_Cmd(RemotePath & "\drivers\" & source_dev_drv, "326 " & source_cnr_add & " " & source_cnr_gap & " 2 5 1 5 0 0 """ & Left(where_msg & Space(16), 16) & Left(ev_sub_msg & Space(16), 16) & """", source_cnr_add, "cmd")
+										Send_Driver_Cmd(RemotePath & "\Drivers\" & source_dev_drv, "326 " & source_cnr_add & " " & source_cnr_gap & " 2 5 1 5 0 0 """ & Left(where_msg & Space(16), 16) & Left(ev_sub_msg & Space(16), 16) & """", source_cnr_add, "cmd")
 									End If
 								End If
 						End Select

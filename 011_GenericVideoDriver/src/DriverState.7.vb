@@ -150,8 +150,8 @@ Partial Module DriverState
                                 CMD = Trim(Mid(CMD, InStr(CMD, "POLL") + 5, 10))
                                 If CMD <> "" Then
                                     Ctl_Nbr = Val(arg(1))
-                                    If Dir(LocalPath & "\status\controller" & Microsoft.VisualBasic.Right("000" & Ctl_Nbr, 3), FileAttribute.Normal) <> "" Then
-                                        Kill(LocalPath & "\status\controller" & Microsoft.VisualBasic.Right("000" & Ctl_Nbr, 3))
+                                    If Dir(LocalPath & "\Status\controller" & Microsoft.VisualBasic.Right("000" & Ctl_Nbr, 3), FileAttribute.Normal) <> "" Then
+                                        Kill(LocalPath & "\Status\controller" & Microsoft.VisualBasic.Right("000" & Ctl_Nbr, 3))
                                     End If
                                 End If
                                 ' The poll, ini, fin and clr commands each close and delete the

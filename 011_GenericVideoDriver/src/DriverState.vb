@@ -210,7 +210,7 @@ Partial Module DriverState
                             Add_List("Command File- " & message)
                         End If
                         ' Copies data\<message> into commands\ as cf<utag>.cm0.
-                        FileCopy(LocalPath & "\data\" & message, LocalPath & "\commands\cf" & utag() & ".cm0")
+                        FileCopy(LocalPath & "\Data\" & message, LocalPath & "\Commands\cf" & utag() & ".cm0")
                     Case 26
                         message = "" & rs.Fields("message").Value
                         ' Cases 26, 31, 33 and 35 all work the same way. They write an INI-style

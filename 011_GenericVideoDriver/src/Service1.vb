@@ -166,7 +166,7 @@ Public Class Service1
         DriverState.err_Log(Now & ":  Driver Started")
         ' Kill raises an error when the log file does not exist. The handler then continues with
         ' the next step.
-        Kill(DriverState.RemotePath & "\drivers\" & 30304 & "-" & DriverState.Driver_ID & ".log")
+        Kill(DriverState.RemotePath & "\Drivers\" & 30304 & "-" & DriverState.Driver_ID & ".log")
         If DriverState.Driver_ID = 0 Then
             DriverState.Add_List("ERROR:  Driver ID is 0, could not find Computername:  " & ComputerName & " in drivers table.")
         End If
@@ -268,7 +268,7 @@ Public Class Service1
             ' removed.
             temp = Dir(DriverState.LocalPath & "\CBuffer\*.*", FileAttribute.Normal)
             If temp <> "" Then
-                Kill(DriverState.LocalPath & "\Cbuffer\*.*")
+                Kill(DriverState.LocalPath & "\CBuffer\*.*")
             End If
         End If
         temp = Dir(DriverState.LocalPath & "\Data", FileAttribute.Directory)

@@ -499,7 +499,7 @@ L2:
     Sub Write_Config(ByVal mKey As String, ByVal mField As String, ByVal mValue As String)
         On Error GoTo L0
         Dim x As Integer
-        Dim c As String = DriverState.RemotePath & "\drivers\" & 30304 & ".ini"
+        Dim c As String = DriverState.RemotePath & "\Drivers\" & 30304 & ".ini"
         x = DriverState.WritePrivateProfileString(mKey, mField, mValue, c)
         Exit Sub
 L0:
@@ -507,13 +507,13 @@ L0:
     End Sub
 
     Function Read_Config(ByVal mKey As String, ByVal mField As String) As String
-        Return IS2_Lib.read_info(DriverState.RemotePath & "\drivers\" & 30304 & ".ini", mKey, mField, False)
+        Return IS2_Lib.read_info(DriverState.RemotePath & "\Drivers\" & 30304 & ".ini", mKey, mField, False)
     End Function
     ''' <summary>
     ''' Reads 12000.ini, not the file that Write_Config writes.
     ''' </summary>
     Function Read_Config2(ByVal mKey As String, ByVal mField As String) As String
-        Return IS2_Lib.read_info(DriverState.RemotePath & "\drivers\12000.ini", mKey, mField, False)
+        Return IS2_Lib.read_info(DriverState.RemotePath & "\Drivers\12000.ini", mKey, mField, False)
     End Function
 
     ''' <summary>

@@ -1063,7 +1063,7 @@ err_1:
         On Error GoTo errHandler
         Dim iReturnCode As Integer
         Dim sFILE As String
-        sFILE = m_cnr.RemotePath & "\drivers\" & 21000 & ".ini"
+        sFILE = m_cnr.RemotePath & "\Drivers\" & 21000 & ".ini"
         iReturnCode = m_cnr.WritePrivateProfileString(mKey, mField, mValue, sFILE)
         Exit Sub
 errHandler:
@@ -1073,11 +1073,11 @@ errHandler:
     'reads config file from 21000.ini
     Public Function Read_Config(ByVal mKey As String, ByVal mField As String) As String
         ' Reads the same 21000.ini path that Write_Config writes.
-        Return IS2_Lib.read_info(m_cnr.RemotePath & "\drivers\" & 21000 & ".ini", mKey, mField)
+        Return IS2_Lib.read_info(m_cnr.RemotePath & "\Drivers\" & 21000 & ".ini", mKey, mField)
     End Function
     Public Function Read_Config2(ByVal mKey As String, ByVal mField As String) As String
         ' Reads 12000.ini in the same drivers folder, not the 21000.ini used above.
-        Return IS2_Lib.read_info(m_cnr.RemotePath & "\drivers\12000.ini", mKey, mField)
+        Return IS2_Lib.read_info(m_cnr.RemotePath & "\Drivers\12000.ini", mKey, mField)
     End Function
 
 #End Region

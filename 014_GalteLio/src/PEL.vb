@@ -75,7 +75,7 @@ Module PEL
             d = m_cnr.RemotePath + "\Drivers\" + CStr(dv)
             ' OpenMode.Output replaces it.000 on every call, so the file only ever holds the
             ' latest command.
-            FileOpen(fn, d + "\commands\it.000", OpenMode.Output)
+            FileOpen(fn, d + "\Commands\it.000", OpenMode.Output)
             PrintLine(fn, cm)
             FileClose(fn)
         End If
@@ -252,7 +252,7 @@ err_Send_InterComm:
                 dv = FreeFile()
                 ' The extension is the command number in three digits, e.g. cmd 5 gives ".005".
                 ' Numbers above 999 keep only their last three digits.
-                FileOpen(dv, d1 & "\commands\" & OS.ComputerName & "" & m_cnr.utag() & "." & Right("000" & CStr(cmd), 3), OpenMode.Output)
+                FileOpen(dv, d1 & "\Commands\" & OS.ComputerName & "" & m_cnr.utag() & "." & Right("000" & CStr(cmd), 3), OpenMode.Output)
                 'write until no more
                 For s = 0 To j
                     ' Only connection types 0, 4 and 50 write lines. For any other type the
@@ -652,7 +652,7 @@ err_Send_InterComm:
         End If
         ' The target file has a .cm0 extension and a name built from the computer name and
         ' lastmod(), like the temporary file.
-        infile = p & "\" & "commands\" & OS.ComputerName & OS.IS2_Lib.lastmod() & ".cm0"
+        infile = p & "\" & "Commands\" & OS.ComputerName & OS.IS2_Lib.lastmod() & ".cm0"
         'write the file to Local Machine
         a = FreeFile()
         ' The message is written to a local temporary file first, then copied into place in one

@@ -340,7 +340,7 @@ Public Class Service1
                 ' Kill raises an error when the wildcard matches nothing, which is why Dir checks
                 ' for a file first; buffered files from a previous run are discarded on every
                 ' start.
-                Kill(m_cnr.LocalPath & "\Cbuffer\*.*")
+                Kill(m_cnr.LocalPath & "\CBuffer\*.*")
             End If
         End If
 

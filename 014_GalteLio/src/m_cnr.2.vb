@@ -110,7 +110,7 @@ Partial Module m_cnr
                     If Display_MCS Then Call Add_List("Command File- " & id)
                     ' utag() makes the copied name unique so earlier command files are not
                     ' overwritten.
-                    FileCopy(LocalPath & "\data\" & id, LocalPath & "\commands\cf" & utag() & ".cm0")
+                    FileCopy(LocalPath & "\Data\" & id, LocalPath & "\Commands\cf" & utag() & ".cm0")
 
                 Case 26
                     'SEND EMAIL

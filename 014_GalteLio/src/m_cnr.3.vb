@@ -341,7 +341,7 @@ err_scrn_Controller:
         Call I_logevent("0", "" & tag, "HS002", "", Val("0" & m_data.r_event_desc("HS002", "Log_Type")), "")
         Set_ConneX(0)
         'OFFLINE baseDir cleanup
-        If Dir(LocalPath & "\status\*.*", FileAttribute.Normal) <> "" Then Kill(LocalPath & "\status\*.*")
+        If Dir(LocalPath & "\Status\*.*", FileAttribute.Normal) <> "" Then Kill(LocalPath & "\Status\*.*")
         If Dir(LocalPath & "\Commands\*.*", FileAttribute.Normal) <> "" Then Kill(LocalPath & "\Commands\*.*")
         If Dir(LocalPath & "\CBuffer\*.*", FileAttribute.Normal) <> "" Then Kill(LocalPath & "\CBuffer\*.*")
         'reset some global arrays to conserve ram
@@ -403,10 +403,10 @@ Err_Label:
         ' The file name is Driver_Num followed by the utag value, so two commands get different
         ' names only when utag returns different values.
         file_name = Driver_Num & clockZ & "." & ext
-        FileOpen(fnum, p & "\commands\" & file_name, OpenMode.Output)
+        FileOpen(fnum, p & "\Commands\" & file_name, OpenMode.Output)
         PrintLine(fnum, msg)
         FileClose(fnum)
-        FileCopy(p & "\" & file_name, p & "\commands\" & file_name)
+        FileCopy(p & "\" & file_name, p & "\Commands\" & file_name)
         Kill(p & "\" & file_name)
     End Sub
 End Module

@@ -262,7 +262,7 @@ errhandler:
         ' Nothing is written unless Debug_Mode > 0. Errors opening or writing the log are ignored.
         If Debug_Mode > 0 Then
             SF = FreeFile()
-            FileOpen(SF, RemotePath & "\drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
+            FileOpen(SF, RemotePath & "\Drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
 
             If ZULU_Time = 0 Then
                 PrintLine(SF, "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  " & m)

@@ -183,7 +183,7 @@ Partial Module m_cnr
                                     ' driver. Each text is padded or cut to 16 characters, so the
                                     ' quoted text is always 32.
                                     If Caddr <> Driver_ID Then
-                                        Send_Driver_Cmd(RemotePath & "\drivers\" & Caddr, "326 " & ps2 & " " & Ccode & " 2 5 1 5 0 0 """ & Left(MTxt + Space(16), 16) & Left(oname & Space(16), 16) & """", ps2, "cmd")
+                                        Send_Driver_Cmd(RemotePath & "\Drivers\" & Caddr, "326 " & ps2 & " " & Ccode & " 2 5 1 5 0 0 """ & Left(MTxt + Space(16), 16) & Left(oname & Space(16), 16) & """", ps2, "cmd")
                                     End If
                                 End If
                         End Select

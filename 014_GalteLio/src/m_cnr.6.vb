@@ -270,7 +270,7 @@ err_IILogEvent:
                     Write_Info2("OS", "3", c, LocalPath & "\" & fileName)
                     Write_Info2("OS", "4", Str(logtype), LocalPath & "\" & fileName)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & fileName)
-                    FileCopy(LocalPath & "\" & fileName, LocalPath & "\events\" & fileName)
+                    FileCopy(LocalPath & "\" & fileName, LocalPath & "\Events\" & fileName)
                     Kill(LocalPath & "\" & fileName)
 
                 End If
@@ -294,7 +294,7 @@ err_IILogEvent:
                     Write_Info2("OS", "3", c, LocalPath & "\" & fileName)
                     Write_Info2("OS", "4", Str(logtype), LocalPath & "\" & fileName)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & fileName)
-                    FileCopy(LocalPath & "\" & fileName, LocalPath & "\events\" & fileName)
+                    FileCopy(LocalPath & "\" & fileName, LocalPath & "\Events\" & fileName)
                     Kill(LocalPath & "\" & fileName)
                 End If
             Case 999

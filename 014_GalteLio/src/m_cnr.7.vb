@@ -357,7 +357,7 @@ L1252:
                             s = Trim(Mid(s, InStr(s, "POLL") + 5, 10))
                             If s <> "" Then
                                 ID = Val("0" & Args(1))
-                                If Dir(LocalPath & "\status\controller" & Right("000" & CStr(ID), 3)) <> "" Then Kill(LocalPath & "\status\controller" & Right("000" & CStr(ID), 3))
+                                If Dir(LocalPath & "\Status\controller" & Right("000" & CStr(ID), 3)) <> "" Then Kill(LocalPath & "\Status\controller" & Right("000" & CStr(ID), 3))
                             End If
 
                             ' A poll command ends the file. Any lines after it are discarded with

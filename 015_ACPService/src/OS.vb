@@ -272,7 +272,7 @@ err_Chk_Time:
     End Function
     Public Sub Dyn_Req(ByVal p As String, ByVal msg As String)
         On Error Resume Next
-        Dim fn As String = p & "\commands\" & ComputerName & m_cnr.utag & ".cm0"
+        Dim fn As String = p & "\Commands\" & ComputerName & m_cnr.utag & ".cm0"
         ' An existing command file with the same name is overwritten, and any write error is
         ' ignored.
         Dim sw As New StreamWriter(fn)
@@ -280,8 +280,8 @@ err_Chk_Time:
         sw.Close()
     End Sub
     Public Function Read_Config(ByVal mKey As String, ByVal mField As String) As String
-        ' The settings file is RemotePath\drivers\<Driver_ID>\23000.ini.
-        Dim f As String = m_cnr.RemotePath + "\drivers\" + m_cnr.Driver_ID.ToString + "\" + CStr(23000) + ".ini"
+        ' The settings file is RemotePath\Drivers\<Driver_ID>\23000.ini.
+        Dim f As String = m_cnr.RemotePath + "\Drivers\" + m_cnr.Driver_ID.ToString + "\" + CStr(23000) + ".ini"
         Return IS2_Lib.read_info(f, mKey, mField, False)
     End Function
     Public Sub Write_Config(ByVal mKey As String, ByVal mField As String, ByVal mValue As String)

@@ -222,11 +222,11 @@ Public Class Service1
         m_cnr.DB_Hardware.Execute(IS2_Lib.TSQL("update [states] set [State] = 0 where address like '" & m_cnr.Driver_ID & ".%' and address not like '" & m_cnr.Driver_ID & ".%.%.%'"))
         m_cnr.DB_Hardware.Execute(IS2_Lib.TSQL("update [controllers] set cstatus=0 where address like '" & m_cnr.Driver_ID & ".%'"))
 
-        m_cnr.NoTimeScheduleCMD = Val("0" & IS2_Lib.read_info(m_cnr.RemotePath & "\drivers\" & m_cnr.Driver_ID & "\Data\driver.dat", "OS", "NoTimeScheduleCMD", False))
+        m_cnr.NoTimeScheduleCMD = Val("0" & IS2_Lib.read_info(m_cnr.RemotePath & "\Drivers\" & m_cnr.Driver_ID & "\Data\driver.dat", "OS", "NoTimeScheduleCMD", False))
 
         Call m_cnr.err_Log(Now & ":  Driver Started")
 
-        If Dir(m_cnr.RemotePath & "\drivers\" & 23000 & "-" & m_cnr.Driver_ID & ".log") <> "" Then Kill(m_cnr.RemotePath & "\drivers\" & 23000 & "-" & m_cnr.Driver_ID & ".log")
+        If Dir(m_cnr.RemotePath & "\Drivers\" & 23000 & "-" & m_cnr.Driver_ID & ".log") <> "" Then Kill(m_cnr.RemotePath & "\Drivers\" & 23000 & "-" & m_cnr.Driver_ID & ".log")
 
         If m_cnr.Driver_ID = 0 Then
             m_cnr.Log_Error_Events("ERROR:  Driver ID is 0, could not find Computername:  " & ComputerName & " in drivers table.")
@@ -269,7 +269,7 @@ Public Class Service1
             X1 = Dir$(m_cnr.LocalPath & "\CBuffer" & "\*.*", FileAttribute.Normal)
             ' Every file in CBuffer is removed on each start. In Commands only *.stp files are
             ' removed at 263.
-            If X1 <> "" Then Kill(m_cnr.LocalPath & "\Cbuffer" & "\*.*")
+            If X1 <> "" Then Kill(m_cnr.LocalPath & "\CBuffer" & "\*.*")
         End If
 
         X1 = Dir$(m_cnr.LocalPath & "\Data", FileAttribute.Directory)

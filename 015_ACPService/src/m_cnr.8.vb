@@ -504,10 +504,10 @@ err_scrn_driver:
         ext = Left(ext & Right("000" & c, 3), 3)
         ' With utag() = 45 and ext "007" the name is "2300045.007".
         f = CStr(23000) & t & "." & ext
-        FileOpen(fh, p & "\commands\" & f, OpenMode.Output)
+        FileOpen(fh, p & "\Commands\" & f, OpenMode.Output)
         PrintLine(fh, msg)
         FileClose(fh)
-        FileCopy(p & "\" & f, p & "\commands\" & f)
+        FileCopy(p & "\" & f, p & "\Commands\" & f)
         Kill(p & "\" & f)
     End Sub
 

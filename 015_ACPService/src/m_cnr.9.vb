@@ -168,7 +168,7 @@ werror:
         If Debug_Mode > 0 Then
             ft = FreeFile()
             ' Driver_ID 5 gives "23000-5.log" in the drivers folder.
-            pathfilen = RemotePath & "\drivers\" & 23000 & "-" & Driver_ID & ".log"
+            pathfilen = RemotePath & "\Drivers\" & 23000 & "-" & Driver_ID & ".log"
             FileOpen(ft, pathfilen, OpenMode.Append)
             If ZULU_Time = 0 Then
                 PrintLine(ft, "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  " & m)

@@ -284,7 +284,7 @@ Partial Module m_cnr
                     File_Name = "" & db_rs.Fields("message").Value
                     If OS.Display_MCS Then Add_List("Command File- " & File_Name)
                     ' FileCopy raises an error if the named data file is missing.
-                    FileCopy(LocalPath & "\data\" & File_Name, LocalPath & "\commands\cf" & CStr(utag()) & ".cm0")
+                    FileCopy(LocalPath & "\Data\" & File_Name, LocalPath & "\Commands\cf" & CStr(utag()) & ".cm0")
                 Case Is = 26
                     File_Name = "" & db_rs.Fields("message").Value
                     File_Path = OS.ComputerName & "_email" & CStr(OS.IS2_Lib.lastmod()) & ".IS2"

@@ -1128,21 +1128,21 @@ L0:     MsgBox(Err.Description)
         Dim n As Integer
         Dim Config_File As String
 
-        Config_File = m_cnr.RemotePath & "\drivers\" & 24000 & ".ini"
+        Config_File = m_cnr.RemotePath & "\Drivers\" & 24000 & ".ini"
         n = m_cnr.WritePrivateProfileString(mKey, mField, mValue, Config_File)
         Exit Sub
 L0:
         Resume Next
     End Sub
     Public Function Read_Config(ByVal mKey As String, ByVal mField As String) As String
-        Dim tmp As String = IS2_Lib.read_info(m_cnr.RemotePath & "\drivers\" & 24000 & ".ini", mKey, mField)
+        Dim tmp As String = IS2_Lib.read_info(m_cnr.RemotePath & "\Drivers\" & 24000 & ".ini", mKey, mField)
         Return tmp
     End Function
     ''' <summary>
     ''' Unlike Read_Config, this reads 12000.ini in the same drivers folder.
     ''' </summary>
     Public Function Read_Config2(ByVal mKey As String, ByVal mField As String) As String
-        Dim tmp As String = IS2_Lib.read_info(m_cnr.RemotePath & "\drivers\12000.ini", mKey, mField)
+        Dim tmp As String = IS2_Lib.read_info(m_cnr.RemotePath & "\Drivers\12000.ini", mKey, mField)
         Return tmp
     End Function
 

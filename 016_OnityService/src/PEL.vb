@@ -52,7 +52,7 @@ Module PEL
 
             sFileName = RemotePath & "\Drivers\" & Driver_ID
             ' Every call overwrites the same it.000 file in driver 199's commands folder.
-            FileOpen(Hndl, sFileName & "\commands" & "\it.000", OpenMode.Output)
+            FileOpen(Hndl, sFileName & "\Commands" & "\it.000", OpenMode.Output)
 
             PrintLine(Hndl, base_Msg)
             FileClose(Hndl)
@@ -240,7 +240,7 @@ tagError:
                 Hndl = FreeFile()
                 ' [type] is never assigned and stays 0, so the extension is always ".000". Mode 2
                 ' is Output, which replaces any earlier file of the same name.
-                FileOpen(Hndl, dbpath & "\commands\" & ComputerName & utag() & "." & Microsoft.VisualBasic.Right("000" & [type], 3), 2)
+                FileOpen(Hndl, dbpath & "\Commands\" & ComputerName & utag() & "." & Microsoft.VisualBasic.Right("000" & [type], 3), 2)
                 For mem_count = 0 To valid_members
                     Select Case com.Connection_Type
                         Case 0
@@ -446,7 +446,7 @@ tagError:
         If Microsoft.VisualBasic.Left(parent, 1) = "\" Then
             parent = Microsoft.VisualBasic.Mid(parent, 2, 1)
         End If
-        szFileName = p & "\commands\" & ComputerName & IS2_Lib.lastmod & ".cm0"
+        szFileName = p & "\Commands\" & ComputerName & IS2_Lib.lastmod & ".cm0"
 
 
         Hndl = FreeFile()

@@ -262,7 +262,7 @@ Public Class Service1
         m_cnr.err_Log(Now & ":  Driver Started")
 
         ' This deletes the previous log for this driver, for example
-        ' "C:\Site\drivers\24000-7.log". Kill raises an error when the file is absent; the handler
+        ' "C:\Site\Drivers\24000-7.log". Kill raises an error when the file is absent; the handler
         ' reports it and startup continues.
         Kill(m_cnr.RemotePath & "\Drivers\" & 24000 & "-" & m_cnr.Driver_ID & ".log")
         If m_cnr.Driver_ID = 0 Then
@@ -383,7 +383,7 @@ Public Class Service1
         Else 'If directory was there, then delete all previous files
             counter = Dir(m_cnr.LocalPath & "\CBuffer\*.*", FileAttribute.Normal)
             If counter <> "" Then
-                Kill(m_cnr.LocalPath & "\Cbuffer\*.*")
+                Kill(m_cnr.LocalPath & "\CBuffer\*.*")
             End If
         End If
 

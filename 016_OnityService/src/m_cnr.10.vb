@@ -184,8 +184,8 @@ Partial Module m_cnr
                             If cmdLine <> "" Then
                                 cntr = Val(mbuf2(1))
                                 Controller(cntr).Status = Val(Right(cmdLine, 1))
-                                If Dir(LocalPath & "\status\controller" & Right("000" & cntr, 3)) <> "" Then
-                                    Kill(LocalPath & "\status\controller" & Right("000" & cntr, 3))
+                                If Dir(LocalPath & "\Status\controller" & Right("000" & cntr, 3)) <> "" Then
+                                    Kill(LocalPath & "\Status\controller" & Right("000" & cntr, 3))
                                 End If
                             End If
                             ' A poll ends the file: later entries are discarded and the batched
@@ -381,7 +381,7 @@ Partial Module m_cnr
                                         Dim site As UInteger = GetSiteID()
                                         encoder.WriteCard(site, tempBadge)
                                     ' Card list entries are collected over the whole file. Each
-                                    ' badge is recorded per lock in data\Cards<cntr>.ini under the
+                                    ' badge is recorded per lock in Data\Cards<cntr>.ini under the
                                     ' key User_Count, and that file is read back after the last
                                     ' entry to build the add lists.
                                     Case 2304, 304, 4304, 5304 'adds lock to wap(A99)
@@ -431,7 +431,7 @@ Partial Module m_cnr
                                                             ' A removal writes an empty entry for this lock, so
                                                             ' nothing is added back when the file is read, and
                                                             ' it queues the badge for deletion.
-                                                            write_info("Lock" & lcsv, "" & User_Count, "", "data\Cards" & cntr & ".ini")
+                                                            write_info("Lock" & lcsv, "" & User_Count, "", "Data\Cards" & cntr & ".ini")
                                                             nbadge = " "
                                                         Else 'straight through settings to send to the wap
                                                             ' The entry layout is "badge issue schedule owner
@@ -440,7 +440,7 @@ Partial Module m_cnr
                                                             ' schedule.
                                                             nbadge = cbadge & " " & csum & " " & tztbl & " " & Mid(spatterBug, 6, 1) &
                                                                      " " & Mid(spatterBug, 5, 1) & " 0 0"
-                                                            write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "data\Cards" & cntr & ".ini")
+                                                            write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "Data\Cards" & cntr & ".ini")
                                                         End If
                                                         Log_Error_Events("*** ACRG Single " & Driver_ID & "." & cntr & " Lock ID " & lcsv & " and TS=" & tztbl)
                                                     Else
@@ -461,12 +461,12 @@ Partial Module m_cnr
                                                                     If Right(spatterBug, 1) = "0" Then
                                                                         mnbuf(lcsv).Add(cbadge)
                                                                         temp_so(lcsv) = True
-                                                                        write_info("Lock" & lcsv, "" & User_Count, "", "data\Cards" & cntr & ".ini")
+                                                                        write_info("Lock" & lcsv, "" & User_Count, "", "Data\Cards" & cntr & ".ini")
                                                                         nbadge = " "
                                                                     Else
                                                                         nbadge = cbadge & " " & csum & " " & tztbl & " " & Mid(spatterBug, 6, 1) &
                                                                                  " " & Mid(spatterBug, 5, 1) & " 0 0"
-                                                                        write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "data\Cards" & cntr & ".ini")
+                                                                        write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "Data\Cards" & cntr & ".ini")
                                                                     End If
                                                                 End If
                                                             End If
@@ -477,7 +477,7 @@ Partial Module m_cnr
                                                         ' nbadge is still empty only when no access level
                                                         ' matched. The card is then queued for deletion from
                                                         ' this lock.
-                                                        write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "data\Cards" & cntr & ".ini")
+                                                        write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "Data\Cards" & cntr & ".ini")
                                                         mnbuf(lcsv).Add(cbadge)
                                                         temp_so(lcsv) = True
                                                     End If
@@ -1015,7 +1015,7 @@ Partial Module m_cnr
                             Log_Error_Events("*** Deleted Badges at " & cntr & "." & lockIDKey & ")")
                         End If
                         'section to add users
-                        stemp = Dir(LocalPath & "\data\Cards" & cntr & ".ini")
+                        stemp = Dir(LocalPath & "\Data\Cards" & cntr & ".ini")
                         'read cards array here
                         If pdaStuff = True And stemp <> "" Then
                             'export those to a LIST FOR USERS
@@ -1024,7 +1024,7 @@ Partial Module m_cnr
                             ' which come from removals, and entries with fewer than five fields
                             ' are skipped.
                             For clockreader As UInteger = 1 To User_Count
-                                cmdLine = OS.IS2_Lib.read_info(LocalPath & "\data\Cards" & cntr & ".ini", "Lock" & lockIdx, "" & clockreader)
+                                cmdLine = OS.IS2_Lib.read_info(LocalPath & "\Data\Cards" & cntr & ".ini", "Lock" & lockIdx, "" & clockreader)
                                 cmdLine = Trim(cmdLine)
                                 If cmdLine <> "" Then
                                     mbuf2 = Split(cmdLine, " ")

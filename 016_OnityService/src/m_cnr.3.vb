@@ -203,7 +203,7 @@ err_Scrn_Controller:
         Call Set_ConneX(0)
 
         ' Dir is checked first because Kill raises an error when no file matches.
-        If Dir(LocalPath & "\status\*.*") <> "" Then Kill(LocalPath & "\status\*.*")
+        If Dir(LocalPath & "\Status\*.*") <> "" Then Kill(LocalPath & "\Status\*.*")
         If Dir(LocalPath & "\Commands\*.*") <> "" Then Kill(LocalPath & "\Commands\*.*")
         If Dir(LocalPath & "\CBuffer\*.*") <> "" Then Kill(LocalPath & "\CBuffer\*.*")
 
@@ -271,10 +271,10 @@ err_scrn_driver:
         ext = Left(ext & Right("000" & c, 3), 3)
         ' For example, utag 17 with ext "005" gives "2400017.005".
         cfile = CStr(24000) & u & "." & ext
-        FileOpen(fnum, p & "\commands\" & cfile, OpenMode.Output)
+        FileOpen(fnum, p & "\Commands\" & cfile, OpenMode.Output)
         PrintLine(fnum, msg)
         FileClose(fnum)
-        FileCopy(p & "\" & cfile, p & "\commands\" & cfile)
+        FileCopy(p & "\" & cfile, p & "\Commands\" & cfile)
         Kill(p & "\" & cfile)
 
     End Sub

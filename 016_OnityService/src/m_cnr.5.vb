@@ -173,7 +173,7 @@ Partial Module m_cnr
                                     ' Sent only when the event source belongs to another driver.
                                     ' The text is two fixed 16-character fields, padded or cut,
                                     ' inside quotes.
-                                    If Drv_ID <> Driver_ID Then Send_Driver_Cmd(RemotePath & "\drivers\" & Drv_ID, "326 " & Ctlr_Num & " " & sub_addr & " 2 5 1 5 0 0 " & Chr(34) & Left(ln & Space(16), 16) & Left(LocX & Space(16), 16) & Chr(34), Ctlr_Num, "cmd")
+                                    If Drv_ID <> Driver_ID Then Send_Driver_Cmd(RemotePath & "\Drivers\" & Drv_ID, "326 " & Ctlr_Num & " " & sub_addr & " 2 5 1 5 0 0 " & Chr(34) & Left(ln & Space(16), 16) & Left(LocX & Space(16), 16) & Chr(34), Ctlr_Num, "cmd")
                                 End If
                         End Select
                     Case Is = "UC"

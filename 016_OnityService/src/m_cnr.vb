@@ -134,7 +134,7 @@ Partial Module m_cnr
                         If Display_MCS = True Then Add_List("Command File- " & command)
                         ' The destination name is built from utag() in the commands folder. The
                         ' source file name comes from the step's message.
-                        FileCopy(LocalPath & "\data\" & command, LocalPath & "\commands\cf" & utag() & ".cm0")
+                        FileCopy(LocalPath & "\Data\" & command, LocalPath & "\Commands\cf" & utag() & ".cm0")
                     Case 26
                         command = "" & rec.Fields("message").Value
                         ' The helper reads an INI-style request file in RemotePath. All keys are

@@ -91,11 +91,11 @@ error_scrn_driver:
 
         strfn = Driver_Num & tag & "." & ext
 
-        FileOpen(fn, p & "\commands\" & strfn, OpenMode.Output)
+        FileOpen(fn, p & "\Commands\" & strfn, OpenMode.Output)
 
         PrintLine(fn, msg) 'write command to dif file
         FileClose(fn) 'close file
-        FileCopy(p & "\" & strfn, p & "\commands\" & strfn) 'copy the file
+        FileCopy(p & "\" & strfn, p & "\Commands\" & strfn) 'copy the file
         Kill(p & "\" & strfn) 'kill file in local dir
 
     End Sub 'Send_Driver_Cmd

@@ -177,7 +177,7 @@ Partial Module AntipassbackControl
                                         ' Each text is padded or cut to exactly 16 characters,
                                         ' making two fixed 16-character fields inside quotes. The
                                         ' command goes only to a driver other than this one.
-                                        Call Send_Driver_Cmd(RemotePath & "\drivers\" & drv_id, "326 " & cnr_no & " " & addz & " 2 5 1 5 0 0 " & Chr(34) & Left(ItmD & Space(16), 16) & Left(Parm1 & Space(16), 16) & Chr(34), cnr_no, "cmd") 'Send info to display
+                                        Call Send_Driver_Cmd(RemotePath & "\Drivers\" & drv_id, "326 " & cnr_no & " " & addz & " 2 5 1 5 0 0 " & Chr(34) & Left(ItmD & Space(16), 16) & Left(Parm1 & Space(16), 16) & Chr(34), cnr_no, "cmd") 'Send info to display
                                     End If
                                 End If
                                 ' Every R becomes D, then D2 becomes D1, so both readers of a door

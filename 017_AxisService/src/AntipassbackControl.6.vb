@@ -176,7 +176,7 @@ ERR_Add_Event_Type:
         End With
         With rs
             If Not .EOF Then
-                x = RemotePath & "\drivers\" & Driver_ID
+                x = RemotePath & "\Drivers\" & Driver_ID
                 ' The request is "302 <controller> <gmt_offset> <daylight_saving>".
                 SystemUtilities.IS2_Lib.DynScrn_Req(x, "302 " & CStr(c) & " " & .Fields("gmt_offset").Value & " " & .Fields("daylight_saving").Value, "")
             End If

@@ -266,7 +266,7 @@ Partial Module AntipassbackControl
                         If Display_MCS Then Add_List("Command File- " & mess)
                         ' Each copy gets a new name from GenerateTag, so queued command files are
                         ' not overwritten.
-                        FileCopy(LocalPath + "\data\" + mess, LocalPath + "\commands\cf" + GenerateTag() + ".cm0")
+                        FileCopy(LocalPath + "\Data\" + mess, LocalPath + "\Commands\cf" + GenerateTag() + ".cm0")
 
                     Case Is = 26 ' EMail
                         mess = "" & sysmacro_cmd_rs.Fields("message").Value

@@ -175,7 +175,7 @@ Module PEL
                 dv = FreeFile()
                 ' The extension is the command number in three digits, e.g. cmd 5 gives ".005".
                 ' Numbers above 999 keep only their last three digits.
-                FileOpen(dv, d1 & "\commands\" & ComputerName & "" & utag() & "." & Right("000" & CStr(cmd), 3), OpenMode.Output)
+                FileOpen(dv, d1 & "\Commands\" & ComputerName & "" & utag() & "." & Right("000" & CStr(cmd), 3), OpenMode.Output)
                 'write until no more
                 For s = 0 To j
                     ' Only connection types 0, 4 and 50 write lines. For any other type the
@@ -575,7 +575,7 @@ Module PEL
         End If
         ' The target file has a .cm0 extension and a name built from the computer name and
         ' lastmod(), like the temporary file.
-        infile = p & "\" & "commands\" & ComputerName & IS2_Lib.lastmod() & ".cm0"
+        infile = p & "\" & "Commands\" & ComputerName & IS2_Lib.lastmod() & ".cm0"
         'write the file to Local Machine
         a = FreeFile()
         ' The message is written to a local temporary file first, then copied into place in one

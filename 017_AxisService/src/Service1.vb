@@ -332,7 +332,7 @@ Public Class Service1
             ' for at least one match.
             LocalPath = Dir$(AntipassbackControl.LocalPath & "\CBuffer\*.*")
             If LocalPath <> "" Then
-                Kill(AntipassbackControl.LocalPath & "\Cbuffer\*.*")
+                Kill(AntipassbackControl.LocalPath & "\CBuffer\*.*")
             End If
         End If
 

@@ -1309,7 +1309,7 @@ proc_err:
         On Error GoTo err_Write_Config
         ' Settings are written to 26000.ini in the drivers folder. Errors are ignored, so a failed
         ' write goes unnoticed.
-        Call AntipassbackControl.WritePrivateProfileStringIS(mKey, mField, mValue, AntipassbackControl.RemotePath & "\drivers\" & CStr(26000) & ".ini")
+        Call AntipassbackControl.WritePrivateProfileStringIS(mKey, mField, mValue, AntipassbackControl.RemotePath & "\Drivers\" & CStr(26000) & ".ini")
         Exit Sub
 err_Write_Config:
         Resume Next
@@ -1320,7 +1320,7 @@ err_Write_Config:
                                 ByVal mField As String) As String
 
         'read config file
-        Read_Config = IS2_Lib.read_info(AntipassbackControl.RemotePath & "\drivers\" & CStr(26000) & ".ini",
+        Read_Config = IS2_Lib.read_info(AntipassbackControl.RemotePath & "\Drivers\" & CStr(26000) & ".ini",
                                                    mKey, mField, False)
 
     End Function
@@ -1331,7 +1331,7 @@ err_Write_Config:
     Public Function Read_Config2(ByVal mKey As String,
                                  ByVal mField As String) As String
 
-        Read_Config2 = IS2_Lib.read_info(AntipassbackControl.RemotePath & "\drivers\12000.ini",
+        Read_Config2 = IS2_Lib.read_info(AntipassbackControl.RemotePath & "\Drivers\12000.ini",
                                                    mKey, mField, False)
 
     End Function

@@ -302,7 +302,7 @@ err_Scrn_Controller:
 		DB_Hardware.Execute(IS2_Lib.tsql("update [drivers] set status=0 where driver_id =" & Driver_ID))
 		Set_ConneX(0)
 		' Kill raises an error when no file matches, so each folder is checked with Dir first.
-		If Dir(LocalPath & "\status\*.*") <> "" Then Kill(LocalPath & "\status\*.*")
+		If Dir(LocalPath & "\Status\*.*") <> "" Then Kill(LocalPath & "\Status\*.*")
 		If Dir(LocalPath & "\Commands\*.*") <> "" Then Kill(LocalPath & "\Commands\*.*")
 		If Dir(LocalPath & "\CBuffer\*.*") <> "" Then Kill(LocalPath & "\CBuffer\*.*")
 		ReDim LastCardy(0)

@@ -29,10 +29,10 @@ Partial Module DriverModule
         ' ByRef, so the caller also gets the padded value.
         fname = 27000 & u & "." & ext
 
-        FileOpen(Cmd_File, p & "\commands\" & fname, OpenMode.Output, , , -1)
+        FileOpen(Cmd_File, p & "\Commands\" & fname, OpenMode.Output, , , -1)
         PrintLine(Cmd_File, msg)
         FileClose(Cmd_File)
-        FileCopy(p & "\" & fname, p & "\commands\" & fname)
+        FileCopy(p & "\" & fname, p & "\Commands\" & fname)
 
         Kill(p & "\" & fname)
     End Sub
@@ -246,7 +246,7 @@ Err_Handler:
         On Error Resume Next
         If Debug_Mode > 0 Then
             x = FreeFile()
-            FileOpen(x, RemotePath & "\drivers\" & 27000 & "-" & Driver_ID & ".log", OpenMode.Append)
+            FileOpen(x, RemotePath & "\Drivers\" & 27000 & "-" & Driver_ID & ".log", OpenMode.Append)
             If ZULU_Time = 0 Then
                 PrintLine(x, "(" + Now.ToString("MM/dd/yyyy  HH:mm:ss") + ")  " & m)
             Else 'Convert to ZULU Time

@@ -181,7 +181,7 @@ Partial Module DriverModule
 									If da1 <> Driver_ID Then
 										' Event and name are each padded or cut to exactly 16
 										' characters.
-										Send_Driver_Cmd(RemotePath & "\drivers\" & da1, "326 " & da2 & " " & it1 & " 2 5 1 5 0 0 """ & Left(n & Space(16), 16) & Left(p2 & Space(16), 16) & """", da2, "cmd")
+										Send_Driver_Cmd(RemotePath & "\Drivers\" & da1, "326 " & da2 & " " & it1 & " 2 5 1 5 0 0 """ & Left(n & Space(16), 16) & Left(p2 & Space(16), 16) & """", da2, "cmd")
 									End If
 								End If
 						End Select

@@ -194,8 +194,8 @@ Partial Module DriverModule
                             Fname = Trim(Mid(Fname, InStr(Fname, "POLL") + 5, 10))
                             If Fname <> "" Then
                                 Units = Val(buff_info(1))
-                                If Dir(LocalPath & "\status\" & "controller" & Right("000" & CStr(Units), 3), FileAttribute.Normal) <> "" Then
-                                    Kill(LocalPath & "\status\" & "controller" & Right("000" & CStr(Units), 3))
+                                If Dir(LocalPath & "\Status\" & "controller" & Right("000" & CStr(Units), 3), FileAttribute.Normal) <> "" Then
+                                    Kill(LocalPath & "\Status\" & "controller" & Right("000" & CStr(Units), 3))
                                 End If
                             End If
                             FileClose(FFile)

@@ -231,7 +231,7 @@ Partial Module DriverModule
                         End If
                         ' The source file in data stays in place; a copy named with NextUtag goes
                         ' into the commands folder.
-                        FileCopy(LocalPath & "\data\" & sql, LocalPath & "\commands\cf" & NextUtag() & ".cm0")
+                        FileCopy(LocalPath & "\Data\" & sql, LocalPath & "\Commands\cf" & NextUtag() & ".cm0")
 
                     Case 26  ' email
                         sql = "" & rs.Fields("message").Value

@@ -217,9 +217,9 @@ Public Class Service1
 
         DriverModule.err_Log(Now & ":  Driver Started")
 
-        ' With Driver_ID 12, this deletes "...\drivers\27000-12.log". If the file is absent, Kill
+        ' With Driver_ID 12, this deletes "...\Drivers\27000-12.log". If the file is absent, Kill
         ' raises an error, which the handler reports before continuing.
-        Kill(DriverModule.RemotePath & "\drivers\" & 27000 & "-" & DriverModule.Driver_ID & ".log")
+        Kill(DriverModule.RemotePath & "\Drivers\" & 27000 & "-" & DriverModule.Driver_ID & ".log")
 
 
 
@@ -295,7 +295,7 @@ Public Class Service1
             ' for files first.
             Temp_File = Dir(DriverModule.LocalPath & "\CBuffer\*.*", FileAttribute.Normal)
             If Temp_File <> "" Then
-                Kill(DriverModule.LocalPath & "\Cbuffer\*.*")
+                Kill(DriverModule.LocalPath & "\CBuffer\*.*")
             End If
         End If
 

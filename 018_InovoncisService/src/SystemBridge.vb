@@ -33,17 +33,17 @@ Module SystemBridge
     End Function
 
     ''' <summary>
-    ''' Reads the driver's own settings file, RemotePath\drivers\27000.ini.
+    ''' Reads the driver's own settings file, RemotePath\Drivers\27000.ini.
     ''' </summary>
     Public Function Read_Config(ByVal mKey As String, ByVal mField As String) As String
-        Return IS2_Lib.read_info(RemotePath & "\drivers\" & Driver_Num & ".ini", mKey, mField)
+        Return IS2_Lib.read_info(RemotePath & "\Drivers\" & Driver_Num & ".ini", mKey, mField)
     End Function
 
     ''' <summary>
-    ''' Reads the shared database specification, RemotePath\drivers\12000.ini.
+    ''' Reads the shared database specification, RemotePath\Drivers\12000.ini.
     ''' </summary>
     Public Function Read_Config2(ByVal mKey As String, ByVal mField As String) As String
-        Return IS2_Lib.read_info(RemotePath & "\drivers\12000.ini", mKey, mField)
+        Return IS2_Lib.read_info(RemotePath & "\Drivers\12000.ini", mKey, mField)
     End Function
 
     ''' <summary>

@@ -386,7 +386,7 @@ Scrn_Controller_Err:
 
         'Remove the Data folder status files
         Dim tfile As String
-        tfile = Dir(LocalPath & "\status\*.*")
+        tfile = Dir(LocalPath & "\Status\*.*")
         tfile = Dir(LocalPath & "\Commands\*.*")
         If tfile <> "" Then Kill(LocalPath & "\Commands\*.*")
         tfile = Dir(LocalPath & "\CBuffer\*.*")
@@ -445,10 +445,10 @@ Pro_err:
         ' The file name is Driver_Num followed by the tag, so tag 42 and extension "007" give
         ' "900042.007".
         Str = Driver_Num & i & "." & ext
-        FileOpen(file_num, p & "\commands\" & Str, OpenMode.Output)
+        FileOpen(file_num, p & "\Commands\" & Str, OpenMode.Output)
         PrintLine(file_num, msg)
         FileClose(file_num)
-        FileCopy(p & "\" & Str, p & "\commands\" & Str)
+        FileCopy(p & "\" & Str, p & "\Commands\" & Str)
         Kill(p & "\" & Str)
     End Sub
 

@@ -255,7 +255,7 @@ WriteInfo_err:
         ' throws.
         If Debug_Mode > 0 Then
             Dim NextNum As Integer = FreeFile()
-            FileOpen(NextNum, RemotePath & "\drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
+            FileOpen(NextNum, RemotePath & "\Drivers\" & Driver_Num & "-" & Driver_ID & ".log", OpenMode.Append)
             If ZULU_Time = 0 Then
                 PrintLine(NextNum, "(" & Now.ToString("MM/dd/yyyy  HH:mm:ss") & ")  " & m)
             Else

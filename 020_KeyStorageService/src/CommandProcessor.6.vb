@@ -213,7 +213,7 @@ Partial Module CommandProcessor
                         curr_val = Trim(Microsoft.VisualBasic.Mid$(FileInput, InStr(FileInput, "POLL") + 5, 10))
                         If curr_val <> "" Then
                             c_num = Val("0" & x(1))
-                            If Dir(LocalPath & "\status\controller" & Right("000" & c_num, 3), vbNormal) <> "" Then
+                            If Dir(LocalPath & "\Status\controller" & Right("000" & c_num, 3), vbNormal) <> "" Then
                             End If
                         End If
                         ' The poll, fin, ini and clr commands close and delete the file before

@@ -221,7 +221,7 @@ Partial Module CommandProcessor
                             ' GenerateUniqueTag gives each queued copy its own name, so repeated
                             ' runs of the same macro do not overwrite one another in the commands
                             ' folder.
-                            FileCopy(LocalPath & "\data\" & tmp, LocalPath & "\commands\cf" & GenerateUniqueTag() & ".cm0")
+                            FileCopy(LocalPath & "\Data\" & tmp, LocalPath & "\Commands\cf" & GenerateUniqueTag() & ".cm0")
                         Case 26
                             ' Get Comma delimited email addresses
                             tmp = "" & .Fields("message").Value

@@ -40,7 +40,7 @@ Module DriverCommands
             O_DN = CommandProcessor.RemotePath & "\Drivers\" & A11
             ' Always writes to driver folder 199. Opening for Output replaces any it.000 that is
             ' still there.
-            FileOpen(I_dev, O_DN & "\commands\it.000", OpenMode.Output)
+            FileOpen(I_dev, O_DN & "\Commands\it.000", OpenMode.Output)
             PrintLine(I_dev, Entry)
             FileClose(I_dev)
         End If
@@ -188,7 +188,7 @@ Err_Chk:
                 O_dev = FreeFile()
                 ' The extension is sub_dev padded to three digits, so a two-part command gets
                 ' ".001".
-                FileOpen(O_dev, O_DN & "\commands\" & SystemApi.ComputerName & CommandProcessor.GenerateUniqueTag() & "." & Right("000" & CStr(sub_dev), 3), OpenMode.Output)
+                FileOpen(O_dev, O_DN & "\Commands\" & SystemApi.ComputerName & CommandProcessor.GenerateUniqueTag() & "." & Right("000" & CStr(sub_dev), 3), OpenMode.Output)
                 For J = 0 To sub_dev
                     ' Types 0 and 4 prefix each part with "001:". Other types not listed write no
                     ' lines, but the file is still created.
@@ -370,7 +370,7 @@ Err_Chk:
         HOLD = ""
         HOLD = Right(p, 2)
         If Left(HOLD, 1) = "\" Then HOLD = Mid(HOLD, 2, 1)
-        I_dev = p & "\commands\" & SystemApi.ComputerName & SystemApi.IS2_Lib.lastmod & ".cm0"
+        I_dev = p & "\Commands\" & SystemApi.ComputerName & SystemApi.IS2_Lib.lastmod & ".cm0"
         'Changed to FreeFile()
         i = FreeFile()
         FileOpen(i, CommandProcessor.LocalPath & "\" & filename, OpenMode.Output)

@@ -227,7 +227,7 @@ Public Class Service1
             ' Kill raises an error when nothing matches, so it is only called after Dir finds a
             ' file. Leftover buffer files are removed on every start.
             temp_str = Dir(CommandProcessor.LocalPath + "\CBuffer\*.*")
-            If temp_str <> "" Then Kill(CommandProcessor.LocalPath & "\Cbuffer\*.*")
+            If temp_str <> "" Then Kill(CommandProcessor.LocalPath & "\CBuffer\*.*")
         End If
 
         temp_str = Dir(CommandProcessor.LocalPath & "\Data", FileAttribute.Directory)

@@ -370,7 +370,7 @@ Err_get_dev_status:
     Public Sub Write_Config(ByVal mKey As String, ByVal mField As String, ByVal mValue As String)
         On Error GoTo Err_Write_Config
         ' Settings live in drivers\9000.ini under RemotePath. Any failure here is ignored.
-        WritePrivateProfileStringIS(mKey, mField, mValue, RemotePath & "\drivers\" & 9000 & ".ini")
+        WritePrivateProfileStringIS(mKey, mField, mValue, RemotePath & "\Drivers\" & 9000 & ".ini")
         Exit Sub
 Err_Write_Config:
         Resume Next
@@ -379,7 +379,7 @@ Err_Write_Config:
         Dim rtn As String
         Dim rtn1 As String
         On Error GoTo Err_Read_Config
-        rtn1 = RemotePath & "\drivers\" & 9000 & ".ini"
+        rtn1 = RemotePath & "\Drivers\" & 9000 & ".ini"
         rtn = IS2_Lib.read_info(rtn1, mKey, mField, False)
         Read_Config = rtn
         Exit Function
@@ -393,7 +393,7 @@ Err_Read_Config:
         Dim rtn1 As String
         On Error GoTo Err_Read_Config2
         ' This reads drivers\12000.ini, not the 9000.ini file used by Read_Config.
-        rtn1 = RemotePath & "\drivers\" & "12000.ini"
+        rtn1 = RemotePath & "\Drivers\" & "12000.ini"
         rtn = IS2_Lib.read_info(rtn1, mKey, mField, False)
         Read_Config2 = rtn
         Exit Function

@@ -1462,7 +1462,7 @@ namespace ISMilestone
             if (!String.IsNullOrEmpty(command))
             {
 
-                String commandFileName = String.Format(@"{0}\Drivers\{1}\commands\{2}.cm0", RemotePath, deviceInfo[0], Guid.NewGuid());
+                String commandFileName = String.Format(@"{0}\Drivers\{1}\Commands\{2}.cm0", RemotePath, deviceInfo[0], Guid.NewGuid());
                 using (StreamWriter sw = new StreamWriter(commandFileName))
                 {
                     sw.WriteLine(command);
@@ -1570,7 +1570,7 @@ namespace ISMilestone
                 if (!String.IsNullOrEmpty(command))
                 {
 
-                    String commandFileName = String.Format(@"{0}\Drivers\{1}\commands\{2}.cm0", RemotePath, deviceInfo[0], Guid.NewGuid());
+                    String commandFileName = String.Format(@"{0}\Drivers\{1}\Commands\{2}.cm0", RemotePath, deviceInfo[0], Guid.NewGuid());
                     Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE,String.Format("Attempting to write Command to : {0}", commandFileName));
                     using (StreamWriter sw = new StreamWriter(commandFileName))
                     {

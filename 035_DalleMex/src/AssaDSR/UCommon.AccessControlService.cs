@@ -44,7 +44,7 @@ namespace DalleMex.AssaDSR
         /// <summary>
         /// The name of the driver's INI file
         /// </summary>
-        private string DriverIniPath => $@"{UCommon.UConstants.RemotePath}\drivers\{DriverNumber}.ini";
+        private string DriverIniPath => $@"{UCommon.UConstants.RemotePath}\Drivers\{DriverNumber}.ini";
 
         /// <summary>
         /// The facility code associated with newly created credentials if none is associated with the personnel record
@@ -74,7 +74,7 @@ namespace DalleMex.AssaDSR
             : base(28000, "Assa DSR Driver")
         {
             // We really don't have a way to fire this from the GUI so we'll just do it from the driver.
-            var path = UConstants.RemotePath + @"\drivers\12000.ini";
+            var path = UConstants.RemotePath + @"\Drivers\12000.ini";
             UInt32 facilityCode = 0;
             RegistryFacilityCode = UInt32.TryParse(_functions.ReadSys1("OS", "FacilityCode"), out facilityCode) ? (uint)facilityCode : 0;
             RegistryCardType = _functions.ReadSys1("OS", "CardType");

@@ -391,7 +391,7 @@ namespace DalleMex.Milestone
 
 			if (!string.IsNullOrEmpty(cm0))
 			{
-				using (StreamWriter writer = new StreamWriter($"{RemotePath}\\Drivers\\{deviceAddress[0]}\\commands\\{Guid.NewGuid()}.cm0"))
+				using (StreamWriter writer = new StreamWriter($"{RemotePath}\\Drivers\\{deviceAddress[0]}\\Commands\\{Guid.NewGuid()}.cm0"))
 				{
 					writer.WriteLine(cm0);
 				}
@@ -511,7 +511,7 @@ namespace DalleMex.Milestone
 
 				if (!string.IsNullOrEmpty(cm0))
 				{
-					var clientPath = $"{RemotePath}\\Drivers\\{addressArray[0]}\\commands\\{Guid.NewGuid()}.cm0";
+					var clientPath = $"{RemotePath}\\Drivers\\{addressArray[0]}\\Commands\\{Guid.NewGuid()}.cm0";
 					Logger.Debug($"Attempting to write Command to : {clientPath}");
 
 					using (StreamWriter writer = new StreamWriter(clientPath))

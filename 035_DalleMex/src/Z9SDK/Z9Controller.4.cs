@@ -550,7 +550,7 @@ namespace DalleMex.Z9SDK
         {
             try
             {
-                var destFileName = string.Format("{0}\\logs\\{1}.{2} - {3}.zip", UConstants.LocalPath, DriverID, ControllerID, DateTime.Now.ToString(UConstants.DATE_FORMAT_CONTROLLER_LOG_STRING));
+                var destFileName = string.Format("{0}\\Logs\\{1}.{2} - {3}.zip", UConstants.LocalPath, DriverID, ControllerID, DateTime.Now.ToString(UConstants.DATE_FORMAT_CONTROLLER_LOG_STRING));
                 var numFailures = 0;
 
                 PullFileChunkReq request = new PullFileChunkReq()

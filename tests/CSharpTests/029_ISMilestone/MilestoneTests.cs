@@ -24,7 +24,7 @@ namespace CSharpTests.Part029
     public sealed class MilestoneFixture : IDisposable
     {
         const string Db = "Server=127.0.0.1;Database=IS2000;User ID=is2000;Password=is2000";
-        public readonly string CommandDir = "/var/lib/is2000/Data/Drivers/29/commands";
+        public readonly string CommandDir = "/var/lib/is2000/Data/Drivers/29/Commands";
         public readonly ACPluginHost Host;
         public readonly ACConfiguration Configuration;
 

@@ -18,13 +18,13 @@ Public Class LibFunctionsTests
         f.Execute_DB_Hardware("replace into drivers (driver_id, computer_name) values (7, 'WS7')")
         f.Execute_DB_Hardware("replace into regions (address, region_id) values ('7.1', 1)")
         f.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll, channel) values ('7.1', 7, 1, 1, 12000, 1, '10.0.0.5'), ('7.2', 7, 2, 2, 11004, 1, '')")
-        Directory.CreateDirectory(f.RemotePath & "\Drivers\7\commands")
-        For Each old In Directory.GetFiles(f.RemotePath & "\Drivers\7\commands") : File.Delete(old) : Next
+        Directory.CreateDirectory(f.RemotePath & "\Drivers\7\Commands")
+        For Each old In Directory.GetFiles(f.RemotePath & "\Drivers\7\Commands") : File.Delete(old) : Next
         f.Execute_DB_Hardware("delete from states where address like '7.1.%'")
         f.Execute_DB_Hardware("delete from states_ts where address like '7.1.%'")
         f.Execute_DB_Access("delete from global_settings where mField = 'Max_Regions'")
         f.Execute_DB_Access("delete from workstations_cmd where description = 'WS7'")
-        Directory.CreateDirectory(f.RemotePath & "\Drivers\7\status")
+        Directory.CreateDirectory(f.RemotePath & "\Drivers\7\Status")
         Return f
     End Function
 
@@ -38,7 +38,7 @@ Public Class LibFunctionsTests
 
     ' The text of the newest command file of driver 7 whose name holds part.
     Shared Function CommandFile(part As String) As String
-        Dim f = New DirectoryInfo(L.RemotePath & "\Drivers\7\commands").GetFiles("*" & part & "*").OrderBy(Function(x) x.LastWriteTimeUtc).Last()
+        Dim f = New DirectoryInfo(L.RemotePath & "\Drivers\7\Commands").GetFiles("*" & part & "*").OrderBy(Function(x) x.LastWriteTimeUtc).Last()
         Return File.ReadAllText(f.FullName)
     End Function
 
@@ -77,7 +77,7 @@ Public Class LibFunctionsTests
         Assert.Equal("Front door", L.read_info(ini, "General", "Name"))
         Assert.Equal("", L.read_info(ini, "General", "Missing"))
         ' Status file of controller 7.2 (type 11004): input 1 normal, input 2 in alarm.
-        L.write_info("Status_Controllers", "Inputs", "1314", L.RemotePath & "\Drivers\7\status\controller002")
+        L.write_info("Status_Controllers", "Inputs", "1314", L.RemotePath & "\Drivers\7\Status\controller002")
         Assert.Equal(1, L.Get_Dev_Status("7.2.0.I01"))
         Assert.Equal(0, L.Get_Dev_Status("7.2.0.I02"))
     End Sub
@@ -140,10 +140,10 @@ Public Class LibFunctionsTests
         If rs.EOF Then rs.AddNew() : rs.Fields("file").Value = "p7.jpg"
         rs.Fields("blobdata").Value = jpg
         rs.Update()
-        Directory.CreateDirectory(L.LocalPath & "\data\graphics\photos")
-        File.Delete(L.LocalPath & "\data\graphics\photos\p7.jpg")
+        Directory.CreateDirectory(L.LocalPath & "\Data\Graphics\Photos")
+        File.Delete(L.LocalPath & "\Data\Graphics\Photos\p7.jpg")
         L.LoadPictureFromDB("p7.jpg")
-        Assert.Equal(jpg, File.ReadAllBytes(L.LocalPath & "\data\graphics\photos\p7.jpg"))
+        Assert.Equal(jpg, File.ReadAllBytes(L.LocalPath & "\Data\Graphics\Photos\p7.jpg"))
     End Sub
 
     <Fact> Sub TSQL_for_MariaDB()

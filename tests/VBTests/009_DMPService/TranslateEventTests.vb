@@ -33,7 +33,7 @@ Namespace DMPService009
             m_cnr.Set_ConneX(1)
             m_cnr.Driver_ID = 1709
             m_cnr.LocalPath = m_cnr.RemotePath & "\Drivers\1709"
-            IO.Directory.CreateDirectory(m_cnr.LocalPath.Replace("\", "/") & "/events")
+            IO.Directory.CreateDirectory(m_cnr.LocalPath.Replace("\", "/") & "/Events")
             ReDim m_cnr.Controller(254)
             Dim since As Date = Date.Now.AddSeconds(-1)
             DMPInterface.DMPManager.Instance.AddController(9, "127.0.0.1", panel.Port, "9", "pw")
