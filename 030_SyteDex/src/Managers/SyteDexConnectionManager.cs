@@ -586,7 +586,7 @@ namespace SyteDex.Managers
                     _dataBuffer.RemoveRange(0, index + 1);
                     // TrimEnd(null) strips trailing whitespace and the 0 terminator before
                     // parsing.
-                    _system.EventManager.ParseReceivedEvent(result.TrimEnd(null));
+                    _system.EventManager.ParseReceivedEvent(result.TrimEnd('\0').TrimEnd(null));
                 }
 
                 // Any received data counts as the server being alive, even when no complete frame
