@@ -4,7 +4,7 @@
 Module PEL
 
     ''' <summary>
-    ''' Writes msg as a one-line .cm0 command file into p\commands (p is a driver folder).
+    ''' Writes msg as a one-line .cm0 command file into p\Commands (p is a driver folder).
     ''' </summary>
     Sub DynScrn_Req(ByVal p As String, ByVal msg As String)
         On Error GoTo tagError

@@ -262,7 +262,7 @@ err_IILogEvent:
                     Write_Info2("OS", "3", c, LocalPath & "\" & FN)
                     Write_Info2("OS", "4", Str(OneShot), LocalPath & "\" & FN)
                     Write_Info2("OS", "5", cardinfo, LocalPath & "\" & FN)
-                    ' The file is filled in LocalPath and copied into \events only after all six
+                    ' The file is filled in LocalPath and copied into \Events only after all six
                     ' keys are written, so a component polling that folder never sees a partly
                     ' written file.
                     FileCopy(LocalPath & "\" & FN, LocalPath & "\Events\" & FN)
