@@ -4,7 +4,7 @@
 Module PanelLink
 
     ''' <summary>
-    ''' Writes msg as a one-line .cm0 command file into p\commands (p is a driver folder).
+    ''' Writes msg as a one-line .cm0 command file into p\Commands (p is a driver folder).
     ''' </summary>
     Sub DynScrn_Req(ByVal p As String, ByVal msg As String)
         On Error GoTo tagError
@@ -13,7 +13,7 @@ Module PanelLink
         FileOpen(Hndl, LocalPath & "\" & scrFileName, OpenMode.Output)
         PrintLine(Hndl, msg)
         FileClose(Hndl)
-        FileCopy(LocalPath & "\" & scrFileName, p & "\commands\" & ComputerName & IS2_Lib.lastmod & ".cm0")
+        FileCopy(LocalPath & "\" & scrFileName, p & "\Commands\" & ComputerName & IS2_Lib.lastmod & ".cm0")
         Kill(LocalPath & "\" & scrFileName)
         Exit Sub
 tagError:
