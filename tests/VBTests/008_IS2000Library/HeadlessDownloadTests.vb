@@ -17,7 +17,7 @@ Public Class HeadlessDownloadTests
 
     ' The text of the newest command file of driver d whose name holds part.
     Friend Shared Function CommandFile(L As IS2000_Library.LibFunctions, d As Integer, part As String) As String
-        Dim f = New DirectoryInfo(L.RemotePath & "\Drivers\" & d & "\commands").GetFiles("*" & part & "*").OrderBy(Function(x) x.LastWriteTimeUtc).Last()
+        Dim f = New DirectoryInfo(L.RemotePath & "\Drivers\" & d & "\Commands").GetFiles("*" & part & "*").OrderBy(Function(x) x.LastWriteTimeUtc).Last()
         Return File.ReadAllText(f.FullName)
     End Function
 
@@ -29,7 +29,7 @@ Public Class HeadlessDownloadTests
             L.Execute_DB_Hardware("replace into drivers (driver_id, computer_name) values (3000, 'H30A'), (3001, 'H30B')")
             L.Execute_DB_Hardware("replace into regions (address, region_id) values ('3001.1', 3001)")
             L.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll) values ('3001.1', 3001, 1, 1, 12000, 1)")
-            Directory.CreateDirectory(L.RemotePath & "\Drivers\3001\commands")
+            Directory.CreateDirectory(L.RemotePath & "\Drivers\3001\Commands")
             L.Execute_DB_Access("insert into macros (controller_address, macro_id, action_prefix, address, command) values ('3001.1', 3, 0, '3001.1.0.I5', 1), ('3001.1', 4, 0, '3001.1.0.I6', 1)")
             L.I_macros("3001.1")
             Dim macros = CommandFile(L, 3001, "mac_D.001")
