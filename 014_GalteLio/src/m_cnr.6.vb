@@ -218,7 +218,7 @@ err_IILogEvent:
         Controller(ca).Firmware_Version = ""
         Controller(ca).Status = 0
 
-        DB_Hardware.Execute("update [controllers] set cstatus=0 where address = '" & Driver_ID & "." & ca & "'")
+        DB_Hardware.Execute(OS.IS2_Lib.TSQL("update [controllers] set cstatus=0 where address = '" & Driver_ID & "." & ca & "'"))
 
         Kill(LocalPath & "\Status\Controller" & Right("000" & ca, 3))
         If Write_Status(ca) < 1 Then Write_Status(ca) = 1

@@ -59,7 +59,7 @@ L100:
 600:
 
         ' Controllers are keyed as "DriverID.address", e.g. Driver_ID 3 and k 12 give '3.12'.
-        DB_Hardware.Execute("update [controllers] set cstatus=1 where address = '" & Driver_ID & "." & CStr(k) & "'")
+        DB_Hardware.Execute(OS.IS2_Lib.TSQL("update [controllers] set cstatus=1 where address = '" & Driver_ID & "." & CStr(k) & "'"))
 
         Add_List("Status Online:  Veldadex=" & k)
 
@@ -371,6 +371,7 @@ L1252:
                                     Controller(ID).Info = ""
                                     i_Init(Driver_ID & "." & ID)
                                 Case Else
+                                    VELDADEXManager.Instance.RemoveController(ID)
                                     Go_Offline(ID)
                             End Select
                             Exec_Flag = False

@@ -283,6 +283,7 @@ namespace VELDADEXInterface
 						message = iSMessage
 					});
 					this._controllers.Remove(controllerID);
+					item.Disconnect();
 				}
 			}
 			catch

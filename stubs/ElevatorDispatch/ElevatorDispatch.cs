@@ -72,6 +72,7 @@ namespace ElevatorDispatch
                 }
             }
             catch (Exception) { }
+            lock (Received) Received.Add(port + " closed");
             Console.WriteLine("-- " + port + " closed");
             c.Close();
         }
