@@ -56,11 +56,32 @@ Add_Event_Type_Error:
     End Function
 
     ''' <summary>
-    ''' One userauthorize row for pin: the access level's time zone on all doors of controller ca.
+    ''' The userauthorize rows for pin, one a time zone: the doors of controller ca whose entry or exit reader
+    ''' an acl row of the access level and region names, directly or through its reader group (acrg), with
+    ''' that row's time schedule. A schedule of 0 gives no access.
     ''' </summary>
     Public Function Add_UserAuth(ByVal region As Integer, ByVal ca As Integer, ByVal level As Integer, ByVal pin As String) As String
-        Dim doors As Integer = CInt(2 ^ IIf(Controller(ca).LockCount > 0, Controller(ca).LockCount, 4)) - 1
-        Add_UserAuth = "Pin=" & pin & vbTab & "AuthorizeTimezoneId=" & First_Man(level) & vbTab & "AuthorizeDoorId=" & doors
+        Dim n As Integer = IIf(Controller(ca).LockCount > 0, Controller(ca).LockCount, 4)
+        Dim zones As New SortedDictionary(Of Integer, Integer)
+        Dim cmd As New ADODB.Command, rs As New ADODB.Recordset
+        cmd.ActiveConnection = DB_Hardware
+        cmd.CommandText = "select a.time_schedule, coalesce(g.device_address, a.device_address) as reader from acl a left join acrg g " &
+            "on a.acrg_id > 0 and g.acrg_id = a.acrg_id and g.region_id = a.region_id where a.acl_id = ? and a.region_id = ? and a.time_schedule > 0"
+        cmd.Parameters.Append(cmd.CreateParameter("", , , , level))
+        cmd.Parameters.Append(cmd.CreateParameter("", , , , region))
+        rs.Open(cmd)
+        Do While Not rs.EOF
+            For d As Integer = 1 To n
+                If rs.Fields("reader").Value = Driver_ID & "." & ca & ".1.R" & Reader_Address(d, 0, Controller(ca).Model) Or
+                   rs.Fields("reader").Value = Driver_ID & "." & ca & ".1.R" & Reader_Address(d, 1, Controller(ca).Model) Then
+                    Dim tz As Integer = rs.Fields("time_schedule").Value
+                    zones(tz) = If(zones.ContainsKey(tz), zones(tz), 0) Or (1 << (d - 1))
+                End If
+            Next
+            rs.MoveNext()
+        Loop
+        rs.Close()
+        Add_UserAuth = String.Join(vbCrLf, zones.Select(Function(z) "Pin=" & pin & vbTab & "AuthorizeTimezoneId=" & z.Key & vbTab & "AuthorizeDoorId=" & z.Value))
     End Function
 
     ''' <summary>

@@ -5,10 +5,10 @@ Namespace ACPService015
     ' The service's panel jobs against the pull-SDK stand-in (stubs/plcommpro), behind the licence check:
     ' the controller slot is set up as START_UP does, and the jobs are called as Process_Q and Main_Process call them.
     Public Class PanelJobsTests
-        Private Shared ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "plc015-" & Guid.NewGuid().ToString("N"))
-        Private Const Ip As String = "127.0.0.151"
+        Friend Shared ReadOnly Dir As String = IO.Path.Combine(IO.Path.GetTempPath(), "plc015-" & Guid.NewGuid().ToString("N"))
+        Friend Const Ip As String = "127.0.0.151"
 
-        Private Shared Function Panel() As Integer
+        Friend Shared Function Panel() As Integer
             Environment.SetEnvironmentVariable("PLCOMMPRO_DIR", Dir)
             ReDim m_cnr.Controller(511) : ReDim m_cnr.Write_Status(511) : ReDim m_cnr.hAdr(512)
             m_cnr.Controller(1).IP = Ip
@@ -21,7 +21,7 @@ Namespace ACPService015
         End Function
 
         ' As START_UP sets them: settings and DB (Start_Main, Set_ConneX), driver 1500, its folders (here under Dir).
-        Private Shared Function Logged() As Func(Of List(Of String))
+        Friend Shared Function Logged() As Func(Of List(Of String))
             m_cnr.Start_Main() : m_cnr.Set_ConneX(1)
             m_cnr.Driver_ID = 1500
             m_cnr.RemotePath = IO.Path.Combine(Dir, "data")
@@ -66,7 +66,7 @@ Namespace ACPService015
             Dim ca = Panel()
             Assert.NotEqual(IntPtr.Zero, m_cnr.hAdr(ca))
             m_cnr.Write_Single_User(ca, "CardNo=4711" & vbTab & "Pin=4711" & vbTab & "Password=" & vbTab & "Group=0" & vbTab & "StartTime=20100101" & vbTab & "EndTime=20100101",
-                                    m_cnr.Add_UserAuth(0, ca, 2, "4711"), 1)
+                                    "Pin=4711" & vbTab & "AuthorizeTimezoneId=2" & vbTab & "AuthorizeDoorId=15", 1)
             Assert.Contains("CardNo=4711", IO.File.ReadAllText(IO.Path.Combine(Dir, Ip, "user.txt")))
             Assert.Contains("Pin=4711" & vbTab & "AuthorizeTimezoneId=2", IO.File.ReadAllText(IO.Path.Combine(Dir, Ip, "userauthorize.txt")))
             m_cnr.Get_NumUsers(ca)
