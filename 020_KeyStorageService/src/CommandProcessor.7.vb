@@ -259,6 +259,7 @@ skip_add_space:
                             ' command needs at least 17 tokens; a shorter one raises an index
                             ' error that the handler logs before moving on.
                             cc.ID = Val("0" & t(3))
+                            idx1 = Val("0" & t(2))
 
                             cc.NumBits = Val("0" & t(8))
                             cc.FacilityCodeBits = Val("0" & t(13))
@@ -283,6 +284,8 @@ skip_add_space:
 
             Loop
             .Close()
+            ' As the file form: the formats go once, to the controller of the last 1102 row.
+            If accept Then KeySystemManager.Instance.ModifyCardFormat(idx1, 0, formatList)
 
         End With
 
