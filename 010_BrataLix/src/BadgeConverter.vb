@@ -469,10 +469,9 @@ Module BadgeConverter
         Else
             ' html attribute color (white)
             Dim convertedColor = Color.FromName(jsonColor)
-            colors(0) = 0
-            colors(3) = convertedColor.B
-            colors(2) = convertedColor.G
-            colors(1) = convertedColor.R
+            colors(2) = convertedColor.B
+            colors(1) = convertedColor.G
+            colors(0) = convertedColor.R
             convertedValue = BitConverter.ToInt32(colors, 0)
         End If
 
