@@ -17,6 +17,8 @@ CREATE TABLE IF NOT EXISTS personnel_rec (record_id INT NOT NULL, region INT NOT
   area32 INT, PRIMARY KEY (record_id, region));
 ALTER TABLE personnel ADD COLUMN IF NOT EXISTS P_I_N VARCHAR(16), ADD COLUMN IF NOT EXISTS card_type VARCHAR(20);
 ALTER TABLE credentials ADD COLUMN IF NOT EXISTS re_issue_code INT, ADD COLUMN IF NOT EXISTS hot_stamp_number VARCHAR(20);
+-- The command queue length of each panel, written every pass (Scrn_Controller).
+ALTER TABLE controllers ADD COLUMN IF NOT EXISTS Queue INT;
 -- The raw panel events the driver logs (BHnnn: nnn is the panel's event code; log type 103 logs and displays, 1 is an alarm).
 INSERT IGNORE INTO event_descriptions (event_id, log_type, description) VALUES ('BH020', 1, 'Point Alarm'), ('BH025', 103, 'Point Unbypassed'),
   ('BH035', 103, 'Point Bypassed'), ('BH040', 103, 'Output On'), ('BH041', 103, 'Output Off'), ('BH054', 103, 'Area Armed'),

@@ -2,8 +2,10 @@
 // answers the Mode2 frames 024_DalteDor's BoschPanel sends (01 LEN CMD data; replies FC ACK, FD NAK, FE data).
 // It keeps areas, points, outputs, doors, texts, users and schedules in memory, and every change a command makes
 // (and every line "event <code> <slot2> <code1> <code2> <slot5>" read from stdin) is logged as a raw event that the
-// client polls with 0x15. The certificate is self-signed and made at start.
-// Usage: mono BoschPanelStandIn.exe [port=7700] [passcode=Bosch_Auto]
+// client polls with 0x15. As a panel, it keeps its event count across a restart: the count is kept in a file
+// (BoschPanelStandIn.count beside the program, or the one named), and events are numbered on from it.
+// The certificate is self-signed and made at start.
+// Usage: mono BoschPanelStandIn.exe [port=7700] [passcode=Bosch_Auto] [count file]
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -30,6 +32,9 @@ namespace BoschPanelStandIn
         public readonly Dictionary<ushort, byte[]> UserInfos = new Dictionary<ushort, byte[]>();     // as 0x5A replies it
         public readonly Dictionary<byte, byte[]> Skeds = new Dictionary<byte, byte[]>();             // as 0x5C replies it
         public readonly List<byte[]> Events = new List<byte[]>();
+        public readonly string CountFile;   // null: the count is not kept
+        uint _first;                        // the sequence number of Events[0]
+        readonly List<TcpClient> _clients = new List<TcpClient>();
         public DateTime Clock = DateTime.Now;
         public readonly List<byte> Received = new List<byte>();   // command bytes received, in order
         public string Passcode;
@@ -37,9 +42,10 @@ namespace BoschPanelStandIn
         TcpListener _listener;
         X509Certificate2 _cert;
 
-        public PanelStandIn(int port, string passcode)
+        public PanelStandIn(int port, string passcode, string countFile = null)
         {
-            Port = port; Passcode = passcode;
+            Port = port; Passcode = passcode; CountFile = countFile;
+            if (countFile != null && File.Exists(countFile)) _first = uint.Parse(File.ReadAllText(countFile).Trim());
             for (int i = 1; i <= Areas; i++) { AreaStatus[i] = 1; Texts["A" + i] = "Area " + i; }
             for (int i = 1; i <= Points; i++) { PointStatus[i] = 3; Texts["P" + i] = "Point " + i; }
             for (int i = 1; i <= Outputs; i++) Texts["O" + i] = "Output " + i;
@@ -55,7 +61,12 @@ namespace BoschPanelStandIn
             new Thread(AcceptLoop) { IsBackground = true }.Start();
         }
 
-        public void Stop() { try { _listener.Stop(); } catch { } }
+        /// <summary>Stops listening and drops the links, as a panel that goes down.</summary>
+        public void Stop()
+        {
+            try { _listener.Stop(); } catch { }
+            lock (_clients) foreach (var c in _clients) c.Close();
+        }
 
         static X509Certificate2 MakeCertificate()
         {
@@ -79,6 +90,7 @@ namespace BoschPanelStandIn
             {
                 TcpClient c;
                 try { c = _listener.AcceptTcpClient(); } catch { return; }
+                lock (_clients) _clients.Add(c);
                 new Thread(() => Serve(c)) { IsBackground = true }.Start();
             }
         }
@@ -143,7 +155,11 @@ namespace BoschPanelStandIn
             r.Add((byte)(((t.Hour & 0xF) << 4) | (t.Minute >> 2)));
             r.Add((byte)(((t.Minute & 3) << 6) | t.Second));
             while (r.Count < 0x18) r.Add(0);
-            lock (this) Events.Add(r.ToArray());
+            lock (this)
+            {
+                Events.Add(r.ToArray());
+                if (CountFile != null) File.WriteAllText(CountFile, (_first + Events.Count).ToString());
+            }
         }
 
         byte[] Answer(byte[] f, ref bool loggedIn)
@@ -174,10 +190,10 @@ namespace BoschPanelStandIn
                 case 0x15: // raw events from a sequence number, at most 10 a reply
                 {
                     uint seq = (uint)((f[4] << 24) | (f[5] << 16) | (f[6] << 8) | f[7]);
-                    if (seq > Events.Count) seq = (uint)Events.Count;
-                    int count = Math.Min(10, Events.Count - (int)seq);
+                    seq = Math.Max(_first, Math.Min(seq, _first + (uint)Events.Count));
+                    int count = Math.Min(10, (int)(_first + Events.Count - seq));
                     d.Add((byte)count); d.AddRange(new[] { (byte)(seq >> 24), (byte)(seq >> 16), (byte)(seq >> 8), (byte)seq });
-                    for (int i = 0; i < count; i++) d.AddRange(Events[(int)seq + i]);
+                    for (int i = 0; i < count; i++) d.AddRange(Events[(int)(seq - _first) + i]);
                     return Data(d);
                 }
                 case 0x26: // area status: area, status
@@ -279,7 +295,8 @@ namespace BoschPanelStandIn
 
         public static void Main(string[] args)
         {
-            var panel = new PanelStandIn(args.Length > 0 ? int.Parse(args[0]) : 7700, args.Length > 1 ? args[1] : "Bosch_Auto");
+            var panel = new PanelStandIn(args.Length > 0 ? int.Parse(args[0]) : 7700, args.Length > 1 ? args[1] : "Bosch_Auto",
+                args.Length > 2 ? args[2] : Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BoschPanelStandIn.count"));
             panel.Start();
             Console.WriteLine("Bosch panel stand-in on 127.0.0.1:" + panel.Port);
             string line;
