@@ -1,7 +1,6 @@
 Imports System.IO
-Imports System.Threading
 Imports BoschPanelStandIn
-Imports MySqlConnector
+Imports VBTests.KeyStorage020
 Imports Xunit
 
 Namespace BoschService006
@@ -11,23 +10,6 @@ Namespace BoschService006
     ''' </summary>
     Public Class PanelRestartTests
         Private Shared ReadOnly Home As String = New IS2000_Library.LibFunctions().ReadSys1("OS", "LocalPath").Replace("\", "/")
-
-        Private Shared Function Sql(statement As String) As String
-            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000")
-                c.Open()
-                Using cmd As New MySqlCommand(statement, c)
-                    Return "" & cmd.ExecuteScalar()
-                End Using
-            End Using
-        End Function
-
-        Private Shared Function WaitFor(done As Func(Of Boolean), seconds As Integer) As Boolean
-            Dim limit = Now.AddSeconds(seconds)
-            While Now < limit AndAlso Not done()
-                Thread.Sleep(250)
-            End While
-            Return done()
-        End Function
 
         ''' <summary>The event number from which the driver asks the panel at 127.0.0.1 next, as it keeps it.</summary>
         Private Shared Function ResumesFrom(ini As String) As String
@@ -41,31 +23,29 @@ Namespace BoschService006
             Dim iniBefore As String = If(File.Exists(ini), File.ReadAllText(ini), Nothing)
             Dim panel As New PanelStandIn(7700, "Bosch_Auto", count)
             panel.Start()
-            Sql("delete from drivers where driver_id=1107 or (driver_type=11000 and computer_name='" & host & "')")
-            Sql("delete from controllers where driver_id=1107")
-            Sql("insert into drivers (driver_id,computer_name,driver_type) values (1107,'" & host & "',11000)")
-            Sql("insert into controllers (address,driver_id,controller_address,poll,EC_1_Name,baud_rate,password) values ('1107.1',1107,1,1,'127.0.0.1',7700,'Bosch_Auto')")
+            KeyStorageServiceFixture.Sql("delete from drivers where driver_id=1107 or (driver_type=11000 and computer_name='" & host & "')",
+                "delete from controllers where driver_id=1107", "insert into drivers (driver_id,computer_name,driver_type) values (1107,'" & host & "',11000)",
+                "insert into controllers (address,driver_id,controller_address,poll,EC_1_Name,baud_rate,password) values ('1107.1',1107,1,1,'127.0.0.1',7700,'Bosch_Auto')")
             Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:/tmp/vbtests006.lock " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BoschService.exe")) With {.UseShellExecute = False}
             info.EnvironmentVariables("MONO_IOMAP") = "all"
             File.Delete("/tmp/vbtests006.lock")
             Dim service = Process.Start(info)
             Try
                 ' Every pass writes the panel's command queue length into its controllers row.
-                Assert.True(WaitFor(Function() Sql("select Queue from controllers where address='1107.1'") = "0", 40))
+                Assert.True(KeyStorageServiceFixture.WaitFor(Function() KeyStorageServiceFixture.Scalar("select Queue from controllers where address='1107.1'") = "0", 40))
                 panel.LogEvent(20, 0, 6, 0, 0)
-                Assert.True(WaitFor(Function() ResumesFrom(ini) = "127.0.0.1=1", 30))
+                Assert.True(KeyStorageServiceFixture.WaitFor(Function() ResumesFrom(ini) = "127.0.0.1=1", 30))
                 panel.Stop()
                 ' The panel comes back on its port with an event logged while the driver was away.
                 panel = New PanelStandIn(7700, "Bosch_Auto", count)
                 panel.LogEvent(20, 0, 9, 0, 0)
                 panel.Start()
-                Assert.True(WaitFor(Function() ResumesFrom(ini) = "127.0.0.1=2", 60))
+                Assert.True(KeyStorageServiceFixture.WaitFor(Function() ResumesFrom(ini) = "127.0.0.1=2", 60))
             Finally
                 Process.Start("kill", service.Id.ToString()).WaitForExit()
                 service.WaitForExit(20000)
                 panel.Stop()
-                Sql("delete from controllers where driver_id=1107")
-                Sql("delete from drivers where driver_id=1107")
+                KeyStorageServiceFixture.Sql("delete from controllers where driver_id=1107", "delete from drivers where driver_id=1107")
                 If iniBefore Is Nothing Then File.Delete(ini) Else File.WriteAllText(ini, iniBefore)
                 File.Delete(count)
                 Directory.Delete(New IS2000_Library.LibFunctions().ReadSys1("OS", "RemotePath").Replace("\", "/") & "/Drivers/1107", True)

@@ -1,4 +1,4 @@
-Imports MySqlConnector
+Imports VBTests.KeyStorage020
 Imports Xunit
 Imports ACP_Service
 
@@ -6,17 +6,6 @@ Namespace ACPService015
     ' A user download (116) as a command file, run as Main_Process runs Exec_CMDs and Process_Q, against the
     ' pull-SDK stand-in (stubs/plcommpro): the doors and time zones come from the level's acl rows.
     Public Class UserAuthTests
-        Private Shared Sub Sql(ParamArray statements() As String)
-            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000")
-                c.Open()
-                For Each s In statements
-                    Using cmd As New MySqlCommand(s, c)
-                        cmd.ExecuteNonQuery()
-                    End Using
-                Next
-            End Using
-        End Sub
-
         <Fact>
         Public Sub UserDownloadTakesDoorsAndTimeZonesFromTheAccessLevel()
             Dim ca = PanelJobsTests.Panel()
@@ -25,7 +14,7 @@ Namespace ACPService015
             Const Clean = "delete from acl where acl_id = 1503; delete from acrg where acrg_id = 1503"
             ' Level 1503 of region 2: reader 2 (door 2) in schedule 5, reader group 1503 (door 4) in 6;
             ' another controller's reader, another region and a schedule of 0 give no door.
-            Sql(Clean, "insert into acl (acl_id, region_id, device_address, acrg_id, time_schedule) values " &
+            KeyStorageServiceFixture.Sql(Clean, "insert into acl (acl_id, region_id, device_address, acrg_id, time_schedule) values " &
                 "(1503, 2, '1500.1.1.R2', 0, 5), (1503, 2, 'G', 1503, 6), (1503, 2, '1500.2.1.R1', 0, 5), (1503, 2, '1500.1.1.R3', 0, 0), (1503, 3, '1500.1.1.R1', 0, 5)",
                 "insert into acrg (acrg_id, region_id, device_address, time_schedule) values (1503, 2, '1500.1.1.R4', 0)")
             Try
@@ -40,7 +29,7 @@ Namespace ACPService015
                 Assert.Equal({"Pin=4711" & vbTab & "AuthorizeTimezoneId=5" & vbTab & "AuthorizeDoorId=2",
                               "Pin=4711" & vbTab & "AuthorizeTimezoneId=6" & vbTab & "AuthorizeDoorId=8"}, rows)
             Finally
-                Sql(Clean)
+                KeyStorageServiceFixture.Sql(Clean)
             End Try
         End Sub
     End Class
