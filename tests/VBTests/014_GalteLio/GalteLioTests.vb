@@ -52,6 +52,10 @@ Namespace GalteLio014
             Process.Start("kill", service.Id.ToString()).WaitForExit()
             service.WaitForExit(20000)
             Dispatch.Stop()
+            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000"), cmd As New MySqlCommand("delete from controllers where driver_id=1400; delete from drivers where driver_id=1400", c)
+                c.Open()
+                cmd.ExecuteNonQuery()
+            End Using
         End Sub
     End Class
 
