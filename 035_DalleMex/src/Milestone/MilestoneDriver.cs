@@ -28,6 +28,9 @@ namespace DalleMex.Milestone
                 // the listener is started.
                 Manager.DbFactory = DbFactory;
                 Manager.ISLibFunctions = _functions;
+                // Controller and door states are read through the library's access and hardware connections.
+                _functions.Init_CXN("access", 1);
+                _functions.Init_CXN("hardware", 1);
                 Manager.DBAppUsername = DBAppUsername;
                 Manager.DBAppPassword = DBAppPassword;
                 Manager.AccessControlDB = DBConnString;
