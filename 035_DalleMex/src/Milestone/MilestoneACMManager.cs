@@ -482,7 +482,7 @@ namespace DalleMex.Milestone
 				string cm0 = string.Empty;
 
 				ControllerModel model = ControllerModel.Unsupported;
-				DriverLookup.TryGetValue(driverAddress, out model);
+				if (!DriverLookup.TryGetValue(driverAddress, out model)) model = ControllerModel.Unsupported;
 
 				Logger.Debug($"Attempting to parse command: DriverAddress = {driverAddress}; DriverModel={model}; Controller = {controller}; Subcontroller = {subcontroller}; TempDeviceAddress = {reader}");
 
