@@ -374,6 +374,8 @@ namespace DalleMex
             {
                 Logger.Warn("Stopping ServiceRunner...");
                 base.OnStop();
+                // The heartbeat would set the Drivers status back to 1 after the drivers' stop.
+                UpdateDriverTimeTimer?.Change(Timeout.Infinite, Timeout.Infinite);
 
                 List<Task> tasks = new List<Task>();
                 foreach (UBaseService service in this.RunningServices)
@@ -457,9 +459,16 @@ namespace DalleMex
                 Logger.Warn(string.Format("{0} -  StopService = {1}", service.DriverName, service.StopService));
             }
 
-            // In service mode this also triggers OnStop.
-            Stop();
+            // In service mode this also triggers OnStop. Under mono-service (its hook RunService set) Stop() runs only
+            // OnStop and the host waits on: it stops the service and ends the process on SIGTERM.
+            if (typeof(ServiceBase).GetField("RunService", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic)?.GetValue(null) != null)
+                kill(System.Diagnostics.Process.GetCurrentProcess().Id, 15);
+            else
+                Stop();
         }
+
+        [System.Runtime.InteropServices.DllImport("libc")]
+        private static extern int kill(int pid, int sig);
 
         /// <summary>
         /// Update time with a slower than normal update.  This is used mostly for diagnostice purposes.

@@ -1738,7 +1738,7 @@ namespace UCommon.Base
             if (StopService)
                 return;
 
-            UBaseManager manager = GetType().GetField("Manager", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(this) as UBaseManager;
+            UBaseManager manager = DriverManager;
             if (manager != null)
             {
                 manager.ManagerEventAvailable += HandleSingleEvent;
@@ -1751,6 +1751,22 @@ namespace UCommon.Base
             StartCommandWatcher();
             OnDriverEventAvailable(new UEventArgs { Source = EventSource.Driver, EventCode = "HS001", EventTime = DateTime.Now, ControllerID = (uint)DriverId });
         }
+
+        /// <summary>
+        /// Stops what StartDriver started: the manager, the command watchers (the database one through StopService) and the events.
+        /// </summary>
+        public override void StopDriver()
+        {
+            base.StopDriver();
+            DriverManager?.Stop();
+            CommandFolderWatcherTimer?.Change(Timeout.Infinite, Timeout.Infinite);
+            FileCommandWatcherTimer?.Change(Timeout.Infinite, Timeout.Infinite);
+            DriverStopMessage();
+            DriverEventAvailable -= HandleSingleEvent;
+            StopService = true;
+        }
+
+        private UBaseManager DriverManager => GetType().GetField("Manager", BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public)?.GetValue(this) as UBaseManager;
 
         /// <summary>
         /// Service spoecific license check

@@ -166,8 +166,9 @@ namespace DalleMex.Milestone
 					{
 						socket.Close();
 					}
+					// Inside the lock: a closed socket's disconnect handler walks the same list.
+					_connectedACMClients.Clear();
 				}
-				_connectedACMClients.Clear();
 			}
 			catch (Exception ex)
 			{
