@@ -1,7 +1,8 @@
 // Stand-in for the key cabinets' cloud REST API (a vendor service, not rebuilt), as 035's Torus driver calls it:
 // http://127.0.0.1:<port>/generic/api/ with GET Cabinets -> [{id, name, itemCount, timeZone}] and GET TestEvents ->
 // [{eventCode, eventTime, context{cabinetName, cardNumber}}]; each call needs an Authorization header.
-// Cabinets and events are what the caller adds. Run: TorusCloud.exe <port> <cabinet name>:<item count> ...
+// Cabinets and events are what the caller adds. Run: TorusCloud.exe <port> <cabinet name>:<item count> ..., then input lines
+// "<event code> <card number> <cabinet name>" (e.g. ITEM_RETRIEVED 12345 Cabinet 1) add events.
 using System;
 using System.Collections.Generic;
 using System.Net;
@@ -69,6 +70,12 @@ namespace TorusCloud
             for (int i = 1; i < args.Length; i++)
                 server.AddCabinet(args[i].Split(':')[0], int.Parse(args[i].Split(':')[1]));
             Console.WriteLine($"Key cabinet cloud stand-in on {server.Endpoint}");
+            // Each input line "<event code> <card number> <cabinet name>" adds an event.
+            for (string line; (line = Console.ReadLine()) != null;)
+            {
+                var w = line.Trim().Split(new[] { ' ' }, 3);
+                if (w.Length == 3) server.AddEvent(w[0], w[2], w[1]); else Console.WriteLine("? <event code> <card number> <cabinet name>");
+            }
             Thread.Sleep(Timeout.Infinite);
         }
     }

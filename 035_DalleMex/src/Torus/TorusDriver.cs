@@ -280,14 +280,16 @@ namespace DalleMex.Torus
 
                     double time = (long)UConverter.DateTimeToEpochTime(hTime);
 
-                    // Keeps the highest event time seen, so events that arrive out of order cannot
-                    // move it backwards. The value is held only in memory here.
-                    if (LastReceivedEvent < time)
+                    // Only events newer than the last one received are taken; the highest event time
+                    // seen is kept, so events that arrive out of order cannot move it backwards.
+                    if (LastReceivedEvent >= time)
                     {
-                        LastReceivedEvent = (long)time;
+                        continue;
                     }
+                    LastReceivedEvent = (long)time;
 
-                    UEventArgs e = new UEventArgs();
+                    // The cabinet's reader (R1 of its sub-controller 0) with the card number.
+                    UEventArgs e = new UEventArgs { EventTime = hTime, DeviceID = 1, Data2 = cardNum };
                     e.ControllerID = (uint)(torusCabinet == null ? 0 : torusCabinet.ControllerId);
                     // Both return events map to the same code, as do the two door-closed events.
                     // Events listed without an assignment, and events not listed at all, leave
@@ -365,6 +367,7 @@ namespace DalleMex.Torus
                             break;
 
                     }
+                    ProcessSingleEvent(e);
                 }
 
                 using (DbConnection conn = DbFactory.CreateConnection())
@@ -376,6 +379,9 @@ namespace DalleMex.Torus
 
                     conn.Open();
                     SetAppRole(cmd);
+                    cmd.CommandText = $"UPDATE hardware_properties SET stringval = @last WHERE Address = '{UBaseService.DriverId}' AND propName = 'LastTorusEvent'";
+                    AddParameter(cmd, "@last", LastReceivedEvent.ToString());
+                    cmd.ExecuteNonQuery();
                 }
             }
             catch (Exception ex)
