@@ -127,13 +127,13 @@ namespace CSharpTests.DalleMex035
             // The driver logs in with the service code and user it sets for every controller.
             using (var cloud = new ILoqCloud.CloudServer(FreePort(), "<service-code>", "Alex.Sample", "<password>"))
             {
-                cloud.AddLock("SN-38", "Store Room");
+                cloud.AddLock(3800038, "Store Room");
                 Sql("DELETE FROM devices WHERE address LIKE '38.%'; DELETE FROM sub_controllers WHERE address LIKE '38.%';" +
                     "REPLACE INTO controllers (address, driver_id, controller_address, controller_type, EC_1_Name, poll, dialect) VALUES ('38.1', 38, 1, 88888, @p, 1, 1)", cloud.ServerUri);
                 StartRunner(EnabledService.ILoq, 88888, 38);
                 try
                 {
-                    Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT description FROM sub_controllers WHERE address = '38.1.1' AND serial_number = 'SN-38'") as string == "Lock Store Room", 30000));
+                    Assert.True(ACPluginHost.WaitFor(() => Scalar("SELECT description FROM sub_controllers WHERE address = '38.1.1' AND serial_number = '3800038'") as string == "Lock Store Room", 30000));
                     Assert.Equal(2L, Scalar("SELECT COUNT(*) FROM devices WHERE sub_controller_address = '38.1.1'"));
                 }
                 finally

@@ -37,7 +37,15 @@ namespace CSharpTests.DalleMex035
         static void End(Process p, int id)
         {
             if (!p.HasExited) p.Kill();
-            Sql($"DELETE FROM drivers WHERE driver_id = {id}; DELETE FROM controller_commands WHERE address = '{id}'; DELETE FROM states WHERE address = '{id}'");
+            Sql($"DELETE FROM drivers WHERE driver_id = {id}; DELETE FROM controller_commands WHERE address = '{id}'; DELETE FROM states WHERE address = '{id}'; DELETE FROM events WHERE address = '{id}'");
+            DeleteDataFolder(id);
+        }
+
+        /// <summary>The data folder the runner made for drivers row <paramref name="id"/>.</summary>
+        internal static void DeleteDataFolder(int id)
+        {
+            string folder = Path.Combine(UCommon.UConstants.LocalPath, "Data", "Drivers", id.ToString());
+            if (Directory.Exists(folder)) Directory.Delete(folder, true);
         }
 
         /// <summary>Sends the ACM lines and reads the answers until one starts with <paramref name="last"/> (null: none read).</summary>
@@ -108,7 +116,6 @@ namespace CSharpTests.DalleMex035
             finally
             {
                 End(p, 312);
-                Sql("DELETE FROM events WHERE address = '312'");
             }
         }
 
@@ -128,7 +135,6 @@ namespace CSharpTests.DalleMex035
             finally
             {
                 End(p, 315);
-                Sql("DELETE FROM events WHERE address = '315'");
             }
         }
 
