@@ -109,8 +109,7 @@ namespace CSharpTests.DalleMex035
                 Assert.True(p.WaitForExit(30000));
                 Assert.Equal(0, p.ExitCode);
                 Assert.False(File.Exists("/tmp/csharptests312.lock"));
-                // The heartbeat, stopped with the service, no longer sets it back to 1.
-                System.Threading.Thread.Sleep(6000);
+                // The driver's stop set it to 0 after the heartbeat had stopped.
                 Assert.Equal(0, Convert.ToInt32(Scalar("SELECT status FROM drivers WHERE driver_id = 312")));
             }
             finally
