@@ -166,8 +166,9 @@ namespace DalleMex.Milestone
 					{
 						socket.Close();
 					}
+					// Inside the lock: a closed socket's disconnect handler walks the same list.
+					_connectedACMClients.Clear();
 				}
-				_connectedACMClients.Clear();
 			}
 			catch (Exception ex)
 			{
@@ -482,7 +483,7 @@ namespace DalleMex.Milestone
 				string cm0 = string.Empty;
 
 				ControllerModel model = ControllerModel.Unsupported;
-				DriverLookup.TryGetValue(driverAddress, out model);
+				if (!DriverLookup.TryGetValue(driverAddress, out model)) model = ControllerModel.Unsupported;
 
 				Logger.Debug($"Attempting to parse command: DriverAddress = {driverAddress}; DriverModel={model}; Controller = {controller}; Subcontroller = {subcontroller}; TempDeviceAddress = {reader}");
 
