@@ -40,3 +40,5 @@ INSERT IGNORE INTO UserGroup (SecurityId, Name, Description) VALUES ('55736572-7
 INSERT IGNORE INTO UserGroupToUserGroup VALUES ('55736572-7347-0000-0000-000000000000', '55736572-7300-0000-0000-000000000000');
 INSERT IGNORE INTO Settings VALUES ('DefaultUserGroupID', '55736572-7347-0000-0000-000000000000');
 INSERT IGNORE INTO SecurityClaim SELECT '41646d69-6e73-0000-0000-000000000000', '55736572-7300-0000-0000-000000000000', 1, ID, 1 FROM SecurityRight;
+-- the servers of the farm that a security change is told to (Internal/Security.asmx): the SeerWS host at the proxies' address
+INSERT IGNORE INTO GlobalSettings VALUES ('Farm', 'Servers', 'http://127.0.0.1:50000');

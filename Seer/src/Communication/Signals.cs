@@ -1,5 +1,5 @@
 // Seer base library (the maker's own, in no registry): SOAP client side (base of the proxies, the Signals proxy of the
-// SeerWS host, calls to the other servers of the farm) and the multicast notices. The SeerWS host itself is not in the repo.
+// SeerWS host, calls to the other servers of the farm) and the multicast notices. The SeerWS host's stand-in is stubs/SeerWS.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -75,7 +75,7 @@ namespace Seer.SeerWS
 {
     using Seer.BaseLibCS;
 
-    /// <summary>SOAP proxy of the SeerWS Signals service (host not in the repo).</summary>
+    /// <summary>SOAP proxy of the SeerWS Signals service (host stand-in: stubs/SeerWS).</summary>
     [WebServiceBinding(Name = "SignalsSoap", Namespace = Ns)]
     public class Signals : Seer.BaseLibCS.Communication.SeerSocketClientProtocol
     {
