@@ -15,7 +15,7 @@ using Xunit;
 
 namespace CSharpTests.SecurityLib037
 {
-    public class ActiveDirectoryTests
+    public class ActiveDirectoryTests : IClassFixture<SecurityLibFixture>
     {
         const string Base = "DC=is2000,DC=test";
         static readonly object s_lock = new object();
@@ -52,7 +52,6 @@ namespace CSharpTests.SecurityLib037
             DbUtils.SetSettingGlobal("ActiveDirectory", "Path", "LDAP://127.0.0.1:50371/" + Base);
             DbUtils.SetSettingGlobal("ActiveDirectory", "User", "cn=admin," + Base);
             DbUtils.SetSettingGlobal("ActiveDirectory", "Password", "ad-037");
-            DbUtils.SetSettingGlobal("System", "Password", "sys-037");
             Sec = CSecurityManager.GetSecurityManager();
             Users = CUserManager.GetUserManager();
         }
@@ -66,7 +65,7 @@ namespace CSharpTests.SecurityLib037
         /// <summary>Seer groups mapped to the directory's Staff and Managers, then AD mode (its own background sync let finish).</summary>
         static void SwitchToAD(out CUserGroupBase staff, out CUserGroupBase managers)
         {
-            Login(CSecurityManagerBase.SYSTEM_USERNAME, "sys-037");
+            Login(CSecurityManagerBase.SYSTEM_USERNAME, SecurityLibFixture.SystemPassword);
             staff = Users.CreateGroup(Users.RootGroup);
             staff.ActiveDirectoryID = Sid(1200);
             managers = Users.CreateGroup(Users.RootGroup);
@@ -116,7 +115,7 @@ namespace CSharpTests.SecurityLib037
         {
             lock (s_lock)
             {
-                Login(CSecurityManagerBase.SYSTEM_USERNAME, "sys-037");
+                Login(CSecurityManagerBase.SYSTEM_USERNAME, SecurityLibFixture.SystemPassword);
                 var alice = Users.CreateUser(Users.RootGroup);
                 alice.Name = "alice" + Run;
                 var ghost = Users.CreateUser(Users.RootGroup);

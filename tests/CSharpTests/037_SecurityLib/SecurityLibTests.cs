@@ -1,10 +1,11 @@
-// Jobs of 037_SecurityLib on MariaDB (db/037_securitylib.sql loaded): users and groups, login, tokens, rights, claims, profiles.
+// Jobs of 037_SecurityLib on MariaDB (db/037_securitylib.sql loaded): users and groups, login, tokens, rights, claims, profiles;
+// the client's through the SeerWS stand-in (stubs/SeerWS).
 using System;
 using System.Linq;
 using System.Security.Principal;
 using System.Threading;
+using System.Web.Services.Protocols;
 using Seer.BaseLibCS;
-using Seer.DataAccess.SecurityLib;
 using SecurityLib;
 using SecurityLib.Server;
 using UserModel;
@@ -13,11 +14,12 @@ using Xunit;
 
 namespace CSharpTests.SecurityLib037
 {
-    public class SecurityLibTests
+    public class SecurityLibTests : IClassFixture<SecurityLibFixture>
     {
         static readonly object s_lock = new object();
         static CSecurityManager Sec;
         static CUserManager Users;
+        readonly SecurityLibFixture m_fixture;
 
         static void Login(string name, string password)
         {
@@ -25,9 +27,9 @@ namespace CSharpTests.SecurityLib037
             Thread.CurrentPrincipal = new SeerPrincipal(new GenericIdentity(name), Sec.GetSerializedToken(token).GetPrincipalToken());
         }
 
-        static SecurityLibTests()
+        public SecurityLibTests(SecurityLibFixture fixture)
         {
-            DbUtils.SetSettingGlobal("System", "Password", "sys-037");
+            m_fixture = fixture;
             Sec = CSecurityManager.GetSecurityManager();
             Users = CUserManager.GetUserManager();
         }
@@ -35,7 +37,7 @@ namespace CSharpTests.SecurityLib037
         /// <summary>Makes a group under the root holding a new user; the group is allowed ViewUser and denied DeleteUser on the root.</summary>
         static CUserBase NewUserInGroup(string password, out CUserGroupBase group)
         {
-            Login(CSecurityManagerBase.SYSTEM_USERNAME, "sys-037");
+            Login(CSecurityManagerBase.SYSTEM_USERNAME, SecurityLibFixture.SystemPassword);
             group = Users.CreateGroup(Users.RootGroup);
             var user = Users.CreateUser(group);
             user.Name = "u" + Guid.NewGuid().ToString("N").Substring(0, 8);
@@ -85,43 +87,63 @@ namespace CSharpTests.SecurityLib037
         }
 
         [Fact]
-        public void SavedClaimInvalidatesTokensOfGroupMembers()
+        public void WrongSystemPasswordIsRefused()
+        {
+            Assert.NotEqual(Guid.Empty, Sec.Authenticate(new Credentials(CSecurityManagerBase.SYSTEM_USERNAME, Utils.EncodeString(SecurityLibFixture.SystemPassword))));
+            Assert.Throws<UnauthorizedAccessException>(() => Sec.Authenticate(new Credentials(CSecurityManagerBase.SYSTEM_USERNAME, "wrong")));
+        }
+
+        [Fact]
+        public void ClaimSavedThroughTheHostChangesTheRightsOfTheNextLogin()
         {
             lock (s_lock)
             {
                 CUserGroupBase group;
                 var user = NewUserInGroup("pw-3", out group);
-                var token = Sec.Authenticate(new Credentials(user.Name, "pw-3"));
-                Assert.Contains(token, CSecurityManagerDAL.GetTokenIDs(30));
+                m_fixture.StartHost();
+                var ws = new SeerWSClient(user.Name, "pw-3");
+                var client = ws.Login();
+                Assert.False(client.HasRight(Users.RootGroup, UserGroupRight.EditGroupProperties));
 
-                var maker = new ClaimMaker();
-                maker.MakeClaim(group.SecurityId, Users.RootGroup.SecurityId, Sec.ActiveSecurityProfile.ID, UserRight.EditSettings.ID, Permission.Allow);
+                var maker = new SecurityLib.Client.ClaimMaker(client, client.ActiveSecurityProfile.ID, group.SecurityId);
+                maker.MakeClaim(Users.RootGroup.SecurityId, UserGroupRight.EditGroupProperties.ID, Permission.Allow);
                 maker.Save();
-                for (int i = 0; i < 50 && CSecurityManagerDAL.GetTokenIDs(30).Contains(token); i++) Thread.Sleep(100);
-                Assert.DoesNotContain(token, CSecurityManagerDAL.GetTokenIDs(30));
+                for (int i = 0; i < 50 && !client.HasRight(Users.RootGroup, UserGroupRight.EditGroupProperties); i++)
+                {
+                    Thread.Sleep(100);
+                    client = ws.Login();
+                }
+                Assert.True(client.HasRight(Users.RootGroup, UserGroupRight.EditGroupProperties));
             }
         }
 
         [Fact]
-        public void SwitchActiveProfileDropsStoredTokens()
+        public void ProfileSwitchThroughTheHostChangesTheRightsOfTheNextLogin()
         {
             lock (s_lock)
             {
                 CUserGroupBase group;
                 var user = NewUserInGroup("pw-4", out group);
-                var token = Sec.Authenticate(new Credentials(user.Name, "pw-4"));
-                var session = Sec.CreateProfileSession();
-                if (Sec.GetProfile(2) == null)
+                m_fixture.StartHost();
+                var ws = new SeerWSClient(user.Name, "pw-4");
+                var client = ws.Login();
+                Assert.True(client.HasRight(user, UserRight.ViewUser));
+                if (client.GetProfile(2) == null)
                 {
+                    var session = client.CreateProfileSession();
                     session.ProfileTable.Rows.Add(2, "Night");
                     session.Save();
+                    client.Initialize();
                 }
-                var before = Sec.ActiveSecurityProfile.ID;
-                Sec.SetActiveProfile(before == 1 ? 2 : 1);
-                Assert.Equal(before == 1 ? 2 : 1, Sec.ActiveSecurityProfile.ID);
-                Assert.Equal((before == 1 ? 2 : 1).ToString(), ConfigUtils.GetSettingGlobal("Security", "SecurityProfile", ""));
-                Assert.DoesNotContain(token, CSecurityManagerDAL.GetTokenIDs(30));
-                Sec.SetActiveProfile(1);
+                client.SetActiveProfile(client.GetProfile(2));
+                try
+                {
+                    Assert.Equal("2", ConfigUtils.GetSettingGlobal("Security", "SecurityProfile", ""));
+                    client = ws.Login();
+                    Assert.Equal(2, client.ActiveSecurityProfile.ID);
+                    Assert.False(client.HasRight(user, UserRight.ViewUser));
+                }
+                finally { client.SetActiveProfile(client.GetProfile(1)); }
             }
         }
 
@@ -156,19 +178,13 @@ namespace CSharpTests.SecurityLib037
             {
                 CUserGroupBase group;
                 var user = NewUserInGroup("pw-5", out group);
-                using (var host = new SeerWSHost(Sec, 50370))
-                {
-                    var client = SecurityLib.Client.CSecurityManager.CreateSecurityManager(host, host, TimeSpan.FromSeconds(30), null);
-                    host.Credential = new System.Net.NetworkCredential(user.Name, "wrong");
-                    Assert.Throws<System.Web.Services.Protocols.SoapException>(() => client.Initialize());
-
-                    host.Credential = new System.Net.NetworkCredential(user.Name, "pw-5");
-                    client.Initialize();
-                    Assert.Equal(user.Name, client.GetCurrentPrincipal().Identity.Name);
-                    Assert.Equal(Sec.ActiveSecurityProfile.ID, client.ActiveSecurityProfile.ID);
-                    Assert.True(client.HasRight(user, UserRight.ViewUser));
-                    Assert.Throws<UnauthorizedAccessException>(() => client.DemandRight(user, UserRight.DeleteUser));
-                }
+                m_fixture.StartHost();
+                var client = new SeerWSClient(user.Name, "pw-5").Login();
+                Assert.Equal(user.Name, client.GetCurrentPrincipal().Identity.Name);
+                Assert.Equal(Sec.ActiveSecurityProfile.ID, client.ActiveSecurityProfile.ID);
+                Assert.True(client.HasRight(user, UserRight.ViewUser));
+                Assert.Throws<UnauthorizedAccessException>(() => client.DemandRight(user, UserRight.DeleteUser));
+                Assert.Throws<SoapException>(() => new SeerWSClient(user.Name, "wrong").CreateSecurityManager().Initialize());
             }
         }
     }

@@ -1,10 +1,9 @@
 // The user/group tree control of 037_SecurityLib (UCUserGraph): shows the user model that the client user manager reads
-// through the in-test SeerWS host; a user dropped onto a group becomes a member, a node moved in the tree leaves its old
+// through the SeerWS stand-in; a user dropped onto a group becomes a member, a node moved in the tree leaves its old
 // group, and the server's user manager shows it once the control saves. Runs under xvfb.
 using System;
 using System.Drawing;
 using System.Linq;
-using System.Net;
 using System.Reflection;
 using System.Security.Principal;
 using System.Threading;
@@ -20,8 +19,12 @@ using Xunit;
 
 namespace CSharpTests.SecurityLib037
 {
-    public class UserGraphTests
+    public class UserGraphTests : IClassFixture<SecurityLibFixture>
     {
+        readonly SecurityLibFixture m_fixture;
+
+        public UserGraphTests(SecurityLibFixture fixture) { m_fixture = fixture; }
+
         static TreeListNode Find(System.Collections.Generic.IEnumerable<TreeListNode> nodes, Guid id)
         {
             foreach (var n in nodes)
@@ -45,10 +48,9 @@ namespace CSharpTests.SecurityLib037
         [Fact]
         public void UserDroppedOntoGroupBecomesMember()
         {
-            DbUtils.SetSettingGlobal("System", "Password", "sys-037");
             var sec = CSecurityManager.GetSecurityManager();
             var users = CUserManager.GetUserManager();
-            var token = sec.Authenticate(new Credentials(CSecurityManagerBase.SYSTEM_USERNAME, "sys-037"));
+            var token = sec.Authenticate(new Credentials(CSecurityManagerBase.SYSTEM_USERNAME, SecurityLibFixture.SystemPassword));
             Thread.CurrentPrincipal = new SeerPrincipal(new GenericIdentity(CSecurityManagerBase.SYSTEM_USERNAME), sec.GetSerializedToken(token).GetPrincipalToken());
             var admin = users.CreateUser(users.AdministratorGroup);
             admin.Name = "g" + Guid.NewGuid().ToString("N").Substring(0, 8);
@@ -59,11 +61,11 @@ namespace CSharpTests.SecurityLib037
             member.Name = admin.Name + "m";
             users.SaveChanges(false);
 
-            using (var host = new SeerWSHost(sec, 50373) { Credential = new NetworkCredential(admin.Name, "pw-8") })
+            m_fixture.StartHost();
+            var host = new SeerWSClient(admin.Name, "pw-8");
             using (var form = new Form())
             {
-                var clientSec = SecurityLib.Client.CSecurityManager.CreateSecurityManager(host, host, TimeSpan.FromSeconds(30), null);
-                clientSec.Initialize();
+                var clientSec = host.Login();
                 var client = UserModel.Client.CUserManager.CreateUserManager(host, admin.Name, TimeSpan.FromSeconds(30));
                 client.SetSecurityManager(clientSec);
                 client.Initialize();
@@ -90,7 +92,11 @@ namespace CSharpTests.SecurityLib037
                 Assert.False(client.IsUserInGroup(client.GetUser(member.SecurityId), client.GetGroup(from.SecurityId)));
                 graph.Save();
             }
-            for (int i = 0; i < 50 && !users.IsUserInGroup(users.GetUser(member.Name), users.GetGroup(to.SecurityId)); i++) Thread.Sleep(100);
+            for (int i = 0; i < 50 && !users.IsUserInGroup(users.GetUser(member.Name), users.GetGroup(to.SecurityId)); i++)
+            {
+                Thread.Sleep(100);
+                users.Refresh();
+            }
             Assert.True(users.IsUserInGroup(users.GetUser(member.Name), users.GetGroup(to.SecurityId)));
             Assert.False(users.IsUserInGroup(users.GetUser(member.Name), users.GetGroup(from.SecurityId)));
         }
