@@ -4,7 +4,6 @@
 // and starts the SeerWS stand-in the way the README starts it (stopped after the class). SeerWSClient is what a client program hands to the client
 // managers: the proxies of that host with the user's credentials.
 using System;
-using System.Collections.Generic;
 using System.Data;
 using System.Diagnostics;
 using System.IO;
