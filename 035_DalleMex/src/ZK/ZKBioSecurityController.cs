@@ -1410,6 +1410,10 @@ namespace DalleMex.ZK
 						{
 							addJson["supplyCards"] = string.Join(",", credentials, 1, credentials.Length - 1);
 						}
+						else
+						{
+							((Newtonsoft.Json.Linq.JObject)addJson).Remove("supplyCards");
+						}
 						string url = $"{BaseUri}/api/person/add?access_token={AccessToken}";
 						var result = ChilkatHttpPostJson("() - RemoveUser", url, addJson.ToString(), 5, 5);
 					}

@@ -27,9 +27,39 @@ namespace DalleMex.ZK
         }
 
         #region IAccessControlService methods
+        /// <summary>
+        /// 2305 lines name the removed credentials, while the server keeps all of a person's cards on one record: each
+        /// person is handed on with the credentials still on record less the removed ones (none left: the person goes).
+        /// </summary>
         public void ProcessDeleteCredential(uint controllerId, List<Personnel> users)
         {
-            Manager.RemoveCredential(controllerId, users);
+            var remaining = new List<Personnel>();
+            using (DbConnection dbConn = DbFactory.CreateConnection())
+            using (DbCommand cmd = DbFactory.CreateCommand())
+            {
+                dbConn.ConnectionString = DBConnString;
+                dbConn.Open();
+                cmd.Connection = dbConn;
+                SetAppRole(cmd);
+                cmd.CommandText = "SELECT id, credential_number FROM credentials WHERE record_id = @personnelId ORDER BY id";
+                foreach (var user in users.Distinct())
+                {
+                    var person = new Personnel { ID = user.ID };
+                    cmd.Parameters.Clear();
+                    AddParameter(cmd, "@personnelId", user.ID);
+                    using (DbDataReader reader = cmd.ExecuteReader())
+                    {
+                        while (reader.Read())
+                        {
+                            int credentialId = Convert.ToInt32(reader["id"]);
+                            if (!user.Credentials.Any(c => c.ID == credentialId))
+                                person.AddCredential(new AccessCredential { ID = credentialId, CardNumber = Convert.ToUInt64(reader["credential_number"]) });
+                        }
+                    }
+                    remaining.Add(person);
+                }
+            }
+            Manager.RemoveCredential(controllerId, remaining);
         }
 
         /// <summary>
@@ -97,12 +127,13 @@ namespace DalleMex.ZK
         }
 
         /// <summary>
-        /// "controller.sub.R1" or "driver.controller.sub.R1" give the part before the device; "D3" gives "3".
+        /// "controller.sub.R1" or "driver.controller.sub.R1" give the part before the device; a plain number is 008's
+        /// reader channel sub*2+reader-1, so "2" (sub 1, R1) gives "1".
         /// </summary>
         private static string SubcontrollerOf(string deviceAddress)
         {
             var parts = deviceAddress.Split('.');
-            return parts.Length >= 2 ? parts[parts.Length - 2] : new string(deviceAddress.Where(char.IsDigit).ToArray());
+            return parts.Length >= 2 ? parts[parts.Length - 2] : (int.Parse(deviceAddress) / 2).ToString();
         }
 
         protected override ConcurrentQueue<UEventArgs> GetControllerMessageQueue(uint controllerId)

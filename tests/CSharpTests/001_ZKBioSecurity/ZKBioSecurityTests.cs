@@ -13,7 +13,7 @@ namespace CSharpTests.ZKBioSecurity001
     // 202.1 pointing at the ZKBioSecurity stand-in on 127.0.0.1:18099.
     public class ZKBioSecurityTests
     {
-        static object Sql(string sql, params object[] values)
+        internal static object Sql(string sql, params object[] values)
         {
             using (var c = new MySqlConnection("Server=127.0.0.1;Database=IS2000;UID=is2000;PWD=is2000"))
             using (var cmd = new MySqlCommand(sql, c))
@@ -24,13 +24,13 @@ namespace CSharpTests.ZKBioSecurity001
             }
         }
 
-        static bool WaitFor(Func<bool> done, int seconds = 30)
+        internal static bool WaitFor(Func<bool> done, int seconds = 30)
         {
             for (int i = 0; i < seconds * 10; i++) { if (done()) return true; Thread.Sleep(100); }
             return done();
         }
 
-        static string UserLine(int credentialId, int controller, string card, int acl)
+        internal static string UserLine(int credentialId, int controller, string card, int acl)
         {
             var f = Enumerable.Repeat("0", 48).ToArray();
             f[0] = "304"; f[1] = credentialId.ToString(); f[2] = controller.ToString(); f[3] = "1"; f[4] = card; f[6] = "\"1234\""; f[7] = acl.ToString();
@@ -72,8 +72,8 @@ namespace CSharpTests.ZKBioSecurity001
                 Assert.Equal("54321", (string)person["cardNo"]);
                 Assert.Equal((string)level["id"], (string)person["accLevelIds"]);
 
-                // Door command: a momentary unlock of door 1 opens it on the server; its transaction becomes an event.
-                File.WriteAllText(commands, "311 1 D1\n");
+                // Door command: a momentary unlock of door 1 (008's reader channel 2: sub 1, R1) opens it on the server; its transaction becomes an event.
+                File.WriteAllText(commands, "311 1 2\n");
                 Assert.True(WaitFor(() => (string)server.Items("doors").First()["relay"] == "1"));
                 Assert.True(WaitFor(() => Convert.ToInt64(Sql("SELECT COUNT(*) FROM events WHERE address = '202.1.1.R1' AND event_id = 'OO006'")) == 1));
 
