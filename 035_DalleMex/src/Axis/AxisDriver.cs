@@ -28,8 +28,13 @@ namespace DalleMex.Axis
             this.Manager.RemoveCredential(controllerId, creds);
         }
 
+        /// <summary>
+        /// 116 lines name doors by 008's reader channel sub*2+reader-1; the Axis controller matches the reader "R&lt;n&gt;" of
+        /// "driver.controller.sub.Rn".
+        /// </summary>
         public void ProcessDownloadACL(UInt32 controllerId, List<AccessLevel> acls, bool isFullDownload)
         {
+            acls.AddressDoorsByIndex(door => $"{DriverId}.{controllerId}.{door / 2}.R{door % 2 + 1}");
             this.Manager.DownloadAccessLevels(controllerId, acls, isFullDownload);
         }
 

@@ -68,12 +68,7 @@ namespace DalleMex.ZK
         /// </summary>
         public void ProcessDownloadACL(uint controllerId, List<AccessLevel> acls, bool isFullDownload)
         {
-            foreach (var acl in acls)
-            {
-                var doors = acl.TimeAndDoors.Select(z => new KeyValuePair<ushort, string>(z.Key, int.TryParse(z.Value, out int door) ? $"{DriverId}.{controllerId}.{door + 1}.R1" : z.Value)).ToList();
-                acl.TimeAndDoors.Clear();
-                acl.TimeAndDoors.AddRange(doors);
-            }
+            acls.AddressDoorsByIndex(door => $"{DriverId}.{controllerId}.{door + 1}.R1");
             Manager.DownloadAccessLevels(controllerId, acls, isFullDownload);
         }
 
