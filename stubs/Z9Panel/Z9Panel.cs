@@ -143,10 +143,10 @@ namespace Z9Panel
             if (list.Evt.Count > 0) Send(new Envelope { Evts = list });
         }
 
-        /// <summary>Each repeated record field of a DbChange (dev, cred, sched, ...) is stored by unid; x_delete_all and x_delete remove.</summary>
+        /// <summary>Each repeated record field of a DbChange (dev, cred, sched, ...) is stored by unid; x_delete_all and x_delete remove, before the change's own records are stored.</summary>
         private void Apply(DbChange change)
         {
-            foreach (var f in DbChange.Descriptor.Fields.InFieldNumberOrder())
+            foreach (var f in DbChange.Descriptor.Fields.InFieldNumberOrder().OrderBy(x => !x.Name.Contains("_delete")))
             {
                 var value = f.Accessor.GetValue(change);
                 if (f.Name.EndsWith("_delete_all") && f.Accessor.HasValue(change) && (bool)value)

@@ -249,10 +249,22 @@ namespace DalleMex.Z9SDK
             }
         }
 
+        /// <summary>
+        /// Forced-door (309) and strike (310) masking mask or unmask the door's contact input, the sensor it uses as its
+        /// position switch; the reader modes and unlock are door actions.
+        /// </summary>
         protected override void MaskDoorContact(int doorID, DoorMaskType maskType)
         {
             try
             {
+                if (maskType == DoorMaskType.MaskDoorForced || maskType == DoorMaskType.UnmaskDoorForced || maskType == DoorMaskType.StrikeMasked || maskType == DoorMaskType.StrikeNormal)
+                {
+                    int doorUnid = GetZ9Id(new Z9AddressUnid { DeviceType = Z9.Spcore.Proto.DevType.Door, DeviceID = doorID });
+                    Dev contact = CurrentConfiguration.First(x => x.LogicalParentUnid == doorUnid && x.DevUse == DevUse.DoorPositionSwitch);
+                    bool mask = maskType == DoorMaskType.MaskDoorForced || maskType == DoorMaskType.StrikeMasked;
+                    Controller.DevActionReq(new DevActionReq { DevUnid = contact.Unid, DevActionType = mask ? DevActionType.INPUT_MASK : DevActionType.INPUT_UNMASK });
+                    return;
+                }
                 int address = this.GetDoorAddress(Z9.Spcore.Proto.DevType.INP, doorID);
                 DevActionReq din = new DevActionReq() { DevUnid = this.GetZ9Id(new Z9AddressUnid { DeviceType = Z9.Spcore.Proto.DevType.EXP_DOOR, DeviceID = address }) };
                 // Mask types not listed leave DevActionType unset.

@@ -18,7 +18,10 @@ namespace CSharpTests.DrateLix002
         internal const string Db = "Server=127.0.0.1;Database=IS2000;User ID=is2000;Password=is2000";
         public Panel Panel;
 
-        public DrateLixFixture()
+        public DrateLixFixture() : this(null) { }
+
+        /// <param name="prepare">runs before the runner starts: the rows and settings a derived fixture adds</param>
+        protected DrateLixFixture(Action prepare)
         {
             Sql(@"DELETE FROM drivers WHERE driver_type = '22000' OR driver_id = 220;
                 INSERT INTO drivers (driver_id, computer_name, driver_type, description) VALUES (220, @p, '22000', 'DrateLix 220');
@@ -27,6 +30,7 @@ namespace CSharpTests.DrateLix002
                   VALUES ('220.1', 220, 1, '22000', 1, 1, 31001, '00:22:00:00:00:01', '127.0.0.1');
                 REPLACE INTO personnel (id, first_name, last_name, user_flag, modified_date) VALUES (22001, 'Zed', 'Nine', 1, NOW());
                 REPLACE INTO credentials (id, record_id, record_number, credential_number, facility_code) VALUES (22001, 22001, 1, 123456, 7)", Environment.MachineName);
+            prepare?.Invoke();
             var runner = new ServiceRunner(EnabledService.ADR, 22000);
             typeof(ServiceBase).GetMethod("OnStart", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(runner, new object[] { new string[0] });
             // The panel is taken once the driver has listed its controller; until then the listener turns it away.
@@ -38,7 +42,7 @@ namespace CSharpTests.DrateLix002
             }
         }
 
-        public void Dispose()
+        public virtual void Dispose()
         {
             Panel?.Close();
             Sql("INSERT INTO controller_commands (address, cmd) VALUES ('220', 'fin')");
