@@ -193,6 +193,7 @@ Err_RegDesc1:
 
         ' Handle command files
         CommandWatcher.Path = LocalPath & "\Commands\"
+        CommandWatcher.Path = CommandWatcher.Path.Replace("\", "/")   ' Mono's watcher raises nothing for a path with backslashes
 
         ' Watch for changes in LastWrite times
         CommandWatcher.NotifyFilter = IO.NotifyFilters.LastWrite

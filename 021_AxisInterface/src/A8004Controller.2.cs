@@ -11,6 +11,8 @@ namespace AxisInterface
             Port = port;
             StreamPort = streamPort;
             SSL = SSLFlag;
+            _systemTimeObject = new object(); _realtimeEventParserObject = new object();
+            _securePassword = new System.Security.SecureString();
             _lastEventDate = System.DateTime.MinValue;
             _lastSystemTimeRequest = System.DateTime.MinValue;
             if (_iniFile == null) _iniFile = new IS2000Common.ISINIFile(System.IO.Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, AXIS_INI_FILE));

@@ -1,6 +1,7 @@
 namespace AxisInterface
 {
     using System.Collections.Generic;
+    using System.Linq;
     using System.IO;
     using System.Security;
     using IS2000Common;
@@ -17,7 +18,7 @@ namespace AxisInterface
             SSL = SSLFlag;
             SerialNumber = serialNumber;
             _securePassword = new SecureString();
-            VirtualInputs = new Dictionary<ushort, bool>();
+            VirtualInputs = System.Linq.Enumerable.Range(0, A1001_VIRTUAL_IO + 1).ToDictionary(i => (ushort)i, i => false);
             if (_iniFile == null) _iniFile = new ISINIFile(Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, AXIS_INI_FILE));
 
             string v = AxisServiceClients.VAPIX_SERVICES;

@@ -2,8 +2,9 @@
 // port of the controller's row (controllers.baud_rate) and asks for HTTP digest auth (user/password given
 // on the command line). It answers the CGI calls (param.cgi list/update, date.cgi, io/port.cgi, restart ...),
 // the SOAP 1.2 operations posted to /vapix/services (and /vapix/axrio), matched by operation name in any
-// namespace, with a minimal response holding one door (on relay1), its access point and its reader/relay assignment;
-// Set* operations keep the objects sent and answer their tokens (GetCredentialStatistics counts the credentials),
+// namespace. It starts with one door (on relay1), its access point and its reader/relay assignment; Set*/Add* operations
+// keep the objects sent and answer their tokens (GetCredentialStatistics counts the credentials), Get*List/Get* answer
+// what is kept, door actions set the door mode that GetDoorState answers, io/port.cgi actions set the port states,
 // and the event stream /axis-media/media.amp?...event=on, one metadata XML document per line.
 // Each line typed on stdin (or passed to Emit) is sent to the connected event streams.
 // POST /vapix/eventlogger (JSON FetchEvents) answers from the device's event log: each JSON line typed on stdin
@@ -35,6 +36,7 @@ namespace AxisDevice
         readonly string _user, _password;
         readonly List<Stream> _streams = new List<Stream>();
         readonly string _nonce = Guid.NewGuid().ToString("N");
+        int _nextId;
         public readonly List<string> Seen = new List<string>();
         public X509Certificate2 Certificate;
         readonly List<Newtonsoft.Json.Linq.JObject> _eventLog = new List<Newtonsoft.Json.Linq.JObject>();
@@ -50,13 +52,14 @@ namespace AxisDevice
         /// <summary>The objects sent by Set* operations, by kind (Credential, Schedule, ...) and token.</summary>
         public readonly Dictionary<string, Dictionary<string, XElement>> Stored = new Dictionary<string, Dictionary<string, XElement>>();
         Dictionary<string, XElement> Objects(string kind) { if (!Stored.ContainsKey(kind)) Stored[kind] = new Dictionary<string, XElement>(); return Stored[kind]; }
-        // Inner XML of the list answers: one door, its access point (reader IdPoint1) and the IO assignment.
-        static readonly Dictionary<string, string> Lists = new Dictionary<string, string>
+        /// <summary>The mode of each door as the door actions set it (GetDoorState), and the state of each IO port (io/port.cgi).</summary>
+        public readonly Dictionary<string, string> DoorModes = new Dictionary<string, string>();
+        public readonly Dictionary<string, bool> Ports = new Dictionary<string, bool>();
+        // The mode each ONVIF door action leaves the door in.
+        static readonly Dictionary<string, string> DoorActions = new Dictionary<string, string>
         {
-            { "GetDoorList", "<Door token=\"Door1\"><Name>Door 1</Name><Description>relay1</Description></Door>" },
-            { "GetAccessPointList", "<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Description>R1</Description><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>" },
-            { "GetIoAssignmentList", "<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token><Usage>IdPoint</Usage></IoUser></IoAssignment><IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token><Usage>DoorLock</Usage></IoUser></IoAssignment>" },
-            { "GetDoorState", "<DoorState><DoorPhysicalState>Closed</DoorPhysicalState><DoorMode>Locked</DoorMode></DoorState>" },
+            { "AccessDoor", "Accessed" }, { "UnlockDoor", "Unlocked" }, { "LockDoor", "Locked" }, { "BlockDoor", "Blocked" }, { "LockDownDoor", "LockedDown" },
+            { "LockDownReleaseDoor", "Locked" }, { "LockOpenDoor", "LockedOpen" }, { "LockOpenReleaseDoor", "Locked" }, { "DoubleLockDoor", "DoubleLocked" },
         };
 
         public AxisDeviceStandIn(int port, string user, string password)
@@ -64,6 +67,11 @@ namespace AxisDevice
             _user = user; _password = password;
             _listener = new TcpListener(IPAddress.Loopback, port);
             Objects("Schedule")["standard_always"] = new XElement("Schedule", new XElement("token", "standard_always"), new XElement("Name", "Always"));
+            // The device's own configuration: one door, its access point (reader IdPoint1) and the IO assignment.
+            Keep("Door", XElement.Parse("<Door token=\"Door1\"><Name>Door 1</Name><Description>relay1</Description></Door>"));
+            Keep("AccessPoint", XElement.Parse("<AccessPoint><token>AccessPoint1</token><Name>Door1 In</Name><Description>R1</Description><Entity>Door1</Entity><IdPointDevice><IdPoint>IdPoint1</IdPoint></IdPointDevice></AccessPoint>"));
+            Keep("IoAssignment", XElement.Parse("<IoAssignment><IoName>Wiegand1</IoName><IoUser><token>IdPoint1</token><Usage>IdPoint</Usage></IoUser></IoAssignment>"));
+            Keep("IoAssignment", XElement.Parse("<IoAssignment><IoName>relay1</IoName><IoUser><token>Door1</token><Usage>DoorLock</Usage></IoUser></IoAssignment>"));
         }
 
         public event Action<string> RequestSeen;
@@ -181,8 +189,14 @@ namespace AxisDevice
                     }
                 }
             }
-            if (path.EndsWith("/io/port.cgi") && q.TryGetValue("checkactive", out var ports))
-                return string.Concat(ports.Split(',').Select(p => "port" + p + "=inactive\n"));
+            lock (Ports)
+            {
+                // action=<port>:/ activates, <port>:\ deactivates; a pulse ("2:/300\") ends in its last state.
+                if (path.EndsWith("/io/port.cgi") && q.TryGetValue("action", out a) && a.Contains(":"))
+                    Ports[a.Split(':')[0]] = a.EndsWith("/");
+                if (path.EndsWith("/io/port.cgi") && q.TryGetValue("checkactive", out var ports))
+                    return string.Concat(ports.Split(',').Select(p => "port" + p + "=" + (Ports.TryGetValue(p, out var on) && on ? "active" : "inactive") + "\n"));
+            }
             return "OK\n";
         }
 
@@ -191,8 +205,10 @@ namespace AxisDevice
             var op = XDocument.Parse(request).Root.Element(Soap + "Body").Elements().First();
             Note("soap " + op.Name.LocalName);
             XNamespace ns = op.Name.Namespace;
-            string name = op.Name.LocalName, inner = Lists.TryGetValue(name, out var l) ? l : "";
-            var response = XElement.Parse("<" + name + "Response xmlns=\"" + ns + "\">" + inner + "</" + name + "Response>");
+            string name = op.Name.LocalName;
+            var response = new XElement(ns + (name + "Response"), "");   // written <X></X>: Mono's WCF reads no empty <X/> answer
+            // A client that wraps arrays (Mono's WCF: <Token><string>..</string></Token>) sends the tokens wrapped.
+            var asked = op.Elements().Where(e => e.Name.LocalName == "Token").SelectMany(t => t.HasElements ? t.Elements() : new[] { t }).Select(t => t.Value).ToList();
             lock (Stored)
             {
                 // Set<Kind> keeps each object sent under its token (made when empty) and answers the tokens; Remove<Kind> drops them.
@@ -206,11 +222,32 @@ namespace AxisDevice
                         else response.Add(tokens.Select(t => new XElement(ns + "Token", t)));
                     }
                 if (name.StartsWith("Remove"))
-                    foreach (var token in op.Elements().Where(e => e.Name.LocalName == "Token")) Objects(name.Substring(6)).Remove(token.Value);
-                // Get<Kind>List / Get<Kind>InfoList answer the objects kept (the device's own schedule standard_always included).
+                    foreach (var token in asked.Concat(op.Elements().Where(e => e.Name.LocalName == "ConfigurationID" || e.Name.LocalName == "RuleID").Select(e => e.Value)))
+                        Objects(name.Substring(6)).Remove(token);
+                // Add<Kind> (action configurations and rules) keeps the New<Kind> sent under a new id and answers it.
+                var added = System.Text.RegularExpressions.Regex.Match(name, "^AddAction(Configuration|Rule)$");
+                if (added.Success)
+                {
+                    string idName = added.Groups[1].Value == "Rule" ? "RuleID" : "ConfigurationID", id = (++_nextId).ToString();
+                    Objects(name.Substring(3))[id] = new XElement(ns + name.Substring(3), new XElement(ns + idName, id), op.Elements().First().Elements());
+                    response.Add(new XElement(ns + idName, id));
+                }
+                // Get<Kind>List / Get<Kind>InfoList answer the objects kept (the device's own schedule standard_always included),
+                // GetAction<Kind>s the wrapped list, Get<Kind> the objects of the tokens asked.
                 var list = System.Text.RegularExpressions.Regex.Match(name, "^Get(\\w+?)(Info)?List$");
-                if (list.Success && inner == "")
-                    foreach (var o in Objects(list.Groups[1].Value).Values) response.Add(new XElement(ns + (list.Groups[1].Value + list.Groups[2].Value), o.Attributes(), o.Elements().Select(e => new XElement(ns + e.Name.LocalName, e.Attributes(), e.Nodes()))));
+                var actions = System.Text.RegularExpressions.Regex.Match(name, "^GetAction(Configuration|Rule)s$");
+                if (list.Success)
+                    response.Add(Objects(list.Groups[1].Value).Values.Select(o => Named(ns, o, list.Groups[1].Value + list.Groups[2].Value)));
+                else if (actions.Success)
+                    response.Add(new XElement(ns + (name.Substring(3)), Objects(name.Substring(3, name.Length - 4)).Values.Select(o => Named(ns, o, o.Name.LocalName))));
+                else if (name.StartsWith("Get") && Stored.ContainsKey(name.Substring(3)) && asked.Count > 0)
+                {
+                    var found = asked.Where(Objects(name.Substring(3)).ContainsKey).Select(t => Named(ns, Objects(name.Substring(3))[t], name.Substring(3)));
+                    response.Add(op.Elements().Any(e => e.Name.LocalName == "Token" && e.HasElements) ? new[] { new XElement(ns + name.Substring(3), found) } : found.ToArray());
+                }
+                if (DoorActions.ContainsKey(name)) foreach (var t in asked) DoorModes[t] = DoorActions[name];
+                if (name == "GetDoorState")
+                    response.Add(new XElement(ns + "DoorState", new XElement(ns + "DoorPhysicalState", "Closed"), new XElement(ns + "DoorMode", DoorModes.TryGetValue(asked.FirstOrDefault() ?? "", out var mode) ? mode : "Locked")));
                 if (name == "GetCredentialStatistics")
                     response.Add(new XElement(ns + "CredentialStatistics", new XElement(ns + "NumberOfCredentials", Objects("Credential").Count),
                         new XElement(ns + "NumberOfDisabledCredentials", Objects("Credential").Values.Count(c => c.Elements().Any(e => e.Name.LocalName == "Enabled" && e.Value == "false")))));
@@ -237,9 +274,15 @@ namespace AxisDevice
             return new Newtonsoft.Json.Linq.JObject { { "apiVersion", "1.0" }, { "method", method }, { "data", data } }.ToString();
         }
 
+        /// <summary>A kept object under the given name, its elements in the answer's namespace (where they had the sender's or none).</summary>
+        static XElement Named(XNamespace ns, XElement o, string name)
+        {
+            return new XElement(ns + name, o.Attributes(), o.Nodes().Select(n => n is XElement e && (e.Name.Namespace == o.Name.Namespace || e.Name.Namespace == XNamespace.None) ? Named(ns, e, e.Name.LocalName) : n));
+        }
+
         string Keep(string kind, XElement item)
         {
-            string token = (string)item.Attribute("token") ?? (string)item.Elements().FirstOrDefault(e => e.Name.LocalName == "token");
+            string token = (string)item.Attribute("token") ?? (string)item.Elements().FirstOrDefault(e => e.Name.LocalName == "token") ?? (string)item.Elements().FirstOrDefault(e => e.Name.LocalName == "IoName");
             if (string.IsNullOrEmpty(token)) token = Guid.NewGuid().ToString("N");
             Objects(kind)[token] = item;
             return token;

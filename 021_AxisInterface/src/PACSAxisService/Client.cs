@@ -8,8 +8,7 @@ namespace AxisInterface.PACSAxisService {
         [return: System.ServiceModel.MessageParameterAttribute(Name="NextStartReference")]
         string GetAccessControllerList(System.Nullable<int> Limit, string StartReference, [System.Xml.Serialization.XmlElement("AccessController")] out AccessController[] AccessController);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/pacs/GetAccessPointList", ReplyAction="*")]
-        [return: System.ServiceModel.MessageParameterAttribute(Name="NextStartReference")]
-        string GetAccessPointList(System.Nullable<int> Limit, string StartReference, [System.Xml.Serialization.XmlElement("AccessPoint")] out AccessPoint[] AccessPoint);
+        GetAccessPointListResponse GetAccessPointList(GetAccessPointListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/pacs/GetAccessProfileList", ReplyAction="*")]
         [return: System.ServiceModel.MessageParameterAttribute(Name="NextStartReference")]
         string GetAccessProfileList(System.Nullable<int> Limit, string StartReference, [System.Xml.Serialization.XmlElement("AccessProfile")] out AccessProfile[] AccessProfile);
@@ -17,8 +16,7 @@ namespace AxisInterface.PACSAxisService {
         [return: System.ServiceModel.MessageParameterAttribute(Name="NextStartReference")]
         string GetAuthenticationProfileList(System.Nullable<int> Limit, string StartReference, [System.Xml.Serialization.XmlElement("AuthenticationProfile")] out AuthenticationProfile[] AuthenticationProfile);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/pacs/GetCredentialList", ReplyAction="*")]
-        [return: System.ServiceModel.MessageParameterAttribute(Name="NextStartReference")]
-        string GetCredentialList(System.Nullable<int> Limit, string StartReference, [System.Xml.Serialization.XmlElement("Credential")] out Credential[] Credential);
+        GetCredentialListResponse GetCredentialList(GetCredentialListRequest request);
         [System.ServiceModel.OperationContractAttribute(Action="http://www.axis.com/vapix/ws/pacs/GetCredential", ReplyAction="*")]
         [return: System.ServiceModel.MessageParameterAttribute(Name="Credential")]
         Credential[] GetCredential([System.Xml.Serialization.XmlElement("Token")] string[] Token);
@@ -70,10 +68,13 @@ namespace AxisInterface.PACSAxisService {
     public partial class PACSAxisPortClient : System.ServiceModel.ClientBase<PACSAxisPort>, PACSAxisPort {
         public PACSAxisPortClient(System.ServiceModel.Channels.Binding binding, System.ServiceModel.EndpointAddress remoteAddress) : base(binding, remoteAddress) { }
         public string GetAccessControllerList(System.Nullable<int> Limit, string StartReference, out AccessController[] AccessController) { return Channel.GetAccessControllerList(Limit, StartReference, out AccessController); }
-        public string GetAccessPointList(System.Nullable<int> Limit, string StartReference, out AccessPoint[] AccessPoint) { return Channel.GetAccessPointList(Limit, StartReference, out AccessPoint); }
+        // The lists are read through message contracts, as AxisDoorControlPortClient reads GetDoorList (Mono's WCF reads unwrapped arrays only so).
+        public string GetAccessPointList(System.Nullable<int> Limit, string StartReference, out AccessPoint[] AccessPoint) { var r = Channel.GetAccessPointList(new GetAccessPointListRequest(Limit, StartReference)); AccessPoint = r.AccessPoint; return r.NextStartReference; }
         public string GetAccessProfileList(System.Nullable<int> Limit, string StartReference, out AccessProfile[] AccessProfile) { return Channel.GetAccessProfileList(Limit, StartReference, out AccessProfile); }
         public string GetAuthenticationProfileList(System.Nullable<int> Limit, string StartReference, out AuthenticationProfile[] AuthenticationProfile) { return Channel.GetAuthenticationProfileList(Limit, StartReference, out AuthenticationProfile); }
-        public string GetCredentialList(System.Nullable<int> Limit, string StartReference, out Credential[] Credential) { return Channel.GetCredentialList(Limit, StartReference, out Credential); }
+        GetAccessPointListResponse PACSAxisPort.GetAccessPointList(GetAccessPointListRequest request) { return Channel.GetAccessPointList(request); }
+        GetCredentialListResponse PACSAxisPort.GetCredentialList(GetCredentialListRequest request) { return Channel.GetCredentialList(request); }
+        public string GetCredentialList(System.Nullable<int> Limit, string StartReference, out Credential[] Credential) { var r = Channel.GetCredentialList(new GetCredentialListRequest(Limit, StartReference)); Credential = r.Credential; return r.NextStartReference; }
         public Credential[] GetCredential(string[] Token) { return Channel.GetCredential(Token); }
         public void RemoveAccessController(string[] Token) { Channel.RemoveAccessController(Token); }
         public void RemoveAccessPoint(string[] Token) { Channel.RemoveAccessPoint(Token); }
@@ -92,5 +93,14 @@ namespace AxisInterface.PACSAxisService {
         public CredentialStatistics GetCredentialStatistics() { return Channel.GetCredentialStatistics(); }
         public void SetAntipassbackData(AntipassbackData[] AntipassbackData) { Channel.SetAntipassbackData(AntipassbackData); }
         public void ResetAntipassbackViolation(string CredentialToken) { Channel.ResetAntipassbackViolation(CredentialToken); }
+    }
+
+    [System.ServiceModel.MessageContractAttribute(WrapperName="GetCredentialListResponse", WrapperNamespace="http://www.axis.com/vapix/ws/pacs", IsWrapped=true)]
+    public partial class GetCredentialListResponse {
+        [System.ServiceModel.MessageBodyMemberAttribute(Namespace="http://www.axis.com/vapix/ws/pacs", Order=0)]
+        public string NextStartReference;
+        [System.ServiceModel.MessageBodyMemberAttribute(Namespace="http://www.axis.com/vapix/ws/pacs", Order=1)]
+        [System.Xml.Serialization.XmlElementAttribute("Credential")]
+        public Credential[] Credential;
     }
 }

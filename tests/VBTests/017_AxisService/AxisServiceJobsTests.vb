@@ -1,0 +1,171 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Xml.Linq
+Imports AxisDevice
+Imports MySqlConnector
+Imports Xunit
+Imports Axis_Service
+
+Namespace AxisService017
+    ''' <summary>Driver 1701 with an A8004 door station (controller 1) polled before two A1001 (controllers 2 and 3), each on
+    ''' a stand-in; begun behind the licence check as AxisServiceTests: the service's own start (Start_Main, i_Init) and
+    ''' Main_Process's command watcher and dispatcher, without its loop (Process2 stops an unlicensed driver).
+    ''' Command files are written into the Commands folder while it runs.</summary>
+    Public Class AxisServiceJobsFixture
+        Implements IDisposable
+        Public ReadOnly Devices As AxisDeviceStandIn() = {New AxisDeviceStandIn(18271, "root", "pass17"), New AxisDeviceStandIn(18272, "root", "pass17"), New AxisDeviceStandIn(18273, "root", "pass17")}
+        Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "axis017j-" & Guid.NewGuid().ToString("N"))
+
+        Public Shared Sub Sql(text As String)
+            Using c As New MySqlConnection("Server=localhost;Database=IS2000;User ID=is2000;Password=is2000"), cmd = c.CreateCommand()
+                c.Open()
+                cmd.CommandText = text
+                cmd.ExecuteNonQuery()
+            End Using
+        End Sub
+
+        Const Cleanup As String = "DELETE FROM drivers WHERE driver_id = 1701; DELETE FROM controllers WHERE driver_id = 1701; DELETE FROM devices WHERE address LIKE '1701.%';"
+
+        Public Sub New()
+            Sql(Cleanup & "INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (1701, 'AXIS017J', 26000);" &
+                "INSERT INTO controllers (address, driver_id, controller_address, poll, controller_type, EC_1_Name, baud_rate, password, site, gmt_offset, daylight_saving, Area3) VALUES " &
+                "('1701.1', 1701, 1, 1, 26004, '127.0.0.1', 18271, 'pass17', 0, 0, 0, 0), ('1701.2', 1701, 2, 1, 26000, '127.0.0.1', 18272, 'pass17', 0, 0, 0, 1), ('1701.3', 1701, 3, 1, 26000, '127.0.0.1', 18273, 'pass17', 0, 0, 0, 0);" &
+                "INSERT INTO devices (address, anti_passback, APB_Out_Area) VALUES ('1701.2.0.D1', 1, 3)")
+            For Each d In {"Events", "Commands", "CBuffer", "Status", "Data"}
+                Directory.CreateDirectory(Path.Combine(WorkDir, d))
+            Next
+            For Each device In Devices : device.Start() : Next
+            AntipassbackControl.Start_Main()
+            AntipassbackControl.Set_ConneX(1)
+            AntipassbackControl.Driver_ID = 1701 : AntipassbackControl.LocalPath = WorkDir : AntipassbackControl.RemotePath = WorkDir
+            SystemUtilities.IS2_Lib.RemotePath = WorkDir
+            ReDim AntipassbackControl.Controller(254) : ReDim AntipassbackControl.Write_Status(254) : ReDim AntipassbackControl.PollDriver(254)
+            For i = 1 To 3
+                ReDim AntipassbackControl.Controller(i).FirstMan(5) : ReDim AntipassbackControl.Controller(i).DoorVerify(5)
+            Next
+            AntipassbackControl.i_Init("I")
+            ' Main_Process sets up the watcher and the dispatcher, and with the flag up skips its loop.
+            AntipassbackControl.Shutdown_Flag = True
+            AntipassbackControl.Main_Process()
+            AntipassbackControl.Shutdown_Flag = False
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Sql(Cleanup)
+            For Each device In Devices : device.Stop() : Next
+        End Sub
+    End Class
+
+    Public Class AxisServiceJobsTests
+        Implements IClassFixture(Of AxisServiceJobsFixture)
+        Private ReadOnly F As AxisServiceJobsFixture
+
+        Public Sub New(fixture As AxisServiceJobsFixture)
+            F = fixture
+        End Sub
+
+        Private Shared Function WaitFor(done As Func(Of Boolean), Optional seconds As Integer = 40) As Boolean
+            Dim until As Date = Now.AddSeconds(seconds)
+            Do Until Now > until
+                If done() Then Return True
+                Thread.Sleep(200)
+            Loop
+            Return done()
+        End Function
+
+        Private Function Kept(device As Integer, kind As String) As List(Of XElement)
+            SyncLock F.Devices(device).Stored
+                Return If(F.Devices(device).Stored.ContainsKey(kind), F.Devices(device).Stored(kind).Values.ToList(), New List(Of XElement))
+            End SyncLock
+        End Function
+
+        Private Function Seen(device As Integer, what As String) As Boolean
+            SyncLock F.Devices(device).Seen
+                Return F.Devices(device).Seen.Contains(what)
+            End SyncLock
+        End Function
+
+        Private Function Logged() As List(Of String)
+            Return Directory.GetFiles(Path.Combine(F.WorkDir, "Events"), "*.evn").Select(Function(p) CStr(SystemUtilities.IS2_Lib.xKeyShow(File.ReadAllText(p), "IMY"))).ToList()
+        End Function
+
+        ' A command file as 008 drops it into the Commands folder while the service runs.
+        Private Sub Drop(name As String, ParamArray lines As String())
+            File.WriteAllText(Path.Combine(F.WorkDir, "Commands", name), String.Join(vbCrLf, lines) & vbCrLf)
+        End Sub
+
+        Private Shared Function UserLine(controller As String, card As String) As String
+            Dim f(122) As String
+            For i = 0 To 122 : f(i) = "0" : Next
+            f(0) = "304" : f(2) = controller : f(3) = "1" : f(4) = card : f(6) = "1234" : f(7) = "1" : f(119) = "Ada" : f(120) = "Axis"
+            Return String.Join(" ", f)
+        End Function
+
+        Private Sub Hold(device As Integer, card As String)
+            SyncLock F.Devices(device).Stored
+                If Not F.Devices(device).Stored.ContainsKey("Credential") Then F.Devices(device).Stored("Credential") = New Dictionary(Of String, XElement)
+                F.Devices(device).Stored("Credential")(card) = XElement.Parse("<Credential><token>" & card & "</token><IdData><Name>CardNr</Name><Value>" & card & "</Value></IdData></Credential>")
+            End SyncLock
+        End Sub
+
+        Private Function Online(c As Integer) As Boolean
+            Return WaitFor(Function() AntipassbackControl.Controller(c).Status = 1, 60)
+        End Function
+
+        ' The A8004 door station comes online, and the A1001 polled after it too.
+        <Fact>
+        Public Sub A8004AndTheControllersAfterItComeOnline()
+            Assert.True(Online(1), String.Join(";", F.Devices(0).Seen))
+            Assert.True(Online(2) And Online(3), String.Join(";", F.Devices(1).Seen))
+        End Sub
+
+        ' A user file written while the service runs is executed: the credential reaches the A1001.
+        <Fact>
+        Public Sub CommandFileWrittenWhileRunningIsExecuted()
+            Assert.True(Online(2))
+            Drop("users.002", UserLine("2", "17002"))
+            Assert.True(WaitFor(Function() Kept(1, "Credential").Any(Function(c) c.Value.Contains("17002"))), String.Join(";", F.Devices(1).Seen))
+        End Sub
+
+        ' A full download (1105) reads the device's credentials and removes the one no user holds; 2305 removes one.
+        <Fact>
+        Public Sub FullDownloadAnd2305RemoveCredentialsFromTheDevice()
+            Assert.True(Online(3))
+            Hold(2, "31000") : Hold(2, "31001")
+            Drop("full.003", "1105 3", UserLine("3", "31002"))
+            Assert.True(WaitFor(Function() Kept(2, "Credential").Any(Function(c) c.Value.Contains("31002")) And Not Kept(2, "Credential").Any(Function(c) c.Value.Contains("31000"))), String.Join(";", F.Devices(2).Seen))
+            Drop("remove.003", "2305 3 31002")
+            Assert.True(WaitFor(Function() Not Kept(2, "Credential").Any(Function(c) c.Value.Contains("31002"))), String.Join(";", F.Devices(2).Seen))
+        End Sub
+
+        ' Reader mode 308 finds door 0's access point and sets its authentication profile.
+        <Fact>
+        Public Sub ReaderModeReachesTheAccessPoint()
+            Assert.True(Online(2))
+            Drop("mode.002", "308 2 0 5")
+            Assert.True(WaitFor(Function() Seen(1, "soap SetAccessPoint")), String.Join(";", F.Devices(1).Seen))
+        End Sub
+
+        ' A credential-token event granted at reader 1 is recorded; taken, it sets anti-passback area 3 on the other A1001
+        ' for the card that the device holds under the token.
+        <Fact>
+        Public Sub GrantedCredentialTokenIsRecordedAndSetsAntipassback()
+            Assert.True(Online(2) And Online(3))
+            Assert.True(WaitFor(Function() Seen(1, "stream /axis-media/media.amp?video=0&audio=0&event=on")))
+            Hold(1, "42424")
+            Dim items = "<tt:SimpleItem Name=""AccessPointToken"" Value=""AccessPoint1""/><tt:SimpleItem Name=""CredentialToken"" Value=""42424""/>"
+            F.Devices(1).Emit(AxisDeviceStandIn.Notification("tns1:AccessControl/AccessGranted/Credential", items, ""))
+            Assert.True(WaitFor(Function() Logged().Any(Function(l) l.Contains("'RO001'") And l.Contains("'1701.2.0.R1'")), 15), String.Join(vbLf, Logged()))
+            F.Devices(1).Emit(AxisDeviceStandIn.Notification("tns1:AccessControl/AccessTaken/Credential", items, ""))
+            Assert.True(WaitFor(Function() Kept(2, "AntipassbackData").Any(Function(a) a.Value.Contains("42424") And a.Value.Contains("AREA_3")), 15), String.Join(";", F.Devices(2).Seen))
+        End Sub
+
+        ' 119 with output 1 linked to door 1 (Area3) builds the action configurations of its two links (IO1High, IO1Low) on a device that has none.
+        <Fact>
+        Public Sub TriggerRebuildAddsActionConfigurations()
+            Assert.True(Online(2))
+            Drop("trig.002", "119 2")
+            Assert.True(WaitFor(Function() Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1High")) And Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1Low"))), String.Join(";", F.Devices(1).Seen))
+        End Sub
+    End Class
+End Namespace
