@@ -256,6 +256,9 @@ namespace DalleMex.Axis
                         uint scheduleNumber = (uint)((Dictionary<string, object>)cmd.Parameters)["ScheduleId"];
                         SetDoorSchedule(strikeAddress, scheduleNumber);
                         break;
+                    case UCommandType.ScheduleCommand:
+                        TimeScheduleCommand((ScheduleCommand)cmd.Parameters["scheduleCommand"], (uint)cmd.Parameters["scheduleId"]);
+                        break;
                     // Commands not handled here fall through to the base controller.
                     default:
                         base.ProcessSingleCommand(cmd);
@@ -298,8 +301,26 @@ namespace DalleMex.Axis
         }
 
         /// <summary>
+        /// Schedule command (313) on the doors whose door schedule (SetDoorSchedule) follows time schedule scheduleId: the
+        /// enabled forms unlock them and the disabled forms lock them, until the door schedule's next change; release and
+        /// reset leave them to it.
+        /// </summary>
+        protected void TimeScheduleCommand(ScheduleCommand command, uint scheduleId)
+        {
+            _axisDoorService.GetDoorScheduleConfigurationList(null, null, out AxisDoorControlService.DoorScheduleConfiguration[] schedules);
+            foreach (var door in _doors.Where(d => schedules.Any(s => s.token == d.token + "_schedule" && s.DoorSchedule != null
+                && s.DoorSchedule.Any(ds => ds.ScheduledState.Any(st => st.ScheduleToken.Contains(string.Format("time_schedule_{0}", scheduleId)))))))
+            {
+                if (command == ScheduleCommand.Enabled || command == ScheduleCommand.EnabledUntilNextSchedule)
+                    _onvifDoorControlService.UnlockDoor(door.token, string.Empty, null);
+                else if (command == ScheduleCommand.Disabled || command == ScheduleCommand.DisabledUntilNextSchedule)
+                    _onvifDoorControlService.LockDoor(door.token, string.Empty, null);
+            }
+        }
+
+        /// <summary>
         /// Writes a door schedule for the door driven by the given strike. Only A1010P and A1020P
-        /// panels are handled. Other panel types, or a strike with no matching door, leave the
+        /// panels (and the A12x and A16x controllers made as them) are handled. Other panel types, or a strike with no matching door, leave the
         /// controller unchanged. A scheduleId of 0 means the door stays locked at all times.
         /// </summary>
         protected void SetDoorSchedule(uint strikeAddress, uint scheduleId)
@@ -311,11 +332,13 @@ namespace DalleMex.Axis
                 switch (PanelType)
                 {
                     case UnityPanelType.A1010P:
+                    case UnityPanelType.A1210Network:
                         // On an A1010P only strike 1 maps to a door, namely the first entry in
                         // _doors. If _doors is empty, First() throws and the catch below logs it.
                         doorToken = (strikeAddress == 1) ? _doors.First().token : string.Empty;
                         break;
                     case UnityPanelType.A1020P:
+                    case UnityPanelType.AxisA1601:
                         // On an A1020P the door is found by a description of the form
                         // "relay{strike}", compared ignoring case. For example, strike 2 matches
                         // "Relay2".

@@ -125,8 +125,14 @@ namespace DalleMex.Axis
             }
         }
 
+        /// <summary>
+        /// An output is the lock relay of the door of its number (relay n drives "Door n", as SetDoorSchedule maps them):
+        /// on unlocks the door, off locks it, a pulse grants one access.
+        /// </summary>
         protected override void ExecuteControlPointCommand(UInt32 controllerID, UInt32 subControllerID, String deviceAddress, RelayMode mode, Int32 pulseDuration = 1)
         {
+            var relay = UInt16.Parse(new string(deviceAddress.Reverse().TakeWhile(Char.IsDigit).Reverse().ToArray()));
+            Manager.ChangeReaderMode(controllerID, relay, mode == RelayMode.On ? ReaderMode.Unlocked : mode == RelayMode.Off ? ReaderMode.Locked : ReaderMode.DIR_TO_READER);
         }
 
         protected override void ExecuteEventTriggers(String eventCode, String address, Boolean logged)

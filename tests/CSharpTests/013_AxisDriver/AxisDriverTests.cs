@@ -40,7 +40,7 @@ namespace CSharpTests.AxisDriver013
 
         static long Events(string code) => Convert.ToInt64(Sql("SELECT COUNT(*) FROM events WHERE address LIKE '1300.1%' AND event_id = @p", code));
 
-        static X509Certificate2 MakeCertificate()
+        internal static X509Certificate2 MakeCertificate()
         {
             string dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "axis013-" + Guid.NewGuid().ToString("N"))).FullName;
             foreach (var args in new[] { "req -x509 -newkey rsa:2048 -nodes -keyout k.pem -out c.pem -subj /CN=127.0.0.1",
