@@ -16,18 +16,10 @@ Namespace AxisService017
         Public ReadOnly Devices As AxisDeviceStandIn() = {New AxisDeviceStandIn(18271, "root", "pass17"), New AxisDeviceStandIn(18272, "root", "pass17"), New AxisDeviceStandIn(18273, "root", "pass17")}
         Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "axis017j-" & Guid.NewGuid().ToString("N"))
 
-        Public Shared Sub Sql(text As String)
-            Using c As New MySqlConnection("Server=localhost;Database=IS2000;User ID=is2000;Password=is2000"), cmd = c.CreateCommand()
-                c.Open()
-                cmd.CommandText = text
-                cmd.ExecuteNonQuery()
-            End Using
-        End Sub
-
         Const Cleanup As String = "DELETE FROM drivers WHERE driver_id = 1701; DELETE FROM controllers WHERE driver_id = 1701; DELETE FROM devices WHERE address LIKE '1701.%';"
 
         Public Sub New()
-            Sql(Cleanup & "INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (1701, 'AXIS017J', 26000);" &
+            AxisServiceTests.Sql(Cleanup & "INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (1701, 'AXIS017J', 26000);" &
                 "INSERT INTO controllers (address, driver_id, controller_address, poll, controller_type, EC_1_Name, baud_rate, password, site, gmt_offset, daylight_saving, Area3) VALUES " &
                 "('1701.1', 1701, 1, 1, 26004, '127.0.0.1', 18271, 'pass17', 0, 0, 0, 0), ('1701.2', 1701, 2, 1, 26000, '127.0.0.1', 18272, 'pass17', 0, 0, 0, 1), ('1701.3', 1701, 3, 1, 26000, '127.0.0.1', 18273, 'pass17', 0, 0, 0, 0);" &
                 "INSERT INTO devices (address, anti_passback, APB_Out_Area) VALUES ('1701.2.0.D1', 1, 3)")
@@ -51,7 +43,7 @@ Namespace AxisService017
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            Sql(Cleanup)
+            AxisServiceTests.Sql(Cleanup)
             For Each device In Devices : device.Stop() : Next
         End Sub
     End Class
@@ -63,15 +55,6 @@ Namespace AxisService017
         Public Sub New(fixture As AxisServiceJobsFixture)
             F = fixture
         End Sub
-
-        Private Shared Function WaitFor(done As Func(Of Boolean), Optional seconds As Integer = 40) As Boolean
-            Dim until As Date = Now.AddSeconds(seconds)
-            Do Until Now > until
-                If done() Then Return True
-                Thread.Sleep(200)
-            Loop
-            Return done()
-        End Function
 
         Private Function Kept(device As Integer, kind As String) As List(Of XElement)
             SyncLock F.Devices(device).Stored
@@ -109,7 +92,7 @@ Namespace AxisService017
         End Sub
 
         Private Function Online(c As Integer) As Boolean
-            Return WaitFor(Function() AntipassbackControl.Controller(c).Status = 1, 60)
+            Return AxisServiceTests.WaitFor(Function() AntipassbackControl.Controller(c).Status = 1, 60)
         End Function
 
         ' The A8004 door station comes online, and the A1001 polled after it too.
@@ -124,7 +107,7 @@ Namespace AxisService017
         Public Sub CommandFileWrittenWhileRunningIsExecuted()
             Assert.True(Online(2))
             Drop("users.002", UserLine("2", "17002"))
-            Assert.True(WaitFor(Function() Kept(1, "Credential").Any(Function(c) c.Value.Contains("17002"))), String.Join(";", F.Devices(1).Seen))
+            Assert.True(AxisServiceTests.WaitFor(Function() Kept(1, "Credential").Any(Function(c) c.Value.Contains("17002"))), String.Join(";", F.Devices(1).Seen))
         End Sub
 
         ' A full download (1105) reads the device's credentials and removes the one no user holds; 2305 removes one.
@@ -133,9 +116,9 @@ Namespace AxisService017
             Assert.True(Online(3))
             Hold(2, "31000") : Hold(2, "31001")
             Drop("full.003", "1105 3", UserLine("3", "31002"))
-            Assert.True(WaitFor(Function() Kept(2, "Credential").Any(Function(c) c.Value.Contains("31002")) And Not Kept(2, "Credential").Any(Function(c) c.Value.Contains("31000"))), String.Join(";", F.Devices(2).Seen))
+            Assert.True(AxisServiceTests.WaitFor(Function() Kept(2, "Credential").Any(Function(c) c.Value.Contains("31002")) And Not Kept(2, "Credential").Any(Function(c) c.Value.Contains("31000"))), String.Join(";", F.Devices(2).Seen))
             Drop("remove.003", "2305 3 31002")
-            Assert.True(WaitFor(Function() Not Kept(2, "Credential").Any(Function(c) c.Value.Contains("31002"))), String.Join(";", F.Devices(2).Seen))
+            Assert.True(AxisServiceTests.WaitFor(Function() Not Kept(2, "Credential").Any(Function(c) c.Value.Contains("31002"))), String.Join(";", F.Devices(2).Seen))
         End Sub
 
         ' Reader mode 308 finds door 0's access point and sets its authentication profile.
@@ -143,7 +126,7 @@ Namespace AxisService017
         Public Sub ReaderModeReachesTheAccessPoint()
             Assert.True(Online(2))
             Drop("mode.002", "308 2 0 5")
-            Assert.True(WaitFor(Function() Seen(1, "soap SetAccessPoint")), String.Join(";", F.Devices(1).Seen))
+            Assert.True(AxisServiceTests.WaitFor(Function() Seen(1, "soap SetAccessPoint")), String.Join(";", F.Devices(1).Seen))
         End Sub
 
         ' A credential-token event granted at reader 1 is recorded; taken, it sets anti-passback area 3 on the other A1001
@@ -151,13 +134,13 @@ Namespace AxisService017
         <Fact>
         Public Sub GrantedCredentialTokenIsRecordedAndSetsAntipassback()
             Assert.True(Online(2) And Online(3))
-            Assert.True(WaitFor(Function() Seen(1, "stream /axis-media/media.amp?video=0&audio=0&event=on")))
+            Assert.True(AxisServiceTests.WaitFor(Function() Seen(1, "stream /axis-media/media.amp?video=0&audio=0&event=on")))
             Hold(1, "42424")
             Dim items = "<tt:SimpleItem Name=""AccessPointToken"" Value=""AccessPoint1""/><tt:SimpleItem Name=""CredentialToken"" Value=""42424""/>"
             F.Devices(1).Emit(AxisDeviceStandIn.Notification("tns1:AccessControl/AccessGranted/Credential", items, ""))
-            Assert.True(WaitFor(Function() Logged().Any(Function(l) l.Contains("'RO001'") And l.Contains("'1701.2.0.R1'")), 15), String.Join(vbLf, Logged()))
+            Assert.True(AxisServiceTests.WaitFor(Function() Logged().Any(Function(l) l.Contains("'RO001'") And l.Contains("'1701.2.0.R1'")), 15), String.Join(vbLf, Logged()))
             F.Devices(1).Emit(AxisDeviceStandIn.Notification("tns1:AccessControl/AccessTaken/Credential", items, ""))
-            Assert.True(WaitFor(Function() Kept(2, "AntipassbackData").Any(Function(a) a.Value.Contains("42424") And a.Value.Contains("AREA_3")), 15), String.Join(";", F.Devices(2).Seen))
+            Assert.True(AxisServiceTests.WaitFor(Function() Kept(2, "AntipassbackData").Any(Function(a) a.Value.Contains("42424") And a.Value.Contains("AREA_3")), 15), String.Join(";", F.Devices(2).Seen))
         End Sub
 
         ' 119 with output 1 linked to door 1 (Area3) builds the action configurations of its two links (IO1High, IO1Low) on a device that has none.
@@ -165,7 +148,7 @@ Namespace AxisService017
         Public Sub TriggerRebuildAddsActionConfigurations()
             Assert.True(Online(2))
             Drop("trig.002", "119 2")
-            Assert.True(WaitFor(Function() Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1High")) And Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1Low"))), String.Join(";", F.Devices(1).Seen))
+            Assert.True(AxisServiceTests.WaitFor(Function() Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1High")) And Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1Low"))), String.Join(";", F.Devices(1).Seen))
         End Sub
     End Class
 End Namespace

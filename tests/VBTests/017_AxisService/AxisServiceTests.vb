@@ -13,7 +13,7 @@ Namespace AxisService017
         Private Shared ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "axis017-" & Guid.NewGuid().ToString("N"))
         Private Shared _started As Boolean
 
-        Private Shared Sub Sql(text As String)
+        Friend Shared Sub Sql(text As String)
             Using c As New MySqlConnection("Server=localhost;Database=IS2000;User ID=is2000;Password=is2000"), cmd = c.CreateCommand()
                 c.Open()
                 cmd.CommandText = text
@@ -21,7 +21,7 @@ Namespace AxisService017
             End Using
         End Sub
 
-        Private Shared Function WaitFor(done As Func(Of Boolean), Optional seconds As Integer = 40) As Boolean
+        Friend Shared Function WaitFor(done As Func(Of Boolean), Optional seconds As Integer = 40) As Boolean
             Dim until As Date = Now.AddSeconds(seconds)
             Do Until Now > until
                 If done() Then Return True
