@@ -45,6 +45,7 @@ Namespace AxisService017
         Public Sub Dispose() Implements IDisposable.Dispose
             AxisServiceTests.Sql(Cleanup)
             For Each device In Devices : device.Stop() : Next
+            Directory.Delete(WorkDir, True)
         End Sub
     End Class
 
