@@ -75,7 +75,7 @@ Partial Public Class LibFunctions
                     Blob.Write(Blob_RS.Fields.Item("BlobData").Value)
                     ' An existing photo file of the same name is replaced. When no row matches, no
                     ' file is written.
-                    Blob.SaveToFile(LocalPath & "\Data\graphics\photos\" & fn, SaveOptionsEnum.adSaveCreateOverWrite)
+                    Blob.SaveToFile(LocalPath & "\Data\Graphics\Photos\" & fn, SaveOptionsEnum.adSaveCreateOverWrite)
                     Blob.Close()
                 End If
                 Blob_RS.Close()

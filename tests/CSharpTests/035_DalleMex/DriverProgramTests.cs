@@ -71,7 +71,7 @@ namespace CSharpTests.DalleMex035
             // A door command of an Axis driver (3119, another host's) becomes a command file; one of a driver without a row (3118) none.
             Sql(@"REPLACE INTO controllers (address, driver_id, controller_type, description, dialect, cstatus) VALUES ('311.1', 311, 26000, 'Axis 311', 0, 1);
                 DELETE FROM drivers WHERE driver_id IN (3118, 3119); INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (3119, 'h31-elsewhere', '26000')");
-            foreach (string d in new[] { "3118", "3119" }) Directory.CreateDirectory(Path.Combine(drivers, d, "commands"));
+            foreach (string d in new[] { "3118", "3119" }) Directory.CreateDirectory(Path.Combine(drivers, d, "Commands"));
             var p = StartProgram("005_MilestoneDriver/src/bin/Debug/net48/MilestoneDriver.exe", 30302, 311, "/tmp/csharptests311.lock", port);
             try
             {
