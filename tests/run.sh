@@ -21,12 +21,14 @@ for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/D
   dir=$(dirname "$dll")
   classes=$(TEST_DLL="$dll" MONO_PATH="$dir" csharp tests/classes.cs) || { failed=$((failed+1)); continue; }
   for cls in $classes; do
-    # Mono 6.8 now and then aborts the process itself (a native crash, e.g. while aborting the LDAP client's reader thread): once more.
-    for try in 1 2; do
+    # Mono 6.8 now and then ends the process itself (a native crash, or its LDAP client's reader thread throwing on a
+    # connection that Mono's directory classes closed under it): up to twice more.
+    for try in 1 2 3; do
       out=$(timeout 900 $xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none -class "$cls" "$@" 2>&1)
       restore
-      echo "$out" | grep -q 'Native Crash Reporting' || break
-      echo "$cls: Mono aborted the process (native crash)"
+      echo "$out" | grep -qE 'Total: [0-9]+' && break
+      echo "$out" | grep -qE 'Native Crash Reporting|Ldap.Connection\+ReaderThread.Run' || break
+      echo "$cls: Mono aborted the process (native crash or LDAP reader thread)"
     done
     line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
     t=$(echo "$line" | sed -nE 's/.*Total: ([0-9]+).*/\1/p'); f=$(echo "$line" | sed -nE 's/.*Failed: ([0-9]+).*/\1/p')
