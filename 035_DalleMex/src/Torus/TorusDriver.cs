@@ -379,8 +379,9 @@ namespace DalleMex.Torus
 
                     conn.Open();
                     SetAppRole(cmd);
-                    cmd.CommandText = $"UPDATE hardware_properties SET stringval = @last WHERE Address = '{UBaseService.DriverId}' AND propName = 'LastTorusEvent'";
+                    cmd.CommandText = "UPDATE hardware_properties SET stringval = @last WHERE Address = @address AND propName = 'LastTorusEvent'";
                     AddParameter(cmd, "@last", LastReceivedEvent.ToString());
+                    AddParameter(cmd, "@address", UBaseService.DriverId.ToString());
                     cmd.ExecuteNonQuery();
                 }
             }
