@@ -29,7 +29,9 @@ namespace CSharpTests.DalleMex035
 
         static bool Listening(int port)
         {
-            try { using (new TcpClient("127.0.0.1", port)) return true; } catch (SocketException) { return false; }
+            // Looked up without connecting: 005 keeps its not yet identified clients by address, so a probe from 127.0.0.1
+            // accepted after the test's own client would take that client's place.
+            return System.Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners().Any(e => e.Port == port);
         }
 
         static void Command(int id, string cmd) => Sql($"INSERT INTO controller_commands (address, cmd) VALUES ('{id}', @p)", cmd);
