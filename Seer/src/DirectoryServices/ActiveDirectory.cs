@@ -156,6 +156,9 @@ namespace Seer.DirectoryServices.ActiveDirectory
             }
             finally
             {
+                // Closed only once its reader thread waits on the socket again: closing it while that thread is between two
+                // answers makes the thread throw on the disposed stream, and the throw ends the process.
+                System.Threading.Thread.Sleep(100);
                 try { cn.Disconnect(); }
                 catch (NullReferenceException) { } // Mono's LDAP library may fail while closing a connection that is already done with
             }
