@@ -74,6 +74,8 @@ namespace CSharpTests.SecurityLib037
                 form.Controls.Add(graph);
                 form.Show();
                 graph.Attach(client);
+                // Every node shown, so that each drop point lies on its node (a node under a collapsed group has no place).
+                graph.GraphTreeList.ExpandAll();
                 Application.DoEvents();
                 var toNode = Find(graph.GraphTreeList.Nodes, to.SecurityId);
                 var memberNode = Find(graph.GraphTreeList.Nodes, member.SecurityId);
