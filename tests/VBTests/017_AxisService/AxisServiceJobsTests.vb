@@ -44,7 +44,8 @@ Namespace AxisService017
 
         Public Sub Dispose() Implements IDisposable.Dispose
             AxisServiceTests.Sql(Cleanup)
-            For Each device In Devices : device.Stop() : Next
+            ' The stand-ins stay up until the process ends, as in AxisServiceTests: stopped first, the driver's event streams
+            ' reconnect without pause and the test domain then does not unload.
             Directory.Delete(WorkDir, True)
         End Sub
     End Class
