@@ -388,8 +388,8 @@ My_Err: num = Err.Number
         If UBound(a, 1) > 0 Then
             Dev_ID = Val("0" & a(0))
             Ctrlr_ID = Val("0" & a(1))
-            ' "3.7" reads RemotePath\Drivers\3\Status\controller007.
-            adr_file = RemotePath & "\Drivers\" & Dev_ID & "\Status\controller" & Right("000" & Ctrlr_ID, 3)
+            ' "3.7" reads RemotePath\Drivers\3\Status\Controller007, the file the drivers write.
+            adr_file = RemotePath & "\Drivers\" & Dev_ID & "\Status\Controller" & Right("000" & Ctrlr_ID, 3)
             If Dir(adr_file, FileAttribute.Normal) <> "" Then
                 Read_IN_CNR_File = My.Computer.FileSystem.ReadAllText(adr_file)
             End If
