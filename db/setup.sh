@@ -14,6 +14,9 @@ for f in db/008_*.sql db/034_*.sql $(ls db/*.sql | grep -v '/008_\|/034_'); do m
 mkdir -p "$IS2000_HOME"/{Logs,Commands,Drivers,Data/Events,Data/Drivers,Data/downloads,Data/hardware,Data/Graphics/Photos/Thumbnails}
 # The web server's status file in the shared data folder (Get_Driver_Status2; services check that the folder is reachable).
 [ -f "$IS2000_HOME/Data/WebServer.ini" ] || printf '[OS]\nRunning=0\n' > "$IS2000_HOME/Data/WebServer.ini"
+# The language file of IS2000_Library's Resource_Str (LocalPath\english.res, read as UTF-16 and split on CRLF): the event
+# texts of the db/*.sql seeds at the ids the services' res_event_desc look up (prefix block + number, PO001 = 23001; BHnnn = nnn).
+sed 's/$/\r/' db/english.res | iconv -f UTF-8 -t UTF-16LE > "$IS2000_HOME/english.res"
 lib=008_IS2000Library/src/bin/Debug/net48
 [ -f $lib/IS2000_Library.dll ] || dotnet build 008_IS2000Library/src/IS2000Library.vbproj -nologo -v q
 MONO_PATH=$lib csharp -r:$lib/IS2000_Library.dll db/setup.cs
