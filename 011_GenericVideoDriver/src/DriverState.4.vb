@@ -448,6 +448,7 @@ err_I_logevent:
 		out_line = SQLd & Chr(9) & t & Chr(9) & HostName & Chr(9) & src & Chr(9) & card_ad & Chr(9) & ";~~^EVENT^~~;" & Chr(9) & like_name & Chr(9) & c & Chr(9) & " " & Chr(9) & Right("00000" & e, 5)
 
 		If SystemHelper.Data_Error Then Exit Sub
+		SystemHelper.IS2_Lib.Write_EventMan(out_line)
 
 	End Sub
 End Module

@@ -47,9 +47,9 @@ Namespace GenericVideoDriver011
             End Using
         End Function
 
-        ''' <summary>The event inserts the driver handed on, as .evn files in RemotePath\Events.</summary>
-        Public Function Logged() As List(Of String)
-            Return Directory.GetFiles(Path.Combine(Folder, "Events"), "*.evn").Select(Function(f) CStr(SystemHelper.IS2_Lib.xKeyShow(File.ReadAllText(f).Trim(), "IMY"))).ToList()
+        ''' <summary>The event inserts the driver handed on, as .evn files in RemotePath\Events (display lines: .dsp).</summary>
+        Public Function Logged(Optional pattern As String = "*.evn") As List(Of String)
+            Return Directory.GetFiles(Path.Combine(Folder, "Events"), pattern).Select(Function(f) CStr(SystemHelper.IS2_Lib.xKeyShow(File.ReadAllText(f).Trim(), "IMY"))).ToList()
         End Function
 
         Public Shared Function WaitFor(done As Func(Of Boolean), seconds As Integer) As Boolean
@@ -83,6 +83,8 @@ Namespace GenericVideoDriver011
             Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.1'") = "1", 10))
             server.AddEvent("RO009", 0, "12345")
             Assert.True(VideoDriverFixture.WaitFor(Function() f.Logged().Any(Function(l) l.Contains("'RO009'") AndAlso l.Contains("'3304.1.0.D1'")), 15))
+            ' Its log type 103 also gives it a display line.
+            Assert.True(VideoDriverFixture.WaitFor(Function() f.Logged("*.dsp").Any(Function(l) l.Contains(vbTab & "3304.1.0.D1" & vbTab) AndAlso l.EndsWith(vbTab & "RO009")), 15))
             server.Stop()
         End Sub
 
