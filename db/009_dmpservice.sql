@@ -10,7 +10,7 @@ ALTER TABLE devices ADD COLUMN IF NOT EXISTS description VARCHAR(100), ADD COLUM
 ALTER TABLE event_descriptions ADD COLUMN IF NOT EXISTS description VARCHAR(100), ADD COLUMN IF NOT EXISTS alarm_message VARCHAR(255),
   ADD COLUMN IF NOT EXISTS triggerred INT;
 CREATE TABLE IF NOT EXISTS secured_areas (address VARCHAR(50) NOT NULL, id INT NOT NULL, description VARCHAR(100), PRIMARY KEY (address, id));
-ALTER TABLE secured_areas ADD COLUMN IF NOT EXISTS time_schedule INT;
+ALTER TABLE secured_areas ADD COLUMN IF NOT EXISTS time_schedule INT NOT NULL DEFAULT 0;
 CREATE TABLE IF NOT EXISTS triggers (id INT AUTO_INCREMENT PRIMARY KEY, event_id VARCHAR(10), controller_address VARCHAR(50),
   macro_id INT, time_schedule INT);
 -- The panel events the driver logs (log type 103: log and display).

@@ -94,10 +94,13 @@ namespace CSharpTests.AssaDsr003
             Assert.Equal(new[] { LockOf("1") }, byDoor.Elements("accessPointIds").Select(e => e.Value));
             Assert.Equal("UNLOCK", (string)byDoor.Element("accessPointModeType"));
 
-            // 120: the reader of lock 2 in secured area 3, whose unlock schedule is 6, gets the mode of group 3; group 4 has no door left.
-            Sql("INSERT INTO secured_areas (address, id, description, time_schedule) VALUES ('284.1', 3, 'Lobby', 6); UPDATE devices SET group_id = 3 WHERE address = '284.1.2.R1'");
+            // 120: the reader of lock 2 in secured area 3, whose unlock schedule is 6, gets the mode of group 3; group 4 has no door left,
+            // and lock 1's area 2, entered without a schedule, none.
+            Sql("INSERT INTO secured_areas (address, id, description, time_schedule) VALUES ('284.1', 3, 'Lobby', 6); UPDATE devices SET group_id = 3 WHERE address = '284.1.2.R1';" +
+                "INSERT INTO secured_areas (address, id, description) VALUES ('284.1', 2, 'Dock'); UPDATE devices SET group_id = 2 WHERE address = '284.1.1.R1'");
             Run("areasched", "120 284.1");
             Assert.True(WaitFor(() => mode("00000000-0000-0007-0000-000000000003") != null && mode("00000000-0000-0007-0000-000000000004") == null), Seen());
+            Assert.Null(mode("00000000-0000-0007-0000-000000000002"));
             var byArea = mode("00000000-0000-0007-0000-000000000003");
             Assert.Equal("00000000-0000-0006-0000-000000000006", (string)byArea.Element("scheduleId"));
             Assert.Equal(new[] { LockOf("2") }, byArea.Elements("accessPointIds").Select(e => e.Value));
