@@ -264,6 +264,7 @@ namespace DalleMex.Torus
                 // A failed request or a body that is not a JSON array ends in the catch below. The
                 // finally block still schedules the next poll.
                 JArray testEvents = JArray.Parse(this.CreateChilHttp().QuickGetStr(endpoint));
+                long pollStart = LastReceivedEvent;
 
                 foreach (JToken tEvent in testEvents)
                 {
@@ -280,13 +281,14 @@ namespace DalleMex.Torus
 
                     double time = (long)UConverter.DateTimeToEpochTime(hTime);
 
-                    // Only events newer than the last one received are taken; the highest event time
-                    // seen is kept, so events that arrive out of order cannot move it backwards.
-                    if (LastReceivedEvent >= time)
+                    // Only events newer than the last one received before this poll are taken, so the
+                    // events of one second in a poll all come through; the highest event time seen is
+                    // kept, so events that arrive out of order cannot move it backwards.
+                    if (pollStart >= time)
                     {
                         continue;
                     }
-                    LastReceivedEvent = (long)time;
+                    LastReceivedEvent = Math.Max(LastReceivedEvent, (long)time);
 
                     // The cabinet's reader (R1 of its sub-controller 0) with the card number.
                     UEventArgs e = new UEventArgs { EventTime = hTime, DeviceID = 1, Data2 = cardNum };

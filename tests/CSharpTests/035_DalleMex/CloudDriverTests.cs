@@ -18,7 +18,10 @@ namespace CSharpTests.DalleMex035
             using (var cloud = new TorusCloud.CloudServer(FreePort()))
             {
                 cloud.AddCabinet("Cabinet 313", 1);
+                // Three events of the same second: each becomes a row.
                 cloud.AddEvent("ITEM_RETRIEVED", "Cabinet 313", "31313");
+                cloud.AddEvent("DOOR_OPENED", "Cabinet 313", "");
+                cloud.AddEvent("DOOR_CLOSED_WITHIN_VALID_TIME", "Cabinet 313", "");
                 Sql("DELETE FROM events WHERE address LIKE '313.%'; DELETE FROM devices WHERE address LIKE '313.%'; DELETE FROM sub_controllers WHERE address LIKE '313.%';" +
                     "DELETE FROM controllers WHERE address LIKE '313.%'; DELETE FROM hardware_properties WHERE address LIKE '313%';" +
                     "INSERT INTO hardware_properties (address, propname, stringval) VALUES ('313', 'TorusApiEndpoint', @p)", cloud.Endpoint);
@@ -27,6 +30,7 @@ namespace CSharpTests.DalleMex035
                 {
                     // The cabinet's reader: 313.0 is the cabinet the driver added, 0 its sub-controller.
                     Assert.True(DriverProgramTests.WaitFor(() => Convert.ToInt32(Scalar("SELECT COUNT(*) FROM events WHERE address = '313.0.0.R1' AND event_id = 'RO062'")) == 1, 30000));
+                    Assert.True(DriverProgramTests.WaitFor(() => Convert.ToInt32(Scalar("SELECT COUNT(*) FROM events WHERE address LIKE '313.0.%' AND event_id IN ('IO012', 'IO011')")) == 2, 10000));
                     Assert.True(DriverProgramTests.WaitFor(() => Convert.ToInt64(Scalar("SELECT stringval FROM hardware_properties WHERE address = '313' AND propname = 'LastTorusEvent'")) > 0, 10000));
                 }
                 finally
