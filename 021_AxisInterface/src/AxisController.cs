@@ -412,7 +412,7 @@ namespace AxisInterface
         private string _realtimeEventConnstring;
         private string _posixString;
         internal SecureString _securePassword;
-        private DateTime _lastEventDate = DateTime.Now;
+        private DateTime _lastEventDate = DateTime.MinValue;
         /// <summary>
         /// MinValue makes the first heartbeat check treat the request as overdue.
         /// </summary>

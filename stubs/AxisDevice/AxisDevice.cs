@@ -7,8 +7,8 @@
 // what is kept, door actions set the door mode that GetDoorState answers, io/port.cgi actions set the port states,
 // and the event stream /axis-media/media.amp?...event=on, one metadata XML document per line.
 // Each line typed on stdin (or passed to Emit) is sent to the connected event streams.
-// POST /vapix/eventlogger (JSON FetchEvents) answers from the device's event log: each JSON line typed on stdin
-// (or passed to Log) is one logged event ({"UtcTime":..., "KeyValues":[{"Key":..,"Value":..}]}), numbered by rowid.
+// POST /vapix/eventlogger (JSON FetchEvents) and SOAP FetchEvents answer from the device's event log: each JSON line typed
+// on stdin (or passed to Log) is one logged event ({"UtcTime":..., "KeyValues":[{"Key":..,"Value":..}]}), numbered by rowid.
 // With a PKCS#12 file (as the DalleMex driver, which always uses https) every connection is TLS.
 // Every request seen is printed as "cgi <path>", "soap <Operation>" or "json <Operation>".
 // Usage: mono AxisDevice.exe <port> [user] [password] [cert.pfx]
@@ -248,6 +248,14 @@ namespace AxisDevice
                 if (DoorActions.ContainsKey(name)) foreach (var t in asked) DoorModes[t] = DoorActions[name];
                 if (name == "GetDoorState")
                     response.Add(new XElement(ns + "DoorState", new XElement(ns + "DoorPhysicalState", "Closed"), new XElement(ns + "DoorMode", DoorModes.TryGetValue(asked.FirstOrDefault() ?? "", out var mode) ? mode : "Locked")));
+                if (name == "FetchEvents")
+                {
+                    string Arg(string n) => op.Elements().FirstOrDefault(e => e.Name.LocalName == n)?.Value;
+                    var found = FetchEvents(long.Parse(Arg("RowID") ?? "0"), Arg("Start") == null ? DateTime.MinValue : System.Xml.XmlConvert.ToDateTime(Arg("Start"), System.Xml.XmlDateTimeSerializationMode.Utc),
+                        int.Parse(Arg("Limit") ?? "100"), out bool more);
+                    response.Add(found.Select(e => new XElement(ns + "Event", new XElement(ns + "rowid", (long)e["rowid"]), new XElement(ns + "UtcTime", ((DateTime)e["UtcTime"]).ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ssZ")),
+                        e["KeyValues"].Select(kv => new XElement(ns + "KeyValues", new XElement(ns + "Key", (string)kv["Key"]), new XElement(ns + "Value", (string)kv["Value"]))))), new XElement(ns + "More", more));
+                }
                 if (name == "GetCredentialStatistics")
                     response.Add(new XElement(ns + "CredentialStatistics", new XElement(ns + "NumberOfCredentials", Objects("Credential").Count),
                         new XElement(ns + "NumberOfDisabledCredentials", Objects("Credential").Values.Count(c => c.Elements().Any(e => e.Name.LocalName == "Enabled" && e.Value == "false")))));
@@ -306,13 +314,18 @@ namespace AxisDevice
             var op = req.Properties().First();
             Note("json " + op.Name);
             var p = (Newtonsoft.Json.Linq.JObject)op.Value;
-            long after = (long?)p["RowID"] ?? 0;
-            int limit = (int?)p["Limit"] ?? 100;
-            DateTime start = (DateTime?)p["Start"] ?? DateTime.MinValue;
+            var found = FetchEvents((long?)p["RowID"] ?? 0, (DateTime?)p["Start"] ?? DateTime.MinValue, (int?)p["Limit"] ?? 100, out bool more);
+            return new Newtonsoft.Json.Linq.JObject { { "Event", new Newtonsoft.Json.Linq.JArray(found) }, { "More", more } }.ToString();
+        }
+
+        /// <summary>The logged events after row <paramref name="after"/> from <paramref name="start"/> on, at most <paramref name="limit"/>, and whether more remain.</summary>
+        List<Newtonsoft.Json.Linq.JObject> FetchEvents(long after, DateTime start, int limit, out bool more)
+        {
             lock (_eventLog)
             {
                 var found = _eventLog.Where(e => (long)e["rowid"] > after && ((DateTime)e["UtcTime"]).ToUniversalTime() >= start.ToUniversalTime()).ToList();
-                return new Newtonsoft.Json.Linq.JObject { { "Event", new Newtonsoft.Json.Linq.JArray(found.Take(limit)) }, { "More", found.Count > limit } }.ToString();
+                more = found.Count > limit;
+                return found.Take(limit).ToList();
             }
         }
 

@@ -36,6 +36,10 @@ Namespace AxisService017
             End SyncLock
         End Function
 
+        Private Shared Function Logged() As List(Of String)
+            Return Directory.GetFiles(Path.Combine(WorkDir, "Events"), "*.evn").Select(Function(p) CStr(SystemUtilities.IS2_Lib.xKeyShow(File.ReadAllText(p), "IMY"))).ToList()
+        End Function
+
         Private Shared Sub StartDriver()
             If _started Then Return
             _started = True
@@ -47,6 +51,9 @@ Namespace AxisService017
                 Directory.CreateDirectory(Path.Combine(WorkDir, d))
             Next
             Device.Start()
+            ' The device logged a forced door while the service was stopped.
+            Device.Log("{""KeyValues"":[{""Key"":""topic0"",""Value"":""Door""},{""Key"":""topic1"",""Value"":""State""},{""Key"":""topic2"",""Value"":""DoorAlarm""}," &
+                "{""Key"":""DoorToken"",""Value"":""Door1""},{""Key"":""State"",""Value"":""DoorForcedOpen""}]}")
             AntipassbackControl.Start_Main()   ' the service's own 30 s wait, then AxisManager starts
             AntipassbackControl.Set_ConneX(1)
             AntipassbackControl.Driver_ID = 1700 : AntipassbackControl.LocalPath = WorkDir : AntipassbackControl.RemotePath = WorkDir
@@ -81,10 +88,15 @@ Namespace AxisService017
             Assert.True(WaitFor(Function() Seen("stream ")))
             Device.Emit(AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",
                 "<tt:SimpleItem Name=""port"" Value=""0""/>", "<tt:SimpleItem Name=""state"" Value=""1""/>"))
-            Dim logged As Func(Of List(Of String)) = Function() Directory.GetFiles(Path.Combine(WorkDir, "Events"), "*.evn").
-                Select(Function(p) CStr(SystemUtilities.IS2_Lib.xKeyShow(File.ReadAllText(p), "IMY"))).ToList()
-            Assert.True(WaitFor(Function() logged().Any(Function(l) l.Contains("1700.1.0.P1") And l.Contains("IO002")), 15), String.Join(vbLf, logged()))
-            Assert.Contains(logged(), Function(l) l.Contains("1700.1") And l.Contains("PO001"))
+            Assert.True(WaitFor(Function() Logged().Any(Function(l) l.Contains("1700.1.0.P1") And l.Contains("IO002")), 15), String.Join(vbLf, Logged()))
+            Assert.Contains(Logged(), Function(l) l.Contains("1700.1") And l.Contains("PO001"))
+        End Sub
+
+        ' At its start the driver fetches what the device logged meanwhile (SOAP FetchEvents): the forced door arrives as IO009.
+        <Fact>
+        Public Sub EventLoggedWhileStoppedArrivesAtStart()
+            StartDriver()
+            Assert.True(WaitFor(Function() Logged().Any(Function(l) l.Contains("1700.1.0.D1") And l.Contains("IO009")), 15), String.Join(vbLf, Logged()) & String.Join(";", Device.Seen))
         End Sub
     End Class
 End Namespace
