@@ -16,7 +16,7 @@ Namespace AxisService017
         Public ReadOnly Devices As AxisDeviceStandIn() = {New AxisDeviceStandIn(18271, "root", "pass17"), New AxisDeviceStandIn(18272, "root", "pass17"), New AxisDeviceStandIn(18273, "root", "pass17")}
         Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "axis017j-" & Guid.NewGuid().ToString("N"))
 
-        Const Cleanup As String = "DELETE FROM drivers WHERE driver_id = 1701; DELETE FROM controllers WHERE driver_id = 1701; DELETE FROM devices WHERE address LIKE '1701.%';"
+        Const Cleanup As String = "DELETE FROM drivers WHERE driver_id = 1701; DELETE FROM controllers WHERE driver_id = 1701; DELETE FROM devices WHERE address LIKE '1701.%'; DELETE FROM controller_commands WHERE address LIKE '1701.%';"
 
         Public Sub New()
             AxisServiceTests.Sql(Cleanup & "INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (1701, 'AXIS017J', 26000);" &
@@ -151,6 +151,20 @@ Namespace AxisService017
             Assert.True(Online(2))
             Drop("trig.002", "119 2")
             Assert.True(AxisServiceTests.WaitFor(Function() Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1High")) And Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1Low"))), String.Join(";", F.Devices(1).Seen))
+        End Sub
+
+        ' A controller_commands row 119 with the reader LED of door 1 on output 2 (Area4) links the door's forced-open alarm
+        ' (IO009, reset by IO011) and open-too-long alarm (IO008) to the output's action configurations (IO2High, IO2Low).
+        <Fact>
+        Public Sub DatabaseTriggerRebuildLinksDoorAlarmsToTheLedOutput()
+            Assert.True(Online(3))
+            AxisServiceTests.Sql("UPDATE controllers SET Area4 = 2 WHERE address = '1701.3'; INSERT INTO controller_commands (address, cmd) VALUES ('1701.3', '119 0 3')")
+            AntipassbackControl.Exec_dbCMDs()
+            Dim field = Function(x As XElement, name As String) x.Elements().Where(Function(e) e.Name.LocalName = name).Select(Function(e) e.Value).FirstOrDefault()
+            Dim linked = Function(rule As String, config As String) Kept(2, "ActionRule").Any(Function(r) field(r, "Name") = rule AndAlso
+                Kept(2, "ActionConfiguration").Any(Function(c) field(c, "Name") = config AndAlso field(c, "ConfigurationID") = field(r, "PrimaryAction")))
+            Assert.True(AxisServiceTests.WaitFor(Function() linked("IO009 Door1 Trigger", "IO2High") And linked("IO009 Door1 Reset", "IO2Low") And linked("IO008 Door1 Trigger", "IO2High")),
+                String.Join(";", F.Devices(2).Seen))
         End Sub
     End Class
 End Namespace
