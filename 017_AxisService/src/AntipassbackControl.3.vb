@@ -79,7 +79,7 @@ error_scrn_driver:
         On Error Resume Next
         Dim fn As Short
         Dim strfn As String
-        Dim tag As Integer
+        Dim tag As String
         fn = FreeFile()
         tag = GenerateTag()
         ' Pads c to three digits and keeps its last three, then takes the first three characters

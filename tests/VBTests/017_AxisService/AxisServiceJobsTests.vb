@@ -166,5 +166,19 @@ Namespace AxisService017
             Assert.True(AxisServiceTests.WaitFor(Function() linked("IO009 Door1 Trigger", "IO2High") And linked("IO009 Door1 Reset", "IO2Low") And linked("IO008 Door1 Trigger", "IO2High")),
                 String.Join(";", F.Devices(2).Seen))
         End Sub
+
+        ' Two wrong PINs at reader 1, whose Event_Source is a reader of driver 1799: each sends its own 326 display file to that driver.
+        <Fact>
+        Public Sub DisplayMessagesToAnotherDriverAreEachKept()
+            Assert.True(Online(2) AndAlso AxisServiceTests.WaitFor(Function() Seen(1, "stream /axis-media/media.amp?video=0&audio=0&event=on")))
+            Dim commands = Path.Combine(F.WorkDir, "Drivers", "1799", "Commands")
+            Directory.CreateDirectory(commands)
+            AxisServiceTests.Sql("INSERT INTO devices (address, Event_Source) VALUES ('1701.2.0.R1', '1799.4.0.R1')")
+            For i = 1 To 2
+                F.Devices(1).Emit(AxisDeviceStandIn.Notification("tns1:AccessControl/Denied/Authentication/InvalidPIN", "<tt:SimpleItem Name=""AccessPointToken"" Value=""AccessPoint1""/>", ""))
+            Next
+            Assert.True(AxisServiceTests.WaitFor(Function() Directory.GetFiles(commands).Count(Function(c) File.ReadAllText(c).StartsWith("326 4 0 ")) = 2, 15),
+                String.Join(";", Directory.GetFiles(commands)))
+        End Sub
     End Class
 End Namespace
