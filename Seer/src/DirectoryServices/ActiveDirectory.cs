@@ -31,14 +31,14 @@ namespace Seer.BaseLibCS
             var account = userName.Contains("\\") ? userName.Substring(userName.IndexOf('\\') + 1) : userName;
             if (string.IsNullOrEmpty(password)) throw new UnauthorizedAccessException("No password for " + account);
             SearchResult found;
-            using (var searcher = new DirectorySearcher(Root, "(sAMAccountName=" + Seer.DirectoryServices.ActiveDirectory.Directory.Escape(account) + ")"))
-                found = searcher.FindOne();
+            var searcher = new DirectorySearcher(Root, "(sAMAccountName=" + Seer.DirectoryServices.ActiveDirectory.Directory.Escape(account) + ")");
+            try { found = searcher.FindOne(); }
+            finally { Seer.DirectoryServices.ActiveDirectory.Directory.Close(searcher.Dispose); }
             var dn = found == null ? null : Seer.DirectoryServices.ActiveDirectory.Directory.Values(found, "distinguishedName").FirstOrDefault();
             if (dn == null) throw new UnauthorizedAccessException("No directory account " + account);
-            using (var entry = new DirectoryEntry(m_path, dn.ToString(), password))
-            {
-                entry.RefreshCache();
-            }
+            var entry = new DirectoryEntry(m_path, dn.ToString(), password);
+            try { entry.RefreshCache(); }
+            finally { Seer.DirectoryServices.ActiveDirectory.Directory.Close(entry.Dispose); }
             return account;
         }
 
@@ -116,7 +116,8 @@ namespace Seer.DirectoryServices.ActiveDirectory
                 return "(objectSid=" + string.Concat(bytes.Select(b => "\\" + b.ToString("x2"))) + ")";
             });
             int added = 0;
-            using (var searcher = new DirectorySearcher(root, filter) { SizeLimit = MaxSize })
+            var searcher = new DirectorySearcher(root, filter) { SizeLimit = MaxSize };
+            try
             {
                 foreach (SearchResult r in searcher.FindAll())
                 {
@@ -138,6 +139,7 @@ namespace Seer.DirectoryServices.ActiveDirectory
                     if (GetEntry(info.DistinguishedName) == null) { m_entries.Add(info); added++; }
                 }
             }
+            finally { Close(searcher.Dispose); }
             return added;
         }
 
@@ -154,14 +156,17 @@ namespace Seer.DirectoryServices.ActiveDirectory
                 var value = cn.Read(distinguishedName, new[] { attribute }).getAttribute(attribute);
                 return value == null ? null : (byte[])(Array)value.ByteValue;
             }
-            finally
-            {
-                // Closed only once its reader thread waits on the socket again: closing it while that thread is between two
-                // answers makes the thread throw on the disposed stream, and the throw ends the process.
-                System.Threading.Thread.Sleep(100);
-                try { cn.Disconnect(); }
-                catch (NullReferenceException) { } // Mono's LDAP library may fail while closing a connection that is already done with
-            }
+            finally { Close(cn.Disconnect); }
+        }
+
+        /// <summary>Closes an LDAP connection (an LdapConnection, or the one of a DirectoryEntry or DirectorySearcher) only once
+        /// its reader thread waits on the socket again: closing it while that thread is between two answers aborts the thread
+        /// there or makes it throw on the disposed stream, and either ends the process.</summary>
+        internal static void Close(Action close)
+        {
+            System.Threading.Thread.Sleep(100);
+            try { close(); }
+            catch (NullReferenceException) { } // Mono's LDAP library may fail while closing a connection that is already done with
         }
 
         /// <summary>The values of an attribute; none where the entry lacks it (Mono then gives no collection at all).</summary>
