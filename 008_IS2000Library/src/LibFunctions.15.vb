@@ -54,6 +54,9 @@ Partial Public Class LibFunctions
                     SQLTMP = Left(SQLTMP, i - 1)
                     SQL = SQL + " Limit " + SQLTMP
                 End If
+                ' MariaDB refuses a date and time written as 'yyyyMMdd HH:mm:ss' (as the services write
+                ' personnel.last_used), so it becomes 'yyyy-MM-dd HH:mm:ss'.
+                SQL = System.Text.RegularExpressions.Regex.Replace(SQL, "'(\d{4})(\d\d)(\d\d) (\d{1,2}:\d\d(:\d\d)?)'", "'$1-$2-$3 $4'")
                 TSQL = SQL
             Case 5
                 ' Here every backslash becomes four, with no test on the text as in case 4.

@@ -149,5 +149,6 @@ Public Class LibFunctionsTests
     <Fact> Sub TSQL_for_MariaDB()
         Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
         Assert.Equal("update t set a = 'x\\y'", L.TSQL("update t set a = 'x\y'"))
+        Assert.Equal("update t set d = '2026-12-15 17:34:40', e = '20261215'", L.TSQL("update t set d = '20261215 17:34:40', e = '20261215'"))
     End Sub
 End Class
