@@ -426,9 +426,10 @@ L0: errName = "err_get_dev_status"
     End Function
 
     ''' <summary>
-    ''' Rewrites a statement only when m_cnr.SQL_Server is 2. Any other setting returns the text
-    ''' unchanged. The steps run in a fixed order: first brackets and DISTINCTROW, then quoted
-    ''' dates, then known column names are wrapped in double quotes.
+    ''' Rewrites a statement when m_cnr.SQL_Server is 2; 4 (MySQL/MariaDB) takes the library's
+    ''' rewrite, and any other setting returns the text unchanged. The steps for 2 run in a fixed
+    ''' order: first brackets and DISTINCTROW, then quoted dates, then known column names are
+    ''' wrapped in double quotes.
     ''' </summary>
     Public Function TSQL(ByVal SQL As String)
         On Error GoTo err_1
@@ -438,6 +439,7 @@ L0: errName = "err_get_dev_status"
         Dim bQuotes As Boolean, sSQL As String, sName As String
         Dim sqlOut As Object = SQL
         Dim pos As Integer, p As Integer, buffer As String, i As String
+        If m_cnr.SQL_Server = 4 Then Return IS2_Lib.TSQL(SQL)
         If m_cnr.SQL_Server = 2 Then ' mysql
             aMyDBKeys(1) = "ID"
             aMyDBKeys(2) = "Module"

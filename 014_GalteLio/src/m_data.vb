@@ -67,8 +67,8 @@ Module m_data
                         PID = Val("0" & rs.Fields("ID").Value)
                         Select Case evt
                             Case "RO001", "RO002", "RO020", "RO021", "RO022", "RO023", "RO024", "RO025", "RO044", "RO045", "RO071", "RO074", "RO075"
-                                DB_Access.Execute("update Personnel set [last_reader] = '" & Replace(Padr, "'", "''") & "' where id = " & PID)
-                                DB_Access.Execute("update Personnel set [last_used] = " & dt & " where id = " & PID)
+                                DB_Access.Execute(TSQL("update Personnel set [last_reader] = '" & Replace(Padr, "'", "''") & "' where id = " & PID))
+                                DB_Access.Execute(TSQL("update Personnel set [last_used] = " & dt & " where id = " & PID))
                                 Select Case evt
                                     Case "RO001", "RO002", "RO024", "RO025", "RO074", "RO075"
                                         ai_id = Val("0" & rs.Fields("ai_id").Value)

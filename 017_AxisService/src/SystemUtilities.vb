@@ -657,8 +657,9 @@ proc_err:
         Dim vtable() As String
         Dim itable() As String
         TSQL = SQL
-        ' The statement is rewritten only when SQL_Server is 2. For any other value the text is
-        ' returned unchanged.
+        ' SQL_Server 4 (MySQL/MariaDB) takes the library's rewrite, and 2 rewrites the statement
+        ' here. For any other value the text is returned unchanged.
+        If AntipassbackControl.SQL_Server = 4 Then Return IS2_Lib.TSQL(SQL)
         If AntipassbackControl.SQL_Server = 2 Then
             ReDim itable(520)
 
