@@ -280,7 +280,7 @@ err_handler:
                 ' from 2000. For example, 2024-03-05 10:20:30 gives ((24*372 + 2*31 + 4) * 86400)
                 ' + 37230 = 777118830. Integer holds this value up to about year 2066.
                 dt = ((dtm.Year - 2000) * 12 * 31 + (dtm.Month - 1) * 31 + dtm.Day - 1) * 86400 + dtm.Hour * 60 * 60 + dtm.Minute * 60 + dtm.Second
-                s = Replace(str, "DateTime=1", "DateTime=" & dt.ToString)
+                s = Replace(v(0), "DateTime=1", "DateTime=" & dt.ToString)
             Else
                 s = str
             End If
