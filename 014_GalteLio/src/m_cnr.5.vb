@@ -355,7 +355,7 @@ err_I_logevent:
         errName = "err_I_logevent"
         If e1 = True Then FileClose(fnum)
         show_err(errName & ":  " & Err.Description)
-        show_err("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & lt & "," & cinfo)
+        Add_List("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & lt & "," & cinfo)
         If ec_data <> "" Then
             Select Case Err.Number
                 Case 57097

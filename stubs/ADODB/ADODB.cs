@@ -71,11 +71,15 @@ namespace ADODB
             return rs;
         }
 
+        // Waits for a statement that another thread runs on the connection (a service's stop closes it beside its main loop).
         public void Close()
         {
-            if (Db == null || Db.State != ConnectionState.Open) throw new InvalidOperationException("Operation is not allowed when the object is closed.");
-            Db.Close();
+            if (Db == null || Db.State != ConnectionState.Open) throw Error(3704, "Operation is not allowed when the object is closed.");
+            lock (Db) Db.Close();
         }
+
+        // ADO's errors are HRESULTs of facility 0x0A, which VB's Err.Number gives as the plain number (3704 and so on).
+        internal static COMException Error(int number, string message) => new COMException(message, unchecked((int)0x800A0000) | number);
     }
 
     [ComVisible(true), ProgId("ADODB.Recordset")]
@@ -105,7 +109,7 @@ namespace ADODB
         public void Open(object Source = null, object ActiveConnection = null, CursorTypeEnum CursorType = CursorTypeEnum.adOpenUnspecified,
             LockTypeEnum LockType = LockTypeEnum.adLockUnspecified, int Options = -1)
         {
-            if (rows != null) throw new InvalidOperationException("Operation is not allowed when the object is open.");
+            if (rows != null) throw Connection.Error(3705, "Operation is not allowed when the object is open.");
             if (ActiveConnection is Connection connection) this.ActiveConnection = connection;
             if (CursorType != CursorTypeEnum.adOpenUnspecified) this.CursorType = CursorType;
             if (LockType != LockTypeEnum.adLockUnspecified) this.LockType = LockType;
@@ -150,12 +154,12 @@ namespace ADODB
         }
 
         MySqlConnection Db => ActiveConnection?.Db?.State == ConnectionState.Open ? ActiveConnection.Db
-            : throw new InvalidOperationException("The connection cannot be used to perform this operation. It is either closed or invalid in this context.");
+            : throw Connection.Error(3709, "The connection cannot be used to perform this operation. It is either closed or invalid in this context.");
 
-        List<Row> Rows => rows ?? throw new InvalidOperationException("Operation is not allowed when the object is closed.");
+        List<Row> Rows => rows ?? throw Connection.Error(3704, "Operation is not allowed when the object is closed.");
 
         internal Row Current => EOF
-            ? throw new InvalidOperationException("Either BOF or EOF is True, or the current record has been deleted. Requested operation requires a current record.")
+            ? throw Connection.Error(3021, "Either BOF or EOF is True, or the current record has been deleted. Requested operation requires a current record.")
             : rows[pos];
 
         public bool EOF => pos >= Rows.Count;
