@@ -4,6 +4,7 @@ using System;
 using System.Collections.Generic;
 using System.DirectoryServices;
 using System.Linq;
+using System.Reflection;
 using System.Security.Principal;
 using System.Text.RegularExpressions;
 using Seer.BaseLibCS;
@@ -33,12 +34,12 @@ namespace Seer.BaseLibCS
             SearchResult found;
             var searcher = new DirectorySearcher(Root, "(sAMAccountName=" + Seer.DirectoryServices.ActiveDirectory.Directory.Escape(account) + ")");
             try { found = searcher.FindOne(); }
-            finally { Seer.DirectoryServices.ActiveDirectory.Directory.Close(searcher.Dispose); }
+            finally { Seer.DirectoryServices.ActiveDirectory.Directory.Close(searcher); }
             var dn = found == null ? null : Seer.DirectoryServices.ActiveDirectory.Directory.Values(found, "distinguishedName").FirstOrDefault();
             if (dn == null) throw new UnauthorizedAccessException("No directory account " + account);
             var entry = new DirectoryEntry(m_path, dn.ToString(), password);
             try { entry.RefreshCache(); }
-            finally { Seer.DirectoryServices.ActiveDirectory.Directory.Close(entry.Dispose); }
+            finally { Seer.DirectoryServices.ActiveDirectory.Directory.Close(entry); }
             return account;
         }
 
@@ -139,7 +140,7 @@ namespace Seer.DirectoryServices.ActiveDirectory
                     if (GetEntry(info.DistinguishedName) == null) { m_entries.Add(info); added++; }
                 }
             }
-            finally { Close(searcher.Dispose); }
+            finally { Close(searcher); }
             return added;
         }
 
@@ -156,16 +157,25 @@ namespace Seer.DirectoryServices.ActiveDirectory
                 var value = cn.Read(distinguishedName, new[] { attribute }).getAttribute(attribute);
                 return value == null ? null : (byte[])(Array)value.ByteValue;
             }
-            finally { Close(cn.Disconnect); }
+            finally { Close(cn); }
         }
 
-        /// <summary>Closes an LDAP connection (an LdapConnection, or the one of a DirectoryEntry or DirectorySearcher) only once
-        /// its reader thread waits on the socket again: closing it while that thread is between two answers aborts the thread
-        /// there or makes it throw on the disposed stream, and either ends the process.</summary>
-        internal static void Close(Action close)
+        /// <summary>Closes an LDAP connection (an LdapConnection, or the one that Mono's DirectoryEntry and DirectorySearcher hold in
+        /// _conn) once its reader thread has ended by itself: the connection is unbound, the server closes it, and the thread
+        /// ends. Mono's LDAP library would close it by aborting that thread, and an abort that meets the socket's close ends the
+        /// process, with or without a wait before it.</summary>
+        internal static void Close(object holder)
         {
-            System.Threading.Thread.Sleep(100);
-            try { close(); }
+            var field = holder.GetType().GetField("_conn", BindingFlags.NonPublic | BindingFlags.Instance);
+            var cn = holder as Novell.Directory.Ldap.LdapConnection ??
+                (field == null ? null : field.GetValue(holder) as Novell.Directory.Ldap.LdapConnection);
+            try
+            {
+                if (cn != null && cn.Connected) cn.SendRequest(new Novell.Directory.Ldap.LdapUnbindRequest(null), null);
+                for (int i = 0; cn != null && cn.Connected && i < 200; i++) System.Threading.Thread.Sleep(10);
+                if (holder is IDisposable) ((IDisposable)holder).Dispose(); // closes the connection only where it is still open
+                else if (cn.Connected) cn.Disconnect();
+            }
             catch (NullReferenceException) { } // Mono's LDAP library may fail while closing a connection that is already done with
         }
 

@@ -1,6 +1,6 @@
 // Test helpers of 037_SecurityLib. The class fixture keeps the 037 tables (users, groups, claims, tokens, profiles, settings)
 // as they were before the class, also in a file until it has put them back after the class (a class whose process Mono
-// aborted, as it now and then does with the LDAP client, is run again and puts them back first), sets the system password,
+// aborted is run again and puts them back first), sets the system password,
 // and starts the SeerWS stand-in the way the README starts it (stopped after the class). SeerWSClient is what a client program hands to the client
 // managers: the proxies of that host with the user's credentials.
 using System;
