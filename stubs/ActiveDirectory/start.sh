@@ -26,6 +26,8 @@ directory $dir/db
 index objectSid,sAMAccountName eq
 CONF
 slapadd -f "$dir/slapd.conf" -l "$ldif" >/dev/null 2>&1 || { slapadd -f "$dir/slapd.conf" -l "$ldif"; exit 1; }
+# The port may still be held by a slapd whose owner has just ended (it is stopped up to a second later).
+for i in $(seq 30); do (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null || break; sleep 0.1; done
 slapd -f "$dir/slapd.conf" -h "ldap://127.0.0.1:$port/" -u "$(id -un)"
 for i in $(seq 50); do [ -s "$dir/slapd.pid" ] && ldapsearch -x -H "ldap://127.0.0.1:$port" -b "$base" -s base >/dev/null 2>&1 && break; sleep 0.1; done
 pid=$(cat "$dir/slapd.pid")

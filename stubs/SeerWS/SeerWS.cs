@@ -9,6 +9,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
+using System.IO;
 using System.Net;
 using System.Security.Principal;
 using System.Text;
@@ -178,7 +179,8 @@ namespace SeerWS
             while (true)
             {
                 var ctx = listener.GetContext();
-                ThreadPool.QueueUserWorkItem(_ => Answer(ctx));
+                // A client that went away before its answer was written gets none; the host serves on.
+                ThreadPool.QueueUserWorkItem(_ => { try { Answer(ctx); } catch (IOException) { } catch (HttpListenerException) { } });
             }
         }
     }
