@@ -459,6 +459,7 @@ namespace AxisInterface
                                 _triggerAndMacroActionService.AddActionRule(tempActionRule);
                             }
                             break;
+                        case MacroType.LinkFormC:
                         case MacroType.KeypadBeepandLED:
                         case MacroType.EventTriggersOutput:
                             if (!currentActionRules.Any(z => z.Name == tempTrigerAndMacro.EventCodeTrigger + " " + tempTrigerAndMacro.Door.ToString() + " Trigger"))

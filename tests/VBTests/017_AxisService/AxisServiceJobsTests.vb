@@ -153,16 +153,20 @@ Namespace AxisService017
             Assert.True(AxisServiceTests.WaitFor(Function() Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1High")) And Kept(1, "ActionConfiguration").Any(Function(c) c.Value.Contains("IO1Low"))), String.Join(";", F.Devices(1).Seen))
         End Sub
 
-        ' A controller_commands row 119 with the reader LED of door 1 on output 2 (Area4) links the door's forced-open alarm
-        ' (IO009, reset by IO011) and open-too-long alarm (IO008) to the output's action configurations (IO2High, IO2Low).
+        ' A 119 command file, then a controller_commands row 119, with door 1 on output 1 (Area3), then 2 (Area4): each links the
+        ' door's forced-open alarm (IO009, reset by IO011) and open-too-long alarm (IO008) to the output's action configurations.
         <Fact>
-        Public Sub DatabaseTriggerRebuildLinksDoorAlarmsToTheLedOutput()
+        Public Sub TriggerRebuildLinksDoorAlarmsToTheOutput()
             Assert.True(Online(3))
-            AxisServiceTests.Sql("UPDATE controllers SET Area4 = 2 WHERE address = '1701.3'; INSERT INTO controller_commands (address, cmd) VALUES ('1701.3', '119 0 3')")
-            AntipassbackControl.Exec_dbCMDs()
             Dim field = Function(x As XElement, name As String) x.Elements().Where(Function(e) e.Name.LocalName = name).Select(Function(e) e.Value).FirstOrDefault()
             Dim linked = Function(rule As String, config As String) Kept(2, "ActionRule").Any(Function(r) field(r, "Name") = rule AndAlso
                 Kept(2, "ActionConfiguration").Any(Function(c) field(c, "Name") = config AndAlso field(c, "ConfigurationID") = field(r, "PrimaryAction")))
+            ' The command file's 119 (Area3: output 1) queues its triggers as LinkFormC.
+            AxisServiceTests.Sql("UPDATE controllers SET Area3 = 2 WHERE address = '1701.3'")
+            Drop("trig.003", "119")
+            Assert.True(AxisServiceTests.WaitFor(Function() linked("IO009 Door1 Trigger", "IO1High") And linked("IO008 Door1 Trigger", "IO1High")), String.Join(";", F.Devices(2).Seen))
+            AxisServiceTests.Sql("UPDATE controllers SET Area3 = 0, Area4 = 2 WHERE address = '1701.3'; INSERT INTO controller_commands (address, cmd) VALUES ('1701.3', '119 0 3')")
+            AntipassbackControl.Exec_dbCMDs()
             Assert.True(AxisServiceTests.WaitFor(Function() linked("IO009 Door1 Trigger", "IO2High") And linked("IO009 Door1 Reset", "IO2Low") And linked("IO008 Door1 Trigger", "IO2High")),
                 String.Join(";", F.Devices(2).Seen))
         End Sub
