@@ -1,5 +1,5 @@
 Imports System.IO
-Imports MySqlConnector
+Imports VBTests.KeyStorage020
 Imports Xunit
 
 Namespace GalteLio014
@@ -15,18 +15,11 @@ Namespace GalteLio014
             L.init()
         End Sub
 
-        Private Shared Sub Sql(s As String)
-            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000"), cmd As New MySqlCommand(s, c)
-                c.Open()
-                cmd.ExecuteNonQuery()
-            End Using
-        End Sub
-
         ' RO001 reads resource 25001 for the events row and for the 326 line to the driver of the reader's event source (1401).
         <Fact>
         Public Sub AccessEventCarriesItsTextIntoTheEventRowAndTheEventSourceCommand()
             Dim remote = L.RemotePath.Replace("\", "/")
-            Sql("insert into devices (address, event_source) values ('1400.1.0.R1', '1401.1.0.R1')")
+            KeyStorageServiceFixture.Sql("insert into devices (address, event_source) values ('1400.1.0.R1', '1401.1.0.R1')")
             Directory.CreateDirectory(remote & "/Drivers/1401/Commands")
             Try
                 Dim t0 = DateTime.Now.AddSeconds(-1)
@@ -36,7 +29,7 @@ Namespace GalteLio014
                 Assert.True(GalteLioFixture.WaitFor(Function() Directory.GetFiles(remote & "/Events", "1400_*.evn").Any(
                     Function(e) File.GetLastWriteTime(e) > t0 AndAlso CStr(L.xKeyShow(File.ReadAllText(e), "IMY")).Contains("'RO001','Access Granted'")), 20))
             Finally
-                Sql("delete from devices where address='1400.1.0.R1'")
+                KeyStorageServiceFixture.Sql("delete from devices where address='1400.1.0.R1'")
                 Directory.Delete(remote & "/Drivers/1401", True)
             End Try
         End Sub

@@ -26,12 +26,17 @@ Namespace GalteLio014
                 Next
             End Using
             Commands = New IS2000_Library.LibFunctions().ReadSys1("OS", "RemotePath").Replace("\", "/") & "/Drivers/1400/Commands/"
-            Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:/tmp/vbtests014.lock " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalteLio.exe")) With {.UseShellExecute = False}
-            info.EnvironmentVariables("MONO_IOMAP") = "all"
-            File.Delete("/tmp/vbtests014.lock")
-            service = Process.Start(info)
+            service = StartService("/tmp/vbtests014.lock")
             WaitFor(Function() Frames("heartbeat").Count >= 2, 40)
         End Sub
+
+        ' GalteLio.exe under mono-service, as the README starts it, with its lock file at lockFile.
+        Public Shared Function StartService(lockFile As String) As Process
+            Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & lockFile & " " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalteLio.exe")) With {.UseShellExecute = False}
+            info.EnvironmentVariables("MONO_IOMAP") = "all"
+            File.Delete(lockFile)
+            Return Process.Start(info)
+        End Function
 
         Public Function Frames(kind As String) As List(Of String)
             SyncLock Dispatch.Received

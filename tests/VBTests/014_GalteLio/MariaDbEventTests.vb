@@ -1,5 +1,5 @@
 Imports System.IO
-Imports MySqlConnector
+Imports VBTests.KeyStorage020
 Imports Xunit
 
 Namespace GalteLio014
@@ -15,13 +15,6 @@ Namespace GalteLio014
             f = fixture
             Drivers = Path.GetFullPath(f.Commands & "../..") & "/"
         End Sub
-
-        Private Shared Function Sql(text As String) As Object
-            Using c As New MySqlConnection("Server=127.0.0.1;Database=IS2000;Uid=is2000;Pwd=is2000"), cmd As New MySqlCommand(text, c)
-                c.Open()
-                Return cmd.ExecuteScalar()
-            End Using
-        End Function
 
         Private Sub LogEvent(src As String, e As String, c As String)
             Dim evt = Drivers & "1400/" & Guid.NewGuid().ToString("N") & ".evt"
@@ -39,14 +32,14 @@ Namespace GalteLio014
         <Fact>
         Public Sub OnlineEventRunsTheTriggerMacroInItsSchedule()
             Directory.CreateDirectory(Drivers & "1439/Commands")
-            Sql("insert into timeschedules (region_id,timeschedule_id,`interval`,begin_time,end_time,holiday,sunday,monday,tuesday,wednesday,thursday,friday,saturday) values (0,39,1,0,2359,1,1,1,1,1,1,1,1);" &
+            KeyStorageServiceFixture.Sql("insert into timeschedules (region_id,timeschedule_id,`interval`,begin_time,end_time,holiday,sunday,monday,tuesday,wednesday,thursday,friday,saturday) values (0,39,1,0,2359,1,1,1,1,1,1,1,1);" &
                 "insert into triggers (controller_address,event_id,time_schedule,macro_id) values ('1400.1','PO001',39,39);" &
                 "insert into macros (controller_address,macro_id,address,command,property1) values ('1400.1',39,'1439.5.O3',2,'250')")
             Try
                 LogEvent("1400.1", "PO001", "")
                 Assert.True(GalteLioFixture.WaitFor(Function() Written("1439").Contains("002 0Ecn0030025000005"), 20), Written("1439"))
             Finally
-                Sql("delete from timeschedules where timeschedule_id=39; delete from triggers where macro_id=39; delete from macros where macro_id=39")
+                KeyStorageServiceFixture.Sql("delete from timeschedules where timeschedule_id=39; delete from triggers where macro_id=39; delete from macros where macro_id=39")
                 Directory.Delete(Drivers & "1439", True)
             End Try
         End Sub
@@ -58,13 +51,13 @@ Namespace GalteLio014
             Dim ini = Drivers & "../camera1400.ini"
             Directory.CreateDirectory(Drivers & "1439/Commands")
             File.WriteAllText(ini, "[1400.1.0.P1]" & vbCrLf & "Monitor1=1439.1.1.M0002" & vbCrLf & "Camera1=1439.1.1.C0003" & vbCrLf & "Protocol1=<Mon>,<Cam>" & vbCrLf)
-            Sql("insert into controllers (address,driver_id,controller_address,connection_type,baud_rate,password) values ('1439.1',1439,1,50,9600,'1440.0005');" &
+            KeyStorageServiceFixture.Sql("insert into controllers (address,driver_id,controller_address,connection_type,baud_rate,password) values ('1439.1',1439,1,50,9600,'1440.0005');" &
                 "insert into sub_controllers (address,comm_channel) values ('1439.1.1',4)")
             Try
                 LogEvent("1400.1.0.P1", "IO002", "")
                 Assert.True(GalteLioFixture.WaitFor(Function() Written("1439").Contains("320 0005 9600 0 2 322C330"), 20), Written("1439"))
             Finally
-                Sql("delete from controllers where address='1439.1'; delete from sub_controllers where address='1439.1.1'")
+                KeyStorageServiceFixture.Sql("delete from controllers where address='1439.1'; delete from sub_controllers where address='1439.1.1'")
                 File.Delete(ini)
                 Directory.Delete(Drivers & "1439", True)
             End Try
@@ -73,14 +66,14 @@ Namespace GalteLio014
         ' A card granted (RO001) at reader 1400.1.0.R1 records the reader and the time in the card holder's row.
         <Fact>
         Public Sub CardGrantSetsLastReaderAndLastUsed()
-            Dim id = Sql("insert into personnel (first_name,last_name,card_number) values ('Ann','Lee',391439); select last_insert_id()")
+            Dim id = KeyStorageServiceFixture.Scalar("insert into personnel (first_name,last_name,card_number) values ('Ann','Lee',391439); select last_insert_id()")
             Try
                 LogEvent("1400.1.0.R1", "RO001", "391439")
-                Assert.True(GalteLioFixture.WaitFor(Function() Equals(Sql("select last_reader from personnel where id=" & id), "1400.1.0.R1"), 20))
-                Assert.True(GalteLioFixture.WaitFor(Function() TypeOf Sql("select last_used from personnel where id=" & id) Is DateTime, 5))
-                Assert.InRange(CDate(Sql("select last_used from personnel where id=" & id)), Now.AddMinutes(-2), Now.AddMinutes(1))
+                Assert.True(GalteLioFixture.WaitFor(Function() KeyStorageServiceFixture.Scalar("select last_reader from personnel where id=" & id) = "1400.1.0.R1", 20))
+                Assert.True(GalteLioFixture.WaitFor(Function() KeyStorageServiceFixture.Scalar("select last_used from personnel where id=" & id) <> "", 5))
+                Assert.InRange(CDate(KeyStorageServiceFixture.Scalar("select last_used from personnel where id=" & id)), Now.AddMinutes(-2), Now.AddMinutes(1))
             Finally
-                Sql("delete from personnel where id=" & id)
+                KeyStorageServiceFixture.Sql("delete from personnel where id=" & id)
             End Try
         End Sub
     End Class

@@ -29,10 +29,7 @@ Namespace GalteLio014
             Dim L As New IS2000_Library.LibFunctions()
             Dim remote = L.ReadSys1("OS", "RemotePath").Replace("\", "/")
             Dim dispatch As New ElevatorDispatch.Dispatcher(47291, 47293)
-            Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:/tmp/vbtests014h29.lock " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalteLio.exe")) With {.UseShellExecute = False}
-            info.EnvironmentVariables("MONO_IOMAP") = "all"
-            File.Delete("/tmp/vbtests014h29.lock")
-            Dim service = Process.Start(info)
+            Dim service = GalteLioFixture.StartService("/tmp/vbtests014h29.lock")
             Try
                 Assert.True(GalteLioFixture.WaitFor(Function() Directory.GetFiles(remote & "/Events", "2914_*.evn").Any(
                     Function(f) CStr(L.xKeyShow(File.ReadAllText(f), "IMY")).Contains("'PO001'")), 60))

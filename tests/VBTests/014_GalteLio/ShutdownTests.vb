@@ -20,10 +20,7 @@ Namespace GalteLio014
                 "insert into controllers (address,driver_id,controller_address,poll,Card_Format1,Card_Format3) values ('2939.1',2939,1,1,'127.0.0.1:47295','127.0.0.1:47297')",
                 "insert into triggers (controller_address,event_id,time_schedule,macro_id) select '2939.1','PO001',939,939 from seq_0_to_" & triggers & " where seq > 0")
             Dim dispatch As New ElevatorDispatch.Dispatcher(47295, 47297)
-            Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:/tmp/vbtests014s39.lock " & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GalteLio.exe")) With {.UseShellExecute = False}
-            info.EnvironmentVariables("MONO_IOMAP") = "all"
-            File.Delete("/tmp/vbtests014s39.lock")
-            Dim service = Process.Start(info)
+            Dim service = GalteLioFixture.StartService("/tmp/vbtests014s39.lock")
             Try
                 halt(service)
                 Return service.WaitForExit(20000)

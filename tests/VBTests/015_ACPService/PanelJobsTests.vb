@@ -20,6 +20,17 @@ Namespace ACPService015
             Return 1
         End Function
 
+        ' A command file of one line in driver 1500's Commands folder, run as Main_Process runs Exec_CMDs and Process_Q.
+        Friend Shared Sub RunCommandFile(ca As Integer, name As String, line As String)
+            IO.Directory.CreateDirectory(IO.Path.Combine(Dir, "data", "Drivers", "1500", "Commands"))
+            IO.File.WriteAllText(IO.Path.Combine(Dir, "data", "Drivers", "1500", "Commands", name), line & vbCrLf)
+            m_cnr.Exec_CMDs()
+            For i = 1 To 10
+                If m_cnr.Controller(ca).CommandBuffer.Count = 0 Then Exit For
+                m_cnr.Process_Q(ca)
+            Next
+        End Sub
+
         ' As START_UP sets them: settings and DB (Start_Main, Set_ConneX), driver 1500, its folders (here under Dir).
         Friend Shared Function Logged() As Func(Of List(Of String))
             m_cnr.Start_Main() : m_cnr.Set_ConneX(1)

@@ -10,13 +10,7 @@ Namespace ACPService015
             Dim ca = PanelJobsTests.Panel()
             PanelJobsTests.Logged()
             m_cnr.Controller(ca).ProcessingCommandLockObject = New Object()
-            IO.Directory.CreateDirectory(IO.Path.Combine(PanelJobsTests.Dir, "data", "Drivers", "1500", "Commands"))
-            IO.File.WriteAllText(IO.Path.Combine(PanelJobsTests.Dir, "data", "Drivers", "1500", "Commands", "t.cm0"), "302 1 0 0" & vbCrLf)
-            m_cnr.Exec_CMDs()
-            For i = 1 To 10
-                If m_cnr.Controller(ca).CommandBuffer.Count = 0 Then Exit For
-                m_cnr.Process_Q(ca)
-            Next
+            PanelJobsTests.RunCommandFile(ca, "t.cm0", "302 1 0 0")
             ' GMT offset 0 and no daylight saving: UTC, packed as 31-day months and 372-day years from 2000.
             Dim u = Date.UtcNow
             Dim packed = ((u.Year - 2000) * 372 + (u.Month - 1) * 31 + u.Day - 1) * 86400L + u.Hour * 3600 + u.Minute * 60 + u.Second

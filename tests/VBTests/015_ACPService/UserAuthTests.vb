@@ -18,13 +18,7 @@ Namespace ACPService015
                 "(1503, 2, '1500.1.1.R2', 0, 5), (1503, 2, 'G', 1503, 6), (1503, 2, '1500.2.1.R1', 0, 5), (1503, 2, '1500.1.1.R3', 0, 0), (1503, 3, '1500.1.1.R1', 0, 5)",
                 "insert into acrg (acrg_id, region_id, device_address, time_schedule) values (1503, 2, '1500.1.1.R4', 0)")
             Try
-                IO.Directory.CreateDirectory(IO.Path.Combine(PanelJobsTests.Dir, "data", "Drivers", "1500", "Commands"))
-                IO.File.WriteAllText(IO.Path.Combine(PanelJobsTests.Dir, "data", "Drivers", "1500", "Commands", "u.cm0"), "116 0 1 4711 1503 2" & vbCrLf)
-                m_cnr.Exec_CMDs()
-                For i = 1 To 10
-                    If m_cnr.Controller(ca).CommandBuffer.Count = 0 Then Exit For
-                    m_cnr.Process_Q(ca)
-                Next
+                PanelJobsTests.RunCommandFile(ca, "u.cm0", "116 0 1 4711 1503 2")
                 Dim rows = IO.File.ReadAllLines(IO.Path.Combine(PanelJobsTests.Dir, PanelJobsTests.Ip, "userauthorize.txt")).Where(Function(l) l.StartsWith("Pin=4711" & vbTab)).ToList()
                 Assert.Equal({"Pin=4711" & vbTab & "AuthorizeTimezoneId=5" & vbTab & "AuthorizeDoorId=2",
                               "Pin=4711" & vbTab & "AuthorizeTimezoneId=6" & vbTab & "AuthorizeDoorId=8"}, rows)
