@@ -436,6 +436,7 @@ namespace MCEDriver
         {
             // Send LOGIN command
             LastCommunicationFromServer = DateTime.Now;
+            LastSentMessage = DateTime.Now;
             var cmdBytes = GenerateLoginCommand();
 
             // Don't want to have to do reconnect logic manually
@@ -592,8 +593,8 @@ namespace MCEDriver
         }
 
         /// <summary>
-        /// Lock map on topic 2032. Its length field says 37 but only one selector byte (0x03) comes
-        /// before the 32 mask bytes, so the frame is 33 payload bytes.
+        /// Lock map on topic 2032. Only one selector byte (0x03) comes before the 32 mask bytes,
+        /// so the frame is 33 payload bytes.
         /// </summary>
         protected byte[] GenerateLockMap(List<ElevatorFloor> floors)
         {
@@ -603,7 +604,7 @@ namespace MCEDriver
             List<byte> msg = new List<byte>();
 
             msg.Add(0x42);
-            msg.AddRange(BitConverter.GetBytes((UInt32)37));
+            msg.AddRange(BitConverter.GetBytes((UInt32)33));
             msg.Add(0x44);
             msg.Add(0x43);
             msg.AddRange(BitConverter.GetBytes((UInt32)2032));
@@ -654,7 +655,7 @@ namespace MCEDriver
             // Lets go through transaction data and see what it's associated with.
             // If we didn't find a transaction with a higher verbosity, we need 
             // to just log the event normally.
-            var cardInfo = SwipeData.FirstOrDefault(x => x.ReaderId == readerId
+            var cardInfo = SwipeData.LastOrDefault(x => x.ReaderId == readerId
                 && x.GroupId == groupId
                 && x.LandingId == floor
                 && x.Side == (byte)(isFront ? 0 : 1));
@@ -665,6 +666,11 @@ namespace MCEDriver
             {
                 cardInfo.CardNum = userId;
                 txNo = cardInfo.TransactionId;
+                SwipeData.RemoveAll(x => x != cardInfo
+                    && x.ReaderId == readerId
+                    && x.GroupId == groupId
+                    && x.LandingId == floor
+                    && x.Side == (byte)(isFront ? 0 : 1));
             }
             else
             {
@@ -728,7 +734,7 @@ namespace MCEDriver
             // Lets go through transaction data and see what it's associated with.
             // If we didn't find a transaction with a higher verbosity, we need 
             // to just log the event normally.
-            var cardInfo = SwipeData.FirstOrDefault(x => x.ReaderId == readerId
+            var cardInfo = SwipeData.LastOrDefault(x => x.ReaderId == readerId
                 && x.GroupId == groupId
                 && x.LandingId == floor
                 && x.Side == (byte)(isFront ? 0 : 1));
@@ -739,6 +745,11 @@ namespace MCEDriver
             {
                 cardInfo.CardNum = userId;
                 txNo = cardInfo.TransactionId;
+                SwipeData.RemoveAll(x => x != cardInfo
+                    && x.ReaderId == readerId
+                    && x.GroupId == groupId
+                    && x.LandingId == floor
+                    && x.Side == (byte)(isFront ? 0 : 1));
             }
             else
             {
