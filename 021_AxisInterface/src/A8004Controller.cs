@@ -263,8 +263,8 @@ namespace AxisInterface
         }
 
         /// <summary>
-        /// _attemptingRealtimeConnect stops overlapping connect attempts. It is cleared only after
-        /// a successful start or in the catch block.
+        /// _attemptingRealtimeConnect stops overlapping connect attempts. It is cleared when each
+        /// attempt ends, whether or not a connect was tried, and in the catch block.
         /// </summary>
         private void StartRealtimePolling()
         {
@@ -297,9 +297,9 @@ namespace AxisInterface
 
                             _eventParser.Start();
 
-                            this._attemptingRealtimeConnect = false;
                             this._reconnectRealtime = false;
                         }
+                        this._attemptingRealtimeConnect = false;
                     }
                 }
             }
@@ -584,19 +584,20 @@ namespace AxisInterface
                     // Each notification starts from MinValue. If UtcTime does not parse, TryParse
                     // leaves MinValue and that is used as the timestamp.
                     lastEventDate = DateTime.MinValue;
+                    parameters.Clear();
                     string eventTopic = string.Empty;
                     string eventType = string.Empty;
 
                     //determine the event type
-                    XElement topic = callType.XPathSelectElement("//wsnt:Topic", nsMgr);
+                    XElement topic = callType.XPathSelectElement(".//wsnt:Topic", nsMgr);
                     eventTopic = topic == null ? string.Empty : topic.Value;
 
-                    DateTime.TryParse(callType.XPathSelectElement("//tt:Message", nsMgr).Attribute("UtcTime").Value, out lastEventDate);
+                    DateTime.TryParse(callType.XPathSelectElement(".//tt:Message", nsMgr).Attribute("UtcTime").Value, out lastEventDate);
                     string timestamp = lastEventDate.ToString("MMM dd, yyyy  HH:mm:ss");
 
                     if (eventTopic.Contains("AccessControl") || eventTopic.Contains("Door") || eventTopic.Contains("Device") || eventTopic.Contains("Call"))
                     {
-                        foreach (XElement parameter in callType.XPathSelectElements("//tt:SimpleItem", nsMgr))
+                        foreach (XElement parameter in callType.XPathSelectElements(".//tt:SimpleItem", nsMgr))
                         {
                             parameters.Add(parameter.Attribute("Name").Value, parameter.Attribute("Value").Value);
                         }
