@@ -179,14 +179,15 @@ namespace AxisInterface
                 {
                     dt = DateTime.MinValue;
                     eventCode = string.Empty;
+                    dictTopicData.Clear();
 
-                    xmlObject = notification.XPathSelectElement("//wsnt:Topic", nsMgr);
+                    xmlObject = notification.XPathSelectElement(".//wsnt:Topic", nsMgr);
 
                     topic = xmlObject == null ? string.Empty : xmlObject.Value;
 
                     // If UtcTime does not parse, the date stays DateTime.MinValue and the event is
                     // still reported.
-                    DateTime.TryParse(notification.XPathSelectElement("//tt:Message", nsMgr).Attribute("UtcTime").Value, out dt);
+                    DateTime.TryParse(notification.XPathSelectElement(".//tt:Message", nsMgr).Attribute("UtcTime").Value, out dt);
                     eventDate = dt.ToString("MMM dd, yyyy  HH:mm:ss");
 
                     if (topic.Contains("AccessControl") || // ACAEvent
@@ -194,7 +195,7 @@ namespace AxisInterface
                         topic.Contains("Device") || // Inputs/Relays
                         topic.Contains("Call"))   // A1601 Call events
                     {
-                        foreach (var simpleItem in notification.XPathSelectElements("//tt:SimpleItem", nsMgr))
+                        foreach (var simpleItem in notification.XPathSelectElements(".//tt:SimpleItem", nsMgr))
                         {
                             // Duplicate Name values make Add throw. The outer catch then drops the
                             // whole batch.
@@ -318,9 +319,9 @@ namespace AxisInterface
             {
                 lock (_realtimeEventParserObject)
                 {
-                    // _attemptingRealtimeConnect goes back to false only after Start succeeds or
-                    // an exception is caught. If the status or credential check below fails, it
-                    // stays true, so later calls skip the connect until an exception resets it.
+                    // _attemptingRealtimeConnect goes back to false after the attempt ends,
+                    // whether Start succeeds, the status or credential check below fails, or an
+                    // exception is caught.
                     if (!_attemptingRealtimeConnect)
                     {
                         _attemptingRealtimeConnect = true;
@@ -354,6 +355,7 @@ namespace AxisInterface
                             // start, so GetSystemDateTime keeps retrying until one succeeds.
                             _reconnectRealtime = false;
                         }
+                        _attemptingRealtimeConnect = false;
                     }
                 }
             }
@@ -694,14 +696,15 @@ namespace AxisInterface
                         List<ActionParameter> lstParameters = new List<ActionParameter>();
                         // Each output gets two configurations, "IO{port}High" and "IO{port}Low".
                         // For example, output 2 gets IO2High and IO2Low. Two macros driving the
-                        // same output produce duplicate names.
+                        // same output share these two configurations.
                         nac.Name = string.Format("IO{0}High", atm.OutputPort);
                         nac.TemplateToken = "com.axis.action.fixed.io.toggle";
                         lstParameters.Add(new ActionParameter { Name = "port", Value = atm.OutputPort.ToString() });
                         lstParameters.Add(new ActionParameter { Name = "state", Value = "high" });
                         lstParameters.Add(new ActionParameter { Name = "duration", Value = "0" });
                         nac.Parameters.Parameter = lstParameters.ToArray();
-                        lstNewActionConfigurations.Add(nac);
+                        if (!lstNewActionConfigurations.Exists(n => n.Name == nac.Name))
+                            lstNewActionConfigurations.Add(nac);
 
                         nac = new NewActionConfiguration();
                         nac.Parameters = new ActionParameters();
@@ -712,7 +715,8 @@ namespace AxisInterface
                         lstParameters.Add(new ActionParameter { Name = "state", Value = "low" });
                         lstParameters.Add(new ActionParameter { Name = "duration", Value = "0" });
                         nac.Parameters.Parameter = lstParameters.ToArray();
-                        lstNewActionConfigurations.Add(nac);
+                        if (!lstNewActionConfigurations.Exists(n => n.Name == nac.Name))
+                            lstNewActionConfigurations.Add(nac);
 
                         ara = new NewActionRule();
                         ara.Name = string.Format("Input {0} Triggers Output {1} - On", atm.IOPort, atm.OutputPort);
@@ -848,16 +852,16 @@ namespace AxisInterface
             {
                 case "IO001":
                     {
-                        // The state filter value is 1 only when OutputStateHigh is set and this is
-                        // the start event. In every other case it is 0.
+                        // The state filter value follows the event code: 0 for IO001 and 1 for
+                        // IO002.
                         trigger = FormatTopicExpression("tns1:Device/tnsaxis:IO/Port",
-                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"{1}\"])", a.Door, a.OutputStateHigh & isStart ? 1 : 0));
+                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"{1}\"])", a.Door, 0));
                         break;
                     }
                 case "IO002":
                     {
                         trigger = FormatTopicExpression("tns1:Device/tnsaxis:IO/Port",
-                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"{1}\"])", a.Door, a.OutputStateHigh & isStart ? 1 : 0));
+                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"{1}\"])", a.Door, 1));
                         break;
                     }
             }
@@ -990,6 +994,7 @@ namespace AxisInterface
 
                     if (!string.IsNullOrEmpty(aio.Name))
                     {
+                        tempPortProperty.OutputProperties = new Properties();
                         tempPortProperty.OutputProperties.NiceName = aio.Name;
                     }                    
                     tempPortProperty.Active = aio.Active;
