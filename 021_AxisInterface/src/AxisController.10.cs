@@ -68,6 +68,7 @@ namespace AxisInterface
             }
 
             alwaysAccess.AccessPolicy = accessPolicies.ToArray();
+            intendedAccessProfileList.Add(alwaysAccess);
 
             foreach (AxisAccessLevel currentAccessLevel in accessLevels)
             {
@@ -237,7 +238,10 @@ namespace AxisInterface
             {
                 // Schedules are fetched page by page, in the same way as the access profiles.
                 tokenToGetFromAcs = _scheduleService.GetScheduleList(null, tokenToGetFromAcs, out responseSchedules);
-                currentScheduleList.AddRange(responseSchedules);
+                if (responseSchedules != null)
+                {
+                    currentScheduleList.AddRange(responseSchedules);
+                }
             } while (tokenToGetFromAcs != null && tokenToGetFromAcs != string.Empty);
 
             foreach (ISTimeSchedule tempTimeSchedule in timeSchedules)
