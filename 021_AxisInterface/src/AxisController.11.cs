@@ -210,6 +210,10 @@ namespace AxisInterface
                             _attemptingRealtimeConnect = false;
                             _reconnectRealtime = false;
                         }
+                        else
+                        {
+                            _attemptingRealtimeConnect = false;
+                        }
                     }
                 }
             }
