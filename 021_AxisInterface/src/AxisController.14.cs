@@ -152,8 +152,8 @@ namespace AxisInterface
                 newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.Type", Value = "Relay" });
                 newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.RelayStateWhenLocked", Value = settings.Door1.RelayOpenWhenLocked ? "Open" : "Closed" });
             }
-            newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door1.BoltInTime.ToString() });
-            newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door1.BoltOutTime.ToString() });
+            newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door1.BoltOutTime.ToString() });
+            newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door1.BoltInTime.ToString() });
 
             doorConfig1.Configuration = newConfig.ToArray();
             // The serial-number-based token links this configuration to the door with the same
@@ -200,8 +200,8 @@ namespace AxisInterface
                     newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.Type", Value = "Relay" });
                     newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.RelayStateWhenLocked", Value = settings.Door2.RelayOpenWhenLocked ? "Open" : "Closed" });
                 }
-                newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door2.BoltInTime.ToString() });
-                newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door2.BoltOutTime.ToString() });
+                newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door2.BoltOutTime.ToString() });
+                newConfig.Add(new AxisInterface.AxisDoorControlService.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door2.BoltInTime.ToString() });
 
                 doorConfig1.Configuration = newConfig.ToArray();
                 doorConfig1.token = SerialNumber + "_Door_2";
@@ -263,8 +263,8 @@ namespace AxisInterface
                 newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.Type", Value = "Relay" });
                 newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.RelayStateWhenLocked", Value = settings.Door1.RelayOpenWhenLocked ? "Open" : "Closed" });
             }
-            newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door1.BoltInTime.ToString() });
-            newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door1.BoltOutTime.ToString() });
+            newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door1.BoltOutTime.ToString() });
+            newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door1.BoltInTime.ToString() });
 
             doorConfig1.Configuration = newConfig.ToArray();
             doorConfig1.token = SerialNumber + "_Door_1";
@@ -309,8 +309,8 @@ namespace AxisInterface
                     newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.Type", Value = "Relay" });
                     newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.RelayStateWhenLocked", Value = settings.Door2.RelayOpenWhenLocked ? "Open" : "Closed" });
                 }
-                newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door2.BoltInTime.ToString() });
-                newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door2.BoltOutTime.ToString() });
+                newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltOutTime", Value = settings.Door2.BoltOutTime.ToString() });
+                newConfig.Add(new AxisInterface.AxisDoorControlServiceLegacy.Configuration() { Name = "Lock.BoltInTime", Value = settings.Door2.BoltInTime.ToString() });
 
                 doorConfig1.Configuration = newConfig.ToArray();
                 doorConfig1.token = SerialNumber + "_Door_2";
