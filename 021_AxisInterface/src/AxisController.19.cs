@@ -242,6 +242,7 @@ namespace AxisInterface
                     // selects must hold at least two entries, or indexing [1] throws. No action is
                     // named "Mantrap" itself, so the outer check does not gate this case.
                     case "Mantrap":
+                        if (mapping.ContainsKey("Mantrap Lock Door 1")) break;
                         // .. -> Mantrap Lock 
                         newconfig = new TriggerAndMacroActionService.NewActionConfiguration();
                         plist = new List<TriggerAndMacroActionService.ActionParameter>();
