@@ -51,7 +51,7 @@ namespace AxisInterface
                 {
                     // Firmware 1.50 meets both this test and the legacy test below, so on 1.50
                     // both sets of lists are loaded.
-                    if (MajorFirmware == 1 && MinorFirmware >= 50)
+                    if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                     {
                         _axisDoorService.GetDoorList(null, null, out _doors);
                         _axisDoorService.GetDoorConfigurationList(null, null, out _doorConfigList);
@@ -78,21 +78,22 @@ namespace AxisInterface
 
                 foreach (XmlNode xmlNode in xmlNodes)
                 {
-                    // The point ID and key/value data are reset for each notification. card and
-                    // creds are not reset, so a value from an earlier node stays until something
+                    // The point ID, creds and key/value data are reset for each notification. card
+                    // is not reset, so a value from an earlier node stays until something
                     // replaces it.
                     pointID = -1;
+                    creds = string.Empty;
                     eventData.Clear();
 
                     #region Get Topic
-                    topic = xmlNode.SelectSingleNode("//wsnt:Topic", nsMgr).InnerText;
+                    topic = xmlNode.SelectSingleNode(".//wsnt:Topic", nsMgr).InnerText;
                     // DateTime.Parse throws if the UtcTime attribute is missing, and the whole
                     // batch then goes to the catch below.
-                    eventUtcTime = DateTime.Parse(xmlNode.SelectSingleNode("//tt:Message", nsMgr).Attributes["UtcTime"].Value);
+                    eventUtcTime = DateTime.Parse(xmlNode.SelectSingleNode(".//tt:Message", nsMgr).Attributes["UtcTime"].Value);
                     // "Initialized" marks the state report a controller sends when a subscription
                     // starts, not a real change. IO events carrying it are not reported.
-                    propertyOperationInit = xmlNode.SelectSingleNode("//tt:Message", nsMgr).Attributes["PropertyOperation"] != null &&
-                        xmlNode.SelectSingleNode("//tt:Message", nsMgr).Attributes["PropertyOperation"].Value.ToString().Equals("Initialized");
+                    propertyOperationInit = xmlNode.SelectSingleNode(".//tt:Message", nsMgr).Attributes["PropertyOperation"] != null &&
+                        xmlNode.SelectSingleNode(".//tt:Message", nsMgr).Attributes["PropertyOperation"].Value.ToString().Equals("Initialized");
                     // With server time the UTC value is formatted as it is. Otherwise it goes
                     // through the controller's POSIX time zone string and DST flag.
                     eventDate = UseServerTime ? eventUtcTime.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, eventUtcTime.ToUniversalTime(), DSTEnabled);
@@ -103,7 +104,7 @@ namespace AxisInterface
                     //Check if the topic has some data inside
                     if (topic.Contains("AccessControl") || topic.Contains("Door") || topic.Contains("Device"))
                     {
-                        foreach (XmlNode node in xmlNode.SelectNodes("//tt:SimpleItem", nsMgr))
+                        foreach (XmlNode node in xmlNode.SelectNodes(".//tt:SimpleItem", nsMgr))
                         {
                             // Dictionary.Add throws on a repeated Name, and that drops the whole
                             // batch through the outer catch.
@@ -124,13 +125,13 @@ namespace AxisInterface
                             string doorToken = eventData["DoorToken"];
                             // New firmware (1.50 and up) and older firmware keep separate token
                             // tables. The matching lookup is chosen for each event.
-                            pointID = MajorFirmware == 1 && MinorFirmware >= 50 ?
+                            pointID = MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50) ?
                                             TokenToID(doorToken, TokenType.DoorToken) : TokenToIDLegacy(doorToken, TokenType.DoorToken);
                         }
                         else if (eventData.ContainsKey("AccessPointToken"))
                         {
                             string accessPointToken = eventData["AccessPointToken"];
-                            pointID = MajorFirmware == 1 && MinorFirmware >= 50 ?
+                            pointID = MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50) ?
                                             TokenToID(accessPointToken, TokenType.AccessPointToken) : TokenToIDLegacy(accessPointToken, TokenType.AccessPointToken);
                         }
 
@@ -577,6 +578,7 @@ namespace AxisInterface
                             break;
                         #endregion
                         case "AccessControl/Denied/CredentialNotFound":
+                        case "AccessControl/Denied/CredentialNotFound/Card":
                             #region Credential Not Found
                             // Chooses RO009 on a non-empty CardNr and RO017 otherwise. Both keys
                             // must be present, or the indexer throws.
@@ -704,7 +706,7 @@ namespace AxisInterface
 
             // Firmware 1.50 and up use the current PACS service; anything else uses the legacy
             // one.
-            if (MajorFirmware == 1 && MinorFirmware >= 50)
+            if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
             {
                 PACSAxisService.Credential[] credResult = _pacsAxisService.GetCredential(new string[] { credToken });
 
