@@ -185,10 +185,9 @@ namespace AxisInterface
                             IS2000Common.Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.Informational, string.Format("{0} - {1} - Controller {2}  - {3}", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address, ControllerID, "ControllerOnline()"));
 
                             string cardStats = string.Empty;
-                            // Firmware 1.50 and later within major version 1 uses the current
-                            // services. Every other version, including any major version other
-                            // than 1, uses the legacy services.
-                            if ( 1 == MajorFirmware && 50 <= MinorFirmware )
+                            // Firmware 1.50 and later, including any later major version, uses the
+                            // current services. Every older version uses the legacy services.
+                            if ( 2 <= MajorFirmware || ( 1 == MajorFirmware && 50 <= MinorFirmware ) )
                             {
                                 // The door, door configuration, access point and IO assignment
                                 // caches are refreshed so that later commands work against the
@@ -667,10 +666,12 @@ namespace AxisInterface
 
                 GenerateIO(settings);
                 
-                // Only the door configuration and access point caches are reloaded here. _doors
-                // and _ioAssign keep the values they had from the last full load.
+                // The door, door configuration, access point and IO assignment caches are
+                // reloaded so they hold the tokens the controller has just created.
+                _axisDoorService.GetDoorList(null, null, out _doors);
                 _axisDoorService.GetDoorConfigurationList(null, null, out _doorConfigList);
                 _pacsAxisService.GetAccessPointList(null, null, out _accessPoints);
+                _ioAssign = _axisIOService.GetIoAssignmentList();
 
                 success = true;
             }
@@ -692,8 +693,8 @@ namespace AxisInterface
             EventAvailable(this, new ISMessageArgs { message = response });
         }
         /// <summary>
-        /// This is the legacy version of UpdateControllerSettings. It has the same steps and the
-        /// same partial cache reload.
+        /// This is the legacy version of UpdateControllerSettings. It has the same steps, but
+        /// reloads only the door configuration and access point caches.
         /// </summary>
         protected void UpdateControllerSettingsLegacy(AxisPanelSettings settings)
         {
