@@ -349,8 +349,8 @@ namespace AxisInterface
         }
 
         /// <summary>
-        /// Removes all of a user's credentials from the panel in one call, keyed by card number
-        /// text, then reports SE062 as the result.
+        /// Removes all of a user's credentials from the panel in one call, keyed by the same
+        /// token used when adding, then reports SE062 as the result.
         /// </summary>
         protected override void RemoveUser(ISUser user)
         {
@@ -360,10 +360,10 @@ namespace AxisInterface
 
                 foreach (var credentials in user.Credentials)
                 {
-                    // The panel token removed here is always CardNumber.ToString(), even when the
-                    // credential was added under its raw card value.
-                    _RemoveUser.Add(credentials.CardNumber.ToString());
-                    AxisManager.Instance.RemoveCredentialInfo(credentials.CardNumber.ToString());
+                    // The panel token removed here is the card number as text, or the raw card
+                    // value when the number is 0, matching the token used when adding.
+                    _RemoveUser.Add(credentials.CardNumber != 0 ? credentials.CardNumber.ToString() : credentials.CardRaw);
+                    AxisManager.Instance.RemoveCredentialInfo(credentials.CardNumber != 0 ? credentials.CardNumber.ToString() : credentials.CardRaw);
                 }
 
                 // The SE062 event is raised only if this call returns without throwing. Otherwise
@@ -399,8 +399,8 @@ namespace AxisInterface
 
                 foreach (var credentials in user.Credentials)
                 {
-                    _RemoveUser.Add(credentials.CardNumber.ToString());
-                    AxisManager.Instance.RemoveCredentialInfo(credentials.CardNumber.ToString());
+                    _RemoveUser.Add(credentials.CardNumber != 0 ? credentials.CardNumber.ToString() : credentials.CardRaw);
+                    AxisManager.Instance.RemoveCredentialInfo(credentials.CardNumber != 0 ? credentials.CardNumber.ToString() : credentials.CardRaw);
                 }
 
                 _pacsServiceLegacy.RemoveCredential(_RemoveUser.ToArray());
