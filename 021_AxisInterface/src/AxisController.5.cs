@@ -73,6 +73,8 @@ namespace AxisInterface
                     foreach (ISCredential card in user.Credentials)
                     {
                         newCards.Add(card.CardNumber);
+                        idData.Clear();
+                        attributes.Clear();
 
                         PACSServiceLegacy.Credential newCred = new PACSServiceLegacy.Credential();
                         newCred.Enabled = card.CardActive;
@@ -317,11 +319,6 @@ namespace AxisInterface
             if (!string.IsNullOrEmpty(totalCreds))
             {
                 m.results.Add(Guid.NewGuid().ToString(), totalCreds);
-
-                this.EventAvailable(this, new ISMessageArgs()
-                {
-                    message = m
-                });
             }
 
             this.EventAvailable(this, new ISMessageArgs()
@@ -399,11 +396,12 @@ namespace AxisInterface
         }
 
         /// <summary>
-        /// This is the same comparison for the legacy API's types, except that Enabled is not
-        /// compared.
+        /// This is the same comparison for the legacy API's types.
         /// </summary>
         private bool CredEqualsLegacy(PACSServiceLegacy.Credential cred1, PACSServiceLegacy.Credential cred2)
         {
+            if (cred1.Enabled != cred2.Enabled)
+                return false;
             if (cred1.token != cred2.token)
                 return false;
             // Validity dates are compared by UTC date only, as in CredEquals.
@@ -480,6 +478,7 @@ namespace AxisInterface
                     // Each page's tokens are removed before the next page is requested, using the
                     // continuation token from the list call.
                     token = _pacsAxisService.GetCredentialList(200, token, out creds);
+                    if (creds != null)
                     foreach (PACSAxisService.Credential cred in creds)
                     {
                         credsToRemove.Add(cred.token);
