@@ -142,6 +142,10 @@ namespace AxisInterface
                 Logger.Instance.LogException(ISLoggingLevel.Normal, "Controller " + this.Address, "ClearAccessLevels()", ex);
             }
         }
+        private static bool IsAccessLevelToken(string token, string accessLevelToken)
+        {
+            return token != null && (token == accessLevelToken || token.StartsWith(accessLevelToken + "_Door", StringComparison.Ordinal));
+        }
         protected void RemoveAccessLevel(ushort accessLevelID)
         {
             try
@@ -150,9 +154,13 @@ namespace AxisInterface
                 List<Credential> credentialsToChange = new List<Credential>();
                 string accessLevelToken = "Access_Level_" + accessLevelID.ToString();
                 string nextElementToken = string.Empty;
-                // The profile is removed first, and credentials that still name it are then
-                // rewritten. The token here has no door suffix, for example "Access_Level_7".
-                _pacsAxisService.RemoveAccessProfile(new string[] { accessLevelToken });
+                // The profiles are removed first, and credentials that still name them are then
+                // rewritten. The base token has no door suffix, for example "Access_Level_7";
+                // profiles with a door suffix such as "Access_Level_7_Door1" are matched too.
+                AccessProfile[] accessProfiles;
+                _pacsAxisService.GetAccessProfileList(null, null, out accessProfiles);
+                string[] profileTokens = accessProfiles.Select(p => p.token).Where(t => IsAccessLevelToken(t, accessLevelToken)).ToArray();
+                if (profileTokens.Length > 0) { _pacsAxisService.RemoveAccessProfile(profileTokens); }
                 do
                 {
                     // Credentials are read in pages of up to 500. The loop ends when the returned
@@ -169,11 +177,11 @@ namespace AxisInterface
                             newCap.AddRange(cred.CredentialAccessProfile);
                         }
                         CredentialAccessProfile profileToRemove = null;
-                        // Only the first matching entry is removed. A credential is sent back only
+                        // Every matching entry is removed. A credential is sent back only
                         // if it held the profile.
                         foreach (CredentialAccessProfile profile in newCap)
                         {
-                            if (profile.AccessProfile.Equals(accessLevelToken))
+                            if (IsAccessLevelToken(profile.AccessProfile, accessLevelToken))
                             {
                                 profileToRemove = profile;
                                 break;
@@ -181,7 +189,7 @@ namespace AxisInterface
                         }
                         if (profileToRemove != null)
                         {
-                            newCap.Remove(profileToRemove);
+                            newCap.RemoveAll(p => IsAccessLevelToken(p.AccessProfile, accessLevelToken));
                             cred.CredentialAccessProfile = newCap.ToArray();
                             credentialsToChange.Add(cred);
                         }
@@ -209,7 +217,10 @@ namespace AxisInterface
                 List<PACSServiceLegacy.Credential> credentialsToChange = new List<PACSServiceLegacy.Credential>();
                 string accessLevelToken = "Access_Level_" + accessLevelID.ToString();
                 string nextElementToken = string.Empty;
-                _pacsServiceLegacy.RemoveAccessProfile(new string[] { accessLevelToken });
+                PACSServiceLegacy.AccessProfile[] accessProfiles;
+                _pacsServiceLegacy.GetAccessProfileList(null, null, out accessProfiles);
+                string[] profileTokens = accessProfiles.Select(p => p.token).Where(t => IsAccessLevelToken(t, accessLevelToken)).ToArray();
+                if (profileTokens.Length > 0) { _pacsServiceLegacy.RemoveAccessProfile(profileTokens); }
                 do
                 {
                     // Credentials are read in pages of up to 500. The loop ends when the returned
@@ -226,11 +237,11 @@ namespace AxisInterface
                             newCap.AddRange(cred.CredentialAccessProfile);
                         }
                         PACSServiceLegacy.CredentialAccessProfile profileToRemove = null;
-                        // Only the first matching entry is removed. A credential is sent back only
+                        // Every matching entry is removed. A credential is sent back only
                         // if it held the profile.
                         foreach (PACSServiceLegacy.CredentialAccessProfile profile in newCap)
                         {
-                            if (profile.AccessProfile.Equals(accessLevelToken))
+                            if (IsAccessLevelToken(profile.AccessProfile, accessLevelToken))
                             {
                                 profileToRemove = profile;
                                 break;
@@ -238,7 +249,7 @@ namespace AxisInterface
                         }
                         if (profileToRemove != null)
                         {
-                            newCap.Remove(profileToRemove);
+                            newCap.RemoveAll(p => IsAccessLevelToken(p.AccessProfile, accessLevelToken));
                             cred.CredentialAccessProfile = newCap.ToArray();
                             credentialsToChange.Add(cred);
                         }
