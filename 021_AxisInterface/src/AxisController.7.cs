@@ -522,6 +522,9 @@ namespace AxisInterface
                         case ISReaderMode.PINOnly:
                         case ISReaderMode.CardAndPIN:
                         case ISReaderMode.CardAndPINorCard:
+                        case ISReaderMode.CardRawOnly:
+                        case ISReaderMode.CardRawAndPIN:
+                        case ISReaderMode.CardAndPINorPINOnly:
                             break;
                         // Modes not listed in this switch return here without locking the door or
                         // changing profiles.
