@@ -75,10 +75,9 @@ namespace AxisInterface
                             if (idd.IdPoint == idPointToken)
                                 accessPoint = a;
 
-                            // The REX check only counts once a match has been found. It only looks
-                            // at devices of the matched access point, from the matching device
-                            // onward in that point's list. A device whose IdPoint contains "REX"
-                            // adds the REX token to every profile below.
+                            // The REX check only counts once a match has been found. A device
+                            // whose IdPoint contains "REX" adds the REX token to every profile
+                            // below.
                             if (accessPoint != null && idd.IdPoint.Contains("REX"))
                                 bHasREX = true;
                         }
@@ -89,6 +88,13 @@ namespace AxisInterface
                         if (accessPoint != null)
                             break;
                     }
+
+                    // Every device of the matched access point is checked for REX, whatever its
+                    // place in the list and however the point was matched.
+                    if (accessPoint != null)
+                        foreach (PACSServiceLegacy.IdPointDevice idd in accessPoint.IdPointDevice)
+                            if (idd.IdPoint.Contains("REX"))
+                                bHasREX = true;
 
                     // The order of tokens inside each array is kept as written. When
                     // UseFacilityCode is set, the "2" variants of the card profiles are used in
