@@ -101,7 +101,7 @@ namespace AxisInterface
                 _axisIDpointServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.UserName = _username;
                 _pacsAxisServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.UserName = _username;
                 _axisDoorServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.UserName = _username;
-                _axisIDpointServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.UserName = _username;
+                _pacsServiceAccessLevelLegacy.ClientCredentials.HttpDigest.ClientCredential.UserName = _username;
                 _userServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.UserName = _username;
 
                 // The media event parser holds its own copy of the credentials apart from the WCF
@@ -159,7 +159,7 @@ namespace AxisInterface
                 _axisIDpointServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.Password = _password;
                 _pacsAxisServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.Password = _password;
                 _axisDoorServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.Password = _password;
-                _axisIDpointServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.Password = _password;
+                _pacsServiceAccessLevelLegacy.ClientCredentials.HttpDigest.ClientCredential.Password = _password;
                 _userServiceLegacy.ClientCredentials.HttpDigest.ClientCredential.Password = _password;
 
                 _eventParser.MediaPassword = _password;
