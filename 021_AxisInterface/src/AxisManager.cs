@@ -410,6 +410,12 @@ namespace AxisInterface
                             ipAddress = controller.Address;
                             controller.Stop();
                         }
+                        else if (_webControllers[controllerID].GetType() == typeof(A9188Controller))
+                        {
+                            A9188Controller controller = (A9188Controller)_webControllers[controllerID];
+                            ipAddress = controller.Address;
+                            controller.Stop();
+                        }
                         ISMessage offlineMessage = new ISMessage();
                         offlineMessage.ControllerID = controllerID;
                         offlineMessage.CommandType = ISCommandType.ControllerOffline;
