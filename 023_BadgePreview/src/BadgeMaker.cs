@@ -182,7 +182,7 @@ namespace BadgePreview
             int lastStartIndex = 0;
             // Splits the track string into plain runs and "[name]" tokens in order, for example
             // "ID[first]-[last]" gives "ID", "[first]", "-", "[last]". Text after the last "]" is
-            // never added, and an unclosed "[" adds nothing.
+            // added as a plain run once at least one token was found.
             for (int i = 0; i < mag.Length; i++)
             {
                 if (mag[i] == '[')
@@ -204,6 +204,10 @@ namespace BadgePreview
                     start = -1;
                     end = -1;
                 }
+            }
+            if (lastStartIndex > 0 && lastStartIndex < mag.Length)
+            {
+                dataLinks.Add(mag.Substring(lastStartIndex));
             }
 
             foreach (var val in dataLinks)
@@ -382,9 +386,9 @@ namespace BadgePreview
                                 byte r = byte.Parse(parsedBackground[0]);
                                 byte g = byte.Parse(parsedBackground[1]);
                                 byte b = byte.Parse(parsedBackground[2]);
-                                byte opacity = byte.Parse(parsedBackground[3]);
+                                double opacity = double.Parse(parsedBackground[3], System.Globalization.CultureInfo.InvariantCulture);
                                 // Only the fourth rgba component is used here, as the fill
-                                // transparency argument. r, g and b come again from ParseColor.
+                                // opacity argument. r, g and b come again from ParseColor.
                                 TextBox.Fill.SetSolid(bgColor.Value, opacity);
                             }
                             else if ((bgColor.HasValue))
@@ -475,21 +479,21 @@ namespace BadgePreview
                                     memoryStream = new MemoryStream();
                                     image.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Png);
 
-                                    // The fitted image is centred inside the designed box. Unlike
-                                    // other objects, the offsets are added after the division by
-                                    // pixels per centimetre, so they are treated as centimetres
-                                    // here.
+                                    // The fitted image is centred inside the designed box. The
+                                    // offsets are in canvas pixels, so they are also divided by
+                                    // pixels per centimetre before being added.
                                     tempLeft = (left + (imageWidth - image.Width) / 2) / pixelPerCentimeter;
                                     tempTop = (top + (imageHeight - image.Height) / 2) / pixelPerCentimeter;
                                     tempWidth = Math.Round(image.Width / pixelPerCentimeter, 2);
                                     tempHeight = Math.Round(image.Height / pixelPerCentimeter, 2);
+                                    image.Dispose();
 
                                     xPosition = new HorizontalPosition(
-                                        tempLeft + offsetX,
+                                        tempLeft + offsetX / pixelPerCentimeter,
                                         LengthUnit.Centimeter,
                                         HorizontalPositionAnchor.LeftMargin);
                                     yPosition = new VerticalPosition(
-                                        tempTop + offsetY,
+                                        tempTop + offsetY / pixelPerCentimeter,
                                         LengthUnit.Centimeter,
                                         VerticalPositionAnchor.TopMargin);
                                     size = new GemBox.Document.Size(
@@ -678,6 +682,7 @@ namespace BadgePreview
                 System.Drawing.GraphicsUnit.Pixel);
             }
 
+            originalImage.Dispose();
             return canvasImage;
         }
 
