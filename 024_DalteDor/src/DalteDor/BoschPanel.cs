@@ -540,7 +540,7 @@ namespace DalteDor
         Logger.Instance.LoggerWriteLine(ISLoggingLevel.VerboseHidden, string.Format("{0} - {1} - Recieved Data - ", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), Address), buffer);
         for (int i = 0; i < buffer.Length - 2; i++)
         {
-          if (buffer[i] == 0x01 && (i + buffer[i + 1]) <= buffer.Length)
+          if (buffer[i] == 0x01 && (i + buffer[i + 1] + 2) <= buffer.Length)
           {
             if (buffer[i + 2] == ACK
             || buffer[i + 2] == NAK
@@ -567,9 +567,9 @@ namespace DalteDor
                   ParseDataResponse2(responseBuffer);
                   break;
               }
-              i = i + length + 2;
+              returnBufferDataPos = i + length + 2;
 
-              returnBufferDataPos = i;
+              i = returnBufferDataPos - 1;
             }
           }
         }
@@ -890,7 +890,7 @@ namespace DalteDor
     private byte[] ArmArea(ushort area, BoschAreaMode mode)
     {
       LastSentCommand = BoschCommand.ArmArea;
-      var areaBlocks = NumberOfAreas / 8 + 2;
+      var areaBlocks = (NumberOfAreas + 7) / 8 + 2;
       var areaIndex = area - 1; // index will always be +1
       var buffer = new List<byte>() {
                 0x1, // Start
@@ -898,7 +898,7 @@ namespace DalteDor
                 (byte)BoschCommand.ArmArea, 
                 (byte)mode
             };
-      for (var areaBlockNum = 0; areaBlockNum < (NumberOfAreas / 8); areaBlockNum++)
+      for (var areaBlockNum = 0; areaBlockNum < ((NumberOfAreas + 7) / 8); areaBlockNum++)
       {
         byte areaBit = 0x00;
         if (areaBlockNum == areaIndex / 8)
@@ -1546,7 +1546,7 @@ namespace DalteDor
       ushort dataLength = (ushort)(dataToParse[1] - 1); //Don't count the command in the length
 
       // Panel is setup to non supervisor... can only read area number and status byte
-      if (dataLength % 3 == 0)
+      if (dataLength % 3 == 0 && (dataLength % 5 != 0 || dataLength / 3 == NumberOfAreas))
       {
         for (int i = 0; i < dataLength / 3; i++)
         {
