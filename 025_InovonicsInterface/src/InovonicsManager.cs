@@ -76,6 +76,7 @@ namespace InovonicsInterface
                 isg.EventAvailable -= new InovonicsSerialGateway.ISInovonicsEventHandler(HandleEvent);
 
                 _controllers.Remove(controllerID);
+                rval = true;
             }
 
             return rval;
@@ -165,6 +166,15 @@ namespace InovonicsInterface
             // event is raised even if the port never opened.
             _running = false;
 
+            if (_comPort != null) {
+                _comPort.DataReceived -= new SerialDataReceivedEventHandler(DataReceived);
+                try {
+                    _comPort.Close();
+                } catch (Exception ex) {
+                    Logger.Instance.LogException(IS2000Common.Enums.ISLoggingLevel.ERROR, ex);
+                }
+            }
+
             ISMessage isMessage = new ISMessage();
             isMessage.ControllerID = _controllerID;
             isMessage.IPAddress = _portName;
@@ -202,7 +212,7 @@ namespace InovonicsInterface
                         // the port holds.
                         if (_comPort.BytesToRead > 0) DataReceived(_comPort, null);
                         byte packetLength = 0;
-                        bool valid = true;
+                        bool valid = false;
 
                         byte[] packet = null;
 
@@ -214,9 +224,8 @@ namespace InovonicsInterface
                             // plus that many bytes, so its total size is length + 1, which makes
                             // the last byte the checksum.
                             int pos = 0;
-                            // If no start token has a complete packet buffered, pos ends at Count
-                            // - 1 with packetLength still 0. The check below then copies a single
-                            // byte from that position, which fails the checksum unless it is 0x00.
+                            // If no start token has a complete packet buffered, valid stays false
+                            // and the buffer is kept until the rest of the packet arrives.
                             for (; (pos < _serialData.Count - 1); pos++) {
                                 // Look for Start of Response - Token Response - Token Id
                                 if (_serialData[pos] == 0x1C || _serialData[pos] == 0x06 || _serialData[pos] == 0x72) {
