@@ -1,6 +1,7 @@
 using IS2000Common.Enums;
 using System;
 using System.Collections.Generic;
+using System.Net.Security;
 using System.Security.Cryptography.X509Certificates;
 using System.Threading;
 
@@ -180,7 +181,29 @@ namespace IS2000Common.BaseClass
 
         protected void EnableSelfSignedCertificate()
         {
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = (o, certificate, chain, errors) => true;
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = (o, certificate, chain, errors) =>
+            {
+                if (errors == SslPolicyErrors.None)
+                {
+                    return true;
+                }
+
+                // A self-signed certificate is taken whatever host name it was made for.
+                if ((errors & ~SslPolicyErrors.RemoteCertificateNameMismatch) != SslPolicyErrors.RemoteCertificateChainErrors || chain == null)
+                {
+                    return false;
+                }
+
+                foreach (X509ChainStatus status in chain.ChainStatus)
+                {
+                    if (status.Status != X509ChainStatusFlags.UntrustedRoot && status.Status != X509ChainStatusFlags.NoError)
+                    {
+                        return false;
+                    }
+                }
+
+                return chain.ChainElements.Count == 1;
+            };
         }
     }
 }
