@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Net;
 using IS2000Common.Enums;
@@ -146,8 +147,8 @@ namespace IS2000Common
             {
                 lock (_writeLock)
                 {
-                    // Any WebException returns inside this switch, so only non-web exceptions
-                    // reach the detailed line with message and stack trace.
+                    // Connect failures and timeouts return inside this switch, so only other
+                    // exceptions reach the detailed line with message and stack trace.
                     if (ex.GetType() == typeof (WebException))
                     {
                         switch (((WebException) ex).Status)
@@ -165,7 +166,7 @@ namespace IS2000Common
                                     message + " : Timed Out");
                                 return;
                             default:
-                                return;
+                                break;
                         }
 
                     }
@@ -426,7 +427,7 @@ namespace IS2000Common
         {
             // Pruning runs before the stream check, so it happens even when LogLevel is NONE.
             DirectoryInfo di = new DirectoryInfo(String.Format(@"{0}\Logs\", LocalPath));
-            FileInfo[] files = di.GetFiles("*.txt");
+            FileInfo[] files = di.Exists ? di.GetFiles("*.txt") : new FileInfo[0];
 
             foreach (FileInfo fi in files)
             {
@@ -437,9 +438,9 @@ namespace IS2000Common
                     // "X-GeneralLog-03-14-2024.txt" yields "03-14-2024"; names too short or
                     // unparseable throw and are skipped.
                     string s = fi.Name.Substring(fi.Name.Length - 14, 10);
-                    // Parsed with the current culture, so the MM-dd-yyyy names only read back
-                    // correctly where that culture accepts month-first dates.
-                    fileDate = DateTime.Parse(s);
+                    // Parsed with the same MM-dd-yyyy pattern the names are written with,
+                    // independent of the current culture.
+                    fileDate = DateTime.ParseExact(s, "MM-dd-yyyy", CultureInfo.InvariantCulture);
                     DateTime current = new DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day);
                     TimeSpan ts = current - fileDate;
                     // With DaysToKeep 5, a file dated six days ago is deleted and one dated five
