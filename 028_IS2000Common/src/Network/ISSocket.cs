@@ -19,6 +19,7 @@ namespace IS2000Common.Network
         private AsyncCallback endWrite;
         private DateTime _lastSendTime = DateTime.MinValue;
         private bool _sending;
+        private bool _writePending;
         private Queue<byte[]> _sendQueue;
         private List<byte> _receiveBuffer;
         private SslStream _sslStream;
@@ -194,7 +195,7 @@ namespace IS2000Common.Network
                 }
                 // if we are sending in 5 seconds and no data has been sent we are not able to write so clear the sending flag 
                 // and reset it 
-                if (_sending && _lastSendTime.AddSeconds(5) < DateTime.Now)
+                if (_sending && !_writePending && _lastSendTime.AddSeconds(5) < DateTime.Now)
                 {
                     _sending = false;
                 }
@@ -299,7 +300,7 @@ namespace IS2000Common.Network
                 if (SSLEnabled)
                 {
                     _sslStream = new SslStream(Connection.GetStream(), true, CertCallback);
-                    _sslStream.AuthenticateAsClient("");
+                    _sslStream.AuthenticateAsClient(HostName);
                 }
                 if (Connected)
                 {
@@ -328,6 +329,7 @@ namespace IS2000Common.Network
         {
             try
             {
+                _writePending = true;
                 if (SSLEnabled && _sslStream != null)
                 {
                     // WriteAsync: under Mono SslStream's BeginWrite waits for the pending BeginRead
@@ -343,6 +345,7 @@ namespace IS2000Common.Network
                 // kill the flag here, no callback is going to happen
                 lock (_writeLock)
                 {
+                    _writePending = false;
                     _sending = false;
                 }
                 Logger.Instance.LoggerWriteLine(ISLoggingLevel.ERROR, $"{HostName}:{Port} - {ex.StackTrace}");
@@ -397,8 +400,12 @@ namespace IS2000Common.Network
                     AddToReceivedBuffer(packetRecieved);
                     DataAvailable(this);
                 }
+                else if (DisconnectedEvent != null)
+                {
+                    DisconnectedEvent(this);
+                }
 
-                if (Connected)
+                if (Connected && dataRead > 0)
                 {
                     BeginRead();
                 }
@@ -452,6 +459,7 @@ namespace IS2000Common.Network
             {
                 lock (_writeLock)
                 {
+                    _writePending = false;
                     _sending = false;
                 }
                 if (_sendQueue.Count > 0)
