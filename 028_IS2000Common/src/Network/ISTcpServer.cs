@@ -78,8 +78,15 @@ namespace IS2000Common.Network
 
             try
             {
-                var client = _listener.EndAcceptTcpClient(iar);
-                _listener.BeginAcceptTcpClient(onAcceptConnection, null);
+                TcpClient client;
+                try
+                {
+                    client = _listener.EndAcceptTcpClient(iar);
+                }
+                finally
+                {
+                    _listener.BeginAcceptTcpClient(onAcceptConnection, null);
+                }
                 ISSocket newSocket = new ISSocket
                 {
                     Connection = client,
@@ -88,7 +95,7 @@ namespace IS2000Common.Network
 
                 if (SSLEnabled)
                 {
-                    newSocket.AuthenticateAsServer(_serverCertificate, ClientCertificateRequired, SslProtocols.Default, CheckCertificateRevolcation);
+                    newSocket.AuthenticateAsServer(_serverCertificate, ClientCertificateRequired, SslProtocols.Tls12, CheckCertificateRevolcation);
                 }
 
                 NewConnection(this, new ISNewSocketEventArgs() { socket = newSocket });
