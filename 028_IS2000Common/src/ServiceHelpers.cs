@@ -22,6 +22,8 @@ namespace IS2000Common
                 // location.
                 rk = Registry.LocalMachine.OpenSubKey(@"Software\JALBELIX Corporation\IS1001\OS\", true);
             }
+            if (rk == null)
+                return returnValue;
             var returnObj = rk.GetValue(key);
 
             if (returnObj != null)
