@@ -757,7 +757,7 @@ namespace ISMilestone
                     Byte[] dataBytes = client.ReceivedDataBuffer.ToArray();
                     Logger.Instance.LoggerWriteLine(ISLoggingLevel.TRACE, "ACMDataReceived() - " + UTF8Encoding.UTF8.GetString(dataBytes));
                     String[] alldata = UTF8Encoding.UTF8.GetString(dataBytes).Split('\0');
-                    foreach (String message in alldata)
+                    foreach (String message in alldata.Take(alldata.Length - 1))
                     {
                         if (message.Contains("RC600"))
                         {
@@ -1035,9 +1035,10 @@ namespace ISMilestone
                     GetPersonnelPhotoFromServer(p);
                 }
 
+                p.Credentials.Clear();
                 foreach (DataRow row in dsCredentials.Tables[0].Select("Record_ID = " + personnelID))
                 {
-                    if (!String.IsNullOrEmpty((string)row["Credential_Number"]) && !((string)row["Credential_Number"]).Equals("0"))
+                    if (!(row["Credential_Number"] is DBNull) && !String.IsNullOrEmpty(row["Credential_Number"].ToString()) && !row["Credential_Number"].ToString().Equals("0"))
                     {
                         String credentialNum = row["Credential_Number"].ToString();
                         if (!p.Credentials.Contains(credentialNum))
@@ -1167,6 +1168,7 @@ namespace ISMilestone
                 string portalAddress = deviceAddress.Replace("R", "D");
                 string deviceToCheck = string.Empty;
                 string strikeToCheck = string.Empty;
+                doorStatus = 0;
 
                 if (!((int)doorRow["Door_Contact_Sub_Controller"] < 0))
                 {
@@ -1297,6 +1299,7 @@ namespace ISMilestone
                         {
                             if (deviceRow != null)
                             {
+                                doorStatus = functions.Get_Dev_Status((string)deviceRow["Address"]);
                                 BroadcastToACM(String.Format("{0}|{1}|{2}|{3}|{4}|{5}|{6}|", "RR003", DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), deviceRow["Sub_Controller_Address"], deviceRow["Address"], deviceRow["Description"], doorStatus, ""));
                             }
                         }
@@ -1345,6 +1348,7 @@ namespace ISMilestone
                 string portalAddress = deviceAddress.Replace("R", "D");
                 string deviceToCheck = string.Empty;
                 string strikeToCheck = string.Empty;
+                doorStatus = 0;
 
                 if (!((int)doorRow["Door_Contact_Sub_Controller"] < 0))
                 {
