@@ -31,6 +31,7 @@ namespace VideoOS.Platform.AccessControl.TypeCategories
     public static class ACBuiltInStateTypeCategories
     {
         public const string DoorStateClosed = "DoorStateClosed", DoorStateLocked = "DoorStateLocked", DoorStateOpen = "DoorStateOpen",
+            DoorStateUnlocked = "DoorStateUnlocked",
             ServerStatusConnectionConnected = "ServerStatusConnectionConnected",
             ServerStatusConnectionNotConnected = "ServerStatusConnectionNotConnected", Warning = "Warning";
     }

@@ -252,12 +252,12 @@ namespace SyteDex.Enums
         internal static ACStateType DoorStateHeld = new ACStateType("DoorStateHeld", DoorPhysicalStateDescription.Held, ACBuiltInIconKeys.DoorOpenLocked, Properties.Empty, new[] { ACBuiltInStateTypeCategories.Warning, ACBuiltInStateTypeCategories.DoorStateOpen });
 
         /// <summary>
-        /// The locked and unlocked states both use the DoorStateLocked category. They differ in id
-        /// and icon.
+        /// The locked state uses the DoorStateLocked category and the unlocked state uses the
+        /// DoorStateUnlocked category. They also differ in id and icon.
         /// </summary>
         internal static ACStateType LockStateLocked = new ACStateType("LockStateLocked", DoorPhysicalStateDescription.DoorLocked, ACBuiltInIconKeys.DoorClosedLocked, Properties.Empty, new[] { ACBuiltInStateTypeCategories.DoorStateLocked });
 
-        internal static ACStateType LockStateUnlocked = new ACStateType("LockStateUnlocked", DoorPhysicalStateDescription.DoorUnlocked, ACBuiltInIconKeys.DoorClosedUnlocked, Properties.Empty, new[] { ACBuiltInStateTypeCategories.DoorStateLocked });
+        internal static ACStateType LockStateUnlocked = new ACStateType("LockStateUnlocked", DoorPhysicalStateDescription.DoorUnlocked, ACBuiltInIconKeys.DoorClosedUnlocked, Properties.Empty, new[] { ACBuiltInStateTypeCategories.DoorStateUnlocked });
         #endregion
 
         #region
