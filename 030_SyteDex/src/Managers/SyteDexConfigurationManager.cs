@@ -210,8 +210,9 @@ namespace SyteDex.Managers
 
                 
                 
-                // _serverItem is not reset, so its Children list keeps the controllers added by
-                // earlier builds as well.
+                // _serverItem is kept, but its Children list is emptied so that the controllers
+                // added by earlier builds are not added again.
+                _serverItem.Children.Clear();
                 BuildHardwareDictionary();  
             }
             catch (Exception ex)
@@ -231,9 +232,9 @@ namespace SyteDex.Managers
         /// </summary>
         internal void UnloadConfiguration()
         {
-            // Only a read lock is held here, even though this method replaces _serverItem and
+            // The write lock is held here because this method replaces _serverItem and
             // clears the dictionary.
-            _configLock.EnterReadLock();
+            _configLock.EnterWriteLock();
             try
             {
                 Stopwatch sw = new Stopwatch();
@@ -256,7 +257,7 @@ namespace SyteDex.Managers
             }
             finally
             {
-                _configLock.ExitReadLock();
+                _configLock.ExitWriteLock();
             }
         }
 
@@ -609,8 +610,8 @@ namespace SyteDex.Managers
             //Link Access Points
             foreach (ACUnit unit in hardware.Where(u => (u.InstanceTypeId != "Door" && u.InstanceTypeId != "Assa Door" && u.InstanceTypeId != "SubController" && u.InstanceTypeId != "Controller" && u.InstanceTypeId != "Server")))
             {
-                ConfigurationItem parent = _configurationItems[unit.ParentUnitId];
-                if (parent.GetType() == typeof(DoorItem))
+                ConfigurationItem parent;
+                if (_configurationItems.TryGetValue(unit.ParentUnitId, out parent) && parent.GetType() == typeof(DoorItem))
                 {
                     AccessPointItem point = new AccessPointItem(unit.Id, String.IsNullOrEmpty(unit.Name) ? unit.Id : unit.Name, parent as DoorItem, parent.ID, true);
                     _configurationItems.Add(point.ID, point);
