@@ -189,6 +189,7 @@ namespace SyteDex.Managers
                 _system.ConfigurationManager.ServerItem.State = ConnectionState.Shutdown;
                 Running = false;
                 _client.Close();
+                _client = null;
             }
             catch (Exception ex)
             {
@@ -285,11 +286,12 @@ namespace SyteDex.Managers
         {
             try
             {
-                // A new 1024-byte buffer is used per read and handed over as async state. Chunks
-                // larger than this arrive over several reads and are joined in _dataBuffer.
+                // A new 1024-byte buffer is used per read and handed over as async state with the
+                // client. Chunks larger than this arrive over several reads and are joined in _dataBuffer.
                 byte[] buffer = new byte[1024];
+                TcpClient readClient = _client;
 
-                _client.GetStream().BeginRead(buffer, 0, buffer.Length, finishRead, buffer);
+                readClient.GetStream().BeginRead(buffer, 0, buffer.Length, finishRead, new object[] { readClient, buffer });
             }
             catch (SocketException webex)
             {
@@ -308,19 +310,28 @@ namespace SyteDex.Managers
 
         private void FinishRead(IAsyncResult iar)
         {
+            TcpClient readClient = null;
+            bool closedByPeer = false;
             try
             {
-                if (_client.Connected)
+                object[] readState = (object[])iar.AsyncState;
+                readClient = (TcpClient)readState[0];
+
+                if (readClient.Connected)
                 {
-                    int bytesRead = _client.GetStream().EndRead(iar);
+                    int bytesRead = readClient.GetStream().EndRead(iar);
+                    closedByPeer = bytesRead == 0;
                     byte[] data = new byte[bytesRead];
 
-                    // Only the bytesRead bytes are copied. A read of 0 bytes adds nothing but
-                    // still runs ParseResponse.
-                    Array.Copy((byte[])iar.AsyncState, data, bytesRead);
+                    // Only the bytesRead bytes are copied. A read of 0 bytes means the server
+                    // closed the link, so it is not parsed and is reported as a drop below.
+                    Array.Copy((byte[])readState[1], data, bytesRead);
 
                     _dataBuffer.AddRange(data);
-                    ParseResponse();
+                    if (!closedByPeer)
+                    {
+                        ParseResponse();
+                    }
                 }
             }
             catch (SocketException webex)
@@ -338,9 +349,13 @@ namespace SyteDex.Managers
             }
             finally
             {
-                // Another read is chained only while the socket reports connected. Otherwise the
-                // drop is reported here, unless the state is Shutdown.
-                if (_client != null && _client.Connected)
+                // Another read is chained only while the socket reports connected and the server
+                // has not closed it. Otherwise the drop is reported here, unless the state is Shutdown.
+                if (readClient != _client)
+                {
+                    // A read on a replaced client ends here; the current client has its own read chain.
+                }
+                else if (!closedByPeer && _client != null && _client.Connected)
                 {
                     BeginRead();
                 }
@@ -426,6 +441,10 @@ namespace SyteDex.Managers
             {
                 _system.ConfigurationManager.ServerItem.State = ConnectionState.Disconnected;
                 _system.StateManager.UpdateServerState();
+                if (_client != null)
+                {
+                    _client.Close();
+                }
                 _client = null;
             }
 
@@ -441,6 +460,7 @@ namespace SyteDex.Managers
             // Reading has to start before the state becomes Connected. The server replies to the
             // commands queued below on this socket.
             _heartbeatRequestCount = 0;
+            CommandSent = false;
             BeginRead();
 
             _system.ConfigurationManager.ServerItem.State = ConnectionState.Connected;
