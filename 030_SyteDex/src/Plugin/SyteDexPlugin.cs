@@ -96,9 +96,8 @@ namespace SyteDex.Plugin
                     /*NOT IN USE*/
                     switch (p.Key)
                     {
-                        // These cases never match the lowercase keys defined in Init, so in
-                        // practice no property is rejected.
-                        case "Address":
+                        // Cases must match the lowercase keys defined in Init.
+                        case "address":
                             {
                                 if (string.IsNullOrWhiteSpace(p.Value))
                                 {
