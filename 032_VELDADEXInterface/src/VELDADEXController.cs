@@ -238,8 +238,8 @@ namespace VELDADEXInterface
 
                 try
                 {
-                    // Commands are taken under _commandListLock while QueueCommand adds under
-                    // _processingCommandsLock; both guard the same queue.
+                    // Commands are taken under _commandListLock, and QueueCommand adds under
+                    // the same lock.
                     lock (_commandListLock)
                     {
                         if (_commandQueue.Count > 0)
@@ -480,7 +480,7 @@ namespace VELDADEXInterface
         /// </summary>
         internal void QueueCommand(ISCommand cmd)
         {
-            lock (_processingCommandsLock)
+            lock (_commandListLock)
             {
                 _commandQueue.Enqueue(cmd);
             }
@@ -493,15 +493,17 @@ namespace VELDADEXInterface
         private void VeldadexDataReceived(object sender)
         {
             ISSocket socket = (ISSocket)sender;
+            bool ownsFlag = false;
 
             try
             {
                 // The flag keeps a second DataAvailable callback on the same socket from parsing
-                // the same buffer at once; that callback returns without work and the finally
-                // still clears the flag.
+                // the same buffer at once; that callback returns without work and only the
+                // callback that set the flag clears it.
                 if (!socket.ProcessingData)
                 {
                     socket.ProcessingData = true;
+                    ownsFlag = true;
 
                     byte[] bufferpmp = socket.ReceivedDataBuffer.ToArray();
                     int ndx = -1;
@@ -550,7 +552,8 @@ namespace VELDADEXInterface
             }
             finally
             {
-                socket.ProcessingData = false;
+                if (ownsFlag)
+                    socket.ProcessingData = false;
             }
         }
 
@@ -1159,8 +1162,8 @@ namespace VELDADEXInterface
             List<byte> buffer = new List<byte>();
 
             byte header = BitConverter.IsLittleEndian ? (byte)0x81 : (byte)0x80;
-            // 34 bytes = 9 header + 20 common + DOP ID (1) + floor (2) + a 4-byte constant of 1.
-            uint lengthTotal = 34;
+            // 36 bytes = 9 header + 20 common + DOP ID (1) + floor (2) + a 4-byte constant of 1.
+            uint lengthTotal = 36;
             ushort destAddress = 0x8002;
             ushort sourceAddress = 0x8003;
 
