@@ -32,8 +32,7 @@ namespace UCommon.AccessControl
             string[] values = s.Split(' ');
             if (values.Length == 16)
             {
-                // If a field fails int.Parse, the error is swallowed and the partly filled format
-                // is returned, not null.
+                // If a field fails int.Parse, the error is swallowed and null is returned.
                 try
                 {
                     f = new CardFormat();
@@ -46,7 +45,7 @@ namespace UCommon.AccessControl
                     f.IssueCodebits = int.Parse(values[14]);
                     f.IssueCodeOffset = int.Parse(values[15]);
                 }
-                catch (Exception) { }
+                catch (Exception) { f = null; }
             }
             return f;
         }
