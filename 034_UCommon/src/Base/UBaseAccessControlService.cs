@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Data.Common;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Numerics;
@@ -387,7 +388,7 @@ namespace UCommon.Base
                 IntervalDateEnum dayFlags = (IntervalDateEnum)(intervalFlags << 8);
 
                 DateTime td;
-                if (DateTime.TryParse(string.Format("{0}-{1}-{2} 00:00:00", mon, day, year), out td))
+                if (DateTime.TryParseExact(string.Format("{0}-{1}-{2} 00:00:00", mon, day, year), "M-d-yyyy HH:mm:ss", CultureInfo.InvariantCulture, DateTimeStyles.None, out td))
                 {
                     holiday = new Holiday();
                     holiday.StartDate = td;
@@ -643,7 +644,7 @@ namespace UCommon.Base
                                             uint sAclControllerId = UInt32.Parse(line[1]);
                                             controllerId = sAclControllerId;
 
-                                            int sAclId = Int32.Parse(line[1]);
+                                            int sAclId = Int32.Parse(line[2]);
                                             String cAddrSingle = $"{DriverId}.{sAclControllerId}";
                                             dbCmd.CommandText = $"SELECT region_id from regions where address = '{cAddrSingle}';";
                                             int regionIdSingle = Convert.ToInt32(dbCmd.ExecuteScalar());
@@ -884,8 +885,11 @@ namespace UCommon.Base
 
                                         AccessPoint ap = new AccessPoint();
                                         Reader rdr = readers.FirstOrDefault(z => z.SubController == subControllerAddress && z.DeviceAddress == deviceAddress);
-                                        rdr.DefaultReaderMode = onlineMode;
-                                        rdr.OfflineReaderMode = offlineMode;
+                                        if (rdr != null)
+                                        {
+                                            rdr.DefaultReaderMode = onlineMode;
+                                            rdr.OfflineReaderMode = offlineMode;
+                                        }
 
                                         ap.ReaderIn = rdr;
                                         ap.ID = accessPoint;
