@@ -193,16 +193,23 @@ namespace UCommon.Base
 
                     if (t is Task<HttpListenerContext>)
                     {
-                        var context = (t as Task<HttpListenerContext>).Result;
                         requests.Add(this.WebRequestListener.GetContextAsync());
+                        try
+                        {
+                            var context = (t as Task<HttpListenerContext>).Result;
 
-                        if(context.Request.IsWebSocketRequest)
-                        {
-                            requests.Add(this.ProcessWebSocketRequest(context));
+                            if(context.Request.IsWebSocketRequest)
+                            {
+                                requests.Add(this.ProcessWebSocketRequest(context));
+                            }
+                            else
+                            {
+                                ProcessHttpRequest(context);
+                            }
                         }
-                        else
+                        catch (Exception ex)
                         {
-                            ProcessHttpRequest(context);
+                            Logger.Error(ex);
                         }
                         
                     }
