@@ -9,7 +9,7 @@ namespace UCommon.Enum
     {
         None = 0,
         Baud_9600 = 9600,
-        Baud_19200 = 19000,
+        Baud_19200 = 19_200,
         Baud_38400 = 38_400,
         Baud_57600 = 57_600,
         Baud_115200 = 115_200,
