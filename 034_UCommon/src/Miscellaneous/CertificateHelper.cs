@@ -48,11 +48,13 @@ namespace UCommon.Miscellaneous
 
                     var certificate = request.CreateSelfSigned(new DateTimeOffset(DateTime.UtcNow.AddDays(-1)), new DateTimeOffset(DateTime.UtcNow.AddDays(3650)));
 
-                    res = certificate.Export(X509ContentType.Pfx, password);
+                    var pfx = certificate.Export(X509ContentType.Pfx, password);
 
-                    File.WriteAllBytes(path, certificate.Export(X509ContentType.Pfx, password));
+                    File.WriteAllBytes(path, pfx);
 
                     File.SetAttributes(path, FileAttributes.ReadOnly);
+
+                    res = pfx;
                 }
             }
             catch (Exception e)
