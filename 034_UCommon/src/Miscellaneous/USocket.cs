@@ -256,9 +256,9 @@ namespace UCommon.Miscellaneous
             try {
                 // Uses the plain network stream when TLS is enabled but no SslStream exists yet.
                 if (SSLEnabled && _sslStream != null)
-                    _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, _sslStream);
+                    _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create<object, byte[]>(_sslStream, dataToSend));
                 else
-                    Connection.GetStream().BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, this.Connection);
+                    Connection.GetStream().BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create<object, byte[]>(this.Connection, dataToSend));
             }
             catch (Exception ex) {
                 // Clearing _sending lets the next poke retry the same head buffer.
@@ -304,11 +304,18 @@ namespace UCommon.Miscellaneous
                 else
                     bytesRead = Connection.GetStream().EndRead(iar);
 
+                if (bytesRead == 0) {
+                    if (DisconnectedEvent != null)
+                        DisconnectedEvent(this, null);
+                    return;
+                }
+
                 // Get Actual length of data
                 byte[] receivedBytes = new byte[bytesRead];
                 Array.Copy(_lastData, 0, receivedBytes, 0, bytesRead);
                 AddToReceivedBuffer(receivedBytes);
-                DataAvailable(this, null);
+                if (DataAvailable != null)
+                    DataAvailable(this, null);
                 if(Connected)
                     BeginRead(); // continue listening for this socket client
             }
@@ -329,16 +336,19 @@ namespace UCommon.Miscellaneous
             // The finally always clears _sending and pokes again if more is queued, so the queue
             // drains without another Enqueue.
             try {
+                var writeState = (Tuple<object, byte[]>)iar.AsyncState;
                 if (SSLEnabled) {
                     if (SSLEnabled)
                         _sslStream.EndWrite(iar);
                 } else {
-                    ((TcpClient)iar.AsyncState).GetStream().EndWrite(iar);
+                    ((TcpClient)writeState.Item1).GetStream().EndWrite(iar);
                 }
                 lock (_commandQueueLock)
                 {
-                    _sendQueue.TryDequeue(out var dataSent);
-                    Logger.Trace($"{HostName} - Sent Data - {UConverter.ByteArrayToHexString(dataSent)}");
+                    if (_sendQueue.TryPeek(out var head) && ReferenceEquals(head, writeState.Item2)) {
+                        _sendQueue.TryDequeue(out var dataSent);
+                        Logger.Trace($"{HostName} - Sent Data - {UConverter.ByteArrayToHexString(dataSent)}");
+                    }
                 }
             }
             catch (Exception ex) {
