@@ -135,7 +135,8 @@ namespace UCommon
                 }
                 catch (Exception e)
                 {
-                    var s = e.Message;
+                    Logger.Error(e, "Unable to set the application role.");
+                    throw;
                 }
             }
         }
