@@ -65,7 +65,7 @@ namespace UCommon
 
         public static string HexToDecimalString(string hex)
         {
-            return BigInteger.Parse(hex, System.Globalization.NumberStyles.HexNumber).ToString();
+            return BigInteger.Parse("0" + hex, System.Globalization.NumberStyles.HexNumber).ToString();
         }
 
         public static string ByteArrayToBinaryString(byte[] bytes)
