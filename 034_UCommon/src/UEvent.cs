@@ -55,6 +55,8 @@ namespace UCommon
             this.FacilityCode = String.Copy(copyFrom.FacilityCode);
             this.CardNumber = String.Copy(copyFrom.CardNumber);
             this.PersonnelID = String.Copy(copyFrom.PersonnelID);
+            this.Source = copyFrom.Source;
+            this.ExtraData = copyFrom.ExtraData == null ? null : new Dictionary<string, string>(copyFrom.ExtraData, copyFrom.ExtraData.Comparer);
         }
 
         public UEventArgs()
