@@ -80,6 +80,7 @@ namespace DalleMex.Alocity
                             payload = reader.ReadToEnd();
                             Logger.Trace($"Received callback - Requester : {requester} - Request URI : {request.Url}  - Payload : {payload} ");
                         }
+                        context.Response.Close();
                     }
 
                     catch (HttpListenerException wex)
@@ -101,7 +102,6 @@ namespace DalleMex.Alocity
             catch (Exception ex)
             {
                 Logger.Error(ex);
-                throw ex;
             }
         }
 
