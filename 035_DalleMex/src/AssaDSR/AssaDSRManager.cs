@@ -406,7 +406,7 @@ namespace DalleMex.AssaDSR
             catch (Exception ex)
             {
                 Logger.Error(ex);
-                throw ex;
+                return;
             }
         }
 
