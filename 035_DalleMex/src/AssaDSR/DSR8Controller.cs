@@ -367,7 +367,7 @@ namespace DalleMex.AssaDSR
                 var userListClone = new List<string>();
                 var userIdsCache = new List<User>();
                 var authIdsCache = new List<AssaAbloyAccessControlInterface8.Authorization>();
-                var ids = AccessControlClient.getUserIds();
+                var ids = AccessControlClient.getUserIds() ?? new string[0];
                 var authIds = AccessControlClient.getAuthorizationIds();
                 if (ids != null)
                 {
@@ -1502,9 +1502,9 @@ namespace DalleMex.AssaDSR
 
             // Keeps only the last numBits bits of the raw value. For example, raw "1F" becomes
             // "00011111", and numBits 5 leaves "11111". If numBits is larger than the bit string
-            // length, Substring throws; if it is -1 because no bit count was logged, Substring
-            // also throws.
-            var card = cardRaw2.Substring(cardRaw2.Length - numBits);
+            // length, Substring throws; if it is -1 because no bit count was logged, the whole
+            // bit string is kept.
+            var card = numBits < 0 ? cardRaw2 : cardRaw2.Substring(cardRaw2.Length - numBits);
 
             var cardPatterns = AssaCardFormats.FindAll(x => x.NumBits == numBits);
             if (cardPatterns != null && cardPatterns.Count > 0)
@@ -1838,6 +1838,18 @@ namespace DalleMex.AssaDSR
             return new DsrUUID { requestId = Guid.NewGuid().ToString() };
         }
 
+        private void SaveAccessPointMode(AccessPointMode mode, bool isNew)
+        {
+            if (isNew)
+            {
+                AccessControlClient.addAccessPointMode(mode, GenerateRequestID());
+            }
+            else
+            {
+                AccessControlClient.modifyAccessPointMode(mode, GenerateRequestID());
+            }
+        }
+
         private List<string> GenerateUserAcls(Personnel p, bool isVip)
         {
             var tempAcls = new List<string>();
@@ -1888,9 +1900,10 @@ namespace DalleMex.AssaDSR
 
                     var events = new List<DsrLogEntry>();
 
-                    // The indexer throws KeyNotFoundException when the lock is not in DSRLocks
-                    // yet. The catch block logs it and no logs are fetched.
-                    var lockInfo = DSRLocks[lockId];
+                    // A lock that is not in DSRLocks yet has no last event time, so all of its
+                    // new logs are kept.
+                    DSRLockInfo lockInfo;
+                    DSRLocks.TryGetValue(lockId, out lockInfo);
                     foreach (var logEntry in logEvents ?? new LogEntry[0])
                     {
                         var processedEntry = ProcessLogEntry(logEntry);
@@ -1901,7 +1914,7 @@ namespace DalleMex.AssaDSR
                             if (processedEntry.EventCode != null)
                             {
                                 // override the last event time to the time it checked 
-                                if (lockTime < lockInfo.LastEventTime && !lockInfo.IsWifi)
+                                if (lockInfo != null && lockTime < lockInfo.LastEventTime && !lockInfo.IsWifi)
                                 {
 
                                     DSRLocks[lockId].LastEventTime = processedEntry.EventTime;
@@ -1909,7 +1922,7 @@ namespace DalleMex.AssaDSR
 
                                 // Entries older than the lock's last event time are dropped.
                                 // Entries with equal time are kept.
-                                if (DSRLocks[lockId].LastEventTime <= processedEntry.EventTime)
+                                if (lockInfo == null || DSRLocks[lockId].LastEventTime <= processedEntry.EventTime)
                                 {
                                     events.Add(processedEntry);
                                 }
@@ -2133,7 +2146,7 @@ namespace DalleMex.AssaDSR
                         case LogCode.BATTERY_DEPLETED: retLogEntry.EventCode = AssaLogCode.BATTERY_DEPLETED; break;
                         case LogCode.BATTERY_REPLACED: retLogEntry.EventCode = AssaLogCode.BATTERY_REPLACED; break;
                         case LogCode.MODE_PANIC: retLogEntry.EventCode = AssaLogCode.MODE_PANIC; break;
-                        case LogCode.MODE_PASSAGE_USER: retLogEntry.EventCode = AssaLogCode.ACCESS_DENIED_PASSAGE; break;
+                        case LogCode.MODE_PASSAGE_USER: retLogEntry.EventCode = AssaLogCode.MODE_PASSAGE_USER; break;
                         case LogCode.MODE_PASSAGE_TIMED: retLogEntry.EventCode = AssaLogCode.MODE_PASSAGE_TIMED; break;
                         case LogCode.MODE_PASSAGE: retLogEntry.EventCode = AssaLogCode.MODE_PASSAGE; break;
                         case LogCode.MODE_PANIC_END: retLogEntry.EventCode = AssaLogCode.MODE_PANIC_END; break;
@@ -2207,14 +2220,16 @@ namespace DalleMex.AssaDSR
                     foreach (var ap in currentApModes)
                     {
                         // The door is taken out of other always-on modes so that they do not
-                        // conflict with the new mode. Only the local copy is changed here.
+                        // conflict with the new mode. Each changed mode is written back to the router.
                         if (ap.scheduleId == ALWAYS_TIME_SCHEDULE && ap.id != scheduledModeID)
                         {
                             if (ap.accessPointIds != null && ap.accessPointIds.Contains(doorID))
                             {
+                                doorList.Clear();
                                 doorList.AddRange(ap.accessPointIds);
                                 doorList.Remove(doorID);
                                 ap.accessPointIds = doorList.ToArray();
+                                AccessControlClient.modifyAccessPointMode(ap, GenerateRequestID());
                             }
                         }
                         else if (ap.id == scheduledModeID)
@@ -2282,26 +2297,31 @@ namespace DalleMex.AssaDSR
                         newEntry = false;
                         AccessControlClient.@lock(doorID);
                         break;
-                    // The access mode types are set only on the local object, and the door is then
-                    // locked.
+                    // The access mode types are set on the mode, which is saved to the router, and
+                    // the door is then locked.
                     case ReaderMode.ACCESS1_MODE:
                         tempMode.accessPointModeType = AccessPointModeType.ACCESSMODE_PRIMARY;
+                        SaveAccessPointMode(tempMode, newEntry);
                         AccessControlClient.@lock(doorID);
                         break;
                     case ReaderMode.OR_MODE:
                         tempMode.accessPointModeType = AccessPointModeType.ACCESSMODE_PRIMARY_OR_SECONDARY;
+                        SaveAccessPointMode(tempMode, newEntry);
                         AccessControlClient.@lock(doorID);
                         break;
                     case ReaderMode.AND_MODE:
                         tempMode.accessPointModeType = AccessPointModeType.ACCESSMODE_PRIMARY_THEN_SECONDARY;
+                        SaveAccessPointMode(tempMode, newEntry);
                         AccessControlClient.@lock(doorID);
                         break;
                     case ReaderMode.TWO_READER_UNLOCK_MODE:
                         tempMode.accessPointModeType = AccessPointModeType.ACCESSMODE_PRIMARY_AND_SECONDARY;
+                        SaveAccessPointMode(tempMode, newEntry);
                         AccessControlClient.@lock(doorID);
                         break;
                     case ReaderMode.FIRST_PERSON_THROUGH:
                         tempMode.accessPointModeType = AccessPointModeType.FIRST_PERSON_THROUGH;
+                        SaveAccessPointMode(tempMode, newEntry);
                         AccessControlClient.@lock(doorID);
                         break;
                 }
