@@ -109,7 +109,7 @@ namespace DalleMex.AssaDSR
                     // 1) the id is data[15], start data[16], stop data[17], holiday flag data[18]
                     // and the day flags data[19] to data[25]. The loop stops when the row is too
                     // short to start another interval, and at most 12 intervals are read.
-                    if ((data as string[]).Length < 4 + (11 * i))
+                    if ((data as string[]).Length < 15 + (11 * i))
                         break;
                     int intervalId = int.Parse(data[4 + (11 * i)]);
                     int tStart = int.Parse(data[5 + (11 * i)]);
@@ -535,11 +535,12 @@ namespace DalleMex.AssaDSR
                             // command still counts as known, but nothing changes.
                             if (dtDevices.Rows.Count == 2)
                             {
-                                string subALockId = Convert.ToString(dtDevices.Rows[0]["alarm_mm"]);
-                                string subBLockId = Convert.ToString(dtDevices.Rows[1]["alarm_mm"]);
+                                int aRow = Convert.ToString(dtDevices.Rows[0]["address"]).Equals($"{DriverId}.{controllerId}.{subcontrollerA}.R1", StringComparison.OrdinalIgnoreCase) ? 0 : 1;
+                                string subALockId = Convert.ToString(dtDevices.Rows[aRow]["alarm_mm"]);
+                                string subBLockId = Convert.ToString(dtDevices.Rows[1 - aRow]["alarm_mm"]);
 
-                                string readerAAddress = Convert.ToString(dtDevices.Rows[0]["address"]);
-                                string readerBAddress = Convert.ToString(dtDevices.Rows[1]["address"]);
+                                string readerAAddress = Convert.ToString(dtDevices.Rows[aRow]["address"]);
+                                string readerBAddress = Convert.ToString(dtDevices.Rows[1 - aRow]["address"]);
 
 
                                 Logger.Info("Swapping Locks... Command : " + String.Join(" ", splitString));
