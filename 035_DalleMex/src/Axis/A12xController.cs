@@ -62,7 +62,7 @@ namespace DalleMex.Axis
                 // address and sub-controller, so two wires with the same address on different
                 // sub-controllers are kept apart. This dereferences onlyDoor, so it assumes the
                 // list holds a door with ID 0.
-                Input door_Input = inputs.FirstOrDefault(z => z.DeviceAddress == onlyDoor.DoorContact.DeviceAddress &&
+                Input door_Input = onlyDoor.DoorContact == null ? null : inputs.FirstOrDefault(z => z.DeviceAddress == onlyDoor.DoorContact.DeviceAddress &&
                                                              z.SubController == onlyDoor.DoorContact.SubController);
 
                 Output door_Output = outputs.FirstOrDefault(z => z.DeviceAddress == onlyDoor.DoorStrike.DeviceAddress &&
