@@ -96,7 +96,7 @@ namespace DalleMex.Axis
                            ExtendedAccessTime = door.ExtendedStrikeDuration != 0 ? $"PT{door.ExtendedStrikeDuration}S" : $"PT{door.StrikeDuration + 2}S",
                            PreAlarmTime = $"PT{0}S",
                            OpenTooLongTime = $"PT{door.DoorHeldTime}S",
-                           ExtendedOpenTooLongTime = door.ExtendedStrikeDuration != 0 ? $"PT{door.ExtendedDoorHeldTime}S" : $"PT{door.DoorHeldTime + 2}S",
+                           ExtendedOpenTooLongTime = door.ExtendedDoorHeldTime != 0 ? $"PT{door.ExtendedDoorHeldTime}S" : $"PT{door.DoorHeldTime + 2}S",
                            HeartbeatInterval = $"PT{600}S",
                            DefaultPriority = "",
                            PriorityConfiguration = "",
