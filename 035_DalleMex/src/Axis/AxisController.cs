@@ -2373,7 +2373,7 @@ namespace DalleMex.Axis
                                         {
                                             // The raw card value is hex. For example, "1A2B" is
                                             // parsed as 6699.
-                                            uint tempHexCardNumber = Convert.ToUInt32(cardData["Value"].ToString(), 16);
+                                            ulong tempHexCardNumber = Convert.ToUInt64(cardData["Value"].ToString(), 16);
                                             deniedCardNumber = tempHexCardNumber.ToString();
 
                                         }
