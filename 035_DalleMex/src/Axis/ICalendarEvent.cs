@@ -26,7 +26,7 @@ namespace DalleMex.Axis
         {
             // 1970-01-01 は Zero DateTime であること
             return $"BEGIN:VEVENT\nSUMMARY:{Summary}\nDTSTART:{DTStart:19700101THHmmss}\nDTEND:{DTEnd:19700101THHmmss}\n" +
-                (string.IsNullOrEmpty(RecurrenceRule) ? string.Empty : "RRULE:FREQ=WEEKLY;BYDAY=\n") +
+                (string.IsNullOrEmpty(RecurrenceRule) ? string.Empty : "RRULE:FREQ=WEEKLY;BYDAY=" + RecurrenceRule + "\n") +
                 (RecurrenceDate.Count == 0 ? string.Empty : "RDATE;VALUE=DATE:" + string.Join(",", RecurrenceDate) + "\n") +
                 "END:VEVENT\n";
         }
