@@ -48,6 +48,7 @@ namespace DalleMex.Milestone
 		private Timer _alarmPollTimer;
 		private Timer _tcpServerTimer;
 		private bool _disposed = false;
+		private volatile bool _listenerActive = false;
 		private Regex NUMERIC = new Regex("[^0-9]"); //used to strip out non-numeric characters
 		private static IniFile _iniFile = null;
 		private long _lastEventID;
@@ -147,6 +148,7 @@ namespace DalleMex.Milestone
 			eventTimerCallback = new TimerCallback(Instance.PollDatabaseForEvents);
 			alarmTimerCallback = new TimerCallback(Instance.PollDatabaseForAlarms);
 			tcpServerTimerCallback = new TimerCallback(Instance.ConnectedClientWatcher);
+			_listenerActive = true;
 			_pollTimer = new Timer(tcb, null, TIMER_START_DELAY, Timeout.Infinite);
 			_eventPollTimer = new Timer(eventTimerCallback, null, TIMER_START_DELAY, Timeout.Infinite);
 			_alarmPollTimer = new Timer(alarmTimerCallback, null, TIMER_START_DELAY, Timeout.Infinite);
@@ -157,6 +159,11 @@ namespace DalleMex.Milestone
 		{
 			try
 			{
+				_listenerActive = false;
+				_pollTimer?.Change(Timeout.Infinite, Timeout.Infinite);
+				_eventPollTimer?.Change(Timeout.Infinite, Timeout.Infinite);
+				_alarmPollTimer?.Change(Timeout.Infinite, Timeout.Infinite);
+				_tcpServerTimer?.Change(Timeout.Infinite, Timeout.Infinite);
 				_tcpServer.Stop();
 				_tcpServer.NewConnection -= ACMNewConnection;
 
@@ -195,7 +202,7 @@ namespace DalleMex.Milestone
 		}
 		private void ConnectedClientWatcher(object placeholder)
 		{
-			if (!_tcpServer.ListenerRunning)
+			if (_listenerActive && !_tcpServer.ListenerRunning)
 			{
 				_tcpServer.Start();
 			}
@@ -218,7 +225,7 @@ namespace DalleMex.Milestone
 			finally
 			{
 				// start the timer from the beginning
-				_tcpServerTimer.Change(30, Timeout.Infinite);
+				if (_listenerActive) _tcpServerTimer.Change(30, Timeout.Infinite);
 			}
 		}
 		private void CommandWatcher(object placeholderObject)
@@ -326,7 +333,7 @@ namespace DalleMex.Milestone
 			finally
 			{
 				// reset the poll timer
-				_pollTimer.Change(COMMANDWATCHER_HEARTBEAT, Timeout.Infinite);
+				if (_listenerActive) _pollTimer.Change(COMMANDWATCHER_HEARTBEAT, Timeout.Infinite);
 			}
 		}
 		internal void SendPersonnelData(string serverID)
@@ -595,7 +602,7 @@ namespace DalleMex.Milestone
 					Logger.Info($"ACMDataReceived() - {Encoding.UTF8.GetString(data)}");
 					var messages = Encoding.UTF8.GetString(data).Split('\0');
 					
-					foreach (string message in messages)
+					foreach (string message in messages.Take(messages.Length - 1))
 					{
 						if (message.Contains("RC600"))
 						{
@@ -641,7 +648,7 @@ namespace DalleMex.Milestone
 							// remove the processed message from the buffer
 							if (!string.IsNullOrEmpty(message))
 							{
-								socket.RemoveFromBuffer(0, message.Length + 1);
+								socket.RemoveFromBuffer(0, Encoding.UTF8.GetByteCount(message) + 1);
 							}
 						}
 					}
@@ -782,7 +789,7 @@ namespace DalleMex.Milestone
 			finally
 			{
 				// reset the poll timer
-				_eventPollTimer.Change(COMMANDWATCHER_HEARTBEAT, Timeout.Infinite);
+				if (_listenerActive) _eventPollTimer.Change(COMMANDWATCHER_HEARTBEAT, Timeout.Infinite);
 			}
 		}
 		private void PollDatabaseForAlarms(object someObject)
@@ -846,7 +853,7 @@ namespace DalleMex.Milestone
 			finally
 			{
 				// reset the poll timer
-				_alarmPollTimer.Change(COMMANDWATCHER_HEARTBEAT, Timeout.Infinite);
+				if (_listenerActive) _alarmPollTimer.Change(COMMANDWATCHER_HEARTBEAT, Timeout.Infinite);
 			}
 		}
 
@@ -1309,6 +1316,7 @@ namespace DalleMex.Milestone
 				string contact = string.Empty;
 				string strike = string.Empty;
 
+				status = 0;
 				if ((int)row["Door_Contact_Sub_Controller"] >= 0)
 				{
 					contact = $"{row["ControllerAddress"]}.{row["Door_Contact_Sub_Controller"]}.I{row["Door_Contact_Address"]}";
@@ -1451,6 +1459,7 @@ namespace DalleMex.Milestone
 						{
 							if (row != null)
 							{
+								status = ISLibFunctions.Get_Dev_Status(Convert.ToString(row["Address"]));
 								string s = $"{"RR003"}|{DateTime.Now.ToString(ACM_DATE_TIME_STRING)}|{row["Sub_Controller_Address"]}|{row["Address"]}|{ row["Description"]}|{status}|{string.Empty}";
 								SendToACM(s);
 							}
@@ -1509,6 +1518,7 @@ namespace DalleMex.Milestone
 				int rexSub = Convert.ToInt32(row["REX1_Sub_Controller"]);
 				int rexSub2 = Convert.ToInt32(row["REX2_Sub_Controller"]);
 
+				status = 0;
 				if (contactSub >= 0)
 				{
 					contact = $"{row["ControllerAddress"]}.{row["Door_Contact_Sub_Controller"]}.I{row["Door_Contact_Address"]}";
