@@ -391,11 +391,11 @@ namespace DalleMex.Milestone
             {
                 if (SSLEnabled && _sslStream != null)
                 {
-                    _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, _sslStream);
+                    _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create(Connection, dataToSend));
                 }
                 else
                 {
-                    Connection.GetStream().BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Connection);
+                    Connection.GetStream().BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create(Connection, dataToSend));
                 }
             }
             catch (Exception e)
@@ -450,8 +450,8 @@ namespace DalleMex.Milestone
                 {
                     readCount = Connection.GetStream().EndRead(iar);
                 }
-                // A zero read means the peer closed; no data is raised and the Connected check
-                // decides whether to read again.
+                // A zero read means the peer closed; no data is raised and no further read is
+                // started.
                 if (readCount > 0)
                 {
                     var data = new byte[readCount];
@@ -461,7 +461,7 @@ namespace DalleMex.Milestone
                     // throws and is reported as a disconnect.
                     DataAvailable(this);
                 }
-                if (Connected)
+                if (readCount > 0 && Connected)
                 {
                     BeginRead();
                 }
@@ -479,6 +479,8 @@ namespace DalleMex.Milestone
 
         private void EndWrite(IAsyncResult iar)
         {
+            var state = (Tuple<TcpClient, byte[]>)iar.AsyncState;
+            bool current = true;
             try
             {
                 if (SSLEnabled)
@@ -490,15 +492,19 @@ namespace DalleMex.Milestone
                 }
                 else
                 {
-                    TcpClient c = (TcpClient)iar.AsyncState;
+                    TcpClient c = state.Item1;
                     c.GetStream().EndWrite(iar);
                 }
                 lock (_commandQueueLock)
                 {
-                    // The head is dequeued only after a successful write, keeping queue order one
-                    // buffer at a time.
-                    var dq = _sendQueue.Dequeue();
-                    Logger.Info($"{this.HostName} -  Sent Data - {System.Text.Encoding.UTF8.GetString(dq)}");
+                    // The head is dequeued only after a successful write of that same buffer,
+                    // keeping queue order one buffer at a time.
+                    current = _sendQueue.Count == 0 || ReferenceEquals(_sendQueue.Peek(), state.Item2);
+                    if (_sendQueue.Count > 0 && current)
+                    {
+                        var dq = _sendQueue.Dequeue();
+                        Logger.Info($"{this.HostName} -  Sent Data - {System.Text.Encoding.UTF8.GetString(dq)}");
+                    }
                 }
 
             }
@@ -513,9 +519,12 @@ namespace DalleMex.Milestone
             }
             finally
             {
-                lock (_writeLock)
+                if (current)
                 {
-                    _sending = false;
+                    lock (_writeLock)
+                    {
+                        _sending = false;
+                    }
                 }
                 // Continues draining the queue from the write completion rather than waiting for
                 // the next Enqueue.
