@@ -133,6 +133,10 @@ namespace DalleMex.Milestone
 
                 if (SSLEnabled)
                 {
+                    if (_serverCertificate == null)
+                    {
+                        _serverCertificate = new X509Certificate2(CertificatePath);
+                    }
                     socket.AuthenticateAsServer(_serverCertificate, ClientCertificateRequired, 
                         SslProtocols.None, CheckCertificateRevolcation);
                 }
