@@ -426,10 +426,19 @@ namespace DalleMex.Torus
                     if (torusCabinet != null)
                     {
                         torusCabinet.Name = name;
-                        // FindSystemTimeZoneById throws for an id unknown to Windows. The outer
-                        // catch then skips every remaining cabinet in the response. The name has
-                        // already been changed in memory by then, but not in the database.
-                        torusCabinet.TimeZone = TimeZoneInfo.FindSystemTimeZoneById(timezoneString);
+                        // FindSystemTimeZoneById throws for an id unknown to Windows. That cabinet
+                        // is then logged and skipped, and the remaining cabinets are still synced.
+                        // The name has already been changed in memory by then, but not in the
+                        // database.
+                        try
+                        {
+                            torusCabinet.TimeZone = TimeZoneInfo.FindSystemTimeZoneById(timezoneString);
+                        }
+                        catch (Exception tzEx) when (tzEx is TimeZoneNotFoundException || tzEx is InvalidTimeZoneException)
+                        {
+                            Logger.Error(tzEx);
+                            continue;
+                        }
                         int gmtOffsetField = UConverter.TimezoneToGMTOffsetField(timezoneString);
                         using (DbConnection conn = DbFactory.CreateConnection())
                         using (DbCommand cmd = DbFactory.CreateCommand())
