@@ -73,16 +73,14 @@ namespace DalleMex.Video
                     string model = device.ContainsKey("model") ? device["model"].ToString() : string.Empty;
                     string description = device["name"].ToString();
                     string serverID = device["serverId"].ToString().Trim(new char[] { '{', '}' });
-                    // Every device must have a "parameters" object, otherwise this throws and ends
-                    // the whole device loop. A missing "ptzCapabilities" key just means no PTZ
+                    // A missing "parameters" object or "ptzCapabilities" key just means no PTZ
                     // support.
-                    string ptzCapabilityString = device["parameters"]["ptzCapabilities"] == null ? string.Empty : device["parameters"]["ptzCapabilities"].ToString();
+                    string ptzCapabilityString = device["parameters"]?["ptzCapabilities"] == null ? string.Empty : device["parameters"]["ptzCapabilities"].ToString();
                     PtzCapabilities ptzCapability = PtzCapabilities.None;
-                    if (!string.IsNullOrEmpty(ptzCapabilityString))
+                    // The capability string is parsed as HanwhaPtz names or a number. An
+                    // unknown value is treated as no PTZ support.
+                    if (!string.IsNullOrEmpty(ptzCapabilityString) && Enum.TryParse(ptzCapabilityString, out HanwhaPtz hanwhaCapability))
                     {
-                        // The capability string is parsed as HanwhaPtz names or a number. An
-                        // unknown value throws and ends discovery for the remaining devices.
-                        HanwhaPtz hanwhaCapability = (HanwhaPtz)(Enum.Parse(typeof(HanwhaPtz), ptzCapabilityString));
                         // Absolute, continuous or relative movement on an axis counts as support
                         // for that axis.
                         if (hanwhaCapability.HasFlag(HanwhaPtz.AbsolutePanCapability) || hanwhaCapability.HasFlag(HanwhaPtz.ContinuousPanCapability) || hanwhaCapability.HasFlag(HanwhaPtz.RelativePanCapability)) { ptzCapability |= PtzCapabilities.Pan; }
