@@ -303,6 +303,18 @@ namespace DalleMex.Video
                             parameters.Add("controllerModel", cameraType);
                             parameters.Add("username", username);
                             parameters.Add("password", decryptedPassword);
+
+                            var dt2 = new DataTable();
+                            cmd.CommandText = "SELECT * FROM hardware_properties WHERE ADDRESS = @address;";
+                            cmd.Parameters.Clear();
+                            AddParameter(cmd, "@address", Convert.ToString(dr["address"]));
+                            sdr.Fill(dt2);
+                            foreach (DataRow dr2 in dt2.Rows)
+                            {
+                                string propName = Convert.ToString(dr2["propName"]);
+                                string intVal = Convert.ToString(dr2["stringval"]);
+                                parameters[propName] = intVal;
+                            }
                             if (!EventBuffer.ContainsKey(controllerId))
                             {
                                 EventBuffer.Add(controllerId, new ControllerEventBuffer(controllerId));
@@ -515,21 +527,22 @@ namespace DalleMex.Video
                                         string readerAddress1 = deviceAddress == null ? string.Empty : Convert.ToString(deviceAddress);
                                         if (string.IsNullOrEmpty(readerAddress1))
                                         {
-                                            cmd.CommandText = $"SELECT address from devices where sub_controller_address = '{subControllerAddress}' order by sub_controller_address asc";
+                                            cmd.CommandText = $"SELECT address from devices where sub_controller_address = '{subControllerAddress}' order by address asc";
                                             DbDataReader dr = cmd.ExecuteReader();
                                             // Device numbers start at 1 and are taken from the
                                             // text after the first 'C'. For example, C1 and C2
                                             // give C3, and C1 and C3 give C2.
                                             int i = 1;
+                                            var usedNumbers = new List<int>();
                                             while (dr.Read())
                                             {
                                                 var devAddress = Convert.ToString(dr["address"]);
                                                 var rnAddress = int.Parse(devAddress.Substring(devAddress.IndexOf("C") + 1));
-                                                if (i != rnAddress)
-                                                    break;
-                                                i++;
+                                                usedNumbers.Add(rnAddress);
                                             }
                                             dr.Close();
+                                            while (usedNumbers.Contains(i))
+                                                i++;
                                             readerAddress1 = $"{DriverId}.{evt.ControllerID}.{readerId}.C{i}";
                                             // The address uses the unpadded "C{i}" while
                                             // device_address is padded, for example "C003". The
