@@ -777,12 +777,18 @@ namespace DalleMex.Z9SDK
 
           var dnid = GetZ9Id(z);
           var rdrDev = devList.FirstOrDefault(dv => dv.Unid == dnid);
-          rdrDev.LogicalParentUnid = dev.Unid;
-          rdrDev.DevUse = DevUse.InboundReader;
+          if (rdrDev != null)
+          {
+            rdrDev.LogicalParentUnid = dev.Unid;
+            rdrDev.DevUse = DevUse.InboundReader;
+          }
           if (ap.APConfigType == AccessConfigType.Exclusive
               && ap.MasterAP != -1)
           {
-            dev.DevUse = DevUse.MixedOutBoundReader;
+            if (rdrDev != null)
+            {
+              rdrDev.DevUse = DevUse.MixedOutBoundReader;
+            }
             AccessPoint masterAp = doors.FirstOrDefault(p => p.APConfigType == AccessConfigType.Primary && p.MasterAP == ap.ID);
             if (masterAp == null)
             {
@@ -856,12 +862,12 @@ namespace DalleMex.Z9SDK
           }
         }
         db.Dev.AddRange(devList);
+        QueueDbChange(db, UCommandType.DownloadHardware);
       }
       catch (Exception exp)
       {
         Logger.Error(exp);
       }
-      QueueDbChange(db, UCommandType.DownloadHardware);
     } // void DownloadHardware
     protected override void CreateAdminAccount()
     {
