@@ -319,6 +319,8 @@ namespace DalleMex.Z9SDK
                             Actuator greenLed = new Actuator();
                             greenLed.ActuatorConfig = new ActuatorConfig();
                             Z9.Protobuf.SpCoreProtoUtil.InitRequired(greenLed.ActuatorConfig);
+                            if (reader.DeviceAddress < 0 || reader.DeviceAddress >= GREEN_LED_DDC_MAP.Length)
+                                break;
 
                             Dev greenLedDev = new Dev();
                             Z9.Protobuf.SpCoreProtoUtil.InitRequired(greenLedDev);
@@ -434,11 +436,14 @@ namespace DalleMex.Z9SDK
 
                     // Set the door on the credreader
                     var tempId = GetZ9Id(new Z9AddressUnid { DeviceType = DevType.CredReader, DeviceID = door.ReaderIn.DeviceAddress });
-                    // FirstOrDefault returns null if the reader was skipped, and the next line
-                    // then throws; the catch drops every device for this download.
+                    // FirstOrDefault returns null if the reader was skipped, and the link is
+                    // then not set.
                     var inCredReader = controllerDevices.FirstOrDefault(z => z.Unid == tempId);
-                    inCredReader.LogicalParentUnid = z9Device.Unid;
-                    inCredReader.DevUse = DevUse.DevUseCredReader;
+                    if (inCredReader != null)
+                    {
+                        inCredReader.LogicalParentUnid = z9Device.Unid;
+                        inCredReader.DevUse = DevUse.DevUseCredReader;
+                    }
 
                     // Find the matching green Prox LED in Dev list
                     var tempGreenLedId = GetZ9Id(new Z9AddressUnid { DeviceType = DevType.Actuator, DeviceID = door.ReaderIn.DeviceAddress + GREEN_LED_OFFSET });
@@ -465,10 +470,13 @@ namespace DalleMex.Z9SDK
                         {
                             tempId = GetZ9Id(new Z9AddressUnid { DeviceType = DevType.Sensor, DeviceID = door.Rex1.DeviceAddress });
                             // As with the reader, a REX input that was skipped as unmapped gives
-                            // null here and aborts the batch.
+                            // null here and is not linked.
                             var rexInput = controllerDevices.FirstOrDefault(z => z.Unid == tempId);
-                            rexInput.DevUse = DevUse.DevUseRequestToExitSensor;
-                            rexInput.LogicalParentUnid = z9Device.Unid;
+                            if (rexInput != null)
+                            {
+                                rexInput.DevUse = DevUse.DevUseRequestToExitSensor;
+                                rexInput.LogicalParentUnid = z9Device.Unid;
+                            }
                         }
                         if (door.DoorContact != null)
                         {
@@ -482,6 +490,8 @@ namespace DalleMex.Z9SDK
                         {
                             tempId = GetZ9Id(new Z9AddressUnid { DeviceType = DevType.Actuator, DeviceID = door.DoorStrike.DeviceAddress });
                             var doorStrike = controllerDevices.FirstOrDefault(z => z.Unid == tempId);
+                            if (doorStrike == null)
+                                continue;
                             doorStrike.DevUse = DevUse.DevUseDoorStrikeActuator;
                             doorStrike.LogicalParentUnid = z9Device.Unid;
                             // Pulse is cleared so the strike is driven only by the door's strike
@@ -495,6 +505,7 @@ namespace DalleMex.Z9SDK
             catch (Exception ex)
             {
                 Logger.Error(ex);
+                throw;
             }
             QueueDbChange(dbChange, UCommon.Base.UCommandType.DownloadHardware);
         }
