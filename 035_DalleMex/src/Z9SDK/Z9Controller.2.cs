@@ -256,10 +256,11 @@ namespace DalleMex.Z9SDK
                                 var doorState = r.DevState.DevAspectStates.FirstOrDefault(Ds => Ds.Key == DevAspect.DaDoorMode);
                                 if (doorState != null)
                                 {
-                                    // The same door mode is reported for every card reader in the
-                                    // configuration, not only the one that sent the record. The
-                                    // reused id variable now holds the last reader's id.
-                                    foreach (var reader in CurrentConfiguration.FindAll(c => c.DevType == DevType.CardReader))
+                                    // The door mode is reported only for the configured card reader
+                                    // that sent the record. The reused id variable now holds that
+                                    // reader's id.
+                                    foreach (var reader in CurrentConfiguration.FindAll(c => c.DevType == DevType.CardReader &&
+                                        DecodeZ9Id(c.Unid).SubControllerID == id.SubControllerID && DecodeZ9Id(c.Unid).DeviceID == id.DeviceID))
                                     {
                                         id = DecodeZ9Id(reader.Unid);
 
@@ -330,9 +331,9 @@ namespace DalleMex.Z9SDK
 
                                         if (!String.IsNullOrEmpty(Value))
                                         {
-                                            // The strike-on output is raised with the input code
-                                            // SE200, while the strike-off output uses SE201.
-                                            RaiseSingleEvent(ControllerID, (uint)id.SubControllerID, (uint)readerId, EventSource.esOutput, "SE200", Value,
+                                            // The strike-on output is raised with the output code
+                                            // SE201, the same as the strike-off output.
+                                            RaiseSingleEvent(ControllerID, (uint)id.SubControllerID, (uint)readerId, EventSource.esOutput, "SE201", Value,
                                                 UConverter.LinuxTimeToSpecificTimezone(stateStrikeON.Value.HwTime.Millis, false, PanelTimezone));
                                         }
                                     }
