@@ -437,9 +437,10 @@ namespace DalleMex.Z9SDK
             catch (Exception ex)
             {
                 Logger.Error(ex);
+                result = true;
             }
             // Inverted because result tracks failure; an exception while opening or reading the
-            // file leaves result false and therefore also returns true.
+            // file sets result and therefore returns false.
             return !result;
         }
         protected void SystemInfo()
