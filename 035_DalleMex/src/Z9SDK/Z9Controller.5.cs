@@ -170,12 +170,12 @@ namespace DalleMex.Z9SDK
 
                                 DevActionPolicyAction devAction = pAction.ExtDevActionPolicyAction;
 
-                                // The input number here is one-based within a group of 16, and the
-                                // -1 is applied after the modulo. Id 17 gives board 1, input 0. Id
-                                // 16 gives board 1, input -1.
+                                // The input number here is one-based, and the -1 is applied
+                                // before the split. Id 17 gives board 1, input 0. Id
+                                // 16 gives board 0, input 15.
                                 int id1 = int.Parse(action.CommandParameters[0]);
-                                int board = id1 / 16;
-                                int input = (id1 % 16) - 1;
+                                int board = (id1 - 1) / 16;
+                                int input = (id1 - 1) % 16;
 
                                 devAction.DevActionType = DevActionType.ArmSensorInput;
                                 devAction.DevExpression = NewDevExpression(GetZ9Id(new Z9AddressUnid { DeviceType = DevType.SngDevType, SubControllerID = board, DeviceID = input }));
@@ -645,8 +645,8 @@ namespace DalleMex.Z9SDK
 
                             // The source id is one-based within a group of 16, like ReadInput. 18
                             // gives board 1, point 1.
-                            int b = t.SourceId / 16;
-                            int p = (t.SourceId % 16) - 1;
+                            int b = (t.SourceId - 1) / 16;
+                            int p = (t.SourceId - 1) % 16;
 
                             extDevAspect.DevExpression = NewDevExpression(GetZ9Id(new Z9AddressUnid
                             {
@@ -863,10 +863,10 @@ namespace DalleMex.Z9SDK
                                     break;
                             }
 
-                            // The split is the same as for Supervisory. SourceId 16 gives board 1,
-                            // point -1.
-                            int b = t.SourceId / 16;
-                            int p = (t.SourceId % 16) - 1;
+                            // The split is the same as for Supervisory. SourceId 16 gives board 0,
+                            // point 15.
+                            int b = (t.SourceId - 1) / 16;
+                            int p = (t.SourceId - 1) % 16;
 
                             extDevAspect.DevExpression = NewDevExpression(GetZ9Id(new Z9AddressUnid { DeviceType = DevType.SngDevType, SubControllerID = b, DeviceID = p }));
 
