@@ -291,7 +291,7 @@ namespace DalleMex.Z9SDK
 
                             case (int)TriggerActionType.Tamper:
                                 {
-                                    trig = CreateEvtTrigger(policyNum, doorId, Spcore.DevType.AcrInput, sensorState, null, new List<Spcore.EvtCodeAndSubCode> { Spcore.EvtCodeAndSubCode.EDeviceTamperRestore });
+                                    trig = CreateEvtTrigger(policyNum, doorId, Spcore.DevType.AcrInput, sensorState, null, new List<Spcore.EvtCodeAndSubCode> { Spcore.EvtCodeAndSubCode.EDeviceTamperAlarm });
                                     break;
                                 }
 
