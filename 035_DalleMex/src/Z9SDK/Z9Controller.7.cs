@@ -113,6 +113,7 @@ namespace DalleMex.Z9SDK
             string ret = string.Empty;
             ControllerDevMap devMap = null;
             ControllerDeviceMapping.TryGetValue(controllerType, out devMap);
+            if (devMap == null) return ret;
 
             switch (type)
             {
