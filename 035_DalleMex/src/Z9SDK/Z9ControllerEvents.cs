@@ -260,9 +260,9 @@ namespace DalleMex.Z9SDK
                                 predefinedEventArgs.SubControllerID = (uint)z9Address.SubControllerID;
                             }
                             predefinedEventArgs.Source = EventSource.Reader;
-                            // Only the reference is checked here, not CredNum itself, unlike the
+                            // Both the reference and CredNum are checked here, as in the
                             // access-granted branch.
-                            if (evt.EvtCredRef != null)
+                            if (evt.EvtCredRef != null && evt.EvtCredRef.CredNum != null)
                             {
 
                                 predefinedEventArgs.Data2 = evt.EvtCredRef.CredNum.ToBigInteger().ToString();
