@@ -346,9 +346,15 @@ namespace DalleMex.ZK
 			}
 			catch (Exception e)
 			{
-				// An exception also counts as a miss. However, only the empty-reply branch can
-				// take the controller offline.
+				// An exception also counts as a miss and can take the controller offline in the
+				// same way as an empty reply.
 				MissedHeartbeats++;
+				if (MissedHeartbeats > MAX_MISSED_HEARTBEATS && Connected)
+				{
+					Connected = false;
+					RealtimeEventPollTimer.Change(Timeout.Infinite, Timeout.Infinite);
+					ControllerOfflineMessage();
+				}
 				Logger.Error(e);
 			}
 			finally
@@ -767,6 +773,10 @@ namespace DalleMex.ZK
 						}
 						pageNumber++;
 					}
+					else
+					{
+						paginationRequired = false;
+					}
 				}
 				while (paginationRequired);
 
@@ -952,6 +962,10 @@ namespace DalleMex.ZK
 
 						pageNumber++;
 					}
+					else
+					{
+						paginationRequired = false;
+					}
 				}
 				while (paginationRequired);
 
@@ -1049,6 +1063,10 @@ namespace DalleMex.ZK
 
 						pageNumber++;
 					}
+					else
+					{
+						paginationRequired = false;
+					}
 				}
 				while (paginationRequired);
 
@@ -1102,6 +1120,10 @@ namespace DalleMex.ZK
 							// "08:30" and 1745 becomes "17:45".
 							string start = (interval == null) ? "00:00" : $"{interval.StartTime / 100:d2}:{interval.StartTime % 100:d2}";
 							string stop = (interval == null) ? "00:00" : $"{interval.StopTime / 100:d2}:{interval.StopTime % 100:d2}";
+							if (interval == null)
+							{
+								continue;
+							}
 
 							if (interval.Monday) // Monday
 							{
@@ -1300,6 +1322,10 @@ namespace DalleMex.ZK
 
 						pageNumber++;
 					}
+					else
+					{
+						paginationRequired = false;
+					}
 				}
 				while (paginationRequired);
 
@@ -1321,7 +1347,10 @@ namespace DalleMex.ZK
 					// are comma-joined into supplyCards. Example: cards 111, 222, 333 give cardNo
 					// "111" and supplyCards "222,333".
 					var credentials = user.Credentials.OrderBy(z => z.ID).Select(z => z.CardNumber.ToString()).ToArray();
-					addJson.Add("cardNo", credentials[0]);
+					if (credentials.Length > 0)
+					{
+						addJson.Add("cardNo", credentials[0]);
+					}
 					if (credentials.Length > 1)
 					{
 						addJson.Add("supplyCards", string.Join(",", credentials, 1, credentials.Length - 1));
@@ -1710,7 +1739,7 @@ namespace DalleMex.ZK
 
 						case ZKEventCode.DoorHeldOpen:
 							evt.Source = EventSource.AuxInput;
-							evt.EventCode = "I0008";
+							evt.EventCode = "IO008";
 							evt.DeviceID = 1;
 							break;
 
