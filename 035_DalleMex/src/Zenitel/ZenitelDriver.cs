@@ -35,8 +35,8 @@ namespace DalleMex.Zenitel
 
         protected void PopulateInitialControllers()
         {
-            // Never assigned from the row, so every controller is added with ID 0. The log line in
-            // the catch block therefore always reports 0.
+            // Assigned from each row, so the log line in the catch block reports the last
+            // controller read.
             uint ControllerId = 0;
             try
             {
@@ -63,6 +63,7 @@ namespace DalleMex.Zenitel
                     //Process main controllers
                     foreach (DataRow row in mainContTable.Rows)
                     {
+                        ControllerId = Convert.ToUInt32(row["controller_address"]);
                         // Convert.ToBoolean throws on DBNull, so a null poll value aborts the loop
                         // for all remaining rows.
                         bool isPolled = Convert.ToBoolean(row["poll"]);
