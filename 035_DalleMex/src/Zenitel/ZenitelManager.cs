@@ -16,8 +16,8 @@ namespace DalleMex.Zenitel
 
 
         /// <summary>
-        /// Returns true for a new ID, but the created controller is not added to _controllers.
-        /// Repeated calls with the same ID therefore all return true.
+        /// Returns true for a new ID and adds the created controller to _controllers.
+        /// Repeated calls with the same ID therefore return false.
         /// </summary>
         public override bool AddController(string ipAddress, int port, uint controllerID, Dictionary<string, Object> parameters)
         {
@@ -30,6 +30,8 @@ namespace DalleMex.Zenitel
                     var ctrl = new Zenitel.ZenitelController(controllerID, ipAddress, port);
                     
                     string password = parameters.ContainsKey("password") ? (string)parameters["password"] : string.Empty;
+
+                    _controllers[controllerID] = ctrl;
 
                     result = true;
                 }
