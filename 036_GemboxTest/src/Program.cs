@@ -300,9 +300,9 @@ namespace GemboxTest
                                         }
 
                                         cell.Blocks.Clear();
-                                        // Every data cell takes the first column's width, not its
-                                        // own entry from columnWidths.
-                                        cell.CellFormat.PreferredWidth = new TableWidth(columnWidths[0], TableWidthUnit.Point);
+                                        // Every data cell takes its own entry from columnWidths;
+                                        // fields past the last column take the last entry.
+                                        cell.CellFormat.PreferredWidth = new TableWidth(columnWidths[Math.Min(i, columnWidths.Count - 1)], TableWidthUnit.Point);
                                         var cols = Regex.Split(details[i], @",(?=(?:[^""]*""[^""]*"")*[^""]*$)");
                                         Paragraph paraBlock = new Paragraph(doc);
 
