@@ -296,6 +296,7 @@ namespace SecurityLib.Client
             {
                 m_logger.Log(LogLevels.Info, "HandleSecurityContextChanged", "Ignoring security context change");
                 m_ignoredSecurityContextChangesForTokenId = tokenId;
+                return false;
             }
 
             DateTime receiveTime = DateTime.UtcNow;
