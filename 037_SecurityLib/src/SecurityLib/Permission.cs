@@ -23,7 +23,7 @@ namespace SecurityLib
 		None = 0x0,
 		CredentialsChanged = 0x1,
 		Disabled = 0x2,
-		LegacySecurityChanged = 0x3
+		LegacySecurityChanged = 0x4
 	}
 
 	[Flags]
