@@ -144,18 +144,17 @@ namespace SecurityLib
 			XmlDocument doc=new XmlDocument();
 			reader.MoveToElement();
 			doc.Load(reader);
-			XmlNode nodPrincipal=doc["/SecurityClaim/PrincipalID"];
-			string sPrincipalID=nodPrincipal.Value;
+			XmlNode nodPrincipal=doc.SelectSingleNode("/SecurityClaim/PrincipalID");
+			string sPrincipalID=nodPrincipal.InnerText;
 			this.m_principalID=new Guid(sPrincipalID);
-			XmlNode nodResource=doc["/SecurityClaim/ResourceID"];
-			string sResourceID=nodResource.Value;
+			XmlNode nodResource=doc.SelectSingleNode("/SecurityClaim/ResourceID");
+			string sResourceID=nodResource.InnerText;
 			this.m_resourceId=new Guid(sResourceID);
-			XmlNode nodRight=doc["/SecurityClaim/RightID"];
-			string sRightID=nodRight.Value;// Cannot directly set security right because need a security right manager to find the right
-			XmlNode nodPermission=doc["/SecurityClaim/Permission"];
-			string sPermission=nodPermission.Value;
-			int permission=int.Parse(sPermission);
-			m_permission=(Permission)Enum.ToObject(typeof(Permission),permission);
+			XmlNode nodRight=doc.SelectSingleNode("/SecurityClaim/RightID");
+			string sRightID=nodRight.InnerText;// Cannot directly set security right because need a security right manager to find the right
+			XmlNode nodPermission=doc.SelectSingleNode("/SecurityClaim/Permission");
+			string sPermission=nodPermission.InnerText;
+			m_permission=(Permission)Enum.Parse(typeof(Permission),sPermission);
 		}
 
 		/// <summary>
