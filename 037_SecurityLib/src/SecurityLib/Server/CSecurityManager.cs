@@ -1445,6 +1445,8 @@ namespace SecurityLib.Server
         // Runs on a thread pool thread.
         private void AnalyzeChangesDirect(Object state)
         {
+            try
+            {
             //  State holds the changed claim rows and the profile that was active when they were saved.
             var analysisData = (AnalysisData)state;
             var additions = analysisData.ClaimData;
@@ -1455,6 +1457,11 @@ namespace SecurityLib.Server
                 .ToArray());
 
             InvalidateTokensForUsers(affectedUsers.ToList());
+            }
+            catch (Exception ex)
+            {
+                m_logger.Log(LogLevels.logERROR, "AnalyzeChangesDirect", ex.ToString());
+            }
         }
 
         #endregion
