@@ -398,7 +398,10 @@ namespace UserModel
                 // the id is set elsewhere.
                 m_id = new Guid(sIdString);
                 // Writing to the row here makes loaded rows with empty XML show as modified.
-                m_row["XML"] = CheckDefaultXml(m_row["XML"].ToString());
+                if (string.IsNullOrEmpty(m_row["XML"].ToString()))
+                {
+                    m_row["XML"] = CheckDefaultXml(m_row["XML"].ToString());
+                }
             }
             else
             {
