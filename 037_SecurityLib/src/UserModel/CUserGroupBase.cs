@@ -91,6 +91,10 @@ namespace UserModel
 		{
 			get
 			{
+				if( m_row.RowState == DataRowState.Deleted )
+					return m_row["Description", DataRowVersion.Original].ToString();
+				else if( m_row.RowState == DataRowState.Detached )
+					return string.Empty;
 				return m_row["Description"].ToString();
 			}
 			set
