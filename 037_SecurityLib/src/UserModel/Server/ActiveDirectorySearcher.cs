@@ -39,7 +39,7 @@ namespace UserModel.Server
 
     /// <summary>
     /// This always returns a Directory and never throws; on failure the result may be empty or only
-    /// partly filled. The callback is invoked only on failure, with null results.
+    /// partly filled. The callback is invoked with the results on success, or with null results on failure.
     /// </summary>
     private Directory PerformSearch(ActiveDirectorySearchCriteria criteria, SearchCompleteDelegate callback)
     {
@@ -69,6 +69,7 @@ namespace UserModel.Server
             _logger.Log(LogLevels.DebugVerbose, "PerformSearch", "Found {0} matching groups", groupCount);
           }
         }
+        callback?.Invoke(criteria, searchResult);
         return searchResult;
       }
       catch (Exception ex)
