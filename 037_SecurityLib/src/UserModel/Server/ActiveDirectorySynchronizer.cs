@@ -341,7 +341,7 @@ namespace UserModel.Server
             if (entry == null)
             {
                 // populate and try again
-                this._directory.Populate(this._root, String.Format("({0}={1})", "distinguishedName", name));
+                this._directory.Populate(this._root, String.Format("({0}={1})", "distinguishedName", EscapeFilterValue(name)));
                 entry = this._directory.GetEntry(name);
             }
 
@@ -359,6 +359,11 @@ namespace UserModel.Server
                     GetAllAncestors(parent, ancestors);
                 }
             }
+        }
+
+        private static string EscapeFilterValue(string value)
+        {
+            return value.Replace("\\", "\\5c").Replace("*", "\\2a").Replace("(", "\\28").Replace(")", "\\29").Replace("\0", "\\00");
         }
 
         private void AddToItemsListIfNotInList<T>(List<T> list, IEnumerable<T> itemsToAdd)
@@ -436,7 +441,12 @@ namespace UserModel.Server
             // gets the list being built instead of recursing again.
             this._processedMembers.Add(entry.SID, currentSeerParents);
 
-            string[] ancestors = this.GetAllAncestors(entry);
+            List<string> ancestors = entry.Parents.Cast<string>().ToList();
+            DirectoryEntryInfo primaryGroup = entry.PrimaryGroupId == 0 ? null : this.GetPrimaryGroup(entry);
+            if (primaryGroup != null && !ancestors.Contains(primaryGroup.DistinguishedName))
+            {
+                ancestors.Add(primaryGroup.DistinguishedName);
+            }
 
             foreach (string parent in ancestors)
             {
@@ -446,7 +456,7 @@ namespace UserModel.Server
                 {
                     // AD group down in the hierarchy of ActiveDirectoryEntry wasn`t yet populated. Populate and try again.
                     this._logger.Log(LogLevels.logVERBOSE, "DetermineSeerParents", "Populating directory with member {0}", parent);
-                    string filter = String.Format("({0}={1})", "distinguishedName", parent);
+                    string filter = String.Format("({0}={1})", "distinguishedName", EscapeFilterValue(parent));
                     this._directory.Populate(this._root, filter);
 
                     adGroup = this._directory.GetEntry(parent);
