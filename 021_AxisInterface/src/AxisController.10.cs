@@ -397,7 +397,7 @@ namespace AxisInterface
                                 // Firmware 1.50 and later uses GenerateTopic. Earlier firmware
                                 // uses GenerateTopicLegacy. Every topic below follows the same
                                 // split.
-                                if(MajorFirmware == 1 && MinorFirmware >= 50)
+                                if(MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, true, out tempFilterType);
                                 }
@@ -414,7 +414,7 @@ namespace AxisInterface
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = "Mantrap Door" + tempTrigerAndMacro.Door.ToString() + " Close Trigger";
                                 tempTrigerAndMacro.EventCodeTrigger = "IO011";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, true, out tempFilterType);
                                 }
@@ -433,7 +433,7 @@ namespace AxisInterface
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = "Mantrap Door" + tempTrigerAndMacro.Door.ToString() + " Open Trigger";
                                 tempTrigerAndMacro.EventCodeTrigger = "IO012";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, true, out tempFilterType);
                                 }
@@ -449,7 +449,7 @@ namespace AxisInterface
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = "Mantrap Door" + tempTrigerAndMacro.Door.ToString() + " Close Trigger";
                                 tempTrigerAndMacro.EventCodeTrigger = "IO011";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, true, out tempFilterType);
                                 }
@@ -471,7 +471,7 @@ namespace AxisInterface
 
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = tempTrigerAndMacro.EventCodeTrigger + " Door" + tempTrigerAndMacro.Door.ToString() + " Trigger";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, true, out tempFilterType);
                                 }
@@ -490,7 +490,7 @@ namespace AxisInterface
 
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = tempTrigerAndMacro.EventCodeTrigger + " Door" + tempTrigerAndMacro.Door.ToString() + " Trigger Virtual IO";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, true, out tempFilterType);
                                 }
@@ -510,7 +510,7 @@ namespace AxisInterface
                             {
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = tempTrigerAndMacro.EventCodeTrigger + " Door" + tempTrigerAndMacro.Door.ToString() + " Reset";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, false, out tempFilterType);
                                 }
@@ -525,7 +525,7 @@ namespace AxisInterface
 
                                 tempActionRule = new NewActionRule();
                                 tempActionRule.Name = tempTrigerAndMacro.EventCodeTrigger + " Door" + tempTrigerAndMacro.Door.ToString() + " Reset Virtual IO";
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     GenerateTopic(tempTrigerAndMacro, false, out tempFilterType);
                                 }
@@ -572,7 +572,7 @@ namespace AxisInterface
                                 // parse throws, and the call ends with SE073.
                                 string unlockReader = tempTrigerAndMacro.Parameters["UnlockReader"];
 
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     tempActionRule.StartEvent =
                                         FormatTopicExpression("tns1:AccessControl/AccessGranted/Credential",
@@ -613,7 +613,7 @@ namespace AxisInterface
 
                                 string lockReader = tempTrigerAndMacro.Parameters["LockReader"];
 
-                                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                                 {
                                     tempActionRule.StartEvent =
                                         FormatTopicExpression("tns1:AccessControl/AccessGranted/Credential",
