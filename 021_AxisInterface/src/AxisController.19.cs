@@ -256,10 +256,10 @@ namespace AxisInterface
                         // never assign url themselves. This line must stay ahead of them.
                         url = SSL ? string.Format("https://127.0.0.1:{0}/vapix/doorcontrol", Port) : string.Format("http://127.0.0.1:{0}/vapix/doorcontrol", Port);
                         plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "upload_url", Value = url });                       
-                        // Only firmware major 1 with minor 50 or above reads _doors. Every other
-                        // version, including a higher major, reads _doorsLegacy. Example: 1.50 and
-                        // 1.75 use _doors; 1.49 and 2.0 use _doorsLegacy.
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        // Firmware 1.50 and above, including a higher major, reads _doors. Older
+                        // versions read _doorsLegacy. Example: 1.50, 1.75 and 2.0 use _doors; 1.49
+                        // uses _doorsLegacy.
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {
                             // The token selects which door the command acts on. It is fixed into
                             // the action when created, so later token changes do not reach an
@@ -294,7 +294,7 @@ namespace AxisInterface
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
                         // url still holds the doorcontrol address from the first mantrap action.
                         plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "upload_url", Value = url });
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {                            
                             plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = string.Format("&format=simple&action=tdc:LockDownDoor&Token={0}", _doors[1].token) });
                         }
@@ -325,7 +325,7 @@ namespace AxisInterface
                         newconfig.Name = "Mantrap Unlock Door 1";
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
                         plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "upload_url", Value = url });
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {                            
                             // Same firmware rule as the lock actions, so lock and release always
                             // target the same door list.
@@ -357,7 +357,7 @@ namespace AxisInterface
                         newconfig.Name = "Mantrap Unlock Door 2";
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
                         plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "upload_url", Value = url });
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {                            
                             plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = string.Format("&format=simple&action=tdc%3ALockDownReleaseDoor&Token={0}", _doors[1].token) });
                         }
@@ -396,7 +396,7 @@ namespace AxisInterface
                             newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                             newconfig.Name = "FirstPersonIn Unlock Door 0";
                             newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                            if (MajorFirmware == 1 && MinorFirmware >= 50)
+                            if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                             {
                                 // Needs at least one entry in the selected door list for index 0.
                                 plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = string.Format("&format=simple&action=tdc%3AUnlockDoor&Token={0}", _doors[0].token) });
@@ -456,7 +456,7 @@ namespace AxisInterface
                             newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                             newconfig.Name = "FirstPersonIn Lock Door 0";
                             newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                            if (MajorFirmware == 1 && MinorFirmware >= 50)
+                            if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                             {
                                 plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = string.Format("format=simple&action=tdc%3ALockDoor&Token={0}", _doors[0].token) });
                             }
@@ -516,7 +516,7 @@ namespace AxisInterface
                             newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                             newconfig.Name = "FirstPersonIn Unlock Door 1";
                             newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                            if (MajorFirmware == 1 && MinorFirmware >= 50)
+                            if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                             {
                                 plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = string.Format("format=simple&action=tdc%3AUnlockDoor&Token={0}", _doors[1].token) });
                             }
@@ -574,7 +574,7 @@ namespace AxisInterface
                             newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                             newconfig.Name = "FirstPersonIn Lock Door 1";
                             newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                            if (MajorFirmware == 1 && MinorFirmware >= 50)
+                            if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                             {
                                 plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = string.Format("&format=simple&action=tdc%3ALockDoor&Token={0}", _doors[1].token) });
                             }
@@ -632,7 +632,7 @@ namespace AxisInterface
                         newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                         newconfig.Name = "ReaderModeOnInput D0 Active";
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {
                             // Only the exact, case-sensitive value "Unlocked" selects UnlockDoor.
                             // Any other value, including "unlocked" or an empty string, selects
@@ -668,7 +668,7 @@ namespace AxisInterface
                         newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                         newconfig.Name = "ReaderModeOnInput D0 Inactive";
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {
                             plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = ((parameters["ReaderMode"] == "Unlocked") ? string.Format("&format=simple&action=tdc%3AUnlockDoor&Token={0}", _doors[0].token) : string.Format("&format=simple&action=tdc%3ALockDoor&Token={0}", _doors[0].token)) });
                         }
@@ -699,7 +699,7 @@ namespace AxisInterface
                         newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                         newconfig.Name = "ReaderModeOnInput D1 Active";
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {
                             plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = ((parameters["ReaderMode"] == "Unlocked") ? string.Format("&format=simple&action=tdc%3AUnlockDoor&Token={0}", _doors[1].token) : string.Format("&format=simple&action=tdc%3ALockDoor&Token={0}", _doors[1].token)) });
                         }
@@ -730,7 +730,7 @@ namespace AxisInterface
                         newconfig.Parameters = new TriggerAndMacroActionService.ActionParameters();
                         newconfig.Name = "ReaderModeOnInput D1 Inactive";
                         newconfig.TemplateToken = SSL ? "com.axis.action.fixed.notification.https" : "com.axis.action.fixed.notification.http";
-                        if (MajorFirmware == 1 && MinorFirmware >= 50)
+                        if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                         {
                             plist.Add(new TriggerAndMacroActionService.ActionParameter { Name = "parameters", Value = ((parameters["ReaderMode"] == "Unlocked") ? string.Format("&format=simple&action=tdc%3AUnlockDoor&Token={0}", _doors[1].token) : string.Format("&format=simple&action=tdc%3ALockDoor&Token={0}", _doors[1].token)) });
                         }
