@@ -129,5 +129,23 @@ namespace CSharpTests.MCE019
             var cmd = Until(() => MCEDriverFixture.Scalar("SELECT cmd FROM controller_commands WHERE address='1901.2'") as string);
             Assert.Equal("331 2 1 7 -1 0 55 1234 0", cmd);
         }
+
+        [Fact]
+        public void NewSwipeAfterDeniedSwipeKeepsItsOwnTransaction()
+        {
+            Assert.NotNull(Frame(2029, p => true)); // online
+            // Reader 5 on floor 6: a swipe denied (5) gets no travel data, then the next swipe there is granted (2).
+            f.Controller.Card(0, 6, 0, 5, "0" + "00110111" + "0000010011010010" + "0");
+            Thread.Sleep(1000);
+            MCEDriverFixture.Sql($"INSERT INTO controller_commands (address, cmd) VALUES ('1900.1', '5 1 0 4250 6 0 5 0 0 0 {Mask(0)}')");
+            var denied = Frame(2024, p => p[5] == 6 && p[7] == 5 && p[8] == 0);
+            Assert.NotNull(denied);
+            f.Controller.Card(0, 6, 0, 5, "0" + "00110111" + "0000010011010011" + "0");
+            Thread.Sleep(1000);
+            MCEDriverFixture.Sql($"INSERT INTO controller_commands (address, cmd) VALUES ('1900.1', '2 1 0 4251 6 0 5 0 0 0 {Mask(0)}')");
+            var granted = Frame(2024, p => p[5] == 6 && p[7] == 5 && p[8] == 1);
+            Assert.NotNull(granted);
+            Assert.Equal(BitConverter.ToUInt32(denied, 0) + 1, BitConverter.ToUInt32(granted, 0));
+        }
     }
 }
