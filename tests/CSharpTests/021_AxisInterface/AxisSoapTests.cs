@@ -60,5 +60,37 @@ namespace CSharpTests.AxisInterface021
                 device.Stop();
             }
         }
+
+        // Two notifications in one metadata document each come back as their own IO event.
+        [Fact]
+        public void StreamBatchOfTwoNotifications_ReportsEach()
+        {
+            var device = new AxisDeviceStandIn(18122, "root", "pass21");
+            device.Start();
+            var results = new List<string>();
+            ISEventHandler handler = (s, e) => { if (e.message.ControllerID == 21122u) lock (results) results.AddRange(e.message.results.Values); };
+            var manager = AxisManager.Instance;
+            manager.EventAvailable += handler;
+            try
+            {
+                Assert.True(manager.AddController("127.0.0.1", 18122, 21122u, false));
+                manager.SetCredentials(21122u, "root", "pass21");
+                manager.Start();
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Any(x => x.StartsWith("stream ")); }), string.Join(";", device.Seen));
+                var first = AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",
+                    "<tt:SimpleItem Name=\"port\" Value=\"2\"/>", "<tt:SimpleItem Name=\"state\" Value=\"1\"/>");
+                var second = AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",
+                    "<tt:SimpleItem Name=\"port\" Value=\"3\"/>", "<tt:SimpleItem Name=\"state\" Value=\"0\"/>");
+                device.Emit(first.Replace("</tt:MetadataStream>", "") + second.Substring(second.IndexOf("<tt:Event>")));
+                Assert.True(Wait(() => { lock (results) return results.Any(r => r.StartsWith("IO001|") && r.EndsWith("|IO|4|0")); }, 10), string.Join(";", results));
+                Assert.Contains(results, r => r.StartsWith("IO002|") && r.EndsWith("|IO|3|1"));
+            }
+            finally
+            {
+                manager.EventAvailable -= handler;
+                manager.RemoveController(21122u);
+                device.Stop();
+            }
+        }
     }
 }
