@@ -61,6 +61,36 @@ namespace CSharpTests.AxisInterface021
             }
         }
 
+        // Panel settings send each door's bolt-out and bolt-in times under their own names.
+        [Fact]
+        public void PanelSettings_SendBoltTimesUnderTheirNames()
+        {
+            var device = new AxisDeviceStandIn(18123, "root", "pass21");
+            device.Start();
+            var manager = AxisManager.Instance;
+            try
+            {
+                Assert.True(manager.AddController("127.0.0.1", 18123, 21123u, false));
+                manager.SetCredentials(21123u, "root", "pass21");
+                manager.Start();
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap GetIoAssignmentList"); }), string.Join(";", device.Seen));
+                var settings = new AxisPanelSettings();
+                settings.Door1.BoltOutTime = 200;
+                settings.Door1.BoltInTime = 100;
+                manager.UpdatePanelSettings(21123u, settings);
+                System.Xml.Linq.XElement config = null;
+                Assert.True(Wait(() => { lock (device.Seen) return device.Stored.TryGetValue("DoorConfiguration", out var c) && (config = c.Values.FirstOrDefault()) != null; }), string.Join(";", device.Seen));
+                var values = config.Descendants().Where(e => e.Name.LocalName == "Configuration").ToDictionary(e => e.Elements().First(x => x.Name.LocalName == "Name").Value, e => e.Elements().First(x => x.Name.LocalName == "Value").Value);
+                Assert.Equal("200", values["Lock.BoltOutTime"]);
+                Assert.Equal("100", values["Lock.BoltInTime"]);
+            }
+            finally
+            {
+                manager.RemoveController(21123u);
+                device.Stop();
+            }
+        }
+
         // Two notifications in one metadata document each come back as their own IO event.
         [Fact]
         public void StreamBatchOfTwoNotifications_ReportsEach()
