@@ -693,8 +693,8 @@ namespace AxisInterface
             EventAvailable(this, new ISMessageArgs { message = response });
         }
         /// <summary>
-        /// This is the legacy version of UpdateControllerSettings. It has the same steps, but
-        /// reloads only the door configuration and access point caches.
+        /// This is the legacy version of UpdateControllerSettings, with the same steps and the
+        /// same cache reload.
         /// </summary>
         protected void UpdateControllerSettingsLegacy(AxisPanelSettings settings)
         {
@@ -735,8 +735,10 @@ namespace AxisInterface
 
                 GenerateIOLegacy(settings);
                 
+                _doorControlServiceLegacy.GetDoorList(null, null, out _doorsLegacy);
                 _axisDoorServiceLegacy.GetDoorConfigurationList(null, null, out _doorConfigListLegacy);
                 _pacsServiceLegacy.GetAccessPointList(null, null, out _accessPointsLegacy);
+                _ioAssign = _axisIOService.GetIoAssignmentList();
 
                 success = true;
             }
