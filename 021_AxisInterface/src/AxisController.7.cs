@@ -554,8 +554,6 @@ namespace AxisInterface
                                 ap = accessPoint;
                             }
 
-                            // REX is detected only among the id points visited once the access
-                            // point has been matched within the same access point.
                             if (ap != null && idPoint.IdPoint.Contains("REX"))
                             {
                                 hasRex = true;
@@ -570,6 +568,13 @@ namespace AxisInterface
                         // The search stops at the first matching access point.
                         if (ap != null) break;
                     }
+
+                    // Every device of the matched access point is checked for REX, whatever its
+                    // place in the list and however the point was matched.
+                    if (ap != null)
+                        foreach (var idPoint in ap.IdPointDevice)
+                            if (idPoint.IdPoint.Contains("REX"))
+                                hasRex = true;
 
                     //Update the reader
                     // Change reader mode.
