@@ -477,9 +477,9 @@ namespace AxisInterface
             {
                 string doorToken = string.Empty;
 
-                // Only major version 1 with minor 50 or above uses the current services. Every
-                // other version, including any other major version, uses the legacy ones.
-                if (MajorFirmware == 1 && MinorFirmware >= 50)
+                // Firmware 1.50 and later, including any later major version, uses the current
+                // services. Every older version uses the legacy ones.
+                if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                 {
                     // A point id counts as valid only when it is less than the number of known
                     // doors. For example, with 2 doors only points 0 and 1 are sent. Others are
