@@ -18,6 +18,64 @@ namespace CSharpTests.AxisInterface021
             return false;
         }
 
+        // Starts a stand-in device and brings the controller online through AxisManager (PO001).
+        static AxisDeviceStandIn Online(int port, uint id)
+        {
+            var device = new AxisDeviceStandIn(port, "root", "pass21");
+            device.Start();
+            bool online = false;
+            ISEventHandler handler = (s, e) => { if (e.message.ControllerID == id && e.message.results.Values.Any(r => r.StartsWith("PO001|"))) online = true; };
+            AxisManager.Instance.EventAvailable += handler;
+            Assert.True(AxisManager.Instance.AddController("127.0.0.1", port, id, false));
+            AxisManager.Instance.SetCredentials(id, "root", "pass21");
+            AxisManager.Instance.Start();
+            Assert.True(Wait(() => online));
+            AxisManager.Instance.EventAvailable -= handler;
+            return device;
+        }
+
+        // A credential with card number 0 is stored under its raw value; removing the user removes that token from the device.
+        [Fact]
+        public void RemoveUser_CardNumberZero_RemovesRawValueCredential()
+        {
+            var device = Online(18127, 21127u);
+            try
+            {
+                var user = new ISUser();
+                user.Credentials.Add(new ISCredential { CardRaw = "ABCD" });
+                AxisManager.Instance.AddOrModifyUser(21127u, new List<ISUser> { user });
+                Assert.True(Wait(() => { lock (device.Stored) return device.Stored.ContainsKey("Credential") && device.Stored["Credential"].ContainsKey("ABCD"); }, 15));
+                AxisManager.Instance.RemoveUser(21127u, user);
+                Assert.True(Wait(() => { lock (device.Stored) return !device.Stored["Credential"].ContainsKey("ABCD"); }, 10));
+            }
+            finally
+            {
+                AxisManager.Instance.RemoveController(21127u);
+                device.Stop();
+            }
+        }
+
+        // Removing access level 7 removes its door profile "Access_Level_7_Door1" from the device.
+        [Fact]
+        public void RemoveAccessLevel_RemovesDoorSuffixedProfile()
+        {
+            var device = Online(18128, 21128u);
+            try
+            {
+                // Kept as the wrapped array (<AccessProfile><AccessProfile>..) that Mono's WCF reads for this operation's out array.
+                lock (device.Stored)
+                    device.Stored["AccessProfile"] = new Dictionary<string, System.Xml.Linq.XElement> { { "Access_Level_7_Door1",
+                        System.Xml.Linq.XElement.Parse("<AccessProfile><AccessProfile><token>Access_Level_7_Door1</token><Name>Level 7 Door 1</Name></AccessProfile></AccessProfile>") } };
+                AxisManager.Instance.RemoveAccessLevel(21128u, 7);
+                Assert.True(Wait(() => { lock (device.Stored) return !device.Stored["AccessProfile"].ContainsKey("Access_Level_7_Door1"); }, 10), string.Join(";", device.Seen));
+            }
+            finally
+            {
+                AxisManager.Instance.RemoveController(21128u);
+                device.Stop();
+            }
+        }
+
         // The controller comes online over CGI + SOAP (door, access point and IO lists), then a momentary unlock
         // queued by AxisManager reaches the device as a SOAP AccessDoor, a user download completes, and an IO line on the event stream comes back as IO002.
         [Fact]
