@@ -23,12 +23,11 @@ namespace AxisInterface
                 {
                     case IS2000Common.Enums.ISCommandType.UpdateTimeAndAccess:
                         {
-                            // Firmware 1.50 and later (major version 1 only) takes the newer
-                            // calls; anything else, including major versions above 1 and the zero
-                            // values left before GetControllerInfo has parsed a version, falls to
-                            // the Legacy path. The same test is repeated in every versioned case
+                            // Firmware 1.50 and later, major versions above 1 included, takes the
+                            // newer calls; anything else, including the zero values left before
+                            // GetControllerInfo has parsed a version, falls to the Legacy path. The same test is repeated in every versioned case
                             // below, so a change to the cutoff must be made in each one.
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 // The "schedules" entry must hold a List<AxisSubtractiveSchedule>
                                 // for this command type. The same key holds List<ISTimeSchedule>
@@ -47,7 +46,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.RequestDoorStatus:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 GetDoorStatus();
                             }
@@ -81,7 +80,7 @@ namespace AxisInterface
                     case IS2000Common.Enums.ISCommandType.UpdateUserSchedule:
                         {
                             List<IS2000Common.ISTimeSchedule> userSchedules = (List<IS2000Common.ISTimeSchedule>)cmd.Parameters["schedules"];
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 AddOrModifyTimeschedule(userSchedules);
                             }
@@ -94,7 +93,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.DeleteUserSchedule:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 List<IS2000Common.ISTimeSchedule> userSchedules = (List<IS2000Common.ISTimeSchedule>)cmd.Parameters["schedules"];
                                 DeleteTimeSchedule(cmd.PointID, userSchedules);
@@ -109,7 +108,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.ClearUserSchedule:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 ClearTimeSchedule();
                             }
@@ -130,7 +129,7 @@ namespace AxisInterface
                     case IS2000Common.Enums.ISCommandType.UpdateCardFormats:
                         {
                             List<IS2000Common.ISCardFormat> cardFormats = (List<IS2000Common.ISCardFormat>)cmd.Parameters["formats"];
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 ModifyCardFormat(cardFormats);
                             }
@@ -153,7 +152,7 @@ namespace AxisInterface
                             // DeleteSingleUser reads the same key as one ISUser, so the shape of
                             // the value depends on the command type.
                             List<IS2000Common.ISUser> user = (List<IS2000Common.ISUser>)cmd.Parameters["user"];
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 AddOrModifyUser(user);
                             }
@@ -167,7 +166,7 @@ namespace AxisInterface
                     case IS2000Common.Enums.ISCommandType.FullDownloadUser:
                         {
                             List<IS2000Common.ISUser> users = (List<IS2000Common.ISUser>)cmd.Parameters["user"];
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 FullDownloadUsers(users);
                             }
@@ -183,7 +182,7 @@ namespace AxisInterface
                             // A single ISUser is expected here, not a list, unlike
                             // UpdateSingleUser and FullDownloadUser.
                             IS2000Common.ISUser user = (IS2000Common.ISUser)cmd.Parameters["user"];
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 RemoveUser(user);
                             }
@@ -202,7 +201,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.BulkAddOrModifyAccessLevel:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 BulkAddOrModifyAccessLevel((List<AxisAccessLevel>)cmd.Parameters["AccessLevels"]);
                             }
@@ -215,7 +214,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.ClearAccessLevel:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 ClearAccessLevels((List<AxisAccessLevel>)cmd.Parameters["AccessLevels"]);
                             }
@@ -228,7 +227,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.RemoveatIndex:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 // The boxed value must be exactly a UInt16. Unboxing an int or
                                 // another integer type throws InvalidCastException, which is
@@ -244,7 +243,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.UpdateReaderOperationalMode:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 ChangeReaderMode(cmd.PointID, (IS2000Common.Enums.ISReaderMode)cmd.Parameters["mode"]);
                             }
@@ -257,7 +256,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.InitializePanel:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 InitializePanel((AxisPanelSettings)cmd.Parameters["controllerSettings"]);
                             }
@@ -270,7 +269,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.UpdateControllerSettings:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 UpdateControllerSettings((AxisPanelSettings)cmd.Parameters["controllerSettings"]);
                             }
@@ -289,7 +288,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.AddOrModifyDoorSchedule:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 // The "doorSchedule" value must also be boxed as UInt16; any other
                                 // numeric type fails the unbox.
@@ -304,7 +303,7 @@ namespace AxisInterface
 
                     case IS2000Common.Enums.ISCommandType.RemoveDoorSchedule:
                         {
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 RemoveDoorSchedule(cmd.PointID);
                             }
@@ -330,7 +329,7 @@ namespace AxisInterface
                     case IS2000Common.Enums.ISCommandType.ExportUserData:
                         {
                             string filename = (string)cmd.Parameters["FileName"];
-                            if (this.MajorFirmware == 1 && this.MinorFirmware >= 50)
+                            if (this.MajorFirmware > 1 || (this.MajorFirmware == 1 && this.MinorFirmware >= 50))
                             {
                                 ExportUserData(filename);
                             }

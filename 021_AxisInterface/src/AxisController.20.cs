@@ -422,12 +422,11 @@ namespace AxisInterface
 
             try
             {
-                // Statistics are requested only on firmware 1.x with a minor version of 40 or
-                // more. On any other firmware, or on any exception, the method returns an empty
-                // string.
-                if (MajorFirmware == 1)
+                // Statistics are requested only on firmware 1.40 or later. On older firmware, or
+                // on any exception, the method returns an empty string.
+                if (MajorFirmware >= 1)
                 {
-                    if (MinorFirmware >= 40)
+                    if (MajorFirmware > 1 || MinorFirmware >= 40)
                     {
                         CredentialStatistics stats = _pacsAxisService.GetCredentialStatistics();
                         string currentDate = UseServerTime ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, DateTime.UtcNow, DSTEnabled);
@@ -450,9 +449,9 @@ namespace AxisInterface
 
             try
             {
-                if (MajorFirmware == 1)
+                if (MajorFirmware >= 1)
                 {
-                    if (MinorFirmware >= 40)
+                    if (MajorFirmware > 1 || MinorFirmware >= 40)
                     {
                         PACSAxisServiceLegacy.CredentialStatistics stats = _pacsAxisServiceLegacy.GetCredentialStatistics();
                         string currentDate = UseServerTime ? DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss") : ISTimeZone.Instance.UtcToLocalPosix(_posixString, DateTime.UtcNow, DSTEnabled);
