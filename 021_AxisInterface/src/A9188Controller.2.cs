@@ -19,5 +19,12 @@ namespace AxisInterface
             _eventParser.OnMetaDataSample += RealtimeEventCallback;
             _eventParser.OnError += RealtimeEventOnError;
         }
+
+        /// <summary>Stops the event stream of a station that is being removed.</summary>
+        internal void Stop()
+        {
+            StopRealtimePolling();
+            Connected = false;
+        }
     }
 }
