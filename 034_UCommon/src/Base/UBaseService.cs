@@ -1772,12 +1772,13 @@ namespace UCommon.Base
                     {
                         // Quotes are doubled so the role name and password stay inside their
                         // literals. The role applies per connection, so this runs on each new
-                        // connection before the real statement. Errors are swallowed.
+                        // connection before the real statement. Errors are logged.
                         cmd.CommandText = $"EXEC sp_setapprole '{DBAppUsername.Replace("'", "''")}', '{DBAppPassword.Replace("'", "''")}'";
                         cmd.ExecuteNonQuery();
                     }
                     catch (Exception ex)
                     {
+                        Logger.Error(ex, "Unable to set the application role.");
                     }
                 }
             }
