@@ -134,6 +134,7 @@ namespace GemboxTest
                             }
 
                             TableCell cell = headerRow.Cells[i];
+                            cell.CellFormat.PreferredWidth = new TableWidth(columnWidths[i], TableWidthUnit.Point);
                             string colValue = colArray[i].Trim().Replace('_', ' ');
 
                             var para = new Paragraph(doc);
