@@ -142,6 +142,30 @@ namespace CSharpTests.UCommon034
         }
 
         [Fact]
+        public void SingleAccessLevelAndDayFirstHoliday()
+        {
+            Sql("REPLACE INTO drivers (driver_id, computer_name, driver_type) VALUES (342, @p0, '34002')", Dns.GetHostName());
+            Sql("REPLACE INTO regions (address, region_id) VALUES ('342.3', 342); REPLACE INTO acl_descriptions (region_id, acl_id, description) VALUES (342, 17, 'Level 17')");
+            Sql("REPLACE INTO acl (acl_id, region_id, device_address, time_schedule) VALUES (17, 342, '342.3.0.R1', 2)");
+            var culture = Thread.CurrentThread.CurrentCulture;
+            try
+            {
+                var d = new AccessDriver();
+                d.Run("singleacl 3 17");
+                Assert.Equal(new[] { "acls 17" }, d.Calls);
+                d.Calls.Clear();
+                Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("en-GB");
+                d.Run(Line(1104, 9, (3, "1"), (4, "2025"), (5, "12"), (6, "25"), (8, "1")));
+                Assert.Equal(new[] { "holidays 1" }, d.Calls);
+            }
+            finally
+            {
+                Thread.CurrentThread.CurrentCulture = culture;
+                Sql("DELETE FROM acl WHERE region_id = 342; DELETE FROM acl_descriptions WHERE region_id = 342; DELETE FROM regions WHERE address = '342.3'");
+            }
+        }
+
+        [Fact]
         public void LicenceCheckStopsDriverWhenDoorsExceedLicence()
         {
             Sql("REPLACE INTO drivers (driver_id, computer_name, driver_type) VALUES (342, @p0, '34002')", Dns.GetHostName());
@@ -201,6 +225,37 @@ namespace CSharpTests.UCommon034
             }
             s.Close();
             listener.Stop();
+        }
+
+        [Fact]
+        public void SocketKeepsReadingWithNoHandler()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var s = new USocket("127.0.0.1", ((IPEndPoint)listener.LocalEndpoint).Port);
+            using (var peer = listener.AcceptTcpClient())
+            {
+                s.BeginRead();
+                peer.GetStream().Write(new byte[] { 0x42, 0x01 }, 0, 2);
+                for (int i = 0; i < 50 && s.ReceivedDataBuffer.Count < 2; i++) Thread.Sleep(100);
+                peer.GetStream().Write(new byte[] { 0x62 }, 0, 1);
+                for (int i = 0; i < 50 && s.ReceivedDataBuffer.Count < 3; i++) Thread.Sleep(100);
+                Assert.Equal(new byte[] { 0x42, 0x01, 0x62 }, s.ReceivedDataBuffer);
+            }
+            s.Close();
+            listener.Stop();
+        }
+
+        [Fact]
+        public void ConvertersCardFormatsAndEventCopies()
+        {
+            Assert.Equal("128", UConverter.BinaryToDecimalString("10000000"));
+            Assert.Null(CardFormat.Parse("0 12 0 0 0 26 0 0 0 0 8 x 16 9 0 0"));
+            var e = new UEventArgs { Source = EventSource.SubController, EventCode = "DO099" };
+            e.ExtraData["door"] = "2";
+            var copy = new UEventArgs(e);
+            Assert.Equal(EventSource.SubController, copy.Source);
+            Assert.Equal("2", copy.ExtraData["door"]);
         }
 
         [Fact]

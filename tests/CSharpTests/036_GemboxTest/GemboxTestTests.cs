@@ -1,4 +1,5 @@
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using DocumentFormat.OpenXml.Packaging;
 using Xunit;
@@ -25,6 +26,18 @@ namespace CSharpTests.GemboxTest
                 var text = doc.MainDocumentPart.Document.Body.InnerText;
                 Assert.Contains(value, text);
                 Assert.Contains("Total Records : " + records, text);
+            }
+        }
+
+        [Fact]
+        public void ColumnReportGivesEachColumnItsWidth()
+        {
+            MainWritesDocxCsvAndTxt("column", "Gate", 3);
+            using (var doc = WordprocessingDocument.Open(Path.Combine(Path.GetTempPath(), "gemboxtest_column.docx"), false))
+            {
+                // testdata/column.txt gives the widths 30, 30 and 40 percent.
+                var widths = doc.MainDocumentPart.Document.Body.Descendants<DocumentFormat.OpenXml.Wordprocessing.GridColumn>().Select(c => int.Parse(c.Width.Value)).ToArray();
+                Assert.Equal(widths[0] * 4, widths[2] * 3);
             }
         }
     }
