@@ -1286,7 +1286,7 @@ namespace DalleMex.AssaDSR
             {
                 var tempCache = new ConcurrentBag<AssaAbloyAccessControlInterface8.Credential>();
 
-                var ids = AccessControlClient.getUserIds();
+                var ids = AccessControlClient.getUserIds() ?? new string[0];
 
                 // The users are paged the same way as in AddOrModifyUsers. PIN codes are left out
                 // because they never appear in raw card reads.
