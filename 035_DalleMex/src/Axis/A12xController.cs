@@ -83,7 +83,7 @@ namespace DalleMex.Axis
                     ExtendedAccessTime = (onlyDoor.ExtendedStrikeDuration == 0) ? $"PT{onlyDoor.StrikeDuration + 2}S" : $"PT{onlyDoor.ExtendedStrikeDuration}S",
                     PreAlarmTime = $"PT0S",
                     OpenTooLongTime = $"PT{onlyDoor.DoorHeldTime}S",
-                    ExtendedOpenTooLongTime = (onlyDoor.ExtendedStrikeDuration == 0) ? $"PT{onlyDoor.DoorHeldTime + 2}S" : $"PT{onlyDoor.ExtendedDoorHeldTime}S",
+                    ExtendedOpenTooLongTime = (onlyDoor.ExtendedDoorHeldTime == 0) ? $"PT{onlyDoor.DoorHeldTime + 2}S" : $"PT{onlyDoor.ExtendedDoorHeldTime}S",
                     HeartbeatInterval = $"PT{600}S",
                     DefaultPriority = "",
                     PriorityConfiguration = ""
