@@ -107,6 +107,17 @@ namespace CSharpTests.AssaDsr003
         }
 
         [Fact]
+        public void FirstPersonThroughModeIsSavedOnTheRouter()
+        {
+            // Mode 8 (disable anti-passback) on door 2 gives its lock the always-on first-person-through mode.
+            Run("firstperson", "308 1 4 8");
+            Func<System.Xml.Linq.XElement> mode = () => driver.Router.Entities("AccessPointMode").FirstOrDefault(m => (string)m.Element("id") == "00000000-0000-0007-0001-00000000000c");
+            Assert.True(WaitFor(() => mode() != null), Seen());
+            Assert.Equal("FIRST_PERSON_THROUGH", (string)mode().Element("accessPointModeType"));
+            Assert.Equal(new[] { LockOf("2") }, mode().Elements("accessPointIds").Select(e => e.Value));
+        }
+
+        [Fact]
         public void EventOfTheSecondLockIsRecordedAtItsReader()
         {
             driver.Router.PostCallback("newEvent", DoorServiceRouter.Router.LogEntry(LockOf("2"), "ACCESS_GRANTED", DateTime.Now));
