@@ -812,8 +812,11 @@ namespace DalleMex.Z9SDK
               };
               dnid = GetZ9Id(z);
               var ds = devList.FirstOrDefault(dv => dv.Unid == dnid);
-              ds.DevUse = DevUse.RequestToExit;
-              ds.LogicalParentUnid = dev.Unid;
+              if (ds != null)
+              {
+                ds.DevUse = DevUse.RequestToExit;
+                ds.LogicalParentUnid = dev.Unid;
+              }
 
             }
 
@@ -827,8 +830,11 @@ namespace DalleMex.Z9SDK
               };
               dnid = GetZ9Id(z);
               var ds = devList.FirstOrDefault(dv => dv.Unid == dnid);
-              ds.DevUse = DevUse.RequestToExit;
-              ds.LogicalParentUnid = dev.Unid;
+              if (ds != null)
+              {
+                ds.DevUse = DevUse.RequestToExit;
+                ds.LogicalParentUnid = dev.Unid;
+              }
             }
 
             if (ap.DoorContact != null && (ap.DoorFlags & UConstants.DOOR_FLAG_TREAT_ALL_ACCESS_GRANT_AS_USED) == 0)
@@ -841,8 +847,11 @@ namespace DalleMex.Z9SDK
               };
               dnid = GetZ9Id(z);
               var ds = devList.FirstOrDefault(dv => dv.Unid == dnid);
-              ds.DevUse = DevUse.DoorPositionSwitch;
-              ds.LogicalParentUnid = dev.Unid;
+              if (ds != null)
+              {
+                ds.DevUse = DevUse.DoorPositionSwitch;
+                ds.LogicalParentUnid = dev.Unid;
+              }
             }
 
             if (ap.DoorStrike != null)
@@ -855,9 +864,12 @@ namespace DalleMex.Z9SDK
               };
               dnid = GetZ9Id(z);
               var ds = devList.FirstOrDefault(dv => dv.Unid == dnid);
-              ds.DevUse = DevUse.DomainNotUsed;
-              ds.LogicalParentUnid = dev.Unid;
-              ds.ExtActuator.ActuatorConfig.DefaultPulse = 0;
+              if (ds != null)
+              {
+                ds.DevUse = DevUse.DomainNotUsed;
+                ds.LogicalParentUnid = dev.Unid;
+                ds.ExtActuator.ActuatorConfig.DefaultPulse = 0;
+              }
             }
           }
         }
