@@ -482,8 +482,11 @@ namespace DalleMex.Z9SDK
                         {
                             tempId = GetZ9Id(new Z9AddressUnid { DeviceType = DevType.Sensor, DeviceID = door.DoorContact.DeviceAddress });
                             var doorContact = controllerDevices.FirstOrDefault(z => z.Unid == tempId);
-                            doorContact.DevUse = DevUse.DevUseDoorCloseSensor;
-                            doorContact.LogicalParentUnid = z9Device.Unid;
+                            if (doorContact != null)
+                            {
+                                doorContact.DevUse = DevUse.DevUseDoorCloseSensor;
+                                doorContact.LogicalParentUnid = z9Device.Unid;
+                            }
                         }
                         // Set the door on the actuator/DoorStrike
                         if (door.DoorStrike != null)
