@@ -953,8 +953,11 @@ namespace DalleMex.Z9SDK
                         DeviceID = item.ReaderIn.DeviceAddress
                     });
                     var reader = devs.FirstOrDefault(z => z.Unid == tempId);
-                    reader.LogicalParentUnid = accessPoint.Unid;
-                    reader.DevUse = DevUse.EntryReader;
+                    if (reader != null)
+                    {
+                        reader.LogicalParentUnid = accessPoint.Unid;
+                        reader.DevUse = DevUse.EntryReader;
+                    }
 
                     // the reader actuators are found by their offset ids
                     var redLed = devs.FirstOrDefault(z => z.Unid == (GetZ9Id(new Z9AddressUnid
@@ -998,8 +1001,7 @@ namespace DalleMex.Z9SDK
                     if (item.APConfigType != AccessConfigType.Slave)
                     {
 
-                        // The REX input must be in inputs with a valid address, so that its Dev
-                        // exists in devs.
+                        // A REX input that is not in devs (no valid address) is left unlinked.
                         if (item.Rex1 != null)
                         {
                             tempId = GetZ9Id(new Z9AddressUnid
@@ -1011,10 +1013,13 @@ namespace DalleMex.Z9SDK
                             var rex1 =
                                 devs.FirstOrDefault(z => z.Unid == tempId);
 
-                            // it already has unid assigned
-                            rex1.DevUse = DevUse.Rex;
+                            if (rex1 != null)
+                            {
+                                // it already has unid assigned
+                                rex1.DevUse = DevUse.Rex;
 
-                            rex1.LogicalParentUnid = accessPoint.Unid;
+                                rex1.LogicalParentUnid = accessPoint.Unid;
+                            }
                         }
 
                         if (item.Rex2 != null)
@@ -1026,9 +1031,12 @@ namespace DalleMex.Z9SDK
                             });
                             var rex2 =
                                 devs.FirstOrDefault(z => z.Unid == tempId);
-                            rex2.DevUse = DevUse.Rex;
+                            if (rex2 != null)
+                            {
+                                rex2.DevUse = DevUse.Rex;
 
-                            rex2.LogicalParentUnid = accessPoint.Unid;
+                                rex2.LogicalParentUnid = accessPoint.Unid;
+                            }
                         }
 
                         if (item.DoorContact != null)
@@ -1040,9 +1048,12 @@ namespace DalleMex.Z9SDK
                             });
                             var dc =
                                 devs.FirstOrDefault(z => z.Unid == tempId);
-                            // Marks the matching sensor as this door's contact.
-                            dc.DevUse = DevUse.DoorContact;
-                            dc.LogicalParentUnid = accessPoint.Unid;
+                            if (dc != null)
+                            {
+                                // Marks the matching sensor as this door's contact.
+                                dc.DevUse = DevUse.DoorContact;
+                                dc.LogicalParentUnid = accessPoint.Unid;
+                            }
                         }
 
                         // strike
@@ -1056,27 +1067,29 @@ namespace DalleMex.Z9SDK
 
                             var strike =
                                 devs.FirstOrDefault(z => z.Unid == tempId);
-                            strike.DevUse = DevUse.Strike;
-                            strike.LogicalParentUnid = accessPoint.Unid;
-                            // The strike's pulse is zeroed so that the door's strike timing
-                            // controls the output instead of the output's own PulseTime.
-                            strike.ExtActuator.ActuatorConfig.DefaultPulse = 0;
+                            if (strike != null)
+                            {
+                                strike.DevUse = DevUse.Strike;
+                                strike.LogicalParentUnid = accessPoint.Unid;
+                                // The strike's pulse is zeroed so that the door's strike timing
+                                // controls the output instead of the output's own PulseTime.
+                                strike.ExtActuator.ActuatorConfig.DefaultPulse = 0;
+                            }
                         }
                     }
                 }
 
                 
-                // devs is only copied in when every step succeeds. After an exception, the
-                // DbChange queued below has no devices.
+                // devs is only copied in when every step succeeds. After an exception, no
+                // DbChange is queued.
                 dbChange.Dev.AddRange(devs);
-
+                // The change is queued only when conversion did not throw.
+                QueueDbChange(dbChange, UCommandType.DownloadHardware);
             }
             catch (Exception ex)
             {
                 Logger.Error(ex);
             }
-            // The change is queued whether or not conversion threw.
-            QueueDbChange(dbChange, UCommandType.DownloadHardware);
         }
 
         /// <summary>
