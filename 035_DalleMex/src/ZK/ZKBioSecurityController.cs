@@ -554,8 +554,7 @@ namespace DalleMex.ZK
 					int status2 = -1;
 					string data2 = ChilkatHttpGet("GetDoorList()", addDataUrl, 10, 10, out status2);
 
-					// An empty reply leaves pageNumber unchanged and paging still required, so the
-					// same page is requested again.
+					// An empty reply ends the paging.
 					if (!string.IsNullOrEmpty(data2))
 					{
 						var secondResponse = Newtonsoft.Json.Linq.JObject.Parse(data2);
@@ -580,6 +579,10 @@ namespace DalleMex.ZK
 							paginationRequired = false;
 						}
 						pageNumber++;
+					}
+					else
+					{
+						paginationRequired = false;
 					}
 				}
 				while (paginationRequired);
@@ -809,6 +812,10 @@ namespace DalleMex.ZK
 
 						pageNumber++;
 					}
+					else
+					{
+						paginationRequired = false;
+					}
 				}
 				while (paginationRequired);
 
@@ -837,6 +844,10 @@ namespace DalleMex.ZK
 							paginationRequired = false;
 						}
 						pageNumber++;
+					}
+					else
+					{
+						paginationRequired = false;
 					}
 				}
 				while (paginationRequired);
