@@ -122,6 +122,33 @@ namespace CSharpTests.DalleMex035
         }
 
         [Fact]
+        public void TorusRunner_AddsTheNewCabinet_AfterAKnownOneWithAnUnknownTimeZone()
+        {
+            using (var cloud = new TorusCloud.CloudServer(FreePort()))
+            {
+                string knownId = cloud.AddCabinet("Cabinet 327", 1, "Nowhere/Unknown");
+                cloud.AddCabinet("Cabinet 327 New", 1);
+                Sql("DELETE FROM devices WHERE address LIKE '327.%'; DELETE FROM sub_controllers WHERE address LIKE '327.%'; DELETE FROM controllers WHERE address LIKE '327.%';" +
+                    "DELETE FROM hardware_properties WHERE address LIKE '327%'; INSERT INTO hardware_properties (address, propname, stringval) VALUES ('327', 'TorusApiEndpoint', @p);" +
+                    "INSERT INTO controllers (address, driver_id, controller_address, controller_type, description) VALUES ('327.0', 327, 0, 29000, 'Cabinet 327')", cloud.Endpoint);
+                Sql("INSERT INTO hardware_properties (address, propname, stringval) VALUES ('327.0', 'TorusId', @p)", knownId.ToLower());
+                StartRunner(EnabledService.Torus, 5678, 327);
+                try
+                {
+                    // The known cabinet's time zone is skipped; the cabinets after it are still taken up.
+                    Assert.Equal("Cabinet 327 New", Scalar("SELECT description FROM controllers WHERE address = '327.1'"));
+                }
+                finally
+                {
+                    Fin(327);
+                    Sql("DELETE FROM devices WHERE address LIKE '327.%'; DELETE FROM sub_controllers WHERE address LIKE '327.%'; DELETE FROM controllers WHERE address LIKE '327.%';" +
+                        "DELETE FROM hardware_properties WHERE address LIKE '327%'; DELETE FROM drivers WHERE driver_id = 327; DELETE FROM states WHERE address LIKE '327%'");
+                    DriverProgramTests.DeleteDataFolder(327);
+                }
+            }
+        }
+
+        [Fact]
         public void ILoqRunner_ListsTheCloudsLocksAsSubControllers()
         {
             // The driver logs in with the service code and user it sets for every controller.
