@@ -37,5 +37,22 @@ namespace CSharpTests.BadgePreview
                 Assert.Equal(3, doc.MainDocumentPart.ImageParts.Count());
             }
         }
+
+        // Text after the track's last field, and a text box on an rgba background with a fractional alpha.
+        [Fact]
+        public void TrackTailAndRgbaBackgroundAreKept()
+        {
+            string json = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(typeof(BadgePreviewTests).Assembly.Location), "../../../../../023_BadgePreview/testdata/badge.json"));
+            string ini = Path.Combine(Path.GetTempPath(), "badgepreview2.ini"), copy = Path.ChangeExtension(ini, ".json"), docx = Path.ChangeExtension(ini, ".docx");
+            File.WriteAllText(copy, File.ReadAllText(json).Replace("ID[card_number]", "ID[card_number]=A").Replace("rgb(255,230,120)", "rgba(255,230,120,0.5)"));
+            File.WriteAllText(ini, $"[Badge]\njsonPath={copy}\nsavePath={docx}\n[Fields]\ncard_number=100123\n");
+            Assembly.Load("BadgePreview").GetType("BadgePreview.Program").GetMethod("Main", BindingFlags.NonPublic | BindingFlags.Static).Invoke(null, new object[] { new[] { ini, "0" } });
+            using (var doc = WordprocessingDocument.Open(docx, false))
+            {
+                var text = doc.MainDocumentPart.Document.Body.InnerXml;
+                Assert.Contains("~1%ID100123=A?", text);
+                Assert.Contains(">Visitor<", text);
+            }
+        }
     }
 }
