@@ -51,11 +51,17 @@ namespace CSharpTests.Inovonics025
                                              Frame(40962, 0x37, 85.25f, 1200f, 0x40) })
                     write(master, f, (IntPtr)f.Length);
                 for (int i = 0; i < 50 && seen.Count(r => r.Contains("|40962|")) < 3; i++) Thread.Sleep(100);
+                byte[] split = Frame(40963, 0x2A, 30f);   // arrives in two parts
+                write(master, split.Take(8).ToArray(), (IntPtr)8);
+                Thread.Sleep(300);
+                write(master, split.Skip(8).ToArray(), (IntPtr)(split.Length - 8));
+                for (int i = 0; i < 50 && !seen.Any(r => r.Contains("|40963|")); i++) Thread.Sleep(100);
 
                 string[] got = seen.Select(r => r.Substring(r.IndexOf('|', r.IndexOf('|') + 1))).ToArray();
                 Assert.Contains("|40961|TEMPERATURE|0|21.5000", got);
                 Assert.Contains("|40962|TEMPERATURE|0|85.2500", got);
                 Assert.Contains("|40962|TEMPERATURE|1|1,200.0000", got);
+                Assert.Contains("|40963|TEMPERATURE|0|30.0000", got);
                 Assert.Contains(seen, r => r.StartsWith("0:DO499|") && r.Contains("|40962|"));
                 Assert.DoesNotContain(seen, r => r.Contains("|" + 0x0A0B0C + "|"));   // bad checksum: dropped
             }
