@@ -28,11 +28,13 @@ namespace CSharpTests.IS2000Common028
             log.DriverName = "Test028";
             log.LoggerWriteLine(ISLoggingLevel.Warning, "warn " + tag);
             log.LoggerWriteLine(ISLoggingLevel.DEBUG, "debug " + tag);
+            log.LogException(ISLoggingLevel.ERROR, "10.0.0.9", "get " + tag, new WebException("refused", WebExceptionStatus.ProtocolError));
             string file = Path.Combine(log.LocalPath, "Logs", "Test028-GeneralLog-" + DateTime.Now.ToString("MM-dd-yyyy") + ".txt");
             string text;
             using (var s = new FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)) text = new StreamReader(s).ReadToEnd();
             Assert.Contains("[ERRO] - warn " + tag, text);
             Assert.DoesNotContain("debug " + tag, text);
+            Assert.Contains("get " + tag + " - refused", text);
         }
 
         [Fact]
@@ -44,6 +46,7 @@ namespace CSharpTests.IS2000Common028
             Assert.Equal("", ini.IniReadValue("EventDate", "missing"));
             Assert.Equal(Logger.Instance.LocalPath, ServiceHelpers.GetRegistryValue("OS", "LocalPath"));
             Assert.Equal("7", ServiceHelpers.GetRegistryValue("OS", "PerformanceLogging"));
+            Assert.Equal("", ServiceHelpers.GetRegistryValue("Missing028", "LocalPath"));
         }
 
         static string Exchange(bool tls, int port)
@@ -82,6 +85,22 @@ namespace CSharpTests.IS2000Common028
         {
             Assert.Equal("ECHO HELLO|1\0", Exchange(false, 47811));
             Assert.Equal("ECHO HELLO|1\0", Exchange(true, 47812));
+        }
+
+        [Fact]
+        public void SocketReportsAPeerThatClosesTheConnection()
+        {
+            var server = new ISTcpServer { ListenPort = 47813 };
+            server.NewConnection += (s, e) => e.socket.Connection.Close();
+            server.Start();
+            var gone = new ManualResetEvent(false);
+            var client = new ISSocket { HostName = "127.0.0.1", Port = 47813 };
+            client.DisconnectedEvent += o => gone.Set();
+            client.BeginConnect();
+            bool got = gone.WaitOne(5000);
+            client.Close();
+            server.Stop();
+            Assert.True(got);
         }
 
         // A driver's shape (as 024/032 subclass the bases): the manager's timer hands queued commands to their
