@@ -223,7 +223,7 @@ namespace UCommon.Miscellaneous
                 // started.
                 if (SSLEnabled) { 
                     _sslStream = new SslStream(Connection.GetStream(), true, CertCallback);
-                    _sslStream.AuthenticateAsClient("");
+                    _sslStream.AuthenticateAsClient(HostName);
                 }
                 if (Connected) {
                     // Drops bytes left from an earlier connection so parsers never see part of an
