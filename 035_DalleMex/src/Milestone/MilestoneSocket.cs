@@ -359,7 +359,7 @@ namespace DalleMex.Milestone
 
                     // Client authentication here is synchronous and runs on the connect callback
                     // thread.
-                    _sslStream.AuthenticateAsClient("");
+                    _sslStream.AuthenticateAsClient(this.HostName);
                 }
                 // Reading starts before ConnectedEvent so no incoming data is missed by handlers.
                 if (Connected)
