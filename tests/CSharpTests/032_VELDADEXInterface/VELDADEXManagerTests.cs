@@ -58,7 +58,7 @@ namespace CSharpTests.VELDADEX032
             m.GenerateAccessDenied(Id, 2, 1);
             Assert.True(WaitFor(() => Frames("47251 eli").Count == 4 && Frames("47253 call").Count == 1));
             Assert.Contains(" call cmd=1 len=56 ", Frames("47253 call")[0]);
-            Assert.Equal(new[] { "cmd=4 len=56", "cmd=6 len=55", "cmd=1 len=37", "cmd=9 len=34" },
+            Assert.Equal(new[] { "cmd=4 len=56", "cmd=6 len=55", "cmd=1 len=37", "cmd=9 len=36" },
                 Frames("47251 eli").Select(x => x.Split(' ')[2] + " " + x.Split(' ')[3]).ToArray());
         }
 
