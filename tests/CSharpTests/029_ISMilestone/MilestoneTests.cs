@@ -6,6 +6,8 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
+using System.Text;
+using System.Threading;
 using IS2000Common;
 using ISMilestone;
 using MySqlConnector;
@@ -113,6 +115,22 @@ namespace CSharpTests.Part029
             Assert.True(ACPluginHost.WaitFor(() => Directory.GetFiles(_f.CommandDir, "*.cm0").Any(), 10000));
             ACPluginHost.WaitFor(() => File.ReadAllText(Directory.GetFiles(_f.CommandDir, "*.cm0")[0]).Length > 0, 2000);
             Assert.Equal("311 1 0", File.ReadAllText(Directory.GetFiles(_f.CommandDir, "*.cm0")[0]).Trim());
+        }
+
+        [Fact]
+        public void CommandSplitAcrossTwoReads_RunsOnce()
+        {
+            int before = Directory.GetFiles(_f.CommandDir, "*.cm0").Length;
+            using (var c = new TcpClient("127.0.0.1", MilestoneVideoManager.Instance.ACMServerPort))
+            {
+                byte[] head = Encoding.UTF8.GetBytes("RC012|x|29.1.1.R1|DO"), tail = Encoding.UTF8.GetBytes("OR|admin|1\0");
+                c.GetStream().Write(head, 0, head.Length);
+                Thread.Sleep(500);
+                c.GetStream().Write(tail, 0, tail.Length);
+                Assert.True(ACPluginHost.WaitFor(() => Directory.GetFiles(_f.CommandDir, "*.cm0").Length > before, 10000));
+                Thread.Sleep(1000);
+                Assert.Equal(before + 1, Directory.GetFiles(_f.CommandDir, "*.cm0").Length);
+            }
         }
 
         [Fact]

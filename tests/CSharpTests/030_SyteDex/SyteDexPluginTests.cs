@@ -83,6 +83,14 @@ namespace CSharpTests.Part030
         }
 
         [Fact]
+        public void EmptyServerAddress_IsRefused()
+        {
+            ACPropertyValidationResult result = _f.Host.Plugin.ValidateProperties(new[] { new ACProperty("address", " "), new ACProperty("port", "5000") });
+            Assert.False(result.IsValid);
+            Assert.Equal("address", result.Key);
+        }
+
+        [Fact]
         public void CredentialHolderSearch_FindsTheHolderWithPhoto()
         {
             ACCredentialHolderSearchResults found = _f.Host.System.CredentialHolderManager.SearchCredentialHolders("doe JANE", 10);
