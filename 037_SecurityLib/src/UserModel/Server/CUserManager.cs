@@ -768,7 +768,17 @@ namespace UserModel.Server
             if (performAsynchronously)
             {
                 AILog.Log(LogLevels.logVERBOSE, "Reloading data on separate thread.");
-                ThreadPool.QueueUserWorkItem(HandleUserModelChanged, data);
+                ThreadPool.QueueUserWorkItem(state =>
+                {
+                    try
+                    {
+                        HandleUserModelChanged(state);
+                    }
+                    catch (Exception ex)
+                    {
+                        m_logger.Log(LogLevels.logERROR, "HandleUserModelChanged", ex.ToString());
+                    }
+                }, data);
             }
             else
             {
