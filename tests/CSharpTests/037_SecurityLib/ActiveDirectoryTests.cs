@@ -150,5 +150,15 @@ namespace CSharpTests.SecurityLib037
             var exact = new ActiveDirectorySearcher().Search(new ActiveDirectorySearchCriteria("bob" + Run, true, true, false, 10)).Entries;
             Assert.Equal("Bob Jones", exact.Single().Name);
         }
+
+        [Fact]
+        public void AsyncSearchHandsTheResultsToTheCallback()
+        {
+            Seer.DirectoryServices.ActiveDirectory.Directory found = null;
+            var done = new ManualResetEvent(false);
+            new ActiveDirectorySearcher().SearchAsync(new ActiveDirectorySearchCriteria("bob" + Run, true, true, false, 10), (c, d) => { found = d; done.Set(); });
+            Assert.True(done.WaitOne(10000));
+            Assert.Equal("Bob Jones", found.Entries.Single().Name);
+        }
     }
 }

@@ -1,10 +1,14 @@
 // Jobs of 037_SecurityLib on MariaDB (db/037_securitylib.sql loaded): users and groups, login, tokens, rights, claims, profiles;
 // the client's through the SeerWS stand-in (stubs/SeerWS).
 using System;
+using System.IO;
 using System.Linq;
 using System.Security.Principal;
 using System.Threading;
+using System.Text;
 using System.Web.Services.Protocols;
+using System.Xml;
+using System.Xml.Serialization;
 using Seer.BaseLibCS;
 using SecurityLib;
 using SecurityLib.Server;
@@ -186,6 +190,45 @@ namespace CSharpTests.SecurityLib037
                 Assert.Throws<UnauthorizedAccessException>(() => client.DemandRight(user, UserRight.DeleteUser));
                 Assert.Throws<SoapException>(() => new SeerWSClient(user.Name, "wrong").CreateSecurityManager().Initialize());
             }
+        }
+
+        [Fact]
+        public void ListingTheUsersLeavesThemUnchanged()
+        {
+            lock (s_lock)
+            {
+                CUserGroupBase group;
+                var user = Users.GetUser(NewUserInGroup("pw-6", out group).Name);
+                Users.GetUserList();
+                Assert.False(user.IsModified);
+            }
+        }
+
+        [Fact]
+        public void DeletedGroupReportsItsDeletion()
+        {
+            lock (s_lock)
+            {
+                CUserGroupBase group;
+                NewUserInGroup("pw-7", out group);
+                group = Users.GetGroup(group.SecurityId);
+                Users.DeleteGroup(group);
+                Assert.Contains(group.GetDifferences(Users.RootGroup), d => d.Name == "IsDeleted");
+                Users.SaveChanges(false);
+            }
+        }
+
+        [Fact]
+        public void ClaimReadsBackTheXmlItWrites()
+        {
+            var claim = new SecurityClaim(1, Guid.NewGuid(), Guid.NewGuid(), UserRight.ViewUser, Permission.Allow, true);
+            var xml = new StringBuilder();
+            using (var writer = XmlWriter.Create(xml)) ((IXmlSerializable)claim).WriteXml(writer);
+            var read = new SecurityClaim(2, Guid.Empty, Guid.Empty, UserRight.ViewUser, Permission.Deny, true);
+            ((IXmlSerializable)read).ReadXml(XmlReader.Create(new StringReader(xml.ToString())));
+            Assert.Equal(claim.PrincipalID, read.PrincipalID);
+            Assert.Equal(claim.ResourceID, read.ResourceID);
+            Assert.Equal(Permission.Allow, read.Permission);
         }
     }
 }
