@@ -230,5 +230,25 @@ namespace CSharpTests.SecurityLib037
             Assert.Equal(claim.ResourceID, read.ResourceID);
             Assert.Equal(Permission.Allow, read.Permission);
         }
+
+        [Fact]
+        public void ClientIgnoringContextChangesInvalidatesOnlyOnResume()
+        {
+            lock (s_lock)
+            {
+                CUserGroupBase group;
+                var user = NewUserInGroup("pw-8", out group);
+                m_fixture.StartHost();
+                var ws = new SeerWSClient(user.Name, "pw-8");
+                var client = ws.Login();
+                int invalidated = 0;
+                client.SecurityContextInvalidated += (s, e) => invalidated++;
+                client.IgnoreSecurityContextChanges = true;
+                client.HandleSecurityContextChanged(ws.SecurityWS.GetSerializedToken().TokenId);
+                Assert.Equal(0, invalidated);
+                client.IgnoreSecurityContextChanges = false;
+                Assert.Equal(1, invalidated);
+            }
+        }
     }
 }
