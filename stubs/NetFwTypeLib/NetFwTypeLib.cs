@@ -1,6 +1,6 @@
 // Plain stand-in for the Windows Firewall COM interop NetFwTypeLib (no firewall here): HNetCfg.FwPolicy2 and
 // HNetCfg.FWRule are classes found by their ProgId; the rules live in one process-wide list in memory.
-// Only the members that 008_IS2000Library (LibFunctions.40.vb, .41.vb) calls.
+// Only the members that 008_IS2000Library (LibFunctions.PacIoAndFirewall.vb, LibFunctions.FirewallRulesAndTypes.vb) calls.
 using System.Collections;
 using System.Collections.Generic;
 using System.Runtime.InteropServices;

@@ -1,6 +1,6 @@
 namespace DalleMex.AxisDoorControlService
 {
-#if AIRWS_DOORCONTROL // the same contract in the airws namespace; Reference.2.cs (vapix namespace) is the one built
+#if AIRWS_DOORCONTROL // the same contract in the airws namespace; Reference.DoorControlPortAndActionType.cs (vapix namespace) is the one built
     [System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")]
     [System.ServiceModel.ServiceContractAttribute(Namespace="http://www.airws.org/doorcontrol/service", ConfigurationName="AxisDoorControlService.AxisDoorControlPort")]
     public interface AxisDoorControlPort
