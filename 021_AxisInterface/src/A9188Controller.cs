@@ -855,13 +855,13 @@ namespace AxisInterface
                         // The state filter value follows the event code: 0 for IO001 and 1 for
                         // IO002.
                         trigger = FormatTopicExpression("tns1:Device/tnsaxis:IO/Port",
-                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"{1}\"])", a.Door, 0));
+                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"0\"])", a.Door));
                         break;
                     }
                 case "IO002":
                     {
                         trigger = FormatTopicExpression("tns1:Device/tnsaxis:IO/Port",
-                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"{1}\"])", a.Door, 1));
+                            string.Format("boolean(//SimpleItem[@Name=\"port\" and @Value=\"{0}\"]) and boolean(//SimpleItem[@Name=\"state\" and @Value=\"1\"])", a.Door));
                         break;
                     }
             }

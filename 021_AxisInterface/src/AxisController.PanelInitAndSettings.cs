@@ -187,7 +187,7 @@ namespace AxisInterface
                             string cardStats = string.Empty;
                             // Firmware 1.50 and later, including any later major version, uses the
                             // current services. Every older version uses the legacy services.
-                            if ( 2 <= MajorFirmware || ( 1 == MajorFirmware && 50 <= MinorFirmware ) )
+                            if (MajorFirmware > 1 || (MajorFirmware == 1 && MinorFirmware >= 50))
                             {
                                 // The door, door configuration, access point and IO assignment
                                 // caches are refreshed so that later commands work against the
