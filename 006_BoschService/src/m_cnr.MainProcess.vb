@@ -327,19 +327,19 @@ err_Refresh_RegDesc:
     Public Sub Main_Process()
         On Error GoTo err_Main_Process
         Dim Last_Today() As Date            '-- Last day of drivers 
-        Dim Nut_Delay As Integer
-        Dim Nut As UInteger
+        Dim startDelay As Integer
+        Dim ctlIndex As UInteger
         Dim TS As UInteger
         Dim CMD_File As String
         CMD_File = ""
 
-        Nut_Delay = TIMER_START_DELAY
+        startDelay = TIMER_START_DELAY
         ReDim Last_Today(255)               '-- Create an array of 255
         TimerCount = 0
 
-        For Nut = 0 To 254
+        For ctlIndex = 0 To 254
             '-- initialize all controllers to today's date.
-            Last_Today(Nut) = Today
+            Last_Today(ctlIndex) = Today
         Next
 
         ' This refresh runs only when the start happens at second 0 of a minute.
@@ -364,7 +364,7 @@ err_Refresh_RegDesc:
             Call Exec_dbCMDs()
             Call Process2()
 
-            Thread.Sleep(Nut_Delay)
+            Thread.Sleep(startDelay)
 
         End While
 
