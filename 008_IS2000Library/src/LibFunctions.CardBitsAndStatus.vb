@@ -176,10 +176,10 @@ Partial Public Class LibFunctions
                 If db_err_proc() Then Exit Function
 
 
-                Dim erwa As Short
-                erwa = Val("0" & rs_fg.Fields("floor_group_id").Value)
+                Dim floorGroupId As Short
+                floorGroupId = Val("0" & rs_fg.Fields("floor_group_id").Value)
 
-                If erwa > 0 Then
+                If floorGroupId > 0 Then
 
                     rs = New ADODB.Recordset
                     rs.ActiveConnection = DB_Hardware
@@ -189,7 +189,7 @@ Partial Public Class LibFunctions
 
                     ' Matches only floor group addresses that begin with this controller's address
                     ' followed by a dot.
-                    rs.Open(TSQL("select [Device_Address],[TimeSchedule] from floor_groups where device_address like '" & Replace(cnr, "'", "''") & ".%' and floor_group_id = " & erwa))
+                    rs.Open(TSQL("select [Device_Address],[TimeSchedule] from floor_groups where device_address like '" & Replace(cnr, "'", "''") & ".%' and floor_group_id = " & floorGroupId))
 
                     If rs.EOF = False Then
 

@@ -36,7 +36,7 @@ Partial Public Class LibFunctions
         On Error GoTo L1 '09.02
         Dim ans As Short
         Dim ans_str As String = ""
-        Dim Ender As Short
+        Dim msgStyle As Short
         Dim Myadr As String = ""
         Dim Myadr0 As String = ""
         Dim my2adr As String = ""
@@ -69,12 +69,12 @@ Partial Public Class LibFunctions
                     Case 0 ' reset controller
 
                         ans_str = Resource_Str(404)
-                        Ender = vbYesNo + vbQuestion
+                        msgStyle = vbYesNo + vbQuestion
                         ' With force = 1 the confirmation is skipped. Otherwise ans starts at 0,
                         ' so only a Yes answer continues.
                         If force <> 1 Then
 
-                            ans = MsgBox(ans_str, Ender, Resource_Str(407))
+                            ans = MsgBox(ans_str, msgStyle, Resource_Str(407))
 
                         End If
 

@@ -33,7 +33,7 @@ Partial Public Class LibFunctions
         Dim Hol_EX As String
         Dim Edit_Time As String
         Dim p1 As Short
-        Dim skcaaa As Short
+        Dim tsDriverId As Short
 
         Dim p2 As Short
 
@@ -54,7 +54,7 @@ Partial Public Class LibFunctions
             If db_err_proc() Then Exit Sub
 
             ' Val("0" & field) turns a null or empty field into 0 instead of raising an error.
-            skcaaa = Val("0" & rs_junction.Fields("driver_id").Value)
+            tsDriverId = Val("0" & rs_junction.Fields("driver_id").Value)
             addy = Val("0" & rs_junction.Fields("CONTROLLER_ADDRESS").Value)
             skr_ = New ADODB.Recordset
             skr_.ActiveConnection = DB_Access
@@ -120,7 +120,7 @@ Partial Public Class LibFunctions
                 ' 0.
                 skedz = "306" & " " & addy & " " & skd - 1 & " " & Hol_EX & " " & tta & " " & TtE & " " & Date_String & " " & Edit_Time & " " & Time_String & " " & Etp & " " & p1 & " " & p2
 
-                DynScrn_Req(RemotePath & "\Drivers\" & skcaaa, skedz, "")
+                DynScrn_Req(RemotePath & "\Drivers\" & tsDriverId, skedz, "")
 
             End If
             rs_junction.MoveNext()

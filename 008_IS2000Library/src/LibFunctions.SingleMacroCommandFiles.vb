@@ -19,7 +19,7 @@ Partial Public Class LibFunctions
 		Dim cmd_index, cmd_line_no As Short
 		Dim CMD_Type As Short
 		Dim decnt As Short
-		Dim ston As Short
+		Dim momentaryTime As Short
 		Dim msec100 As Short
 		Dim spa_address As String
 		Dim controller_id, lp_index As Short
@@ -118,10 +118,10 @@ Partial Public Class LibFunctions
 						Case 2
 							slash = Val(Mid(mac_addr, InStr(mac_addr, "O") + 1, 4))
 							cmd_index = CInt(spa_address * 16 + slash)
-							ston = hrdrs_macro.Fields("property1").Value
+							momentaryTime = hrdrs_macro.Fields("property1").Value
 							' A stored time of 0 means use the device's momentary_time halved and
 							' truncated, so 7 becomes 3.
-							If ston = 0 Then
+							If momentaryTime = 0 Then
 								Dim rs As Recordset
 								rs = New Recordset
 								With rs
@@ -131,12 +131,12 @@ Partial Public Class LibFunctions
 									.CursorLocation = CursorLocationEnum.adUseClient
 									.Open(TSQL("select * from devices where address = '" & mac_addr.Replace("'", "''") & "'"))
 								End With
-								ston = Int(Val("0" & rs.Fields("momentary_time").Value) / 2)
+								momentaryTime = Int(Val("0" & rs.Fields("momentary_time").Value) / 2)
 								rs.Close()
 							End If
 
                             Dim cmdDPN04 As String = "118 {0} {1} {2} {3} {4} {5} 3 {6} 0 0"
-                            cmd = String.Format(cmdDPN04, CStr(st_date), lp_index.ToString(), MCID.ToString(), (2 + array_index).ToString(), lp_index.ToString(), cmd_index.ToString(), ston.ToString())
+                            cmd = String.Format(cmdDPN04, CStr(st_date), lp_index.ToString(), MCID.ToString(), (2 + array_index).ToString(), lp_index.ToString(), cmd_index.ToString(), momentaryTime.ToString())
 							PrintLine(fn, cmd)
 						Case 3, 4
 							slash = Val(Mid(mac_addr, InStr(mac_addr, "O") + 1, 4))
@@ -179,12 +179,12 @@ Partial Public Class LibFunctions
 						Case 15
 							slash = Val(Mid(mac_addr, InStr(mac_addr, "O") + 1, 4))
 							cmd_index = CInt(spa_address * 16 + slash)
-							ston = hrdrs_macro.Fields("property1").Value
+							momentaryTime = hrdrs_macro.Fields("property1").Value
 							msec100 = Val("0" & hrdrs_macro.Fields("property2").Value)
 							decnt = Val("0" & hrdrs_macro.Fields("property3").Value)
 
                             Dim cmdDPN015 As String = "118 {0} {1} {2} {3} {4} {5} 4 {6} {7} {8}"
-                            cmd = String.Format(cmdDPN015, CStr(st_date), lp_index.ToString(), MCID.ToString(), (2 + array_index).ToString(), lp_index.ToString(), cmd_index.ToString(), ston.ToString(), msec100.ToString(), decnt.ToString())
+                            cmd = String.Format(cmdDPN015, CStr(st_date), lp_index.ToString(), MCID.ToString(), (2 + array_index).ToString(), lp_index.ToString(), cmd_index.ToString(), momentaryTime.ToString(), msec100.ToString(), decnt.ToString())
 							PrintLine(fn, cmd)
 						Case 16, 17
 							' Maps 16 to 0 and 17 to 1. The address is written as text, not as a

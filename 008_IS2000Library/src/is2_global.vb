@@ -291,15 +291,15 @@ Module is2_global
     ''' unchanged when the file is missing.
     ''' </summary>
     Public Function OpenUTF16() As String
-        Dim ngsb, vd As String
+        Dim languageText, vd As String
         OpenUTF16 = ""
         ' Defaults the language to english even when no file is found, so later resource reads use
         ' the named-file branch.
         If gResource_Language = "" Then gResource_Language = "english"
         vd = gLocalPath & "\" & gResource_Language & ".res"
         If Len(Dir(vd)) = 0 Then Return ""
-        ngsb = System.IO.File.ReadAllText(vd, System.Text.Encoding.Unicode)
-        gLanguageBuf = Split(ngsb, vbCrLf)
+        languageText = System.IO.File.ReadAllText(vd, System.Text.Encoding.Unicode)
+        gLanguageBuf = Split(languageText, vbCrLf)
     End Function
 
     Public Function IS2Props_TSQL(ByVal SQL As String)
@@ -1279,16 +1279,16 @@ ErrProc:
 
     End Sub
 
-    Public Sub DLMeter_Val(ByRef jaj As Single)
-        ' jaj is a fraction scaled to percent in the caller's variable, since it is ByRef. For
+    Public Sub DLMeter_Val(ByRef meterValue As Single)
+        ' meterValue is a fraction scaled to percent in the caller's variable, since it is ByRef. For
         ' example, 0.47 becomes 47.
-        jaj = jaj * 100
+        meterValue = meterValue * 100
         ' An unchanged value returns before the caption check, so a new DLMeter_MSG shows on the
         ' next different value.
-        If Mdlg.XP_ProgressBar1.Value = jaj Then Exit Sub
+        If Mdlg.XP_ProgressBar1.Value = meterValue Then Exit Sub
         ' The bar moves only when the change exceeds 5 points. From 40, a value of 42 is ignored
         ' but 47 is applied.
-        If Math.Abs(Mdlg.XP_ProgressBar1.Value - jaj) > 5 Then Mdlg.XP_ProgressBar1.Value = CInt(jaj)
+        If Math.Abs(Mdlg.XP_ProgressBar1.Value - meterValue) > 5 Then Mdlg.XP_ProgressBar1.Value = CInt(meterValue)
         If Mdlg.Text <> DLMeter_MSG Then Mdlg.Text = DLMeter_MSG
     End Sub
 
