@@ -1343,10 +1343,10 @@ L0:
         Dim outputList As New List(Of COMKeyValuePair)
         Dim t = GetReaderConfigurationList(accessToken, siteId, responseCode)
         For Each o In t
-            Dim noo As New COMKeyValuePair
-            noo.Key = o.Key
-            noo.Value = o.Value
-            outputList.Add(noo)
+            Dim comPair As New COMKeyValuePair
+            comPair.Key = o.Key
+            comPair.Value = o.Value
+            outputList.Add(comPair)
         Next
 
         Return outputList.ToArray
@@ -1367,10 +1367,10 @@ L0:
         Dim outputList As New List(Of COMKeyValuePair)
         Dim t = GetSiteList(accessToken)
         For Each o In t
-            Dim noo As New COMKeyValuePair
-            noo.Key = o.Key
-            noo.Value = o.Value
-            outputList.Add(noo)
+            Dim comPair As New COMKeyValuePair
+            comPair.Key = o.Key
+            comPair.Value = o.Value
+            outputList.Add(comPair)
         Next
 
         Return outputList.ToArray
