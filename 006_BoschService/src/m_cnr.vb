@@ -225,18 +225,18 @@ Partial Module m_cnr
                                     ' Right("000"&n,3) pads to three digits and keeps only the
                                     ' last three. Example: address "12000.7.O3", property1 45
                                     ' sends "002 0Ecn003000450007".
-                                    PEL.DynScrn_Req(td, "002 0Ecn" & Right("000" & CStr(ttc), 3) & Right("00000" & CStr(tm), 5) & "00" & Right("000" & CStr(tp), 3))
+                                    PEL.DynScrn_Req(td, "002 0Ecn" & Right("000" & CStr(ttc), 3) & Right("00000" & CStr(tm), 5) & "00" & Right("000" & tp, 3))
                                 Case 3 'everything off
                                     ttc = InStr(macro_name, "O", CompareMethod.Binary)
                                     ttc = Val("0" & Mid(macro_name, ttc + 1))
                                     ' The seven zeros fill the five-digit property1 field and the
                                     ' "00" of case 2, so both messages have the same length.
-                                    PEL.DynScrn_Req(td, "002 0Ecn" & Right("000" & CStr(ttc), 3) & "0000000" & Right("000" & CStr(tp), 3))
+                                    PEL.DynScrn_Req(td, "002 0Ecn" & Right("000" & CStr(ttc), 3) & "0000000" & Right("000" & tp, 3))
 
                                 Case 4 'conditional toggle
                                     ttc = InStr(macro_name, "O", CompareMethod.Binary)
                                     ttc = Val("0" & Mid(macro_name, ttc + 1))
-                                    PEL.DynScrn_Req(td, "002 09cf" & Right("000" & CStr(ttc), 3) & "00" & Right("000" & CStr(tp), 3))
+                                    PEL.DynScrn_Req(td, "002 09cf" & Right("000" & CStr(ttc), 3) & "00" & Right("000" & tp, 3))
 
                             End Select
                         End If
@@ -263,7 +263,7 @@ Partial Module m_cnr
                             ' 32 characters, so the fields after it stay at fixed positions.
                             PEL.DynScrn_Req(td, "002 2Edm" & tc & Val("0" & rs.Fields("property1").Value) & tm &
                                             Right(CStr("00000" & rs.Fields("property2").Value), 5) &
-                                            Left(CStr(rs.Fields("message").Value & Space(32)), 32) & "00" & Right("000" & CStr(tp), 3))
+                                            Left(CStr(rs.Fields("message").Value & Space(32)), 32) & "00" & Right("000" & tp, 3))
                         End If
 
                     Case 19 'runs command file
@@ -399,7 +399,7 @@ Partial Module m_cnr
                             td = RemotePath & "\Drivers\" & td
                             ' The message text goes unpadded between "005 " and the three-digit
                             ' controller number.
-                            PEL.DynScrn_Req(td, "005 " & tdevname & Right("000" & CStr(tp), 3))
+                            PEL.DynScrn_Req(td, "005 " & tdevname & Right("000" & tp, 3))
                         End If
 
                 End Select
