@@ -129,10 +129,10 @@ Module Module1
             ' intRel as the time. That is 255 for momentary activate, 0 for release, or 1–60 for a
             ' timed lock. Commands outside 0–8 also arrive here with 0. A negative result is
             ' retried once after one second.
-            FunNo = ZK.ControlDevice(hAdr, errno, CInt(doorOrAuxoutID), outputAddrType, intRel, strLck)
+            FunNo = ZK.ControlDevice(hAdr, errno, doorOrAuxoutID, outputAddrType, intRel, strLck)
             If FunNo < 0 Then
                 Threading.Thread.Sleep(1000)
-                FunNo = ZK.ControlDevice(hAdr, errno, CInt(doorOrAuxoutID), outputAddrType, intRel, strLck)
+                FunNo = ZK.ControlDevice(hAdr, errno, doorOrAuxoutID, outputAddrType, intRel, strLck)
             End If
         End If
         Exit Sub
