@@ -246,7 +246,7 @@ Partial Public Class LibFunctions
                         f = Val("0" & rs1.Fields("override_reader_mode").Value)
 
 
-                        Var_io_add = Var_io_add + " " + CStr(f) + " " + CStr(Val1) + " " + CStr(Val2)
+                        Var_io_add = Var_io_add + " " + CStr(f) + " " + Val1 + " " + Val2
 
 
                     Case Else

@@ -166,7 +166,7 @@ Resume Next
                 Dim _hex As String = mBin2Hex(pw)
                 temp_str3 = CStr(mHex2Dec(_hex))
 
-                temp_str3 = CStr(Val("0" & CStr(temp_str3)) * 1236)
+                temp_str3 = CStr(Val("0" & temp_str3) * 1236)
 
                 hex_text = Right(sn, 6)
                 tag_str = mDec2Bin(CStr(mHex2Dec(hex_text) * 184))
@@ -177,7 +177,7 @@ Resume Next
 
                 tag_str = CStr(mHex2Dec(_hex))
 
-                tag_str = CStr(Val("0" & CStr(tag_str)) * 1236)
+                tag_str = CStr(Val("0" & tag_str) * 1236)
                 temp_str3 = Right("000000000000" & CStr(Val(temp_str3) + Val(tag_str)), 12)
 
                 'start of facility code
@@ -304,7 +304,7 @@ Resume Next
                             ' 14000-series input logs 650 + (1 - cmd), not 650 + cmd.
                             cmd = Math.Abs(cmd - 1)
                             ii = ii & CStr(cmd)
-                            ii = CStr(Bin2Hex(ii))
+                            ii = Bin2Hex(ii)
                             ii = CStr(Hex2Dec(ii))
 
                             DB_Hardware.Execute(CStr(TSQL("UPDATE devices SET [shunt_time] = " & ii & " where address = '" & Replace(a, "'", "''") & "'")))
