@@ -140,7 +140,7 @@ Partial Module m_cnr
             If rstCred.EOF Then
                 rstCred.AddNew()
             End If
-            If Trim(PIN) <> "" Then rstCred.Fields("P_I_N").Value = CStr(PIN)
+            If Trim(PIN) <> "" Then rstCred.Fields("P_I_N").Value = PIN
             rstCred.Fields("card_type").Value = "Normal"
             rstCred.Fields("first_name").Value = fname
             rstCred.Fields("last_name").Value = lname
@@ -278,10 +278,10 @@ errorout:
                 r.Fields("hot_stamp_number").Value = hs
             End If
             If Act_Date <> "" Then
-                r.Fields("activate_date").Value = CStr(Act_Date)
+                r.Fields("activate_date").Value = Act_Date
             End If
             If Dact_Date <> "" Then
-                r.Fields("de_activate_date").Value = CStr(Dact_Date)
+                r.Fields("de_activate_date").Value = Dact_Date
             End If
             r.Update()
             ' 0 means the credential was written.
