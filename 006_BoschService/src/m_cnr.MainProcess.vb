@@ -327,13 +327,13 @@ err_Refresh_RegDesc:
     Public Sub Main_Process()
         On Error GoTo err_Main_Process
         Dim Last_Today() As Date            '-- Last day of drivers 
-        Dim startDelay As Integer
+        Dim passDelay As Integer
         Dim ctlIndex As UInteger
         Dim TS As UInteger
         Dim CMD_File As String
         CMD_File = ""
 
-        startDelay = TIMER_START_DELAY
+        passDelay = TIMER_START_DELAY
         ReDim Last_Today(255)               '-- Create an array of 255
         TimerCount = 0
 
@@ -364,7 +364,7 @@ err_Refresh_RegDesc:
             Call Exec_dbCMDs()
             Call Process2()
 
-            Thread.Sleep(startDelay)
+            Thread.Sleep(passDelay)
 
         End While
 
