@@ -72,7 +72,6 @@ namespace MCEDriver
 
             foreach (UBaseController c in _controllers.Values)
             {
-                var controller = (MCEController)c;
                 c.Disconnect();
             }
         }
