@@ -166,20 +166,20 @@ namespace MCEDriver
 
                 foreach (var t in commandData)
                 {
-                    var uCommand = t.Split(' ');
+                    var tokens = t.Split(' ');
 
                     int commandCode;
                     uint controllerId = 0;
 
-                    var result = Int32.TryParse(uCommand[0], out commandCode);
+                    var result = Int32.TryParse(tokens[0], out commandCode);
 
                     if (!result)
                     {
-                        ExecuteDriverCommand(uCommand);
+                        ExecuteDriverCommand(tokens);
                     }
                     else
                     {
-                        controllerId = UInt32.Parse(uCommand[1]);
+                        controllerId = UInt32.Parse(tokens[1]);
 
                         switch (commandCode)
                         {
@@ -187,12 +187,12 @@ namespace MCEDriver
                             // front side, and the destination floor is taken from tokens 7 and 8.
                             case 1:
                             {
-                                var userId = UInt32.Parse(uCommand[3]);
-                                var floorId = Byte.Parse(uCommand[4]);
-                                var frontReader = uCommand[5].Equals("0");
-                                var readerId = Byte.Parse(uCommand[6]);
-                                var destinationFloor = Byte.Parse(uCommand[7]);
-                                var destFront = uCommand[8].Equals("0");
+                                var userId = UInt32.Parse(tokens[3]);
+                                var floorId = Byte.Parse(tokens[4]);
+                                var frontReader = tokens[5].Equals("0");
+                                var readerId = Byte.Parse(tokens[6]);
+                                var destinationFloor = Byte.Parse(tokens[7]);
+                                var destFront = tokens[8].Equals("0");
 
                                 Logger.Info(string.Format("CredentialPresented at Turnstile : Cmd From Database : {0}", t));
                                 Manager.CredentialPresentedTurnstile(controllerId, true, userId, floorId, readerId, frontReader, destinationFloor, destFront, 0);
@@ -203,11 +203,11 @@ namespace MCEDriver
                             // Token 10 is the floor mask.
                             case 2:
                             {
-                                var userId = UInt32.Parse(uCommand[3]);
-                                var floorId = Byte.Parse(uCommand[4]);
-                                var frontReader = uCommand[5].Equals("0");
-                                var readerId = Byte.Parse(uCommand[6]);
-                                var floors = ParseFloorMask(uCommand[10]);
+                                var userId = UInt32.Parse(tokens[3]);
+                                var floorId = Byte.Parse(tokens[4]);
+                                var frontReader = tokens[5].Equals("0");
+                                var readerId = Byte.Parse(tokens[6]);
+                                var floors = ParseFloorMask(tokens[10]);
 
                                 Logger.Info(string.Format("CredentialPresented at Floor : Cmd From Database : {0}", t));
                                 Manager.CredentialPresentedFloor(controllerId, true, userId, floorId, readerId, frontReader, floors);
@@ -219,11 +219,11 @@ namespace MCEDriver
                             // wraps to 0 in the byte.
                             case 3:
                             {
-                                var userId = UInt32.Parse(uCommand[3]);
-                                var carId = Byte.Parse(uCommand[4]);
-                                var frontReader = uCommand[5].Equals("0");
+                                var userId = UInt32.Parse(tokens[3]);
+                                var carId = Byte.Parse(tokens[4]);
+                                var frontReader = tokens[5].Equals("0");
                                 carId++;
-                                var floors = ParseFloorMask(uCommand[10]);
+                                var floors = ParseFloorMask(tokens[10]);
 
                                 Logger.Info(string.Format("CredentialPresented at Car : Cmd From Database : {0}", t));
                                 Manager.CredentialPresentedCar(controllerId, true, userId, carId, false, floors);
@@ -235,11 +235,11 @@ namespace MCEDriver
 
                             case 5:
                             {
-                                var userId = UInt32.Parse(uCommand[3]);
-                                var floorId = Byte.Parse(uCommand[4]);
-                                var frontReader = uCommand[5].Equals("0");
-                                var readerId = Byte.Parse(uCommand[6]);
-                                var floors = ParseFloorMask(uCommand[10]);
+                                var userId = UInt32.Parse(tokens[3]);
+                                var floorId = Byte.Parse(tokens[4]);
+                                var frontReader = tokens[5].Equals("0");
+                                var readerId = Byte.Parse(tokens[6]);
+                                var floors = ParseFloorMask(tokens[10]);
 
                                 Manager.CredentialPresentedFloor(controllerId, false, userId, floorId, readerId, frontReader, floors);
                                 break;
@@ -247,11 +247,11 @@ namespace MCEDriver
 
                             case 6:
                             {
-                                var userId = UInt32.Parse(uCommand[3]);
-                                var carId = Byte.Parse(uCommand[4]);
-                                var frontReader = uCommand[5].Equals("0");
+                                var userId = UInt32.Parse(tokens[3]);
+                                var carId = Byte.Parse(tokens[4]);
+                                var frontReader = tokens[5].Equals("0");
                                 carId++;
-                                var floors = ParseFloorMask(uCommand[10]);
+                                var floors = ParseFloorMask(tokens[10]);
 
                                 Manager.CredentialPresentedCar(controllerId, false, userId, carId, false, floors);
                                 break;
