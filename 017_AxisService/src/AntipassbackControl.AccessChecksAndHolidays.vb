@@ -37,9 +37,9 @@ Partial Module AntipassbackControl
         Dim tw As Holidays_Type
         tw.TimeSlot = 0
         For tw.TimeSlot = 1 To 100
-            Dim daz2 As String
+            Dim holidayDate As String
             Dim ff2, hh2, yh, cks2, ihol, vf, int2, strt, hdur, long1 As Integer
-            Dim DateValue As String
+            Dim holidayTypeBits As String
             Dim ok As Boolean = True
             sched = New AxisInterface.AxisSubtractiveSchedule()
             sched.ScheduleID = tw.TimeSlot
@@ -68,18 +68,18 @@ Partial Module AntipassbackControl
                 gbl_errnum = 0
                 Do Until rs3.EOF
                     If gbl_errnum > 0 Then Exit Do
-                    DateValue = Val("0" & rs3.Fields("holiday").Value)
+                    holidayTypeBits = Val("0" & rs3.Fields("holiday").Value)
                     ' ihol marks that some interval of this slot is tied to a holiday kind. After
                     ' the kind loop it decides between the per-kind spans and the whole-day
                     ' fallback.
-                    If DateValue > 0 Then
+                    If holidayTypeBits > 0 Then
                         ihol = 1
                     End If
-                    DateValue = Right("00000000" & Dec2Bin(Val("0" & DateValue)), 8)
+                    holidayTypeBits = Right("00000000" & Dec2Bin(Val("0" & holidayTypeBits)), 8)
                     ' The holiday field is a bitmask of holiday kinds. Dec2Bin is padded to eight
                     ' digits, and character 9 - kind is bit kind-1 counted from the right.
                     ' Example: 5 gives 00000101, which matches kinds 1 and 3.
-                    If Val("0" & Mid(DateValue, 9 - tw.HolidayKind, 1)) > 0 Then
+                    If Val("0" & Mid(holidayTypeBits, 9 - tw.HolidayKind, 1)) > 0 Then
                         st = tw.HolidayKind
                         int2 = Val("0" & rs3.Fields("interval").Value)
 
@@ -186,20 +186,20 @@ Partial Module AntipassbackControl
                     gbl_errnum = 0
                     Do Until rs4.EOF
                         If gbl_errnum > 0 Then Exit Do
-                        DateValue = Right("00000000" & Dec2Bin(Val("0" & rs4.Fields("holiday_type").Value)), 8)
-                        If Val("0" & Mid(DateValue, 9 - tw.HolidayKind, 1)) > 0 Then
+                        holidayTypeBits = Right("00000000" & Dec2Bin(Val("0" & rs4.Fields("holiday_type").Value)), 8)
+                        If Val("0" & Mid(holidayTypeBits, 9 - tw.HolidayKind, 1)) > 0 Then
                             tw.duration = rs4.Fields("holiday_duration").Value
                             ' duration counts extra days. A duration of 0 adds only holiday_date,
                             ' and 2 adds that day and the two after it.
                             For long1 = 0 To tw.duration
-                                daz2 = DateAdd("d", long1, "" & rs4.Fields("holiday_date").Value)
-                                daz2 = Format$(DateTime.Parse(daz2), "yyyy/MM/dd")
+                                holidayDate = DateAdd("d", long1, "" & rs4.Fields("holiday_date").Value)
+                                holidayDate = Format$(DateTime.Parse(holidayDate), "yyyy/MM/dd")
                                 ' Reads year, month and day by position. This assumes the
                                 ' formatted text has a four-digit year and one-character
                                 ' separators.
-                                tw.year = Val("0" & Left(daz2, 4))
-                                tw.month = Val("0" & Mid(daz2, 6, 2))
-                                tw.day = Val("0" & Right(daz2, 2))
+                                tw.year = Val("0" & Left(holidayDate, 4))
+                                tw.month = Val("0" & Mid(holidayDate, 6, 2))
+                                tw.day = Val("0" & Right(holidayDate, 2))
                                 For uu = 1 To 12
                                     ' A zero end marks an unused span slot. Only spans whose end
                                     ' is after their start become items.
@@ -242,11 +242,11 @@ Partial Module AntipassbackControl
                     If gbl_errnum > 0 Then Exit Do
                     tw.duration = rs4.Fields("holiday_duration").Value
                     For long1 = 0 To tw.duration
-                        daz2 = DateAdd("d", long1, "" & rs4.Fields("holiday_date").Value)
-                        daz2 = Format$(DateTime.Parse(daz2), "yyyy/MM/dd")
-                        tw.year = Val("0" & Left(daz2, 4))
-                        tw.month = Val("0" & Mid(daz2, 6, 2))
-                        tw.day = Val("0" & Right(daz2, 2))
+                        holidayDate = DateAdd("d", long1, "" & rs4.Fields("holiday_date").Value)
+                        holidayDate = Format$(DateTime.Parse(holidayDate), "yyyy/MM/dd")
+                        tw.year = Val("0" & Left(holidayDate, 4))
+                        tw.month = Val("0" & Mid(holidayDate, 6, 2))
+                        tw.day = Val("0" & Right(holidayDate, 2))
                         If ok Then
                             item2 = New AxisInterface.AxisScheduleItem()
                             item2.Start = New DateTime(tw.year, tw.month, tw.day, 0, 0, 0)
@@ -429,15 +429,15 @@ Out_of_range:
             gbl_errnum = 0
             Do Until rs3.EOF
                 If gbl_errnum > 0 Then Exit Do
-                Dim akg As Short = "" & Val("0" & rs3.Fields("ACRG_ID").Value)
+                Dim acrgId As Short = "" & Val("0" & rs3.Fields("ACRG_ID").Value)
                 ' Rows without a group, where ACRG_ID is 0 or empty, are skipped.
-                If Val(akg) > 0 Then
+                If Val(acrgId) > 0 Then
                     Dim rs4 As Recordset = New ADODB.Recordset
                     rs4.ActiveConnection = DB_Hardware
                     rs4.CursorType = CursorTypeEnum.adOpenForwardOnly
                     rs4.LockType = LockTypeEnum.adLockOptimistic
                     rs4.CursorLocation = CursorLocationEnum.adUseClient
-                    rs4.Open(SystemUtilities.IS2_Lib.TSQL("select * from ACRG where ACRG_ID = " & Val(akg) & " and device_address = '" & Replace(adr, "'", "''") & "'"))
+                    rs4.Open(SystemUtilities.IS2_Lib.TSQL("select * from ACRG where ACRG_ID = " & Val(acrgId) & " and device_address = '" & Replace(adr, "'", "''") & "'"))
                     gbl_errnum = 0
                     If Not rs4.EOF Then
                         If db_err_proc() Then Exit Function

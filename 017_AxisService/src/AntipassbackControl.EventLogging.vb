@@ -108,10 +108,10 @@ Partial Module AntipassbackControl
             hms = Right(h_date, 8)
             dia = Left(hms, 2) & Mid(hms, 4, 2) & "." & Right(hms, 2)
             Dim mm1 As String = "00"
-            Dim mona As Date = Date.Parse(h_date)
+            Dim historyDate As Date = Date.Parse(h_date)
             ' This puts the two-digit month in front, so wtim is MMddyyyy, for example "03052024".
             ' Date.Parse uses the current culture, so the month name in ddt must parse in it.
-            wtim = Right(mm1 & mona.Month, 2) & wtim 'month     ' returns a String
+            wtim = Right(mm1 & historyDate.Month, 2) & wtim 'month     ' returns a String
         End If
         ' mm is taken before the UK_Date reorder, so it is always yyyyMMdd (for example
         ' "20240305"), whatever display format wtim ends up in.
