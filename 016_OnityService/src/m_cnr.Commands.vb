@@ -10,7 +10,7 @@ Partial Module m_cnr
         On Error GoTo err_exec_cmds
         Dim lsn As Short
         Dim acrg As Boolean
-        Dim ERNector As String
+        Dim readerAddress As String
         Dim cntr As UInteger
         Dim mbuf2() As String
         Dim stemp As String
@@ -408,7 +408,7 @@ Partial Module m_cnr
                                         ' written as the owner flag and character 5 as the ADA
                                         ' flag. With binary digits from Dec2Bin, 13 gives
                                         ' "00001101": add, owner, ADA.
-                                        Dim spatterBug As String = Right("00000000" + Dec2Bin(Val("0" & mbuf2(3))), 8)
+                                        Dim cardFlagBits As String = Right("00000000" + Dec2Bin(Val("0" & mbuf2(3))), 8)
 
                                         ' A badge of 0 is not recorded on any lock and does not
                                         ' advance User_Count.
@@ -425,7 +425,7 @@ Partial Module m_cnr
                                                     tztbl = Val(mbuf2(24 + ACL_CARD_MAX + ((2 * lcsv) - 1)))
                                                     If tztbl > 0 Then
                                                         'IF REQUEST IS VALID TIME SCHEDULE
-                                                        If Right(spatterBug, 1) = "0" Then ' 0 = validating and not adding badge
+                                                        If Right(cardFlagBits, 1) = "0" Then ' 0 = validating and not adding badge
                                                             mnbuf(lcsv).Add(cbadge)
                                                             temp_so(lcsv) = True
                                                             ' A removal writes an empty entry for this lock, so
@@ -438,8 +438,8 @@ Partial Module m_cnr
                                                             ' ada 0 0". The reader after the loop needs at least
                                                             ' five fields and takes the third as the time
                                                             ' schedule.
-                                                            nbadge = cbadge & " " & csum & " " & tztbl & " " & Mid(spatterBug, 6, 1) &
-                                                                     " " & Mid(spatterBug, 5, 1) & " 0 0"
+                                                            nbadge = cbadge & " " & csum & " " & tztbl & " " & Mid(cardFlagBits, 6, 1) &
+                                                                     " " & Mid(cardFlagBits, 5, 1) & " 0 0"
                                                             write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "Data\Cards" & cntr & ".ini")
                                                         End If
                                                         Log_Error_Events("*** ACRG Single " & Driver_ID & "." & cntr & " Lock ID " & lcsv & " and TS=" & tztbl)
@@ -455,17 +455,17 @@ Partial Module m_cnr
                                                             ' here and no longer holds a lock number.
                                                             lsn = Val("0" & mbuf2(cmndNum))
                                                             If lsn > 0 Then
-                                                                ERNector = Driver_ID & "." & cntr & "." & lcsv & ".R1"
-                                                                tztbl = ACL_Check(lsnID, lsn, ERNector)
+                                                                readerAddress = Driver_ID & "." & cntr & "." & lcsv & ".R1"
+                                                                tztbl = ACL_Check(lsnID, lsn, readerAddress)
                                                                 If tztbl > 0 Then
-                                                                    If Right(spatterBug, 1) = "0" Then
+                                                                    If Right(cardFlagBits, 1) = "0" Then
                                                                         mnbuf(lcsv).Add(cbadge)
                                                                         temp_so(lcsv) = True
                                                                         write_info("Lock" & lcsv, "" & User_Count, "", "Data\Cards" & cntr & ".ini")
                                                                         nbadge = " "
                                                                     Else
-                                                                        nbadge = cbadge & " " & csum & " " & tztbl & " " & Mid(spatterBug, 6, 1) &
-                                                                                 " " & Mid(spatterBug, 5, 1) & " 0 0"
+                                                                        nbadge = cbadge & " " & csum & " " & tztbl & " " & Mid(cardFlagBits, 6, 1) &
+                                                                                 " " & Mid(cardFlagBits, 5, 1) & " 0 0"
                                                                         write_info("Lock" & lcsv, "" & User_Count, "" & nbadge, "Data\Cards" & cntr & ".ini")
                                                                     End If
                                                                 End If
