@@ -271,14 +271,14 @@ L0:
     ''' </summary>
     Public Function LongToDTS(ByVal e_sec As Long, Optional ByVal lt As Integer = 0) As String
         On Error Resume Next
-        Dim seventy As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Local)
+        Dim epoch As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Local)
         Dim ticks As Long
         ' With ZULU_Time on and lt other than 3, GmtOffset is taken as seconds and subtracted. An
         ' offset of 3600 shows the time one hour earlier.
         If DriverState.ZULU_Time = 0 Or lt = 3 Then
-            ticks = e_sec * 10000000 + seventy.Ticks
+            ticks = e_sec * 10000000 + epoch.Ticks
         Else
-            ticks = e_sec * 10000000 + seventy.Ticks - CLng(DriverState.GmtOffset * 10000000)
+            ticks = e_sec * 10000000 + epoch.Ticks - CLng(DriverState.GmtOffset * 10000000)
         End If
         Dim d As Date = New Date(ticks, DateTimeKind.Local)
 
