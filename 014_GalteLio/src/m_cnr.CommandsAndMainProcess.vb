@@ -111,7 +111,6 @@ L800:
         Dim fn As String
 
         Dim F(32) As Boolean
-        Dim esetdn As String
 
 L801:
 
@@ -552,7 +551,6 @@ err_exec_cmds:
         Dim val_flag As Boolean
         Dim file_handle As Integer
         Dim pf As Boolean
-        Dim dexit As Boolean
         Dim dim_flag As Boolean
         Dim card_num As String
         Dim msg_name As String
