@@ -52,7 +52,7 @@ Partial Module m_cnr
         On Error GoTo err_handler
         Dim i_Temp As String = ""
         Dim rst As ADODB.Recordset
-        Dim setema As Boolean
+        Dim rstOpened As Boolean
         Dim cl As String = ""
         Dim md As String = ""
         Dim ip As String = ""
@@ -71,11 +71,11 @@ Partial Module m_cnr
         Dim mac As String = "", rev As String = "", fw As String = ""
 
         Log_Error_Events("I_Init Function Started")
-        setema = False
+        rstOpened = False
         gmtOffset = utag()
         gmtOffset = 0
 
-        setema = True
+        rstOpened = True
 
         rst = New ADODB.Recordset
         rst.ActiveConnection = DB_Hardware
@@ -138,7 +138,7 @@ Partial Module m_cnr
             rst.MoveNext()
         End While
 
-        If setema Then rst.Close()
+        If rstOpened Then rst.Close()
 
         Exit Sub
 
