@@ -28,7 +28,7 @@ Partial Module DriverModule
 		Dim sd As String
 		Dim ld_ai As String
 		Dim ajb As Boolean
-		Dim gz2, cal1, cal2 As String
+		Dim h_date, cal1, cal2 As String
 		Dim xm() As String
 		Dim z1, z2, cr, cr1, do_loc, C1, Region_Control, Path, cmd, m As String
 		Dim region As Short
@@ -36,7 +36,7 @@ Partial Module DriverModule
 
 		SystemBridge.Data_Error = False
 
-		gz2 = ddt
+		h_date = ddt
 
 		Trace.WriteLine("I_LogEvent(" & lt & "):  " & ddt & ";" & src & ";" & e & ";" & c & ";" & cinfo)
 
@@ -71,13 +71,13 @@ Partial Module DriverModule
 		' ddt has the shape "MMM dd, yyyy  HH:mm:ss", the same shape built below. Splitting on
 		' spaces gives the day with its comma in xm(1) and the year in xm(2). Time "14:05:09"
 		' gives cr1 "1405.09".
-		If gz2 <> "0" And gz2 <> "" Then
-			xm = Split(gz2)
+		If h_date <> "0" And h_date <> "" Then
+			xm = Split(h_date)
 			z2 = Left(xm(1), 2) & xm(2)
-			cr = Right(gz2, 8)
+			cr = Right(h_date, 8)
 			cr1 = Left(cr, 2) & Mid(cr, 4, 2) & "." & Right(cr, 2)
 
-			Select Case Mid(gz2, 1, 3)
+			Select Case Mid(h_date, 1, 3)
 				Case "Jan"
 					z2 = "01" & z2
 				Case "Feb"
@@ -110,14 +110,14 @@ Partial Module DriverModule
 				cr1 = Now.ToString("HHmm")
 				cr1 = Replace(cr1, ",", ".")
 				z2 = Now.ToString("MMddyyyy")
-				gz2 = Now.ToString("MMM dd, yyyy") & "  " & cr
+				h_date = Now.ToString("MMM dd, yyyy") & "  " & cr
 			Else
 				GmtOffset = Get_GMT()
 				cr = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HH:mm:ss")
 				cr1 = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HHmm")
 				cr1 = Replace(cr1, ",", ".")
 				z2 = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MMddyyyy")
-				gz2 = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MMM dd, yyyy") & "  " & cr
+				h_date = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MMM dd, yyyy") & "  " & cr
 			End If
 
 		End If
@@ -164,7 +164,7 @@ Partial Module DriverModule
 								'Set 17 Read cards on reader out controller without a door relay
 								If cinfo <> "" Then p2 = cinfo
 							Case Else
-								Pdat = gz2
+								Pdat = h_date
 								Padr = src
 								sd = cccc
 								p2 = m_data.R_Card(c, "Name", e, sd)
@@ -336,18 +336,18 @@ Partial Module DriverModule
 		' a dot and is longer than 5 characters.
 		If od <> "" And od <> "999" Then
 			If (InStr(od, ".") And Len(od) > 5) <> 0 Then
-				gz2 = Replace(cccc, "'", "")
-				gz2 = Replace(gz2, "-", "")
-				gz2 = Replace(gz2, "#", "")
+				h_date = Replace(cccc, "'", "")
+				h_date = Replace(h_date, "-", "")
+				h_date = Replace(h_date, "#", "")
 				' The month digits serve as both month and day, which is always a valid date. The
 				' fixed year is used only to get the month name.
-				gz2 = Format(Date.Parse(Mid(gz2, 5, 2) & "/" & Mid(gz2, 5, 2) & "/2019"), "MMM") & " " &
-						  Mid(gz2, 7, 2) & ", " & Left(gz2, 4) _
-							& "  " & Right(gz2, 8)
+				h_date = Format(Date.Parse(Mid(h_date, 5, 2) & "/" & Mid(h_date, 5, 2) & "/2019"), "MMM") & " " &
+						  Mid(h_date, 7, 2) & ", " & Left(h_date, 4) _
+							& "  " & Right(h_date, 8)
 
 				u2 = SystemBridge.IS2_Lib.ReadSys1("EMail", "From")
 				It = n & ": " & do_loc
-				z = "<b>Date:</b> " & gz2 & "~vbcrlf~"
+				z = "<b>Date:</b> " & h_date & "~vbcrlf~"
 				If region = 0 Then region = SystemBridge.IS2_Lib.Region_Return(src)
 				If region > 0 Then z = z & "<b>Controller Group " & region & ":</b> " & RegDesc(region) & "~vbcrlf~"
 				z = z & "<b>Address:</b> " & src & "~vbcrlf~"
