@@ -3,7 +3,7 @@ Partial Module CommandProcessor
     Private Sub ProcessISEvent(ByRef msgToProcess As IS2000Common.ISMessage)
         Dim returnData As String
         Dim msgData, tseries, addr As String
-        Dim dummy, devAddr, sp() As String
+        Dim eventDate, devAddr, sp() As String
         Dim temp, data, tDOutID, strbin As String
 
         Dim rAddr_ As UInteger
@@ -39,7 +39,7 @@ Partial Module CommandProcessor
                         ' Data[2] = Host Index #  (ctrlr id)
 
                         tseries = sp(0)
-                        dummy = sp(1)  ' event original date time...
+                        eventDate = sp(1)  ' event original date time...
                         devAddr = sp(2) '' dev addr
                         tDOutID = sp(3)
                         data = sp(4)
@@ -73,10 +73,10 @@ Partial Module CommandProcessor
                                 End If
 
                                 If temp = "admin" Then
-                                    F_logevent(dummy, addr, tseries, temp, temp)
+                                    F_logevent(eventDate, addr, tseries, temp, temp)
                                 Else
 
-                                    F_logevent(dummy, addr, tseries, temp, "")
+                                    F_logevent(eventDate, addr, tseries, temp, "")
                                 End If
 
                             Case "OO003", "OO004", "OO006"
@@ -86,27 +86,27 @@ Partial Module CommandProcessor
                                         If Mid(Controller(rAddr_).Doors, RDrNum, 1) = "0" Then
                                         Else
                                             Mid(Controller(rAddr_).Doors, RDrNum, 1) = "0"
-                                            F_logevent(dummy, addr, tseries, "", "")
+                                            F_logevent(eventDate, addr, tseries, "", "")
                                         End If
                                     Case "OO004"
                                         If Mid(Controller(rAddr_).Doors, RDrNum, 1) = "1" Then
                                         Else
                                             Mid(Controller(rAddr_).Doors, RDrNum, 1) = "1"
-                                            F_logevent(dummy, addr, tseries, "", "")
+                                            F_logevent(eventDate, addr, tseries, "", "")
                                         End If
                                     Case "OO006"
-                                        F_logevent(dummy, addr, tseries, "", Controller(rAddr_).NameCMD(Val("0" + temp)))
+                                        F_logevent(eventDate, addr, tseries, "", Controller(rAddr_).NameCMD(Val("0" + temp)))
                                     Case Else
-                                        F_logevent(dummy, addr, tseries, "", "")
+                                        F_logevent(eventDate, addr, tseries, "", "")
                                 End Select
 
                             Case "IO013", "IO010", "IO014"
                                 addr = Driver_ID & "." & rAddr_ & ".0.D" & RDrNum
-                                F_logevent(dummy, addr, tseries, "", "")
+                                F_logevent(eventDate, addr, tseries, "", "")
 
                             Case "PO003"
                                 If Not Shutdown_Flag And Controller(rAddr_).Status = 1 Then
-                                    F_logevent(dummy, Driver_ID & "." & rAddr_, tseries, "", "")
+                                    F_logevent(eventDate, Driver_ID & "." & rAddr_, tseries, "", "")
                                 End If
                                 Go_Offline(rAddr_)
                             Case "PO001"
@@ -129,7 +129,7 @@ Partial Module CommandProcessor
 
                             Case "SE009"
 
-                                Controller(rAddr_).DateTime = Format(DateTime.Parse(dummy), "yyyy-MM-dd hh:mm:ss")
+                                Controller(rAddr_).DateTime = Format(DateTime.Parse(eventDate), "yyyy-MM-dd hh:mm:ss")
 
                             Case "RO061" ' Card alarms 
 
@@ -144,7 +144,7 @@ Partial Module CommandProcessor
 
                                 End If
 
-                                F_logevent(dummy, addr, tseries, Controller(rAddr_).CardID(Val("0" + temp)), Controller(rAddr_).Name(Val("0" + temp)))
+                                F_logevent(eventDate, addr, tseries, Controller(rAddr_).CardID(Val("0" + temp)), Controller(rAddr_).Name(Val("0" + temp)))
 
                                 Controller(rAddr_).Name(Val("0" + temp)) = ""
                                 Controller(rAddr_).CardID(Val("0" + temp)) = ""
@@ -165,7 +165,7 @@ Partial Module CommandProcessor
                                     data = Trim(Controller(rAddr_).NameCMD(Val("0" + temp)))
                                 Else
                                     aCardName = data
-                                    data = Trim(m_data.R_Card(data, "Name", tseries, dummy))
+                                    data = Trim(m_data.R_Card(data, "Name", tseries, eventDate))
 
                                 End If
 
@@ -177,12 +177,12 @@ Partial Module CommandProcessor
                                     data = "admin"
                                 End If
                                 Controller(rAddr_).Name(Val("0" + temp)) = data
-                                Controller(rAddr_).CheckDate(Val("0" + temp)) = dummy
+                                Controller(rAddr_).CheckDate(Val("0" + temp)) = eventDate
 
                                 If aCardName <> "" Then
-                                    F_logevent(dummy, addr, tseries, aCardName, Controller(rAddr_).Name(Val("0" + temp)))
+                                    F_logevent(eventDate, addr, tseries, aCardName, Controller(rAddr_).Name(Val("0" + temp)))
                                 Else
-                                    F_logevent(dummy, addr, tseries, data, Controller(rAddr_).Name(Val("0" + temp)))
+                                    F_logevent(eventDate, addr, tseries, data, Controller(rAddr_).Name(Val("0" + temp)))
                                 End If
 
                                 Write_Info("Status_Controllers", "Name" & temp, Controller(rAddr_).Name(Val("0" + temp)), "\Status\Controller" & Right("000" & rAddr_, 3))
@@ -195,7 +195,7 @@ Partial Module CommandProcessor
                                 Controller(rAddr_).Alarm_Reported(Val("0" + temp)) = False
                                 Mid(Controller(rAddr_).Assets, temp, 1) = 1
 
-                                F_logevent(dummy, addr, tseries, Controller(rAddr_).CardID(Val("0" + temp)), Controller(rAddr_).Name(Val("0" + temp)))
+                                F_logevent(eventDate, addr, tseries, Controller(rAddr_).CardID(Val("0" + temp)), Controller(rAddr_).Name(Val("0" + temp)))
 
                             Case "SE099"
                                 addr = Driver_ID & "." & rAddr_ & "." & tDOutID & ".A" & tDOutID
@@ -208,7 +208,7 @@ Partial Module CommandProcessor
                                         Mid(Controller(rAddr_).Assets, tDOutID, 1) = 2
                                         data = 2
                                     End If
-                                    If LCase(temp) = "false" Then F_logevent(dummy, addr, "RO064", "", Controller(rAddr_).NameCMD(Val("0" + tDOutID)))
+                                    If LCase(temp) = "false" Then F_logevent(eventDate, addr, "RO064", "", Controller(rAddr_).NameCMD(Val("0" + tDOutID)))
                                 End If
 
                             Case Else
@@ -216,7 +216,7 @@ Partial Module CommandProcessor
                                 Select Case Left(tseries, 2)
 
                                     Case "IO"
-                                        F_logevent(dummy, Driver_ID & "." & rAddr_ & ".0.D1", tseries, "", "")
+                                        F_logevent(eventDate, Driver_ID & "." & rAddr_ & ".0.D1", tseries, "", "")
                                         Select Case tseries
 
                                             Case "IO011"
@@ -226,7 +226,7 @@ Partial Module CommandProcessor
                                                 Controller(rAddr_).DoorState = 1
                                         End Select
                                     Case Else
-                                        F_logevent(dummy, Driver_ID & "." & rAddr_ & ".0.D1", tseries, temp, "")
+                                        F_logevent(eventDate, Driver_ID & "." & rAddr_ & ".0.D1", tseries, temp, "")
                                 End Select
 
                         End Select
