@@ -196,8 +196,7 @@ WriteInfo_err:
     End Function
 
     Function GenerateUniqueTag() As String
-        Dim ldut As String = DateTime.Now.Ticks.ToString & System.Guid.NewGuid.ToString
-        Return ldut
+        Return DateTime.Now.Ticks.ToString & System.Guid.NewGuid.ToString
     End Function
 
     Function bintodec(ByVal s As String) As Int16
