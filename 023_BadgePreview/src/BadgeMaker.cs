@@ -20,7 +20,7 @@ namespace BadgePreview
         /// <summary>
         /// This is centimetres per point, that is 2.54 / 72.
         /// </summary>
-        private static readonly double PT_PER_CM = 0.0352777778;
+        private static readonly double CM_PER_PT = 0.0352777778;
         private static readonly int EXIF_ORIENTATION_ID = 0x0112;
 
         private string jsonPath { set; get; } = string.Empty;
@@ -80,23 +80,23 @@ namespace BadgePreview
                 JArray frontObjects = (JArray)objects["front"]["objects"];
                 string frontOrientation = objects["front"]["orientation"] == null ? "portrait" : objects["front"]["orientation"].ToString();
 
-                double frontPixelPerCentimeter = double.Parse(objects["front"]["PPI"].ToString());
+                double frontPixelsPerInch = double.Parse(objects["front"]["PPI"].ToString());
                 double frontPixelHeight = double.Parse(objects["front"]["realHeight"].ToString());
                 double frontPixelWidth = double.Parse(objects["front"]["realWidth"].ToString());
                 // PPI is pixels per inch, so pixels / PPI * 2.54 gives centimetres. For example,
                 // 1011 px at 300 PPI gives about 8.56 cm.
-                double frontBadgeHeight = frontPixelHeight / frontPixelPerCentimeter * 2.54;
-                double frontBadgeWidth = frontPixelWidth / frontPixelPerCentimeter * 2.54;
+                double frontBadgeHeight = frontPixelHeight / frontPixelsPerInch * 2.54;
+                double frontBadgeWidth = frontPixelWidth / frontPixelsPerInch * 2.54;
 
                 // A custom badge-sized page is used only for PDF output. Other formats keep the
                 // default paper size and only take the orientation.
                 if (useJsonBadgeSize && saveExtension.EndsWith("pdf"))
                 {
                     front.PageSetup.PaperType = PaperType.Custom;
-                    // Page size is set in points. Dividing centimetres by PT_PER_CM (cm per point)
+                    // Page size is set in points. Dividing centimetres by CM_PER_PT
                     // gives 8.56 / 0.0352777778, which is about 242.6 pt.
-                    front.PageSetup.PageHeight = frontBadgeHeight / PT_PER_CM;
-                    front.PageSetup.PageWidth = frontBadgeWidth / PT_PER_CM;
+                    front.PageSetup.PageHeight = frontBadgeHeight / CM_PER_PT;
+                    front.PageSetup.PageWidth = frontBadgeWidth / CM_PER_PT;
                 }
                 else if (frontOrientation.ToLower().Equals("portrait"))
                 {
@@ -132,17 +132,17 @@ namespace BadgePreview
                 {
                     string backOrientation = objects["back"]["orientation"] == null ? "portrait" : objects["back"]["orientation"].ToString();
 
-                    double backPixelPerCentimeter = double.Parse(objects["back"]["PPI"].ToString());
+                    double backPixelsPerInch = double.Parse(objects["back"]["PPI"].ToString());
                     double backPixelHeight = double.Parse(objects["back"]["realHeight"].ToString());
                     double backPixelWidth = double.Parse(objects["back"]["realWidth"].ToString());
 
-                    double backBadgeHeight = backPixelHeight / backPixelPerCentimeter * 2.54;
-                    double backBadgeWidth = backPixelWidth / backPixelPerCentimeter * 2.54;
+                    double backBadgeHeight = backPixelHeight / backPixelsPerInch * 2.54;
+                    double backBadgeWidth = backPixelWidth / backPixelsPerInch * 2.54;
                     if (useJsonBadgeSize && saveExtension.EndsWith("pdf"))
                     {
                         back.PageSetup.PaperType = PaperType.Custom;
-                        back.PageSetup.PageHeight = backBadgeHeight / PT_PER_CM;
-                        back.PageSetup.PageWidth = backBadgeWidth / PT_PER_CM;
+                        back.PageSetup.PageHeight = backBadgeHeight / CM_PER_PT;
+                        back.PageSetup.PageWidth = backBadgeWidth / CM_PER_PT;
                     }
                     else if (backOrientation.ToLower().Equals("portrait"))
                     {
@@ -422,7 +422,7 @@ namespace BadgePreview
 
                             // Canvas pixels become centimetres and then points. For example, 40 px
                             // at 118.11 px/cm gives 0.34 cm, which is about 9.64 pt.
-                            var fontSize = Math.Round(Convert.ToDouble(obj["fontSize"]) / pixelPerCentimeter, 2) / PT_PER_CM;   //Convert to point
+                            var fontSize = Math.Round(Convert.ToDouble(obj["fontSize"]) / pixelPerCentimeter, 2) / CM_PER_PT;   //Convert to point
 
                             var arrayTxt = txt.Split(new char[] { '\n' });
                             int newLineCount = txt.Count(f => f == '\n');
