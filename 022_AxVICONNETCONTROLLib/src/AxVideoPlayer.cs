@@ -876,8 +876,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetCurrentPlaybackFrameTime_t", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            int returnValue = this.ocx.GetCurrentPlaybackFrameTime_t();
-            return returnValue;
+            return this.ocx.GetCurrentPlaybackFrameTime_t();
         }
         
         public virtual void GetPlaybackVideoSnapshot(string snapshotFileName)
@@ -898,8 +897,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetPlaybackVideoJpegSnapshotBytes", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetPlaybackVideoJpegSnapshotBytes();
-            return returnValue;
+            return this.ocx.GetPlaybackVideoJpegSnapshotBytes();
         }
         
         public virtual void ZoomDigitally(int xMouseCursor, int yMouseCursor, int nZoomPercentFactor)
@@ -978,8 +976,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetDummyStringArray", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            string[] returnValue = this.ocx.GetDummyStringArray(dummyChannelSources);
-            return returnValue;
+            return this.ocx.GetDummyStringArray(dummyChannelSources);
         }
         
         public virtual VICONNETCONTROLLib.PlaybackDevice GetDummyPlaybackDevice()
@@ -988,8 +985,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetDummyPlaybackDevice", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            VICONNETCONTROLLib.PlaybackDevice returnValue = this.ocx.GetDummyPlaybackDevice();
-            return returnValue;
+            return this.ocx.GetDummyPlaybackDevice();
         }
         
         public virtual VICONNETCONTROLLib.PlaybackDevice[] GetDummyPlaybackDeviceArray()
@@ -998,8 +994,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetDummyPlaybackDeviceArray", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            VICONNETCONTROLLib.PlaybackDevice[] returnValue = this.ocx.GetDummyPlaybackDeviceArray();
-            return returnValue;
+            return this.ocx.GetDummyPlaybackDeviceArray();
         }
         
         /// <summary>
@@ -1011,8 +1006,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetDummyPlaybackDeviceFromArray", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            VICONNETCONTROLLib.PlaybackDevice returnValue = this.ocx.GetDummyPlaybackDeviceFromArray(aPlaybackDevices, idx);
-            return returnValue;
+            return this.ocx.GetDummyPlaybackDeviceFromArray(aPlaybackDevices, idx);
         }
         
         /// <summary>
@@ -1120,8 +1114,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetViconNetVersion", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            string returnValue = this.ocx.GetViconNetVersion();
-            return returnValue;
+            return this.ocx.GetViconNetVersion();
         }
         
         public virtual string GetActiveNucleusInfoAsXml()
@@ -1130,8 +1123,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetActiveNucleusInfoAsXml", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            string returnValue = this.ocx.GetActiveNucleusInfoAsXml();
-            return returnValue;
+            return this.ocx.GetActiveNucleusInfoAsXml();
         }
         
         /// <summary>
@@ -1144,8 +1136,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetSitesNames", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetSitesNames();
-            return returnValue;
+            return this.ocx.GetSitesNames();
         }
         
         public virtual object GetSiteCameras(string bsSiteName)
@@ -1154,8 +1145,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetSiteCameras", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetSiteCameras(bsSiteName);
-            return returnValue;
+            return this.ocx.GetSiteCameras(bsSiteName);
         }
         
         /// <summary>
@@ -1167,8 +1157,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetSiteArchiveComboNames", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            string[] returnValue = this.ocx.GetSiteArchiveComboNames(bsSiteName);
-            return returnValue;
+            return this.ocx.GetSiteArchiveComboNames(bsSiteName);
         }
         
         public virtual object GetSitesByKind(VICONNETCONTROLLib.SiteKind eSiteKind)
@@ -1177,8 +1166,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetSitesByKind", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetSitesByKind(eSiteKind);
-            return returnValue;
+            return this.ocx.GetSitesByKind(eSiteKind);
         }
         
         public virtual string GetCameraNameFromCameraID(string bsSiteName, int nCameraId)
@@ -1187,8 +1175,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetCameraNameFromCameraID", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            string returnValue = this.ocx.GetCameraNameFromCameraID(bsSiteName, nCameraId);
-            return returnValue;
+            return this.ocx.GetCameraNameFromCameraID(bsSiteName, nCameraId);
         }
         
         /// <summary>
@@ -1200,8 +1187,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetLocalTimeZoneOffsetSeconds", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            int returnValue = this.ocx.GetLocalTimeZoneOffsetSeconds();
-            return returnValue;
+            return this.ocx.GetLocalTimeZoneOffsetSeconds();
         }
         
         public virtual void StartListenToEvents()
@@ -1228,8 +1214,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetCameraStatus", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            VICONNETCONTROLLib.DeviceStatus returnValue = this.ocx.GetCameraStatus(bsSiteName, nCameraNumber);
-            return returnValue;
+            return this.ocx.GetCameraStatus(bsSiteName, nCameraNumber);
         }
         
         public virtual VICONNETCONTROLLib.SiteStatus GetSiteStatus(string bsSiteName)
@@ -1238,8 +1223,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetSiteStatus", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            VICONNETCONTROLLib.SiteStatus returnValue = this.ocx.GetSiteStatus(bsSiteName);
-            return returnValue;
+            return this.ocx.GetSiteStatus(bsSiteName);
         }
         
         public virtual void StartLiveVideo()
@@ -1308,8 +1292,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetCurrentFrameTime_t", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            int returnValue = this.ocx.GetCurrentFrameTime_t();
-            return returnValue;
+            return this.ocx.GetCurrentFrameTime_t();
         }
         
         /// <summary>
@@ -1321,8 +1304,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetCurrentFrameVariantTime", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetCurrentFrameVariantTime();
-            return returnValue;
+            return this.ocx.GetCurrentFrameVariantTime();
         }
         
         /// <summary>
@@ -1374,8 +1356,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetLiveVideoJpegSnapshotBytes", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetLiveVideoJpegSnapshotBytes();
-            return returnValue;
+            return this.ocx.GetLiveVideoJpegSnapshotBytes();
         }
         
         /// <summary>
@@ -1387,8 +1368,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("MakeLiveVideoPrimary", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            int returnValue = this.ocx.MakeLiveVideoPrimary(bForce);
-            return returnValue;
+            return this.ocx.MakeLiveVideoPrimary(bForce);
         }
         
         /// <summary>
@@ -1401,8 +1381,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("AcknowledgeRequestToBePrimary", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            int returnValue = this.ocx.AcknowledgeRequestToBePrimary(nRequestID, bAgreeToGiveUpPrimary);
-            return returnValue;
+            return this.ocx.AcknowledgeRequestToBePrimary(nRequestID, bAgreeToGiveUpPrimary);
         }
         
         public virtual void StartLiveVideoStatistics()
@@ -1429,8 +1408,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetLiveVideoStatisticsAsXml", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            string returnValue = this.ocx.GetLiveVideoStatisticsAsXml();
-            return returnValue;
+            return this.ocx.GetLiveVideoStatisticsAsXml();
         }
         
         /// <summary>
@@ -1487,8 +1465,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("PTZCameraIsPTZAvailable", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            bool returnValue = this.ocx.PTZCameraIsPTZAvailable();
-            return returnValue;
+            return this.ocx.PTZCameraIsPTZAvailable();
         }
         
         public virtual void PTZCameraZoomIn()
@@ -1704,8 +1681,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetPlaybackCurrentTime", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetPlaybackCurrentTime();
-            return returnValue;
+            return this.ocx.GetPlaybackCurrentTime();
         }
         
         public virtual object GetPlaybackStartTime()
@@ -1714,8 +1690,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetPlaybackStartTime", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetPlaybackStartTime();
-            return returnValue;
+            return this.ocx.GetPlaybackStartTime();
         }
         
         public virtual object GetPlaybackEndTime()
@@ -1724,8 +1699,7 @@ namespace AxVICONNETCONTROLLib
             {
                 throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("GetPlaybackEndTime", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
             }
-            object returnValue = this.ocx.GetPlaybackEndTime();
-            return returnValue;
+            return this.ocx.GetPlaybackEndTime();
         }
         
         /// <summary>
