@@ -9,7 +9,7 @@ internal sealed class StringHasher
             {
                 // This is the 32-bit FNV offset basis. A null string returns 0, and an empty
                 // string returns this basis.
-                hash = (uint)0x811c9dc5;
+                hash = 0x811c9dc5;
 
                 // this is the FNV-1a hash
                 for (int i = 0; i < s.Length; i++)
