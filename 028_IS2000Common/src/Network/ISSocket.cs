@@ -530,13 +530,13 @@ namespace IS2000Common.Network
                 }
 
                 // time before first keep alive
-                foreach (byte b in BitConverter.GetBytes((uint)timeBeforeFirstKeepAlive))
+                foreach (byte b in BitConverter.GetBytes(timeBeforeFirstKeepAlive))
                 {
                     vals.Add(b);
                 }
 
                 // time interval between keepalives
-                foreach (byte b in BitConverter.GetBytes((uint)interval))
+                foreach (byte b in BitConverter.GetBytes(interval))
                 {
                     vals.Add(b);
                 }
