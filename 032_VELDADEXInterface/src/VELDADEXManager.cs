@@ -99,24 +99,24 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.CallElevator
 				};
-				iSCommand1.Parameters.Add("terminalID", terminalID);
-				iSCommand1.Parameters.Add("userID", tempPassengerID);
-				iSCommand1.Parameters.Add("sourceFloor", sourceFloor);
-				iSCommand1.Parameters.Add("sourceSide", sourceSide);
-				iSCommand1.Parameters.Add("destFloor", destinationFloor);
-				iSCommand1.Parameters.Add("destinationSide", destinationSide);
+				command.Parameters.Add("terminalID", terminalID);
+				command.Parameters.Add("userID", tempPassengerID);
+				command.Parameters.Add("sourceFloor", sourceFloor);
+				command.Parameters.Add("sourceSide", sourceSide);
+				command.Parameters.Add("destFloor", destinationFloor);
+				command.Parameters.Add("destinationSide", destinationSide);
 				// Enqueue under the shared command lock because the queue is drained on another
 				// thread.
 				object obj = this._commandLock;
 				Monitor.Enter(obj);
 				try
 				{
-					this._commandQueue.Enqueue(iSCommand1);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -176,22 +176,22 @@ namespace VELDADEXInterface
 			{
 				while (true)
 				{
-					ISCommand iSCommand = null;
+					ISCommand command = null;
 					lock (this._commandLock)
 					{
 						if (this.active && this._commandQueue.Count > 0)
 						{
-							iSCommand = this._commandQueue.Dequeue();
+							command = this._commandQueue.Dequeue();
 						}
 					}
-					if (iSCommand == null)
+					if (command == null)
 					{
 						break;
 					}
 					Controller controller;
-					if (this._controllers.TryGetValue(iSCommand.ControllerID, out controller))
+					if (this._controllers.TryGetValue(command.ControllerID, out controller))
 					{
-						((VELDADEXController)controller).QueueCommand(iSCommand);
+						((VELDADEXController)controller).QueueCommand(command);
 					}
 				}
 				foreach (Controller controller1 in new List<Controller>(this._controllers.Values))
@@ -233,8 +233,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.WRITEISDATA
 				};
@@ -242,11 +242,11 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "AccessDenied");
-					iSCommand1.Parameters.Add("UserID", "");
-					iSCommand1.Parameters.Add("DOP", dop);
-					iSCommand1.Parameters.Add("Floor", floor);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "AccessDenied");
+					command.Parameters.Add("UserID", "");
+					command.Parameters.Add("DOP", dop);
+					command.Parameters.Add("Floor", floor);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -301,8 +301,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
 				};
@@ -310,10 +310,10 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "GlobalDOPMask");
-					iSCommand1.Parameters.Add("state", state);
-					iSCommand1.Parameters.Add("floors", floors);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "GlobalDOPMask");
+					command.Parameters.Add("state", state);
+					command.Parameters.Add("floors", floors);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -327,8 +327,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
 				};
@@ -336,10 +336,10 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "GlobalCOPMask");
-					iSCommand1.Parameters.Add("state", state);
-					iSCommand1.Parameters.Add("floors", floors);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "GlobalCOPMask");
+					command.Parameters.Add("state", state);
+					command.Parameters.Add("floors", floors);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -353,8 +353,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
 				};
@@ -362,10 +362,10 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "LocalDOPMask");
-					iSCommand1.Parameters.Add("state", state);
-					iSCommand1.Parameters.Add("mask", mask);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "LocalDOPMask");
+					command.Parameters.Add("state", state);
+					command.Parameters.Add("mask", mask);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -379,8 +379,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
 				};
@@ -388,10 +388,10 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "LocalCOPMask");
-					iSCommand1.Parameters.Add("state", state);
-					iSCommand1.Parameters.Add("mask", mask);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "LocalCOPMask");
+					command.Parameters.Add("state", state);
+					command.Parameters.Add("mask", mask);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -409,8 +409,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.WRITEISDATA
 				};
@@ -418,11 +418,11 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "COPOpenCall");
-					iSCommand1.Parameters.Add("OpenTime", openTime);
-					iSCommand1.Parameters.Add("UserID", userID);
-					iSCommand1.Parameters.Add("mask", mask);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "COPOpenCall");
+					command.Parameters.Add("OpenTime", openTime);
+					command.Parameters.Add("UserID", userID);
+					command.Parameters.Add("mask", mask);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
@@ -439,8 +439,8 @@ namespace VELDADEXInterface
 			if (this._controllers.ContainsKey(controllerID))
 			{
 				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController iSCommand = (VELDADEXController)dictionary[controllerID];
-				ISCommand iSCommand1 = new ISCommand(controllerID, 0)
+				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.WRITEISDATA
 				};
@@ -448,11 +448,11 @@ namespace VELDADEXInterface
 				Monitor.Enter(obj);
 				try
 				{
-					iSCommand1.Parameters.Add("MaskType", "DOPOpenCall");
-					iSCommand1.Parameters.Add("OpenTime", openTime);
-					iSCommand1.Parameters.Add("UserID", userID);
-					iSCommand1.Parameters.Add("mask", mask);
-					this._commandQueue.Enqueue(iSCommand1);
+					command.Parameters.Add("MaskType", "DOPOpenCall");
+					command.Parameters.Add("OpenTime", openTime);
+					command.Parameters.Add("UserID", userID);
+					command.Parameters.Add("mask", mask);
+					this._commandQueue.Enqueue(command);
 				}
 				finally
 				{
