@@ -98,8 +98,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.CallElevator
@@ -232,8 +231,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.WRITEISDATA
@@ -273,11 +271,10 @@ namespace VELDADEXInterface
 						CommandType = ISCommandType.DELETE_CONTROLLER,
 						PointType = ISPoint.NOTAPPLICABLE
 					};
-					Dictionary<string, string> results = iSMessage.results;
 					// Event text is pipe-delimited: code, timestamp, controller ID, then
 					// "CONTROLLER" and empty trailing fields.
 					string[] strArrays = new string[] { "PO003|", DateTime.Now.ToString("MMM dd, yyyy  HH:mm:ss"), "|", controllerID.ToString(), "|CONTROLLER|||" };
-					results.Add("event0", string.Concat(strArrays));
+					iSMessage.results.Add("event0", string.Concat(strArrays));
 					this.AddResponseToQueue(this, new ISMessageArgs()
 					{
 						message = iSMessage
@@ -300,8 +297,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
@@ -326,8 +322,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
@@ -352,8 +347,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
@@ -378,8 +372,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.SETMODE
@@ -408,8 +401,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.WRITEISDATA
@@ -438,8 +430,7 @@ namespace VELDADEXInterface
 		{
 			if (this._controllers.ContainsKey(controllerID))
 			{
-				Dictionary<uint, Controller> dictionary = this._controllers;
-				VELDADEXController controller = (VELDADEXController)dictionary[controllerID];
+				VELDADEXController controller = (VELDADEXController)this._controllers[controllerID];
 				ISCommand command = new ISCommand(controllerID, 0)
 				{
 					CommandType = ISCommandType.WRITEISDATA
