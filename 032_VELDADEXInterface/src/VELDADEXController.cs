@@ -181,7 +181,7 @@ namespace VELDADEXInterface
         {
             byte[] buffer = null;
             string messageType = string.Empty;
-            uint terminalID = 0;
+            uint passengerID = 0;
             string userID = "";
 
             // Attempt automatic VELDADEX Reconnect
@@ -252,16 +252,16 @@ namespace VELDADEXInterface
                                     // Parameters must be a Dictionary<string, object> holding
                                     // boxed values of exactly these types; a wrong key or type
                                     // throws, is logged below, and the dequeued command is lost.
-                                    ushort kterminalID = (UInt16)((Dictionary<string, object>)curCmd.Parameters)["terminalID"];
+                                    ushort terminalID = (UInt16)((Dictionary<string, object>)curCmd.Parameters)["terminalID"];
                                     // The user ID goes to the passenger argument of the call,
                                     // which does not put it into the frame.
-                                    terminalID = (uint)((Dictionary<string, object>)curCmd.Parameters)["userID"];
+                                    passengerID = (uint)((Dictionary<string, object>)curCmd.Parameters)["userID"];
                                     byte sourceFloor = (byte)((Dictionary<string, object>)curCmd.Parameters)["sourceFloor"];
                                     byte destFloor = (byte)((Dictionary<string, object>)curCmd.Parameters)["destFloor"];
                                     byte sourceSide = (byte)((Dictionary<string, object>)curCmd.Parameters)["sourceSide"];
                                     byte destinationSide = (byte)((Dictionary<string, object>)curCmd.Parameters)["destinationSide"];
 
-                                    buffer = GenerateElevatorCall(kterminalID, terminalID, sourceFloor, destFloor, sourceSide, destinationSide);
+                                    buffer = GenerateElevatorCall(terminalID, passengerID, sourceFloor, destFloor, sourceSide, destinationSide);
 
                                     // Elevator calls need the primary RCGIF link; if it was never
                                     // made, the null reference is caught and logged below.
