@@ -252,14 +252,14 @@ namespace VELDADEXInterface
                                     // Parameters must be a Dictionary<string, object> holding
                                     // boxed values of exactly these types; a wrong key or type
                                     // throws, is logged below, and the dequeued command is lost.
-                                    ushort terminalID = (UInt16)((Dictionary<string, object>)curCmd.Parameters)["terminalID"];
+                                    ushort terminalID = (UInt16)curCmd.Parameters["terminalID"];
                                     // The user ID goes to the passenger argument of the call,
                                     // which does not put it into the frame.
-                                    passengerID = (uint)((Dictionary<string, object>)curCmd.Parameters)["userID"];
-                                    byte sourceFloor = (byte)((Dictionary<string, object>)curCmd.Parameters)["sourceFloor"];
-                                    byte destFloor = (byte)((Dictionary<string, object>)curCmd.Parameters)["destFloor"];
-                                    byte sourceSide = (byte)((Dictionary<string, object>)curCmd.Parameters)["sourceSide"];
-                                    byte destinationSide = (byte)((Dictionary<string, object>)curCmd.Parameters)["destinationSide"];
+                                    passengerID = (uint)curCmd.Parameters["userID"];
+                                    byte sourceFloor = (byte)curCmd.Parameters["sourceFloor"];
+                                    byte destFloor = (byte)curCmd.Parameters["destFloor"];
+                                    byte sourceSide = (byte)curCmd.Parameters["sourceSide"];
+                                    byte destinationSide = (byte)curCmd.Parameters["destinationSide"];
 
                                     buffer = GenerateElevatorCall(terminalID, passengerID, sourceFloor, destFloor, sourceSide, destinationSide);
 
@@ -286,30 +286,30 @@ namespace VELDADEXInterface
                                     break;
                                 case ISCommandType.VeldadexELIData:
                                     {
-                                        ACSState iState = (ACSState)((Dictionary<string, object>)curCmd.Parameters)["state"];
-                                        messageType = (string)((Dictionary<string, object>)curCmd.Parameters)["MaskType"];
+                                        ACSState iState = (ACSState)curCmd.Parameters["state"];
+                                        messageType = (string)curCmd.Parameters["MaskType"];
 
                                         if (messageType == "GlobalDOPMask")
                                         {
-                                            List<VELDADEXFloor> iFloors = (List<VELDADEXFloor>)((Dictionary<string, object>)curCmd.Parameters)["floors"];
+                                            List<VELDADEXFloor> iFloors = (List<VELDADEXFloor>)curCmd.Parameters["floors"];
                                             buffer = GenerateGlobalMaskDOP(iState, iFloors);
                                         }
 
                                         else if (messageType == "GlobalCOPMask")
                                         {
-                                            List<VELDADEXFloor> iFloors = (List<VELDADEXFloor>)((Dictionary<string, object>)curCmd.Parameters)["floors"];
+                                            List<VELDADEXFloor> iFloors = (List<VELDADEXFloor>)curCmd.Parameters["floors"];
                                             buffer = GenerateGlobalMaskCOP(iState, iFloors);
                                         }
 
                                         else if (messageType == "LocalDOPMask")
                                         {
-                                            VELDADEXMask iMask = (VELDADEXMask)((Dictionary<string, object>)curCmd.Parameters)["mask"];
+                                            VELDADEXMask iMask = (VELDADEXMask)curCmd.Parameters["mask"];
                                             buffer = GenerateLocalMaskDOP(iState, iMask);
                                         }
 
                                         else if (messageType == "LocalCOPMask")
                                         {
-                                            VELDADEXMask iMask = (VELDADEXMask)((Dictionary<string, object>)curCmd.Parameters)["mask"];
+                                            VELDADEXMask iMask = (VELDADEXMask)curCmd.Parameters["mask"];
                                             buffer = GenerateLocalMaskCOP(iState, iMask);
                                         }
 
@@ -339,24 +339,24 @@ namespace VELDADEXInterface
                                     break;
                                 case ISCommandType.VeldadexDOPData:
                                     {
-                                        messageType = (string)((Dictionary<string, object>)curCmd.Parameters)["MaskType"];
-                                        userID = (string)((Dictionary<string, object>)curCmd.Parameters)["UserID"];
+                                        messageType = (string)curCmd.Parameters["MaskType"];
+                                        userID = (string)curCmd.Parameters["UserID"];
                                         if (messageType == "DOPOpenCall")
                                         {
-                                            VELDADEXMask iMask = (VELDADEXMask)((Dictionary<string, object>)curCmd.Parameters)["mask"];
-                                            ushort openTime = (ushort)((Dictionary<string, object>)curCmd.Parameters)["OpenTime"];
+                                            VELDADEXMask iMask = (VELDADEXMask)curCmd.Parameters["mask"];
+                                            ushort openTime = (ushort)curCmd.Parameters["OpenTime"];
                                             buffer = GenerateAccessGrantedDOP(userID, openTime, iMask);
                                         }
                                         else if (messageType == "COPOpenCall")
                                         {
-                                            VELDADEXMask iMask = (VELDADEXMask)((Dictionary<string, object>)curCmd.Parameters)["mask"];
-                                            ushort openTime = (ushort)((Dictionary<string, object>)curCmd.Parameters)["OpenTime"];
+                                            VELDADEXMask iMask = (VELDADEXMask)curCmd.Parameters["mask"];
+                                            ushort openTime = (ushort)curCmd.Parameters["OpenTime"];
                                             buffer = GenerateAccessGrantedCOP(userID, openTime, iMask);
                                         }
                                         else if (messageType == "AccessDenied")
                                         {
-                                            UInt16 iMask = (UInt16)((Dictionary<string, object>)curCmd.Parameters)["DOP"];
-                                            UInt16 floorID = (UInt16)((Dictionary<string, object>)curCmd.Parameters)["Floor"];
+                                            UInt16 iMask = (UInt16)curCmd.Parameters["DOP"];
+                                            UInt16 floorID = (UInt16)curCmd.Parameters["Floor"];
                                             // Only the low byte of the DOP value is sent as the
                                             // DOP ID.
                                             buffer = GenerateAccessDenied((byte)iMask, floorID);

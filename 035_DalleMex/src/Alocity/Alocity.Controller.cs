@@ -142,14 +142,14 @@ namespace DalleMex.Alocity
                             // Parameters must be a Dictionary with a "users" entry holding a
                             // List<Personnel>. Otherwise the cast or key lookup throws, the catch
                             // below logs it, and the command is lost.
-                            var users = (List<Personnel>)((Dictionary<string, object>)cmd.Parameters)["users"];
+                            var users = (List<Personnel>)cmd.Parameters["users"];
                             AddOrModifyUsers(users, false);
                         }
                         break;
 
                     case UCommandType.FullDownloadStart:
                         {
-                            var users = (List<Personnel>)((Dictionary<string, object>)cmd.Parameters)["users"];
+                            var users = (List<Personnel>)cmd.Parameters["users"];
                             // FullDownloadStart differs from the case above only in passing
                             // isFullDownload as true.
                             AddOrModifyUsers(users, true);

@@ -76,7 +76,7 @@ namespace DalleMex.AssaDSR
             // We really don't have a way to fire this from the GUI so we'll just do it from the driver.
             var path = UConstants.RemotePath + @"\Drivers\12000.ini";
             UInt32 facilityCode = 0;
-            RegistryFacilityCode = UInt32.TryParse(_functions.ReadSys1("OS", "FacilityCode"), out facilityCode) ? (uint)facilityCode : 0;
+            RegistryFacilityCode = UInt32.TryParse(_functions.ReadSys1("OS", "FacilityCode"), out facilityCode) ? facilityCode : 0;
             RegistryCardType = _functions.ReadSys1("OS", "CardType");
             PrecisionAccess = Int32.TryParse(_functions.read_info(ref path, "Access Database Specification", "Precision_Access", false), out Int32 tempAccess) ? tempAccess : 0;
 
@@ -109,7 +109,7 @@ namespace DalleMex.AssaDSR
                     // 1) the id is data[15], start data[16], stop data[17], holiday flag data[18]
                     // and the day flags data[19] to data[25]. The loop stops when the row is too
                     // short to start another interval, and at most 12 intervals are read.
-                    if ((data as string[]).Length < 15 + (11 * i))
+                    if (data.Length < 15 + (11 * i))
                         break;
                     int intervalId = int.Parse(data[4 + (11 * i)]);
                     int tStart = int.Parse(data[5 + (11 * i)]);
@@ -171,7 +171,7 @@ namespace DalleMex.AssaDSR
                     // the same on every pass through the loop.
                     if ((int.Parse(data[4]) > 0))
                         nAccessLevel.IsDoubleTap = true;
-                    UInt16 dayInterval = UInt16.Parse(data[5 + (int)i]);
+                    UInt16 dayInterval = UInt16.Parse(data[5 + i]);
                     // A zero interval means the door is not in this access level, so only doors
                     // with a schedule are added.
                     if (dayInterval != 0)

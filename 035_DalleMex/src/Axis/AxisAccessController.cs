@@ -211,49 +211,49 @@ namespace DalleMex.Axis
                     case UCommandType.UncacheUsers:
                         // Uncache and cache share AddOrModifyUsers and differ only in the boolean
                         // passed.
-                        var uncacheusers = (List<Personnel>)((Dictionary<string, object>)cmd.Parameters)["users"];
+                        var uncacheusers = (List<Personnel>)cmd.Parameters["users"];
                         AddOrModifyUsers(uncacheusers, true);
                         break;
                     case UCommandType.CacheUsers:
-                        var cacheusers = (List<Personnel>)((Dictionary<string, object>)cmd.Parameters)["users"];
+                        var cacheusers = (List<Personnel>)cmd.Parameters["users"];
                         AddOrModifyUsers(cacheusers, false);
                         break;
                     case UCommandType.GetAccessLevels:
                         // The "as" cast yields null when the value is not a List<AccessLevel>, so
                         // null can reach AccessLevels here. By contrast, the direct casts
                         // elsewhere throw.
-                        var AccessLevels = (((Dictionary<string, object>)cmd.Parameters)["accessLevels"]) as List<AccessLevel>;
+                        var AccessLevels = (cmd.Parameters["accessLevels"]) as List<AccessLevel>;
                         this.AccessLevels(AccessLevels);
                         break;
                     case UCommandType.ConfigureBitTransformation:
-                        var formats = (List<CardFormat>)((Dictionary<string, object>)cmd.Parameters)["cardFormats"];
+                        var formats = (List<CardFormat>)cmd.Parameters["cardFormats"];
                         AddOrModifyCardFormats(formats);
                         break;
                     case UCommandType.SetReaderMode:
                         // Door and ReaderMode are unboxed directly, so the stored values must be
                         // exactly uint and ReaderMode. A boxed int throws InvalidCastException.
-                        var doorid = (uint)(((Dictionary<string, object>)cmd.Parameters)["Door"]);
-                        ChangeReaderMode(doorid, (ReaderMode)(((Dictionary<string, object>)cmd.Parameters)["ReaderMode"]));
+                        var doorid = (uint)(cmd.Parameters["Door"]);
+                        ChangeReaderMode(doorid, (ReaderMode)(cmd.Parameters["ReaderMode"]));
                         break;
                     // Remove Cards
                     case UCommandType.RemoveUsers:
                         // A value that is not a List<Personnel> becomes null and is passed on to
                         // RemoveUsers.
-                        var removedUsers = ((Dictionary<string, object>)cmd.Parameters)["credentials"] as List<Personnel>;
+                        var removedUsers = cmd.Parameters["credentials"] as List<Personnel>;
                         RemoveUsers(removedUsers);
                         break;
                     // configure Controller Macros
                     case UCommandType.UploadTriggersMacros:
                     case UCommandType.ClearTriggersMacros:
-                        var triggers = (List<Trigger>)((Dictionary<string, object>)cmd.Parameters)["triggers"];
-                        var procedures = (List<Procedure>)((Dictionary<string, object>)cmd.Parameters)["macros"];
-                        var procedureToClear = (List<int>)((Dictionary<string, object>)cmd.Parameters)["macrosToClear"];
+                        var triggers = (List<Trigger>)cmd.Parameters["triggers"];
+                        var procedures = (List<Procedure>)cmd.Parameters["macros"];
+                        var procedureToClear = (List<int>)cmd.Parameters["macrosToClear"];
                         break;
                     case UCommandType.SetScheduleOfStrike:
                         // A strikeAddress or ScheduleId boxed as anything but uint throws here and
                         // is logged by the catch below.
-                        uint strikeAddress = (uint)((Dictionary<string, object>)cmd.Parameters)["strikeAddress"];
-                        uint scheduleNumber = (uint)((Dictionary<string, object>)cmd.Parameters)["ScheduleId"];
+                        uint strikeAddress = (uint)cmd.Parameters["strikeAddress"];
+                        uint scheduleNumber = (uint)cmd.Parameters["ScheduleId"];
                         SetDoorSchedule(strikeAddress, scheduleNumber);
                         break;
                     case UCommandType.ScheduleCommand:

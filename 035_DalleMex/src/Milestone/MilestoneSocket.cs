@@ -487,7 +487,7 @@ namespace DalleMex.Milestone
                 {
                     if (SSLEnabled)
                     {
-                        ((SslStream)_sslStream).EndWrite(iar);
+                        _sslStream.EndWrite(iar);
                     }
                 }
                 else
@@ -538,7 +538,7 @@ namespace DalleMex.Milestone
         {
             try
             {
-                ((SslStream)_sslStream).EndAuthenticateAsServer(result);
+                _sslStream.EndAuthenticateAsServer(result);
             }
             catch (Exception e)
             {

@@ -981,7 +981,7 @@ namespace DalleMex.Z9SDK
           {
             var subInfo = this.SubcontrollerInfo[key];
             filename = string.Empty;
-            switch ((UnityPanelType)subInfo.PanelType)
+            switch (subInfo.PanelType)
             {
               case UnityPanelType.AzureRI2M:
                 switch (subInfo.HardwareGeneration)

@@ -135,7 +135,7 @@ namespace DalleMex.Z9SDK
                     {
                         DevType = DevType.DtController,
                         DevUse = DevUse.DuAccess,
-                        Port = (int)task.Port,
+                        Port = task.Port,
                         DevMod = devMod,
                         Enabled = true,
                         Name = $"Controller {controllerID}",

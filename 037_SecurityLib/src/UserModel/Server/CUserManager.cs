@@ -270,7 +270,7 @@ namespace UserModel.Server
                 if (elapsedTime.TotalMinutes >= nRefreshMinutes)
                 {
                     Refresh();
-                    m_refreshTimer.Interval = (int)(nRefreshMinutes * (int)TimeSpan.FromMinutes(1).TotalMilliseconds);
+                    m_refreshTimer.Interval = nRefreshMinutes * (int)TimeSpan.FromMinutes(1).TotalMilliseconds;
                     m_logger.Log(LogLevels.logWARNING, "RefreshTimer_Elapsed", "Timer elapsed, reset interval to {0} minutes", nRefreshMinutes);
                 }
                     // Refreshed more recently that nRefreshMinutes. Just adjust the interval.
