@@ -505,19 +505,19 @@ namespace VELDADEXInterface
                     socket.ProcessingData = true;
                     ownsFlag = true;
 
-                    byte[] bufferpmp = socket.ReceivedDataBuffer.ToArray();
+                    byte[] receivedData = socket.ReceivedDataBuffer.ToArray();
                     int ndx = -1;
 
-                    for (int i = 0; i < bufferpmp.Length; i++)
+                    for (int i = 0; i < receivedData.Length; i++)
                     {
                         // Scans for a 0x80 or 0x81 header byte with at least four length bytes
                         // after it; any other byte is skipped, so leading noise in the buffer is
                         // passed over rather than rejected.
-                        if ((bufferpmp[i] == (byte)128 || bufferpmp[i] == (byte)129) && i + 4 < bufferpmp.Length)
+                        if ((receivedData[i] == (byte)128 || receivedData[i] == (byte)129) && i + 4 < receivedData.Length)
                         {
-                            bool reversed = (bufferpmp[i] == (byte)128) ? true : false;
+                            bool reversed = (receivedData[i] == (byte)128) ? true : false;
                             byte[] byteArray = new byte[4];
-                            Array.Copy(bufferpmp, i + 1, byteArray, 0, 4);
+                            Array.Copy(receivedData, i + 1, byteArray, 0, 4);
                             if (reversed) Array.Reverse(byteArray);
                             // The 4-byte length after the header byte counts the whole message,
                             // header included; 0x80 marks big-endian length bytes, so they are
@@ -526,10 +526,10 @@ namespace VELDADEXInterface
                             // A frame is taken only when its declared size covers the 9-byte
                             // header and the whole frame has arrived; otherwise the scan moves on
                             // by one byte and the partial frame stays buffered for the next call.
-                            if (messageSize >= 9 && (messageSize + i) <= bufferpmp.Length)
+                            if (messageSize >= 9 && (messageSize + i) <= receivedData.Length)
                             {
                                 byte[] msgBytes = new byte[messageSize];
-                                Array.Copy(bufferpmp, i, msgBytes, 0, msgBytes.Length);
+                                Array.Copy(receivedData, i, msgBytes, 0, msgBytes.Length);
                                 ProcessMessage.Invoke(socket.HostName, msgBytes);
                                 ndx = i + (int)messageSize;
                                 // Jumps the loop to the first byte after the frame just handled,
