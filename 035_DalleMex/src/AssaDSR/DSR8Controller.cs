@@ -545,12 +545,12 @@ namespace DalleMex.AssaDSR
                                 // part. Any authorization starting with one of them belongs to
                                 // this person; the user is taken out of every other authorization
                                 // that lists them.
-                                if (!personnelAcls.Any(alou => auth.id.StartsWith(alou)) && auth.userId != null && auth.userId.Contains(tUser.id))
+                                if (!personnelAcls.Any(acl => auth.id.StartsWith(acl)) && auth.userId != null && auth.userId.Contains(tUser.id))
                                 {
                                     AccessControlClient.removeUsersFromAuthorization(new string[] { tUser.id }, auth.id, GenerateRequestID());
                                 }
 
-                                if (personnelAcls.Any(alou => auth.id.StartsWith(alou)))
+                                if (personnelAcls.Any(acl => auth.id.StartsWith(acl)))
                                 {
                                     // The user is added only to matching authorizations that do
                                     // not already list them, so repeat runs do not send duplicate
