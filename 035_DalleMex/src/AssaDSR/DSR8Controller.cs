@@ -369,11 +369,8 @@ namespace DalleMex.AssaDSR
                 var authIdsCache = new List<AssaAbloyAccessControlInterface8.Authorization>();
                 var ids = AccessControlClient.getUserIds() ?? new string[0];
                 var authIds = AccessControlClient.getAuthorizationIds();
-                if (ids != null)
-                {
-                    userList.AddRange(ids);
-                    userListClone.AddRange(ids);
-                }
+                userList.AddRange(ids);
+                userListClone.AddRange(ids);
 
                 // The loop fetches users in pages of TAKE. For example, with TAKE 100 and 250 ids
                 // it makes calls of 100, 100 and 50. With 200 ids, or with none, the last call

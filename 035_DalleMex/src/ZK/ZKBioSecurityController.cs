@@ -332,29 +332,14 @@ namespace DalleMex.ZK
 				}
 				else
 				{
-					MissedHeartbeats++;
-					// Because of the strict ">", it takes four consecutive empty replies in a row
-					// (MAX_MISSED_HEARTBEATS + 1) before going offline. At EVENT_POLL_INTERVAL
-					// (3000 ms) plus request time, that is roughly 12 s or more.
-					if (MissedHeartbeats > MAX_MISSED_HEARTBEATS && Connected)
-					{
-						Connected = false;
-						RealtimeEventPollTimer.Change(Timeout.Infinite, Timeout.Infinite);
-						ControllerOfflineMessage();
-					}
+					HeartbeatMissed();
 				}
 			}
 			catch (Exception e)
 			{
 				// An exception also counts as a miss and can take the controller offline in the
 				// same way as an empty reply.
-				MissedHeartbeats++;
-				if (MissedHeartbeats > MAX_MISSED_HEARTBEATS && Connected)
-				{
-					Connected = false;
-					RealtimeEventPollTimer.Change(Timeout.Infinite, Timeout.Infinite);
-					ControllerOfflineMessage();
-				}
+				HeartbeatMissed();
 				Logger.Error(e);
 			}
 			finally
@@ -362,6 +347,20 @@ namespace DalleMex.ZK
 				// Re-armed in finally so the heartbeat keeps running after both failures and
 				// exceptions.
 				GetSystemTimeTimer.Change(EVENT_POLL_INTERVAL, Timeout.Infinite);
+			}
+		}
+
+		private void HeartbeatMissed()
+		{
+			MissedHeartbeats++;
+			// Because of the strict ">", it takes four consecutive misses in a row
+			// (MAX_MISSED_HEARTBEATS + 1) before going offline. At EVENT_POLL_INTERVAL
+			// (3000 ms) plus request time, that is roughly 12 s or more.
+			if (MissedHeartbeats > MAX_MISSED_HEARTBEATS && Connected)
+			{
+				Connected = false;
+				RealtimeEventPollTimer.Change(Timeout.Infinite, Timeout.Infinite);
+				ControllerOfflineMessage();
 			}
 		}
 
@@ -1127,14 +1126,14 @@ namespace DalleMex.ZK
 
 						foreach (var interval in schedule.Intervals)
 						{
-							// StartTime and StopTime are HHMM integers. Example: 830 becomes
-							// "08:30" and 1745 becomes "17:45".
-							string start = (interval == null) ? "00:00" : $"{interval.StartTime / 100:d2}:{interval.StartTime % 100:d2}";
-							string stop = (interval == null) ? "00:00" : $"{interval.StopTime / 100:d2}:{interval.StopTime % 100:d2}";
 							if (interval == null)
 							{
 								continue;
 							}
+							// StartTime and StopTime are HHMM integers. Example: 830 becomes
+							// "08:30" and 1745 becomes "17:45".
+							string start = $"{interval.StartTime / 100:d2}:{interval.StartTime % 100:d2}";
+							string stop = $"{interval.StopTime / 100:d2}:{interval.StopTime % 100:d2}";
 
 							if (interval.Monday) // Monday
 							{
