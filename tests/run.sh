@@ -22,13 +22,14 @@ for dll in tests/CSharpTests/bin/Debug/net48/CSharpTests.dll tests/VBTests/bin/D
   classes=$(TEST_DLL="$dll" MONO_PATH="$dir" csharp tests/classes.cs) || { failed=$((failed+1)); continue; }
   for cls in $classes; do
     # Mono 6.8 now and then ends the process itself (a native crash, or its LDAP client's reader thread throwing on a
-    # connection that Mono's directory classes closed under it): up to twice more.
+    # connection that Mono's directory classes closed under it), or hangs in unloading the test domain after the class
+    # has finished (no summary until the timeout): up to twice more.
     for try in 1 2 3; do
       out=$(timeout 900 $xvfb env LD_PRELOAD=/usr/local/lib/libptyline.so mono "$runner" "$dll" -noshadow -nologo -parallel none -class "$cls" "$@" 2>&1)
       restore
       echo "$out" | grep -qE 'Total: [0-9]+' && break
-      echo "$out" | grep -qE 'Native Crash Reporting|Ldap.Connection\+ReaderThread.Run' || break
-      echo "$cls: Mono aborted the process (native crash or LDAP reader thread)"
+      echo "$out" | grep -qE 'Native Crash Reporting|Ldap.Connection\+ReaderThread.Run|^ *Finished: ' || break
+      echo "$cls: Mono aborted the process (native crash or LDAP reader thread) or hung unloading the finished class"
     done
     line=$(echo "$out" | grep -E 'Total: [0-9]+' | tail -1)
     t=$(echo "$line" | sed -nE 's/.*Total: ([0-9]+).*/\1/p'); f=$(echo "$line" | sed -nE 's/.*Failed: ([0-9]+).*/\1/p')
