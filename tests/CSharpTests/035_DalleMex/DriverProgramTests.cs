@@ -129,9 +129,10 @@ namespace CSharpTests.DalleMex035
                 Assert.True(WaitFor(() => Listening(9723), 40000));
                 Command(315, "driver stop 22000");
                 Assert.True(WaitFor(() => !Listening(9723), 20000));
-                Assert.Equal(0, Convert.ToInt32(Scalar("SELECT status FROM drivers WHERE driver_id = 315")));
-                // Its only driver stopped, the service ends.
+                // Its only driver stopped, the service ends; the status is read then, as the driver's stop event sets
+                // it after the listener has closed.
                 Assert.True(p.WaitForExit(30000));
+                Assert.Equal(0, Convert.ToInt32(Scalar("SELECT status FROM drivers WHERE driver_id = 315")));
             }
             finally
             {
