@@ -88,6 +88,7 @@ Partial Module m_cnr
     Dim temp_id As UInteger
     Dim fac As Integer
     Dim master As String
+    Dim saving As Boolean
     
     ' The region key is the driver ID and controller index joined by a dot, the same form used for
     ' controller_address in skeds.
@@ -127,10 +128,12 @@ Partial Module m_cnr
       rr1.Fields("last_name").Value = r1
       ' The full name is cut to 64 characters.
       rr1.Fields("name").Value = Left$(r0 & " " & r1, 64)
+      saving = True
       rr1.Update()
       ' The id is read back after Update so the credential and personnel_rec rows can point at
       ' this person.
       temp_id = rr1.Fields("id").Value
+      saving = False
       rr1.Close()
       ' The master code is always stored as credential index 1. Passing -1 leaves the facility
       ' flag, re-issue code and hot stamp as they are on an existing row.
@@ -160,7 +163,8 @@ Partial Module m_cnr
 PROC_ERR:
     IS2000Common.Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.Caution, "Error writing personnel : " & Err.Description & " - User ID- " & u) '#156
     ' Resume Next logs the error and carries on with the next statement, so later fields can still
-    ' be written after a failure.
+    ' be written after a failure, unless the personnel row itself could not be saved.
+    If saving Then Exit Sub
     Resume Next
   
   End Sub
@@ -225,6 +229,7 @@ PROC_ERR:
       r.Fields("function_code").Value = 0 'default to open
       r.Fields("time_edit").Value = 0
       r.Update()
+      r.Close()
       
       r = New ADODB.Recordset
       r.ActiveConnection = DB_Access
