@@ -99,11 +99,14 @@ enable_Error:
         Dim stream As NetworkStream
 
         client = New TcpClient()
-        client.Connect(Web_IP, CInt(SDK_Port))
-        stream = client.GetStream()
-        Dim bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(strMsg)
-        stream.Write(bytes, 0, bytes.Length)
-        client.Close()
+        Try
+            client.Connect(Web_IP, CInt(SDK_Port))
+            stream = client.GetStream()
+            Dim bytes() As Byte = System.Text.Encoding.ASCII.GetBytes(strMsg)
+            stream.Write(bytes, 0, bytes.Length)
+        Finally
+            client.Close()
+        End Try
 
     End Sub
     Public Sub Write_Info(ByRef APPname As String, ByVal fld As String, ByVal dta As String, ByVal DB As String)
@@ -183,7 +186,7 @@ Write_Error:
                     End If
                 Next
                 For i = 1 To 7
-                    If Weekday(CDate("4/" & i & "/" & wk), FirstDayOfWeek.Sunday) = vbSunday Then
+                    If Weekday(CDate("4/" & i & "/" & (wk + 1)), FirstDayOfWeek.Sunday) = vbSunday Then
                         D = i
                         i = 30
                     End If
@@ -222,7 +225,7 @@ Write_Error:
                 strDS = wk & " 4 " & di & " 2 0 0 " & wk & " 9 " & D & " 1 0 0"
 
             Case Else
-                strDS = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                strDS = "1980 1 1 1 0 0 1980 12 1 1 0 0"
         End Select
         DaylightSaving = strDS
     End Function
