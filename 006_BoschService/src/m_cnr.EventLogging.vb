@@ -76,17 +76,19 @@ Partial Module m_cnr
         ' format time and date strings
         If ds = "0" Or ds = "" Then
             If ZULU_Time = 0 Then
-                TM = Now.ToString("HH:mm:ss")
-                Loc = Now.ToString("HHmm")
+                Dim NowDT As Date = Now
+                TM = NowDT.ToString("HH:mm:ss")
+                Loc = NowDT.ToString("HHmm")
                 Loc = Replace(Loc, ",", ".")
-                tt = Now.ToString("MMddyyyy")
-                ds = Now.ToString("MMM dd, yyyy") & "  " & TM
+                tt = NowDT.ToString("MMddyyyy")
+                ds = NowDT.ToString("MMM dd, yyyy") & "  " & TM
             Else
                 GMT = Get_GMT()
-                TM = DateAdd(DateInterval.Second, -GMT, Now).ToString("HH:mm:ss")
-                Loc = Replace(DateAdd(DateInterval.Second, -GMT, Now).ToString("HHmm"), ",", ".")
-                tt = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMddyyyy")
-                ds = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMM dd, yyyy") & "  " & TM
+                Dim NowDT As Date = DateAdd(DateInterval.Second, -GMT, Now)
+                TM = NowDT.ToString("HH:mm:ss")
+                Loc = Replace(NowDT.ToString("HHmm"), ",", ".")
+                tt = NowDT.ToString("MMddyyyy")
+                ds = NowDT.ToString("MMM dd, yyyy") & "  " & TM
             End If
         Else
             ' Expects "Mmm dd, yyyy hh:mm:ss" with single spaces. For "Jan 05, 2024 14:03:22", tt
@@ -250,10 +252,10 @@ Partial Module m_cnr
                     End If
                 Else
                     SS = Clean_Str(Left(r_device("Controllers", src, "Description") & "", 250))
-                    ' Only characters 6-7 are read, so the area number is taken only when ty
-                    ' starts with "Area=", e.g. "Area=03" gives 3. Otherwise i stays 0.
+                    ' The two characters after "Area=" are read as the area number, e.g.
+                    ' "Area=03" gives 3. Otherwise i stays 0.
                     i = InStr(ty, "Area=")
-                    If i Then i = Val("0" & Mid(ty, 6, 2))
+                    If i Then i = Val("0" & Mid(ty, i + 5, 2))
                     parts = Split(src, ".")
                     ' Events 61-63 set the area to 4. Events 64-69 and 120-123 set it to 1.
                     Select Case Val("0" & Right("000" & e, 3))
