@@ -8,7 +8,7 @@ Partial Module m_cnr
 
     Public Sub II_LogAlarm(ByVal j As Short, ByVal t As String, ByVal src As String, ByVal lt As Short, ByVal t1 As String, ByVal dev As String, ByVal e As String, ByVal ed As String, ByVal RegRet As Short, ByVal cnr As String, ByVal c As String, ByVal ad As String, ByVal n As String, ByVal SQLt As String)
 
-        On Error Resume Next  ' Turn off error reporting.
+        On Error GoTo herr
         Dim d As String
         Dim f As String
         Dim devt As String = " "
@@ -59,7 +59,10 @@ Partial Module m_cnr
         If InStr(f, "VALUES") Then
             IS2_Lib.Write_EventAlarm(f, 1)
         End If
-
+        Exit Sub
+herr:
+        show_err("II_LogAlarm:  " & Err.Description)
+        Resume Next
     End Sub
 
 
@@ -210,10 +213,10 @@ herr:
                 If StandAlone_Mode > 0 Then
                     If Len(dt) < 8 Then
                         If ZULU_Time = 0 Then
-                            dt = Now().ToString("MM/dd/yyyy") & " " & Now().ToString("HH:mm:ss")
+                            dt = Now().ToString("MM/dd/yyyy HH:mm:ss")
                         Else
                             GMT = Get_GMT()
-                            dt = DateAdd(DateInterval.Second, -GMT, Now).ToString("MM/dd/yyyy") & " " & DateAdd(DateInterval.Second, -GMT, Now).ToString("HH:mm:ss")
+                            dt = DateAdd(DateInterval.Second, -GMT, Now).ToString("MM/dd/yyyy HH:mm:ss")
                         End If
                     End If
                 End If

@@ -208,10 +208,10 @@ L3:
                 If StandAlone_Mode > 0 Then
                     If Len(dt) < 8 Then
                         If ZULU_Time = 0 Then
-                            dt = Format(Now, "MM/dd/yyyy") & " " & Format(Now, "HH:mm:ss")
+                            dt = Format(Now, "MM/dd/yyyy HH:mm:ss")
                         Else
                             GMT = Get_GMT()
-                            dt = Format(DateAdd(DateInterval.Second, -GMT, Now), "MM/dd/yyyy") & " " & Format(DateAdd(DateInterval.Second, -GMT, Now), "HH:mm:ss")
+                            dt = Format(DateAdd(DateInterval.Second, -GMT, Now), "MM/dd/yyyy HH:mm:ss")
                         End If
                     End If
                 End If
