@@ -475,6 +475,7 @@ err_exec_cmd:
         If Err.Number = 52 Then
             FileClose(ctl_filenum)
             FileRead = False
+            Exec_Flag = False
         Else
             Resume Next
         End If
