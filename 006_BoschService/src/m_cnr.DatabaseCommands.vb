@@ -14,7 +14,7 @@ Module m_cnr
 
 	''' <summary>
 	''' Handles this driver's rows from controller_commands by the first three characters of the
-	''' first word, then deletes every handled row by id.
+	''' first word, else by the word's number, then deletes every handled row by id.
 	''' </summary>
 	Public Sub Exec_dbCMDs()
 		'==========================================================================
@@ -42,6 +42,7 @@ Module m_cnr
 		rs.CursorLocation = CursorLocationEnum.adUseClient
 		' Addresses are "driver.controller", so this selects only this driver's commands.
 		rs.Open(TSQL("select * from controller_commands where address like '" & Driver_ID & ".%'"))
+		If (rs.State And ObjectStateEnum.adStateOpen) = 0 Then Exit Sub
 		While Not rs.EOF
 			' Prefixing "" turns a Null field into an empty string. A trailing space is added to
 			' single-word commands so that Split always yields an info(1) for the controller
@@ -146,6 +147,8 @@ Module m_cnr
 						rs.Close()
 						Exec_Flag = False
 						Exit Sub
+                    Case Else
+                        Select Case Val(info(0))
                     Case 108
                         rwr = Val("0" & info(2))
                         ui_code = Val("0" & info(3))
@@ -321,6 +324,7 @@ Module m_cnr
                         DalteDor.BoschManager.Instance.GetAreaText(rwr)
                         'Request Door Text from controller
                         DalteDor.BoschManager.Instance.GetDoorText(rwr)
+                        End Select
                 End Select
                 Add_List(strCMD)
 			End If

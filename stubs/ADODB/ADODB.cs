@@ -18,8 +18,10 @@ namespace ADODB
     public enum ConnectOptionEnum { adConnectUnspecified = -1, adAsyncConnect = 16 }
     public enum StreamTypeEnum { adTypeBinary = 1, adTypeText = 2 }
     public enum SaveOptionsEnum { adSaveCreateNotExist = 1, adSaveCreateOverWrite = 2 }
-    public enum DataTypeEnum { adEmpty = 0, adDouble = 5 }
+    public enum DataTypeEnum { adEmpty = 0, adDouble = 5, adVarChar = 200 }
     public enum ParameterDirectionEnum { adParamInput = 1 }
+    public enum ObjectStateEnum { adStateClosed = 0, adStateOpen = 1 }
+    public enum EditModeEnum { adEditNone = 0, adEditInProgress = 1, adEditAdd = 2 }
 
     [ComVisible(true), ProgId("ADODB.Connection")]
     public class Connection
@@ -164,6 +166,9 @@ namespace ADODB
 
         public bool EOF => pos >= Rows.Count;
         public int RecordCount => Rows.Count;
+        public ObjectStateEnum State => rows == null ? ObjectStateEnum.adStateClosed : ObjectStateEnum.adStateOpen;
+        public EditModeEnum EditMode => EOF ? EditModeEnum.adEditNone : rows[pos].Added ? EditModeEnum.adEditAdd
+            : rows[pos].Changed.Contains(true) ? EditModeEnum.adEditInProgress : EditModeEnum.adEditNone;
         public void MoveFirst()
         {
             _ = Rows;
@@ -208,6 +213,18 @@ namespace ADODB
             var values = Enumerable.Repeat((object)DBNull.Value, names.Length).ToArray();
             Rows.Add(new Row { Values = values, Original = (object[])values.Clone(), Changed = new bool[names.Length], Added = true });
             pos = rows.Count - 1;
+        }
+
+        // Drops the changes to the current row, and the row itself where it was added.
+        public void CancelUpdate()
+        {
+            Row row = Current;
+            if (row.Added) rows.RemoveAt(pos);
+            else
+            {
+                row.Values = (object[])row.Original.Clone();
+                row.Changed = new bool[names.Length];
+            }
         }
 
         // Writes the current row: an added one with the fields that were set, a changed one found by its key columns
