@@ -43,6 +43,11 @@ Partial Module m_cnr
         Exit Sub
 ' Any failing section is skipped and the loop carries on with the next one.
 err_Add_ED:
+        show_err("Add_EventDes:  " & Err.Description)
+        If Event_DES.State = ObjectStateEnum.adStateOpen Then
+            If Event_DES.EditMode <> EditModeEnum.adEditNone Then Event_DES.CancelUpdate()
+            Event_DES.Close()
+        End If
         Resume Next
     End Sub
     ''' <summary>
@@ -200,6 +205,7 @@ err_Add_ED:
             ' checked.
             If .EOF = False Then
                 If db_err_proc() = True Then
+                    .Close()
                     Exit Function
                 End If
                 TS = Val("0" & .Fields("time_schedule").Value)
@@ -231,6 +237,8 @@ err_Add_ED:
                     gbl_errnum = 0
                     If Reader.EOF = False Then
                         If db_err_proc() = True Then
+                            Reader.Close()
+                            .Close()
                             Exit Function
                         End If
                         ' The schedule is taken from the ACL row that named the reader group, not
@@ -555,22 +563,22 @@ err_Main:
     ''' </summary>
     Public Sub EventHandlerTimerFunction(randomObject As Object)
 
-        'need to allow one process at a time
-        If (_eventProcessing = True) Then
-            'OK to fail current cycle.
-            Exit Sub
-        End If
-
         Dim IS_Message As ISMessage
         SyncLock _eventLock
+            'need to allow one process at a time
+            If (_eventProcessing = True) Then
+                'OK to fail current cycle.
+                Exit Sub
+            End If
             _eventProcessing = True
         End SyncLock
 
         ' The queue is drained until empty inside one tick. Each Dequeue is taken under _eventLock
         ' so it never runs at the same time as an Enqueue from HandleISEvent.
         Try
-            Do While (_eventQueue.Any())
+            Do
                 SyncLock _eventLock
+                    If Not _eventQueue.Any() Then Exit Do
                     IS_Message = _eventQueue.Dequeue()
                 End SyncLock
                 ProcessISEvent(IS_Message)
