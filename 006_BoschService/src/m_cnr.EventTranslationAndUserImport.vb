@@ -73,7 +73,7 @@ Partial Module m_cnr
                 p3 = Val(p3)
                 ' On panel types 121 and 132, outputs from 252 up move to the ".0.O" group,
                 ' starting at 1, so 252 gives ".0.O1".
-                If p3 >= 252 And (Controller(p1).PanelType = CType(121, BoschPanelType) Or Controller(p1).PanelType = 132) Then
+                If p3 >= 252 And (Controller(CInt(Val(temp1(1)))).PanelType = CType(121, BoschPanelType) Or Controller(CInt(Val(temp1(1)))).PanelType = 132) Then
                     p3 = p3 - 251
                     ADR = Driver_ID & ".0.O" & p3
                 Else
