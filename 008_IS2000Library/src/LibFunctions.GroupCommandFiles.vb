@@ -40,6 +40,7 @@ Partial Public Class LibFunctions
         Do While Not driver_file.EOF
 
             If db_err_proc() = True Then
+                driver_file.Close()
                 Call hide_ani()
                 Exit Sub
             Else
@@ -58,7 +59,7 @@ Partial Public Class LibFunctions
                     ctlr_file.Open(TSQL("select controller_address from controllers where poll = 1 and (controller_type = '12000' or controller_type = '16000' or controller_type = '24000') and driver_id = " & CStr(drivers)))
                 Else
                     'single address update
-                    ctlr_file.Open(TSQL("select controller_address from controllers where Address = '" & Replace(SCP_ADR, "'", "''") & "' and (Controller_Type = '12000' or controller_type = '16000' or controller_type = '24000') AND poll = 1"))
+                    ctlr_file.Open(TSQL("select controller_address from controllers where Address = '" & Replace(SCP_ADR, "'", "''") & "' and (Controller_Type = '12000' or controller_type = '16000' or controller_type = '24000') AND poll = 1 and driver_id = " & CStr(drivers)))
                 End If
 
                 If Not ctlr_file.EOF Then
@@ -155,6 +156,8 @@ Partial Public Class LibFunctions
                         If Cancel_Flag Then
                             Call Cancel_All()
                             Cancel_Download = True
+                            ctlr_file.Close()
+                            driver_file.Close()
                             Call hide_ani()
                             Exit Sub
                         Else
