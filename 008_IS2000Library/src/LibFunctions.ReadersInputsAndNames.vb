@@ -300,10 +300,9 @@ Resume Next
                         If Not rs.EOF Then
                             ii = Dec2Bin("0" & rs.Fields("shunt_time").Value)
                             ii = Microsoft.VisualBasic.Left(ii, Len(ii) - 1)
-                            ' cmd is ByVal, so this flip also changes the audit code below: a
-                            ' 14000-series input logs 650 + (1 - cmd), not 650 + cmd.
-                            cmd = Math.Abs(cmd - 1)
-                            ii = ii & CStr(cmd)
+                            ' The flipped value is used only for shunt_time, so a 14000-series
+                            ' input still logs 650 + cmd.
+                            ii = ii & CStr(Math.Abs(cmd - 1))
                             ii = Bin2Hex(ii)
                             ii = CStr(Hex2Dec(ii))
 
@@ -478,6 +477,7 @@ Get_Out:
         If Not acds.EOF Then
             If db_err_proc() Then
                 Get_ACL_Desc = ""
+                acds.Close()
                 Exit Function
             End If
 
@@ -507,6 +507,7 @@ Get_Out:
         If Not acladesc.EOF Then
             If db_err_proc() Then
                 get_ACR_GroupName = ""
+                acladesc.Close()
                 Exit Function
             End If
 
