@@ -336,8 +336,8 @@ Error_Handler:
             ' depends on the current culture reading that format.
             rs.Fields("date").Value = CDate(Now.ToString(Date_Format))
             rs.Fields("time").Value = CDate(Now.ToString("HH:mm:ss"))
-            ' The hh pattern is 12-hour, so 14:05:30 is stored as "0205.30".
-            rs.Fields("time_num").Value = Now.ToString("hhmm.ss")
+            ' The HH pattern is 24-hour, so 14:05:30 is stored as "1405.30".
+            rs.Fields("time_num").Value = Now.ToString("HHmm.ss")
             rs.Fields("time_string").Value = Now.ToString("HH:mm:ss")
             rs.Fields("status").Value = "Active"
             rs.Fields("address").Value = Address
