@@ -61,7 +61,7 @@ Partial Public Class LibFunctions
         If ST > -1 Then
             Select Case SQL_Server
                 Case Is = 2
-                    stVal = "To_Date('" & dtSt & "','hh24:mi:ss')"
+                    stVal = "To_Date('" & dtSt & "','yyyy-mm-dd""T""hh24:mi:ss')"
                 Case Else
                     stVal = "'" & dtSt & "'"
             End Select
