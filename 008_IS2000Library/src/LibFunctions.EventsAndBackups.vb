@@ -151,6 +151,7 @@ NoEMail_send:
 
                 ed = "~~^EVENT^~~"
 
+                If eRegion = 0 Then eRegion = Region_Return(a)
                 st = Region_Description(eRegion)
 
                 c = del & vbTab & j & vbTab & st & vbTab & a & vbTab & ti & vbTab & ed & vbTab
@@ -199,8 +200,9 @@ lCreate_Event_Err:
             outputFile.Write(result)
         End Using
 
+        Err.Clear()
         FileCopy(LocalPath & "\" & fn, RemotePath & "\Events\" & fn)
-        Kill(LocalPath & "\" & fn)
+        If Err.Number = 0 Then Kill(LocalPath & "\" & fn)
 
     End Sub
 
