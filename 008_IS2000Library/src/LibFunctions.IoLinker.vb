@@ -160,6 +160,9 @@ Partial Public Class LibFunctions
         Do While Not DevID.EOF
             ' The rebuild is abandoned as soon as db_err_proc returns True.
             If db_err_proc() Then
+                FileClose(fileNum)
+                DevID.Close()
+                System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
                 Exit Sub
             End If
             Col = Val(DevID.Fields("sub_controller_address").Value)
@@ -293,6 +296,10 @@ Partial Public Class LibFunctions
             gbl_errnum = 0
             Do While Not ADC.EOF
                 If db_err_proc() Then
+                    ADC.Close()
+                    DevID.Close()
+                    FileClose(fileNum)
+                    System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
                     Exit Sub
                 End If
 
