@@ -93,7 +93,7 @@ ERR_:   Resume Next
                 ' and cidx is the master's id when passed to Get_SubUsers.
                 cidx = CDbl((rsCards.Fields("master_id").Value))
                 rsCards.Close()
-                rsCards.Open(TSQL("select " & sql_fields_str & " from personnel_rec INNER JOIN personnel ON personnel_rec.record_id = personnel.id where personnel.id = " & cidx))
+                rsCards.Open(TSQL("select " & sql_fields_str & " from personnel_rec INNER JOIN personnel ON personnel_rec.record_id = personnel.id where personnel.id = " & cidx & " and personnel_rec.region =" & rgn))
                 usr_cn = CStr(rsCards.Fields("card_number").Value)
                 ' A zero or empty card number is stored as 65535 so the Master key is never zero,
                 ' because a zero Master counts as a free slot below.
@@ -141,12 +141,19 @@ ERR_:   Resume Next
                             Exit For
                         End If
                     Else
+                        rsCards.Close()
                         System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
                         DLMeter_MSG = ""
                         Exit Sub
 
                     End If
                 Next
+                If i > 249 Then
+                    rsCards.Close()
+                    System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
+                    DLMeter_MSG = ""
+                    Exit Sub
+                End If
             End If
             RT_Usr.User_Name = rsCards.Fields("first_name").Value & " " & rsCards.Fields("last_name").Value
             ' The short form is the first initial and last name, uppercased. It is then padded or
@@ -189,8 +196,8 @@ ERR_:   Resume Next
                 RT_Auth.Passcode = "DISABLE"
             End If
             ' The Auth, UserGroup and Passcode keys go under section i, so i must still hold the
-            ' slot found by the loops above. If all 249 Master slots are taken, i ends at 250 and
-            ' these keys land in section 250 while RT_Usr.User_ID stays 0.
+            ' slot found by the loops above. If all 249 Master slots are taken, the sub returns
+            ' before reaching these writes.
             write_info(CStr(i), "Auth1", RT_Auth.Area1, RemotePath & "\Personnel" & rgn & ".rad")
             write_info(CStr(i), "Auth2", RT_Auth.Area2, RemotePath & "\Personnel" & rgn & ".rad")
             write_info(CStr(i), "Auth3", RT_Auth.Area3, RemotePath & "\Personnel" & rgn & ".rad")
@@ -239,6 +246,7 @@ ERR_:   Resume Next
                 rsControllers.MoveNext()
             Loop
         Else
+            rsCards.Close()
             System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
             DLMeter_MSG = ""
             Exit Sub
