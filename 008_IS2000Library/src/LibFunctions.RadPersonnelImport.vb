@@ -43,7 +43,10 @@ Partial Public Class LibFunctions
         End With
         gbl_errnum = 0
         Do While rsTmp.EOF = False
-            If db_err_proc() Then Exit Sub
+            If db_err_proc() Then
+                rsTmp.Close()
+                Exit Sub
+            End If
             ' Rows with an empty or zero card number are skipped and don't use up a slot.
             If Val("0" & rsTmp.Fields("card_number").Value) > 0 Then
                 Subusers = "" & rsTmp.Fields("card_number").Value
@@ -115,7 +118,10 @@ Partial Public Class LibFunctions
         End With
         gbl_errnum = 0
         While rsTmp2.EOF = False
-            If db_err_proc() Then Exit Sub
+            If db_err_proc() Then
+                rsTmp2.Close()
+                Exit Sub
+            End If
             ' From here on rgn holds the current region's id. The argument is used only to filter
             ' the query above.
             rgn = rsTmp2.Fields("region_id").Value
@@ -171,9 +177,15 @@ Partial Public Class LibFunctions
                 I_Token = 1
                 gbl_errnum = 0
                 Do While rsTmp1.EOF = False
-                    If db_err_proc() Then Exit Sub
+                    If db_err_proc() Then
+                        rsTmp1.Close()
+                        rsTmp2.Close()
+                        DLMeter_MSG = ""
+                        Exit Sub
+                    End If
 
                     Dim pmstID As Double = rsTmp1.Fields("id").Value
+                    User_Flags = 0
                     User_Flags = rsTmp1.Fields("user_flag").Value
                     ' Only the last character of the mDec2Bin result is kept. A value of 1 enables
                     ' the areas, group and PIN below. Anything else sends a disabled entry.
@@ -288,6 +300,9 @@ Partial Public Class LibFunctions
                 Do While rsTmp.EOF = False
                     If db_err_proc() Then
                         MsgBox("A Database Error Occurred!", MsgBoxStyle.Critical, "Database Error!")
+                        rsTmp.Close()
+                        rsTmp1.Close()
+                        rsTmp2.Close()
                         Exit Sub
                     End If
                     Website = rsTmp.Fields("address").Value
