@@ -124,6 +124,7 @@ Partial Public Class LibFunctions
 
                 End Select
 
+                H.Close()
             End If
         End If
         Exit Sub
@@ -142,10 +143,13 @@ L1:
         ' The target is one pixel larger than bmpNew on each axis. The extra row and column fall
         ' outside the bitmap and are clipped.
         g.DrawImage(newImage, 0, 0, bmpNew.Width + 1, bmpNew.Height + 1)
+        g.Dispose()
+        newImage.Dispose()
 
         ' The output name is the input name with every underscore removed, for example "pic_1.bmp"
         ' becomes "pic1.bmp".
         bmpNew.Save(Replace(Filename, "_", ""), Imaging.ImageFormat.Bmp)
+        bmpNew.Dispose()
         bmpNew = Nothing
         newImage = Nothing
         g = Nothing
@@ -160,6 +164,8 @@ L1:
         ' and under Resume Next the file is then not written.
         NewBitmap = newImage.Clone(cropArea, newImage.PixelFormat)
         NewBitmap.Save(Filename2)
+        NewBitmap.Dispose()
+        newImage.Dispose()
         NewBitmap = Nothing
         newImage = Nothing
         cropArea = Nothing
@@ -174,6 +180,7 @@ L1:
             NewName = System.IO.Path.GetDirectoryName(BMPFullPath) & "/" _
                 & System.IO.Path.GetFileNameWithoutExtension(BMPFullPath) & ".jpg"
             image1.Save(NewName, myImageFormat)
+            image1.Dispose()
             image1 = Nothing
             ConvertBMPtoJPG = True
         Catch
@@ -190,6 +197,7 @@ L1:
             ' Every call writes to the same LocalPath\Freeze.bmp, replacing the previous result.
             NewName = LocalPath & "\Freeze.bmp"
             image1.Save(NewName, Imaging.ImageFormat.Bmp)
+            image1.Dispose()
             image1 = Nothing
             Return True
         Catch
