@@ -30,6 +30,7 @@ Partial Public Class LibFunctions
             ' A true result from db_err_proc ends the region loop.
             If Is2_Global.db_err_proc() = True Then Exit Do
             REGID = Hol_rs.Fields("region_id").Value
+            If Not Skeds Is Nothing AndAlso Skeds.State = ADODB.ObjectStateEnum.adStateOpen Then Skeds.Close()
             Skeds = New ADODB.Recordset
             With Skeds
                 .ActiveConnection = Is2_Global.DB_Hardware
@@ -62,6 +63,8 @@ Partial Public Class LibFunctions
                     Skeds.MoveNext()
                     If Is2_Global.Cancel_Flag = True Then Exit Do
                 Loop
+                If Is2_Global.Cancel_Flag = True Then Exit Do
+                If Not Ctrl_RS Is Nothing AndAlso Ctrl_RS.State = ADODB.ObjectStateEnum.adStateOpen Then Ctrl_RS.Close()
                 Ctrl_RS = New ADODB.Recordset
                 With Ctrl_RS
                     .ActiveConnection = Is2_Global.DB_Hardware
@@ -107,13 +110,14 @@ Partial Public Class LibFunctions
                     Ctrl_RS.MoveNext()
                     If Is2_Global.Cancel_Flag = True Then Exit Do
                 Loop
+                If RAD_ADR <> "I" Then Exit Do
             End If
             Hol_rs.MoveNext()
             If Is2_Global.Cancel_Flag = True Then Exit Do
         Loop
         Skeds.Close()
         Hol_rs.Close()
-        Ctrl_RS.Close()
+        If Not Ctrl_RS Is Nothing Then Ctrl_RS.Close()
         Is2_Global.DLMeter_MSG = ""
         Erase Hol_List
         Exit Sub
@@ -190,6 +194,7 @@ HandleErrors:
                     LastModVal = lastmod()
                     ' Only schedule ids 1 to 100 are looked up; missing ids write no line.
                     For SCHED_NUM = 1 To 100
+                        If Not Skeds Is Nothing AndAlso Skeds.State = ADODB.ObjectStateEnum.adStateOpen Then Skeds.Close()
                         Skeds = New ADODB.Recordset
                         With Skeds
                             .ActiveConnection = Is2_Global.DB_Access
@@ -200,7 +205,14 @@ HandleErrors:
                         End With
                         Is2_Global.gbl_errnum = 0
                         If Skeds.EOF = False Then
-                            If Is2_Global.db_err_proc() = True Then Exit Sub
+                            If Is2_Global.db_err_proc() = True Then
+                                FileClose(IFN)
+                                If Skeds.State = ADODB.ObjectStateEnum.adStateOpen Then Skeds.Close()
+                                Ctrl_RS.Close()
+                                DRV_RS.Close()
+                                MyDB.Close()
+                                Exit Sub
+                            End If
                             RADHEAD = "1103 " & LastModVal & " " & RADNUM & " " & SCHED_NUM & " 2 12"
 
                             brkstr = ""
@@ -249,10 +261,12 @@ HandleErrors:
 
                 Skeds.Close()
             End If
+            Ctrl_RS.Close()
+            MyDB.Close()
             DRV_RS.MoveNext()
             If Is2_Global.Cancel_Flag = True Then Exit Do
         Loop
-        Ctrl_RS.Close()
+        DRV_RS.Close()
         Is2_Global.DLMeter_MSG = ""
         Exit Sub
 
