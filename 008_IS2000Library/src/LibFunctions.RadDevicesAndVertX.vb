@@ -56,6 +56,7 @@ Partial Public Class LibFunctions
             ' Val("0" & field) turns a null or empty field into 0 instead of raising an error.
             tsDriverId = Val("0" & rs_junction.Fields("driver_id").Value)
             addy = Val("0" & rs_junction.Fields("CONTROLLER_ADDRESS").Value)
+            If Not skr_ Is Nothing AndAlso skr_.State = ADODB.ObjectStateEnum.adStateOpen Then skr_.Close()
             skr_ = New ADODB.Recordset
             skr_.ActiveConnection = DB_Access
             skr_.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -128,7 +129,7 @@ Partial Public Class LibFunctions
             ' full.
             If Cancel_Flag = True Then Exit While
         End While
-        skr_.Close()
+        If Not skr_ Is Nothing AndAlso skr_.State = ADODB.ObjectStateEnum.adStateOpen Then skr_.Close()
         rs_junction.Close()
         DLMeter_MSG = ""
         i = 0
@@ -160,7 +161,7 @@ ehandle:
         Rs_Temp.Open(TSQL("select driver_id from Drivers where driver_type = '11000'"))
         gbl_errnum = 0
         While Not Rs_Temp.EOF
-            If db_err_proc() Then Exit Sub 'Err Trapping
+            If db_err_proc() Then Rs_Temp.Close() : Exit Sub 'Err Trapping
 
             Dim DRV_Id As Short
             Dim TS4_Adr As Short
@@ -185,7 +186,7 @@ ehandle:
                 gbl_errnum = 0
                 While Not polling_rs.EOF
 
-                    If db_err_proc() Then Exit Sub 'Err Trapping
+                    If db_err_proc() Then polling_rs.Close() : Rs_Temp.Close() : Exit Sub 'Err Trapping
 
                     TS4_Adr = Val("0" & polling_rs.Fields("CONTROLLER_ADDRESS").Value)    'get TS4 Controller Address
                     DLMeter_MSG = "Downloading Point Descriptions for Controller " & DRV_Id & "." & TS4_Adr
@@ -205,6 +206,7 @@ ehandle:
                         mpcount = mpcount + 1
                         devices_rs.MoveNext()
                     End While
+                    devices_rs.Close()
 
                     ' The list ends with a 16-space entry and "^", e.g. "^Door A~Door B~" followed
                     ' by 16 spaces, "~" and "^".
@@ -218,9 +220,11 @@ ehandle:
                 End While
 
             End If
+            polling_rs.Close()
             Rs_Temp.MoveNext()
 
         End While
+        Rs_Temp.Close()
         Exit Sub
 
 
