@@ -127,7 +127,7 @@ Partial Public Class LibFunctions
 									v_Save1 = Hex(Val(Left(v_Save1, 2)) * 60 + Val(Right(v_Save1, 2)))
 									v_Save2 = Hex(Val(Left(v_Save2, 2)) * 60 + Val(Right(v_Save2, 2)))
 									' Open Modem Selected             Com2                   Port type
-									PrintLine(v_CnrFile, "319 " & v_Oem & " R " & Hex(pactzcount) & " " & Val("0" & v_primary_dial.Fields("port2").Value) & " " & Val("0" & v_primary_dial.Fields("port_type").Value) & " " & Hex(Val("0" & v_primary_dial.Fields("baud_rate2").Value)) & " " & Left(v_primary_dial.Fields("phone_number").Value & Space(14), 14) & " " & v_Save1 & " " & v_Save2 & " " & Hex(Val("0" & v_primary_dial.Fields("on_time").Value)))
+									PrintLine(v_CnrFile, "319 " & v_Oem & " R " & Hex(p2) & " " & Val("0" & v_primary_dial.Fields("port2").Value) & " " & Val("0" & v_primary_dial.Fields("port_type").Value) & " " & Hex(Val("0" & v_primary_dial.Fields("baud_rate2").Value)) & " " & Left(v_primary_dial.Fields("phone_number").Value & Space(14), 14) & " " & v_Save1 & " " & v_Save2 & " " & Hex(Val("0" & v_primary_dial.Fields("on_time").Value)))
 								End If
 						End Select
 						' The 208 poll request goes into its own command file, except for
