@@ -286,6 +286,7 @@ Partial Public Class LibFunctions
                                     ' numbering. A 24100 sets -2, which forces the OWL Reader line
                                     ' at 407.
                                     MODEL = -1
+                                    DEVICE_STATUS = ""
 
                                     Select Case rs3.Fields("sub_controller_type").Value.ToString
                                         Case "12100"
@@ -336,7 +337,7 @@ Partial Public Class LibFunctions
                                         Case "24100"
                                             MODEL = -2
                                     End Select
-                                    PrintLine(FILE_NUM, DEVICE_STATUS)
+                                    If DEVICE_STATUS <> "" Then PrintLine(FILE_NUM, DEVICE_STATUS)
                                     rs2 = New ADODB.Recordset
                                     rs2.ActiveConnection = DB_Hardware
                                     rs2.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -390,10 +391,11 @@ Partial Public Class LibFunctions
                                                 PROT_ED_STATUS = Dev_ad * 2 + G_ad & ""
                                             End If
                                             READER_MODE = Val("0" & rs2.Fields("DEFAULT_READER_MODE").Value)
-                                            Door_Contact_APM = Val("0" & rs2.Fields("Door_Contact_sub_controller").Value)
+                                            Door_Contact_APM = Val("" & rs2.Fields("Door_Contact_sub_controller").Value)
                                             If Door_Contact_APM = -1 Then
                                                 Door_Contact_APM = Dev_ad
                                             End If
+                                            PA_TIME = 0
                                             ' Stored addresses are 1-based. An empty or 0 value
                                             ' gives -1, meaning no door contact is wired, and the
                                             ' block below is skipped.
@@ -415,11 +417,12 @@ Partial Public Class LibFunctions
                                                 rs5.CursorLocation = ADODB.CursorLocationEnum.adUseClient
                                                 ' The contact's shunt time becomes PA_TIME, which is
                                                 ' used for held-open timing in the 115 line.
-                                                rs5.Open(TSQL("select shunt_time FROM DEVICES where Address = '" & DRIVER_ID & "." & CD_ADR & "." & Dev_ad & ".I" & (Door_Contact_address + 1) & "'"))
+                                                rs5.Open(TSQL("select shunt_time FROM DEVICES where Address = '" & DRIVER_ID & "." & CD_ADR & "." & Door_Contact_APM & ".I" & (Door_Contact_address + 1) & "'"))
 
                                                 PA_TIME = rs5.Fields("shunt_time").Value
+                                                rs5.Close()
                                             End If
-                                            Door_Strike_APM = Val("0" & rs2.Fields("Door_Strike_sub_controller").Value)
+                                            Door_Strike_APM = Val("" & rs2.Fields("Door_Strike_sub_controller").Value)
                                             If Door_Strike_APM = -1 Then
                                                 Door_Strike_APM = Dev_ad
                                             End If
@@ -439,6 +442,7 @@ Partial Public Class LibFunctions
                                                 rs6.Open(TSQL("select momentary_time FROM DEVICES where Address = '" & DRIVER_ID & "." & CD_ADR & "." & Door_Strike_APM & ".O" & (Door_Strike_address + 1) & "'"))
 
                                                 Momentary_Time = rs6.Fields("momentary_time").Value
+                                                rs6.Close()
                                             Else
                                                 ' With no strike output, the strike pulse time falls
                                                 ' back to the door contact's shunt time read above.
@@ -449,6 +453,7 @@ Partial Public Class LibFunctions
                                             ' schedule but leave no REX tag.
                                             REX1_APM = Dev_ad
                                             REX1_address = Val("0" & rs2.Fields("REX1_Address").Value) - 1
+                                            REX1_TZ = 0
                                             If REX1_address >= 0 Then
                                                 If rs2.Fields("device_type").Value <> "Elevator Reader" Then
                                                     device(REX1_APM, REX1_address + 1, 2) = "REX"
@@ -463,9 +468,11 @@ Partial Public Class LibFunctions
                                                 rs5.Open(TSQL("select time_schedule FROM DEVICES where Address = '" & DRIVER_ID & "." & CD_ADR & "." & Dev_ad & ".I" & (REX1_address + 1) & "'"))
 
                                                 REX1_TZ = Val("0" & rs5.Fields("Time_Schedule").Value)
+                                                rs5.Close()
                                             End If
                                             REX2_APM = Dev_ad
                                             REX2_address = Val("0" & rs2.Fields("REX2_Address").Value) - 1
+                                            REX2_TZ = 0
                                             If REX2_address >= 0 Then
                                                 If rs2.Fields("device_type").Value <> "Elevator Reader" Then
                                                     device(REX2_APM, REX2_address + 1, 2) = "REX"
@@ -479,6 +486,7 @@ Partial Public Class LibFunctions
                                                 rs5.Open(TSQL("select Time_Schedule FROM DEVICES where Address = '" & DRIVER_ID & "." & CD_ADR & "." & Dev_ad & ".I" & (REX2_address + 1) & "'"))
 
                                                 REX2_TZ = Val("0" & rs5.Fields("Time_Schedule").Value)
+                                                rs5.Close()
                                             End If
 
                                             DEVICE_STATUS = "" & rs2.Fields("device").Value
