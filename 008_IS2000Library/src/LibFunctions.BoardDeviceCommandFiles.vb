@@ -295,6 +295,7 @@ Partial Public Class LibFunctions
                             ' nothing is copied to the driver folder.
                             If db_err_proc() Then
                                 FileClose(fn_return_value)
+                                Call CloseOpenRecordsets(rs, rs1, rs2, rs3, rs4, rs5)
                                 Kill(LocalPath & "\devices" & RandNum & ".tmp")
                                 DLMeter_MSG = ""
                                 Call hide_ani()
@@ -334,7 +335,7 @@ Partial Public Class LibFunctions
                             End If
 
                             grd = Val("0" & rs5.Fields("DEFAULT_READER_MODE").Value)
-                            Dim dc_sub As Short = Val("0" & rs5.Fields("Door_Contact_sub_controller").Value)
+                            Dim dc_sub As Short = Val("" & rs5.Fields("Door_Contact_sub_controller").Value)
                             If dc_sub = -1 Then
                                 dc_sub = dev_address
                             End If
@@ -342,6 +343,7 @@ Partial Public Class LibFunctions
                             ' meaning no point is assigned, and the marking and lookup below are
                             ' skipped. x_door is indexed with the 1-based number again.
                             Dim dc_port As Short = Val("0" & rs5.Fields("Door_Contact_Address").Value) - 1R
+                            j = 0
 
                             If dc_port >= 0 Then
                                 If s_reader = "Reader" Then
@@ -360,12 +362,13 @@ Partial Public Class LibFunctions
                                 rs2.CursorLocation = 3
                                 ' The shunt time is read from the contact input's own row, for
                                 ' example "3.12.1.I1" for port 0.
-                                rs2.Open(TSQL("select shunt_time FROM DEVICES where Address = '" & controller_ID & "." & sub_controller_address & "." & dev_address & ".I" & dc_port + 1 & "'"))
+                                rs2.Open(TSQL("select shunt_time FROM DEVICES where Address = '" & controller_ID & "." & sub_controller_address & "." & dc_sub & ".I" & dc_port + 1 & "'"))
 
                                 j = rs2.Fields("shunt_time").Value
+                                rs2.Close()
                             End If
 
-                            Dim ds_sub As Short = Val("0" & rs5.Fields("Door_Strike_sub_controller").Value)
+                            Dim ds_sub As Short = Val("" & rs5.Fields("Door_Strike_sub_controller").Value)
                             If ds_sub = -1 Then
                                 ds_sub = dev_address
                             End If
@@ -388,14 +391,17 @@ Partial Public Class LibFunctions
                                 rs4.Open(TSQL("select momentary_time FROM DEVICES where Address = '" & controller_ID & "." & sub_controller_address & "." & ds_sub & ".O" & ds_port + 1 & "'"))
 
                                 momentary_time = rs4.Fields("momentary_time").Value
+                                rs4.Close()
                             Else
                                 ' With no strike relay, the strike time falls back to j, which
-                                ' holds the door contact's shunt time read above.
+                                ' holds the door contact's shunt time read above, or 0 when no contact
+                                ' is assigned.
                                 momentary_time = j
                             End If
 
                             Dim rex1_sub As Short = dev_address
                             Dim rex1_port As Short = Val("0" & rs5.Fields("REX1_Address").Value) - 1R
+                            rex1_time = 0
                             If rex1_port >= 0 Then
                                 ' REX inputs are always on the reader's own board. They are not
                                 ' marked for elevator readers, but their time schedule is still
@@ -412,10 +418,12 @@ Partial Public Class LibFunctions
                                 rs2.Open(TSQL("select Time_Schedule FROM DEVICES where Address = '" & controller_ID & "." & sub_controller_address & "." & rex1_sub & ".I" & rex1_port + 1 & "'"))
 
                                 rex1_time = Val("0" & rs2.Fields("Time_Schedule").Value)
+                                rs2.Close()
                             End If
 
                             Dim rex2_sub As Short = dev_address
                             Dim rex2_port As Short = Val("0" & rs5.Fields("REX2_Address").Value) - 1R
+                            rex2_time = 0
                             If rex2_port >= 0 Then
                                 If rs5.Fields("device_type").Value <> "Elevator Reader" Then
                                     x_door(rex2_sub, rex2_port + 1, 2) = "REX"
@@ -429,6 +437,7 @@ Partial Public Class LibFunctions
                                 rs2.Open(TSQL("select Time_Schedule FROM DEVICES where Address = '" & controller_ID & "." & sub_controller_address & "." & dev_address & ".I" & rex2_port + 1 & "'"))
 
                                 rex2_time = Val("0" & rs2.Fields("Time_Schedule").Value)
+                                rs2.Close()
                             End If
 
                             s_linkstream = "" & rs5.Fields("device").Value
@@ -494,6 +503,7 @@ step_linestream3:
                             ' already updated in the database are not rolled back.
                             If Cancel_Flag Then
                                 FileClose(fn_return_value)
+                                Call CloseOpenRecordsets(rs, rs1, rs2, rs3, rs4, rs5)
                                 Kill(LocalPath & "\devices" & RandNum & ".tmp")
                                 Call hide_ani()
                                 Exit Sub
@@ -516,6 +526,7 @@ step_linestream3:
                         Do While Not rs2.EOF
                             If db_err_proc() Then
                                 FileClose(fn_return_value)
+                                Call CloseOpenRecordsets(rs, rs1, rs2, rs3, rs4, rs5)
                                 Kill(LocalPath & "\devices" & RandNum & ".tmp")
                                 DLMeter_MSG = ""
                                 Call hide_ani()
@@ -571,6 +582,7 @@ step_linestream3:
                             rs2.MoveNext()
                             If Cancel_Flag Then
                                 FileClose(fn_return_value)
+                                Call CloseOpenRecordsets(rs, rs1, rs2, rs3, rs4, rs5)
                                 Kill(LocalPath & "\devices" & RandNum & ".tmp")
                                 Call hide_ani()
                                 Exit Sub
@@ -592,6 +604,7 @@ step_linestream3:
                         Do While Not rs4.EOF
                             If db_err_proc() Then
                                 FileClose(fn_return_value)
+                                Call CloseOpenRecordsets(rs, rs1, rs2, rs3, rs4, rs5)
                                 DLMeter_MSG = ""
                                 Kill(LocalPath & "\devices" & RandNum & ".tmp")
                                 Call hide_ani()
@@ -634,6 +647,7 @@ step_linestream3:
                             rs4.MoveNext()
                             If Cancel_Flag Then
                                 FileClose(fn_return_value)
+                                Call CloseOpenRecordsets(rs, rs1, rs2, rs3, rs4, rs5)
                                 Kill(LocalPath & "\devices" & RandNum & ".tmp")
                                 Call hide_ani()
                                 Exit Sub
@@ -674,6 +688,14 @@ step_linestream3:
 l41:
         Call SHOW_ERR(Err.Number, Err.Description)
         Resume Next
+    End Sub
+
+    Private Sub CloseOpenRecordsets(ByVal ParamArray sets() As ADODB.Recordset)
+        For Each r As ADODB.Recordset In sets
+            If r IsNot Nothing AndAlso r.State <> ADODB.ObjectStateEnum.adStateClosed Then
+                r.Close()
+            End If
+        Next
     End Sub
 
 
