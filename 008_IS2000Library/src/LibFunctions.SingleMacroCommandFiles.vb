@@ -61,6 +61,7 @@ Partial Public Class LibFunctions
 			PrintLine(fn, "118" & " " & st_date & " " & lp_index & " " & MCID & " 0")
 			DLMeter_MSG = Resource_Str(31991) & " " & Resource_Str(31914) & " (" & controller_id & "." & lp_index & ")"
 			st_date = lastmod()
+			hrdrs_macro.Close()
 			hrdrs_macro = New Recordset
 			With hrdrs_macro
 				.ActiveConnection = DB_Hardware
@@ -315,6 +316,9 @@ Partial Public Class LibFunctions
 						FileClose(fn)
 						Kill(tmpfn)
 						Cancel_Download = True
+						DLMeter_MSG = ""
+						hrdrs_dev.Close()
+						hrdrs_macro.Close()
 						hide_ani()
 						Exit Sub
 					End If
