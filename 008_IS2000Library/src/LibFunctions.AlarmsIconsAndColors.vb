@@ -289,7 +289,7 @@ ErrorSub:
         Dim key As String
         Dim key2 As String
         Dim vname As String
-        Dim regValue As String
+        Dim regValue As Object
         Dim subnames() As String
         Dim oemIndex As Short
 
@@ -321,25 +321,34 @@ ErrorSub:
 
                 '############################ HKEY_LOCAL_MACHINE
                 h = Registry.LocalMachine
-                ' OpenSubKey returns Nothing for a missing key, and this sub has no error handler,
-                ' so a missing source group throws to the caller.
-                subnames = h.OpenSubKey(key).GetValueNames()
-
-                For Each vname In subnames
-                    ' Values pass through a String, so numeric values are written back to DraroNex
-                    ' as strings.
-                    regValue = h.OpenSubKey(key).GetValue(vname)
-                    h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2).SetValue(vname, regValue)
-                Next
+                ' OpenSubKey returns Nothing for a missing key, so a missing source group is
+                ' skipped.
+                Using src As RegistryKey = h.OpenSubKey(key)
+                    If src IsNot Nothing Then
+                        subnames = src.GetValueNames()
+                        Using dst As RegistryKey = h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2)
+                            For Each vname In subnames
+                                ' Values are written back to DraroNex with their registry type.
+                                regValue = src.GetValue(vname, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
+                                dst.SetValue(vname, regValue, src.GetValueKind(vname))
+                            Next
+                        End Using
+                    End If
+                End Using
 
                 '############################ HKEY_CURRENT_USER
                 h = Registry.CurrentUser
-                subnames = h.OpenSubKey(key).GetValueNames()
-
-                For Each vname In subnames
-                    regValue = h.OpenSubKey(key).GetValue(vname)
-                    h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2).SetValue(vname, regValue)
-                Next
+                Using src As RegistryKey = h.OpenSubKey(key)
+                    If src IsNot Nothing Then
+                        subnames = src.GetValueNames()
+                        Using dst As RegistryKey = h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2)
+                            For Each vname In subnames
+                                regValue = src.GetValue(vname, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
+                                dst.SetValue(vname, regValue, src.GetValueKind(vname))
+                            Next
+                        End Using
+                    End If
+                End Using
             Next
 
             PutRegistryString("HKEY_LOCAL_MACHINE\SOFTWARE\JALBELIX Corporation\DraroNex\OS", "ProductName", "DraroNex")
@@ -427,9 +436,8 @@ ErrorSub:
                         s = "alarm_c"
                 End Select
 
-            ' SE codes match this Case first, so they take these colours rather than those in the
-            ' later SE branch.
-            Case "CE", "SE"
+            ' SE codes take their colours from the later SE branch.
+            Case "CE"
                 Select Case Val(Right(ed, 3))
                     Case 1 To 99
                         s = "alarm_c"
@@ -486,8 +494,8 @@ ErrorSub:
 
             Case "PC"
                 Select Case Val(Right(ed, 3))
-                    ' As in icons, the first matching Case wins, so 3 gives "ac_c".
-                    Case 0 To 3, 39
+                    ' As in icons, the first matching Case wins.
+                    Case 0 To 2, 39
                         s = "ac_c"
                     Case 8 To 14, 31, 32, 38, 44, 53, 88, 107, 113 To 128, 184 To 199
                         s = "alarm_c"
