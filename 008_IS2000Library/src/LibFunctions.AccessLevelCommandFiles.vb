@@ -98,6 +98,7 @@ Partial Public Class LibFunctions
 
                 If db_err_proc() = True Then
                     Call hide_ani()
+                    .Close()
                     Exit Sub
                 End If
 
@@ -128,6 +129,8 @@ Partial Public Class LibFunctions
                             If db_err_proc() = True Then
                                 FileClose(File_Num)
                                 Call hide_ani()
+                                .Close()
+                                Rs.Close()
                                 Exit Sub
                             End If
 
@@ -214,6 +217,8 @@ Partial Public Class LibFunctions
                                 Call Cancel_All()
                                 Cancel_Download = True
                                 Call hide_ani()
+                                .Close()
+                                Rs.Close()
                                 Exit Sub
                             End If
 
@@ -221,12 +226,14 @@ Partial Public Class LibFunctions
 
 
                     End If
+                    .Close()
                 End With
                 .MoveNext()
                 If Cancel_Flag = True Then
                     Call Cancel_All()
                     Cancel_Download = True
                     Call hide_ani()
+                    .Close()
                     Exit Sub
                 End If
 
@@ -234,7 +241,7 @@ Partial Public Class LibFunctions
 
             .Close()
         End With
-        Rs2.Close()
+        If Not Rs2 Is Nothing AndAlso Rs2.State <> ObjectStateEnum.adStateClosed Then Rs2.Close()
         Call hide_ani()
         DLMeter_MSG = ""
         Exit Sub
@@ -307,6 +314,7 @@ L3:
 
                 If db_err_proc() = True Then
                     Call hide_ani()
+                    .Close()
                     Exit Sub
                 End If
 
@@ -339,6 +347,8 @@ L3:
 
                             If db_err_proc() = True Then
                                 Call hide_ani()
+                                .Close()
+                                Rs1.Close()
                                 Exit Sub
                             End If
 
@@ -428,6 +438,8 @@ L3:
 
                             If db_err_proc() = True Then
                                 Call hide_ani()
+                                .Close()
+                                Rs1.Close()
                                 Exit Sub
                             End If
 
