@@ -34,21 +34,13 @@ Partial Public Class LibFunctions
         rs.LockType = ADODB.LockTypeEnum.adLockOptimistic
         rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         ' Quotes in the address are doubled so it stays inside the SQL string literal.
-        rs.Open(TSQL("select * from controllers where address = '" & Microsoft.VisualBasic.Replace(SCP_ADR, "'", "''") & "' and poll = 1 and (controller_type = '12000' or controller_type = '16000' or controller_type like '14%')"))
+        rs.Open(TSQL("select * from controllers where " & IIf(SCP_ADR = "I", "", "address = '" & Microsoft.VisualBasic.Replace(SCP_ADR, "'", "''") & "' and ") & "poll = 1 and (controller_type = '12000' or controller_type = '16000' or controller_type like '14%')"))
         Dim x As Double
         Dim chan, ccc, vvv As Short
         Dim bt, ct As Short
         Dim dr_adr, j As Single
-        ' Prefixing "0" makes a null or empty field read as 0, while "5" becomes "05" and
-        ' reads as 5.
-        j = Val("0" & rs.Fields("controller_address").Value)
-        ct = rs.Fields("controller_type").Value
-
-        stat = rs.Fields("address").Value
-        ' Driver number is the part of the address before the first dot, e.g. "3.7" gives 3.
-        dr_adr = Val(Microsoft.VisualBasic.Left(stat, InStr(stat, ".") - 1))
-        temp_path = RemotePath & "\Drivers\" & dr_adr
         If Not rs.EOF Then
+            ct = rs.Fields("controller_type").Value
             ' Only 12000 and 16000 write files. 14xx controllers pass the query but produce
             ' nothing here.
             Select Case ct
@@ -59,6 +51,14 @@ Partial Public Class LibFunctions
                             hide_ani()
                             Exit Sub
                         End If
+                        ' Prefixing "0" makes a null or empty field read as 0, while "5"
+                        ' becomes "05" and reads as 5.
+                        j = Val("0" & rs.Fields("controller_address").Value)
+                        stat = rs.Fields("address").Value
+                        ' Driver number is the part of the address before the first dot, e.g.
+                        ' "3.7" gives 3.
+                        dr_adr = Val(Microsoft.VisualBasic.Left(stat, InStr(stat, ".") - 1))
+                        temp_path = RemotePath & "\Drivers\" & dr_adr
 
                         If Len(temp_path) > 0 Then
                             rs1 = New ADODB.Recordset
@@ -131,6 +131,7 @@ Partial Public Class LibFunctions
                             Call Cancel_All()
                             Cancel_Download = True
                             hide_ani()
+                            rs.Close()
                             Exit Sub
                         End If
                     Loop
@@ -194,6 +195,7 @@ dbErr1:
                 hide_ani()
                 Exit Sub
             End If
+            If rs2 IsNot Nothing Then rs2.Close()
             rs2 = New ADODB.Recordset
             rs2.ActiveConnection = DB_Access
             rs2.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -213,6 +215,7 @@ dbErr1:
                 utt = Microsoft.VisualBasic.Format(ndate, "MMM/dd/yyyy") & " " & Val("0" & rs2.Fields("holiday_duration").Value)
 
 
+                If rs3 IsNot Nothing Then rs3.Close()
                 rs3 = New ADODB.Recordset
                 rs3.ActiveConnection = DB_Hardware
                 rs3.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -232,6 +235,7 @@ dbErr1:
                     stat = rs3.Fields("address").Value
                     bt = Val(Microsoft.VisualBasic.Left(stat, InStr(stat, ".") - 1))
 
+                    If rs1 IsNot Nothing Then rs1.Close()
                     rs1 = New ADODB.Recordset
                     rs1.ActiveConnection = DB_Hardware
                     rs1.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -262,6 +266,10 @@ dbErr1:
                     rs3.MoveNext()
                     If Cancel_Flag = True Then
                         hide_ani()
+                        If rs2 IsNot Nothing Then rs2.Close()
+                        rs.Close()
+                        If rs3 IsNot Nothing Then rs3.Close()
+                        If rs1 IsNot Nothing Then rs1.Close()
                         Exit Sub
                     End If
                 Loop
@@ -271,6 +279,10 @@ dbErr1:
             rs.MoveNext()
             If Cancel_Flag = True Then
                 hide_ani()
+                If rs2 IsNot Nothing Then rs2.Close()
+                rs.Close()
+                If rs3 IsNot Nothing Then rs3.Close()
+                If rs1 IsNot Nothing Then rs1.Close()
                 Exit Sub
             End If
         Loop
