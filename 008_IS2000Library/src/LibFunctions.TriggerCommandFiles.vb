@@ -65,7 +65,9 @@ Partial Public Class LibFunctions
         End If
         gbl_errnum = 0
         Do While Not rs1.EOF
+            If Not rsrex Is Nothing Then rsrex.Close()
             If db_err_proc() = True Then
+                rs1.Close()
                 Call hide_ani()
                 Exit Sub
             End If
@@ -91,6 +93,7 @@ Partial Public Class LibFunctions
             ' different workstations and controllers apart.
             FileOpen(FNum, LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp", OpenMode.Output)
 
+            rsrex.Close()
             rsrex = New ADODB.Recordset
             rsrex.ActiveConnection = DB_Hardware
             rsrex.CursorType = 0 ' CursorTypeEnum.adOpenForwardOnly
@@ -117,6 +120,8 @@ Partial Public Class LibFunctions
                     ' On a database error, the temp file is closed and deleted, so no partial
                     ' command file reaches the driver folder.
                     If db_err_proc() = True Then
+                        rsrex.Close()
+                        rs1.Close()
                         FileClose(FNum)
                         Kill(LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp")
                         Call hide_ani()
@@ -184,6 +189,9 @@ Partial Public Class LibFunctions
                                         ' Same cleanup as above, since the file is open while
                                         ' devices are scanned.
                                         If db_err_proc() = True Then
+                                            rscheck.Close()
+                                            rsrex.Close()
+                                            rs1.Close()
                                             FileClose(FNum)
                                             Kill(LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp")
                                             Call hide_ani()
@@ -192,7 +200,11 @@ Partial Public Class LibFunctions
                                         If Val(Microsoft.VisualBasic.Mid(SrcNum, ControllerID + 1)) = rscheck.Fields("door_contact_address").Value Then Exit Do
                                         rscheck.MoveNext()
                                     Loop
-                                    ControllerID = CShort(Microsoft.VisualBasic.Right(rscheck.Fields("address").Value, 1))
+                                    If rscheck.EOF Then
+                                        ControllerID = 1
+                                    Else
+                                        ControllerID = CShort(Microsoft.VisualBasic.Right(rscheck.Fields("address").Value, 1))
+                                    End If
                                     rscheck.Close()
                                 ElseIf REXSourceID = "IO010" Then
                                     ControllerID = InStr(SrcNum, "I")
@@ -213,7 +225,7 @@ Partial Public Class LibFunctions
                                             ControllerID = CShort(Microsoft.VisualBasic.Right(rscheck.Fields("address").Value, 1))
                                         Else
                                             rscheck.MoveNext()
-                                            If rscheck.EOF = False And Val(Microsoft.VisualBasic.Mid(SrcNum, ControllerID + 1)) = rscheck.Fields("REX1_address").Value Then
+                                            If rscheck.EOF = False AndAlso Val(Microsoft.VisualBasic.Mid(SrcNum, ControllerID + 1)) = rscheck.Fields("REX1_address").Value Then
                                                 ControllerID = CShort(Microsoft.VisualBasic.Right(rscheck.Fields("address").Value, 1))
                                             Else
                                                 ControllerID = 1
@@ -479,6 +491,8 @@ Partial Public Class LibFunctions
                     If Cancel_Flag = True Then
                         Call Cancel_All()
                         Cancel_Download = True
+                        rsrex.Close()
+                        rs1.Close()
                         FileClose(FNum)
                         Kill(LocalPath & "\" & ComputerName & "trg_" & SelAdr & "_" & RandNum & ".tmp")
                         Call hide_ani()
@@ -499,6 +513,8 @@ Partial Public Class LibFunctions
             If Cancel_Flag = True Then
                 Call Cancel_All()
                 Cancel_Download = True
+                rsrex.Close()
+                rs1.Close()
                 Call hide_ani()
                 Exit Sub
             End If
