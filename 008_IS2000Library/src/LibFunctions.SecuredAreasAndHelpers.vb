@@ -28,6 +28,7 @@ Partial Public Class LibFunctions
             If db_err_proc() Then
                 hide_ani()
                 Kill(LocalPath & "\cancel" & RandNum & ".tmp")
+                RS.Close()
                 Exit Sub
             End If
             d = RS.Fields.Item("driver_id").Value
@@ -305,6 +306,7 @@ L0:
             End Select
             If Temp_String <> "" Then
                 Temp_Rdr_Add = Left(Temp_Rdr_Add, InStr(Temp_Rdr_Add, "R")) & Rdr_Num
+                tmp_RS.Close()
                 tmp_RS = New Recordset
                 tmp_RS.ActiveConnection = DB_Hardware
                 tmp_RS.CursorType = CursorTypeEnum.adOpenStatic
