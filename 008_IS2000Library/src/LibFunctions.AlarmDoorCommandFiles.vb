@@ -106,7 +106,7 @@ Partial Public Class LibFunctions
                     ' The temp file is deleted whether or not it was copied.
                     Kill(String.Concat(String.Concat(LocalPath, "\devicesaa", aadr), RandNum, ".tmp"))
             End Select
-            He.Close()
+            If He IsNot Nothing Then He.Close()
         End If
         ss.Close()
 
