@@ -23,7 +23,7 @@ Partial Public Class LibFunctions
 
         ' Quotes in the address are doubled. r is numeric, so it is appended without quotes.
         rst.Open(TSQL("select address from regions where address = '" & Replace(adr, "'", "''") & "' and region_id = " & r))
-        If (rst.EOF = False) Then
+        If rst.State = ADODB.ObjectStateEnum.adStateOpen AndAlso rst.EOF = False Then
             ReturnResult = True
             rst.Close()
         Else
@@ -127,6 +127,7 @@ Partial Public Class LibFunctions
         Do Until rst.EOF
             loop_count = loop_count + 1
             If db_err_proc() = True Then
+                rst.Close()
                 Exit Sub
             End If
             ' Prefixing "0" makes a null driver_id read as 0 instead of raising an error.
@@ -164,6 +165,7 @@ Partial Public Class LibFunctions
             ' An empty driver_type ends the whole sub, so later drivers in the recordset are
             ' neither stopped nor polled.
             If showserv = "" Then
+                rst.Close()
                 Exit Sub
             End If
             If not_searchable = False Then
