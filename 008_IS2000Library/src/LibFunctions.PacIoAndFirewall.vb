@@ -236,6 +236,7 @@ Partial Public Class LibFunctions
 
                         S1_Val = Left(ga, InStr(ga, "R")) & CStr(f)
 
+                        rs1.Close()
                         rs1 = New Recordset
                         rs1.ActiveConnection = DB_Hardware
                         rs1.CursorType = CursorTypeEnum.adOpenForwardOnly
@@ -350,9 +351,10 @@ BadFile:
 
             Dim myWindowsFirewallInstance As NetFwTypeLib.INetFwPolicy2
             myWindowsFirewallInstance = CreateObject("HNetCfg.FwPolicy2")
-            ' Failures are swallowed here too, and a repeated name adds a second rule.
+            ' Failures are passed to the caller here too, and a repeated name adds a second rule.
             myWindowsFirewallInstance.Rules.Add(myInboundRule)
         Catch ex As Exception
+            Throw
 
         End Try
 
@@ -376,11 +378,12 @@ BadFile:
 
             Dim myWindowsFirewallInstance As NetFwTypeLib.INetFwPolicy2
             myWindowsFirewallInstance = CreateObject("HNetCfg.FwPolicy2")
-            ' Any failure, such as lacking rights to change the firewall policy, is swallowed and
-            ' the caller gets no indication. Adding a rule with an existing name creates another
+            ' Any failure, such as lacking rights to change the firewall policy, is passed to
+            ' the caller. Adding a rule with an existing name creates another
             ' rule.
             myWindowsFirewallInstance.Rules.Add(myInboundRule)
         Catch ex As Exception
+            Throw
 
         End Try
 
