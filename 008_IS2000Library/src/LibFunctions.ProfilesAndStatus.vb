@@ -238,6 +238,7 @@ Partial Public Class LibFunctions
                 Exit For
             End If
         Next i
+        If i > Max_Users Then Exit Function
 
         temp = read_info(RemotePath & "\users.lsx", kk, "Profile", False)
         temp = xKeyShow(temp, "IMY")
