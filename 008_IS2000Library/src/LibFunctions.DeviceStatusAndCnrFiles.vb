@@ -90,7 +90,7 @@ Partial Public Class LibFunctions
                             W = Left(k, 1)
                             W = Mid(k, 2, 2) & W
                             k = W
-                            If Asc(W) <> 0 Then
+                            If W <> "" AndAlso Asc(W) <> 0 Then
                                 Get_Dev_Status = CInt(Mid(k, obj_val, 1))
                             Else
                                 Get_Dev_Status = 10
@@ -104,7 +104,7 @@ Partial Public Class LibFunctions
                         W = read_info _
                           (adr_file, "Status_Controllers", "OffBoardRelays", False)
                         W = Mid(W, OBJ_Sub, 1)
-                        If Asc(W) <> 0 Then
+                        If W <> "" AndAlso Asc(W) <> 0 Then
                             W = Right("0000" & mHex2Bin(W), 4)
                             ' Points are counted from the right of the four characters: i = 1
                             ' reads the last character, and i = 4 (index a multiple of 4) reads
@@ -121,7 +121,7 @@ Partial Public Class LibFunctions
                     W = read_info _
                       (adr_file, "Status_Controllers", "MonitorPoints", False)
                     W = Mid(W, OBJ_Sub, 1)
-                    If Asc(W) > 0 Then
+                    If W <> "" AndAlso Asc(W) > 0 Then
                         W = Right("0000" & mHex2Bin(W), 4)
                         i = obj_val Mod 4
                         If i = 0 Then i = 4
@@ -174,7 +174,7 @@ Partial Public Class LibFunctions
                 ' status record holds 40 lines, starting at record 32, so obj 0 with index 45
                 ' reads record 33, position 5.
                 TDC_Index = obj + Val(Mid(adr, U + 2))
-                tdc_loc_index = TDC_Index \ 40           '' Line number
+                tdc_loc_index = (TDC_Index - 1) \ 40           '' Line number
                 tmp = Get_Sub_Status _
                   (Val(Left(adr, InStr(adr, ".") - 1)) & "." & Val("0" & S) & "." & (32 + tdc_loc_index))
                 tdc_loc_index = TDC_Index - (tdc_loc_index * 40)
@@ -366,6 +366,8 @@ My_Err:
                 ret = Mid(ret, Len("?(" & Typ & "-" & adr & ")%") + Pos)
             End If
             Read_IN_CNR = ret
+        Else
+            TCPClinet.Close()
         End If
         Exit Function
 

@@ -1205,7 +1205,7 @@ ErrProc:
                     End If
                 Next Dow
                 For Dow = 1 To 7
-                    If Weekday("4/" & Dow & "/" & ss) = 1 Then
+                    If Weekday("4/" & Dow & "/" & ss + 1) = 1 Then
                         rtn2 = Dow
                         Exit For
                     End If
@@ -1246,7 +1246,7 @@ ErrProc:
                 DaylightSaving = ss & " 4 " & rtn & " 2 0 0 " & ss & " 9 " & rtn2 & " 1 0 0"
             ' Any other DSM returns this fixed string whatever Y is.
             Case Else
-                DaylightSaving = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                DaylightSaving = "1980 1 1 1 0 0 1980 12 1 1 0 0"
         End Select
     End Function
 
@@ -1413,7 +1413,7 @@ ErrProc:
                                 ss = Left(j_Status_Strng, 1)
                                 ss = Mid(j_Status_Strng, 2, 2) & ss
                                 j_Status_Strng = ss
-                                If Asc(ss) Then
+                                If ss <> "" AndAlso Asc(ss) Then
                                     IS2Props_Get_Dev_Status = CShort(Mid(j_Status_Strng, Key, 1))
                                 Else
                                     IS2Props_Get_Dev_Status = 10
@@ -1424,7 +1424,7 @@ ErrProc:
                             ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\Status\controller" & Right("000" & FileLine, 3)
                             mq = IS2Props_read_info(ExpDr, "Status_Controllers", "OffBoardRelays")
                             mq = Mid(mq, cdr, 1)
-                            If Asc(mq) Then
+                            If mq <> "" AndAlso Asc(mq) Then
                                 mq = Right("0000" & Hex2Bin(mq), 4)
                                 ' Within the 4-character group the points run right to left: Key 5
                                 ' gives cdr 1 and reads character 4, Key 4 gives cdr 4 and reads
@@ -1441,7 +1441,7 @@ ErrProc:
                         ExpDr = gRemotePath & "\Drivers\" & CStr(Val("0" & n)) & "\Status\controller" & Right("000" & FileLine, 3)
                         mq = IS2Props_read_info(ExpDr, "Status_Controllers", "MonitorPoints")
                         mq = Mid(mq, cdr, 1)
-                        If Asc(mq) > 0 Then
+                        If mq <> "" AndAlso Asc(mq) > 0 Then
                             mq = Right("0000" & Hex2Bin(mq), 4)
                             cdr = Key Mod 4
                             If cdr = 0 Then cdr = 4
@@ -1454,7 +1454,7 @@ ErrProc:
                 Select Case Controller
                     Case "O"
                         Point_Num = CShort(Sub_Ctrl + Val(Mid(adr, j + 2)))
-                        Line_Num = Point_Num \ 40
+                        Line_Num = (Point_Num - 1) \ 40
                         ' The fixed-length string keeps only the first 40 characters of the status
                         ' line.
                         Status_Ind.Value = IS2Props_Get_Sub_Status(Val(Left(adr, InStr(adr, ".") - 1)) & "." & Val("0" & FileLine) & "." & 32 + Line_Num)
