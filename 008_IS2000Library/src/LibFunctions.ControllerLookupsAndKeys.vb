@@ -107,7 +107,7 @@ Partial Public Class LibFunctions
 				
 				If i_type <> "O" Then Exit Function
 				ix = sn + Val(Mid(adr, ix + 2))
-				bp = ix \ 40
+				bp = (ix - 1) \ 40
 				sub_ln = Get_Sub_Status(Val(Left(adr, InStr(adr, ".") - 1)) & "." & Val("0" & last_on) & "." & 32 + bp)
 				bp = ix - (40 * bp)
 				Select Case Mid(sub_ln, bp, 1)
@@ -205,7 +205,7 @@ Partial Public Class LibFunctions
 		End Select
 		
 errhandler: 
-		Resume Next
+		Get_Dev_Status_Old = 10
 		
 	End Function
 
