@@ -60,7 +60,7 @@ bye:
     End Function
 
     Public Sub start_driver(ByVal d As Short)
-        On Error Resume Next
+        On Error GoTo bye
         Dim r As ADODB.Recordset
         r = New ADODB.Recordset
         r.ActiveConnection = DB_Hardware
@@ -70,9 +70,11 @@ bye:
         r.Open(TSQL("select computer_name from drivers where driver_id = " & d))
 
         If Not r.EOF Then
-            ' MkDir raises an error if the folder already exists, and On Error Resume Next skips
-            ' it, so the command file is still written.
+            ' MkDir raises an error if the folder already exists; only that step is skipped on
+            ' error, so the command file is still written.
+            On Error Resume Next
             MkDir(RemotePath & "\Workstations\" & r.Fields("computer_name").Value)
+            On Error GoTo bye
             Dim n As Short
             n = FreeFile()
             FileOpen(n, RemotePath & "\Workstations\" & r.Fields("computer_name").Value & "\" & lastmod() & ".cm0", OpenMode.Output)
@@ -81,6 +83,9 @@ bye:
             FileClose(n)
         End If
         r.Close()
+        Exit Sub
+bye:
+        SHOW_ERR(Err.Number, Err.Description)
     End Sub
 
     Public Sub DynScrn_Req(ByVal p As String, ByVal msg As String, Optional ByVal msg2 As String = "")
