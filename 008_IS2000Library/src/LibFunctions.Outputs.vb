@@ -118,7 +118,7 @@ Partial Public Class LibFunctions
                             Case 1
                                 ' default_reader_mode is read only in this branch. An empty value
                                 ' becomes 0, which sends mode 5 and logs 654.
-                                reader_mode = Val("0" & rs.Fields("default_reader_mode").Value)
+                                If rs.EOF = False Then reader_mode = Val("0" & rs.Fields("default_reader_mode").Value)
                                 If reader_mode = 0 Then
                                     dscxCmd = "308 " & ctrlr & " " & CStr((Val(sctrlr) * 2) + sub_port_addr) & " " & CStr(5)
                                 Else
@@ -129,9 +129,9 @@ Partial Public Class LibFunctions
                                 dscxCmd = "311 " & ctrlr & " " & CStr((Val(sctrlr) * 2) + sub_port_addr)
                                 Audit_Log(module_id, 674, a, "", "")
                         End Select
-                        rs.Close()
-                        rs = Nothing
                 End Select
+                rs.Close()
+                rs = Nothing
             Case 3
                 'Do nothing
 
