@@ -64,12 +64,17 @@ Partial Public Class LibFunctions
 
             If db_err_proc() Then
                 DLMeter_MSG = ""
+                CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
                 hide_ani()
                 Exit Sub
             End If
 
             region_id = rs_regions("region_id").Value
+            Array.Clear(Holiday_Start, 0, Holiday_Start.Length)
+            Array.Clear(Holiday_End, 0, Holiday_End.Length)
+            Array.Clear(Holiday_Span, 0, Holiday_Span.Length)
 
+            CloseHolidayRecordsets(rs_holidays)
             rs_holidays = New ADODB.Recordset
             rs_holidays.ActiveConnection = DB_Access
             rs_holidays.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -92,6 +97,7 @@ Partial Public Class LibFunctions
                 While Not rs_holidays.EOF
                     If db_err_proc() Then
                         DLMeter_MSG = ""
+                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
@@ -134,6 +140,7 @@ Partial Public Class LibFunctions
                             hol_date_des = CDate(HOL_DATE).ToString("MM/dd/yyyy")
                             If Val("0" & Mid(Holiday_Type_Bin, 9 - hol_val, 1)) > 0 Then
                                 For hol_day = 0 To max_hol
+                                    If rs_span_cnt > UBound(Holiday_Span) Then Exit For
                                     Holiday_Span(rs_span_cnt) = CStr(hol_val) & "  " & Left(hol_date_des & "00", 2) & " " & Mid(hol_date_des, 4, 2) & " " & Right(hol_date_des, 4)
                                     hol_date_des = DateAdd("d", 1, hol_date_des).ToString("MM/dd/yyyy")
                                     rs_span_cnt = rs_span_cnt + 1
@@ -150,11 +157,13 @@ Partial Public Class LibFunctions
                     If Cancel_Flag Then
                         Cancel_All()
                         Cancel_Download = True
+                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
                 End While
 
+                CloseHolidayRecordsets(rs_controllers)
                 rs_controllers = New ADODB.Recordset
                 rs_controllers.ActiveConnection = DB_Hardware
                 rs_controllers.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -171,6 +180,7 @@ Partial Public Class LibFunctions
                 While Not rs_controllers.EOF
                     If db_err_proc() Then
                         DLMeter_MSG = ""
+                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
@@ -245,6 +255,7 @@ skip_region:
                     If Cancel_Flag Then
                         Cancel_All()
                         Cancel_Download = True
+                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
@@ -259,14 +270,15 @@ skip_region:
             If Cancel_Flag Then
                 Cancel_All()
                 Cancel_Download = True
+                CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
                 hide_ani()
                 Exit Sub
             End If
         Loop
 
-        rs_holidays.Close()
+        CloseHolidayRecordsets(rs_holidays)
         rs_regions.Close()
-        rs_controllers.Close()
+        CloseHolidayRecordsets(rs_controllers)
         DLMeter_MSG = ""
         Erase hol_list
 
@@ -277,6 +289,14 @@ skip_region:
 DbErrorHandler:
         SHOW_ERR(Err.Number, Err.Description)
         Resume Next
+    End Sub
+
+    Private Sub CloseHolidayRecordsets(ByVal ParamArray rs_list() As ADODB.Recordset)
+        For Each rs_item As ADODB.Recordset In rs_list
+            If Not rs_item Is Nothing Then
+                If (rs_item.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then rs_item.Close()
+            End If
+        Next
     End Sub
 
 End Class

@@ -115,6 +115,46 @@ Public Class LibFunctionsTests
         Assert.Contains("117 0 1 4 2 3 7 5 7 16 2 0 0 0 0 -1 -1 -1 -1", CommandFile("VM001_D.001"))
     End Sub
 
+    <Fact> Sub Holidays_of_one_region_stay_out_of_the_next()
+        Try
+            L.Execute_DB_Hardware("replace into regions (address, region_id) values ('7.3', 2)")
+            L.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll) values ('7.3', 7, 3, 3, 12000, 1)")
+            L.Execute_DB_Access("replace into holidays values (1, 1, '2030-12-25', 1, 3), (2, 2, '2031-01-02', 0, 1)")
+            L.I_holidays("I")
+            Assert.DoesNotContain("2030 12 25", CommandFile("hol003_D.003"))
+        Finally
+            L.Execute_DB_Hardware("delete from controllers where address = '7.3'")
+            L.Execute_DB_Hardware("delete from regions where address = '7.3'")
+            L.Execute_DB_Access("delete from holidays where region_id = 2")
+        End Try
+    End Sub
+
+    <Fact> Sub Region_check_denies_when_the_query_fails()
+        Assert.True(L.Region_Checker("7.1", 1))
+        L.Execute_DB_Hardware("rename table regions to regions_off")
+        Try
+            Assert.False(L.Region_Checker("7.1", 1))
+        Finally
+            L.Execute_DB_Hardware("rename table regions_off to regions")
+        End Try
+    End Sub
+
+    <Fact> Sub Registry_groups_copied_with_their_types_when_a_hive_lacks_some()
+        Dim cu = "HKEY_CURRENT_USER\SOFTWARE\Microsoft", lm = "HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft"
+        Dim oldCu = Microsoft.Win32.Registry.GetValue(cu, "OEM_Index", Nothing), oldLm = Microsoft.Win32.Registry.GetValue(lm, "OEM_Index", Nothing)
+        Try
+            Microsoft.Win32.Registry.SetValue(cu, "OEM_Index", "0")
+            Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\JALBELIX Corporation\IS2000\ID_Badging", "Cards", 5, Microsoft.Win32.RegistryValueKind.DWord)
+            L.IS2Unity()
+            Using k = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\JALBELIX Corporation\DraroNex\ID_Badging")
+                Assert.Equal(Microsoft.Win32.RegistryValueKind.DWord, k.GetValueKind("Cards"))
+            End Using
+        Finally
+            Microsoft.Win32.Registry.SetValue(cu, "OEM_Index", If(oldCu, ""))
+            Microsoft.Win32.Registry.SetValue(lm, "OEM_Index", If(oldLm, ""))
+        End Try
+    End Sub
+
     <Fact> Sub Commands_to_controllers_and_drivers()
         L.Execute_DB_Hardware("delete from controller_commands where address = '7.x'")
         L.CMD_Controllers("7.1", 0, 1)
