@@ -14,8 +14,7 @@ Module modConv
 
     ''' <summary>
     ''' Both separators are checked because Double text uses '.' or ',' as the decimal mark
-    ''' depending on culture. Dec2Bin relies on this to reject fractional input and to spot a .5
-    ''' remainder.
+    ''' depending on culture. Dec2Bin relies on this to reject fractional input.
     ''' </summary>
     Public Const DEFAULT_SEPARATOR As String = "."
     Public Const COMMA_SEPARATOR As String = ","
@@ -29,7 +28,8 @@ Module modConv
 
     ''' <summary>
     ''' Empty input gives "0". Input containing '.' or ',' gives "", and that includes grouped
-    ''' text such as "1,000". Otherwise the result is the bits, most significant first, with no
+    ''' text such as "1,000". A negative number also gives "". Otherwise the result is the bits,
+    ''' most significant first, with no
     ''' leading zeros.
     ''' </summary>
     Public Function Dec2Bin(ByVal InputData As String) As String
@@ -59,6 +59,10 @@ Module modConv
             ' If CDbl cannot parse the text, the assignment is skipped and dTempData stays 0,
             ' so the loop yields "0".
             dTempData = CDbl(InputData)
+            If dTempData < 0 Then
+                Dec2Bin = ""
+                Exit Function
+            End If
 
             ' Repeated halving collects bits lowest first. For 6: 3 gives "0", 1.5 gives "1"
             ' (leaving 1), 0.5 gives "1" (leaving 0), so sResult is "011".
@@ -66,8 +70,8 @@ Module modConv
                 'Shift number
                 dTempData = dTempData / 2
                 'store Remainder
-                If InStr(1, dTempData.ToString, DEFAULT_SEPARATOR) Or InStr(1, dTempData.ToString, COMMA_SEPARATOR) Then
-                    ' Halving an odd value leaves .5, so its text shows a separator.
+                If dTempData <> Int(dTempData) Then
+                    ' Halving an odd value leaves .5, so it is not a whole number.
                     ' Subtracting 0.5 keeps only the whole part for the next pass.
                     sResult = sResult & "1"
                     dTempData = dTempData - 0.5
