@@ -151,6 +151,7 @@ Partial Module m_cnr
             ' credential and the region record.
             iRecordID = rstCred.Fields("id").Value
             rstCred.Close()
+            If iRecordID = 0 Then Exit Sub
 
             If tmp_user <> "" Then
                 ' Each -1 leaves the facility code flag, reissue code and hot stamp number
