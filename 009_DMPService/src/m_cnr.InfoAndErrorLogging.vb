@@ -67,7 +67,7 @@ ERR:    Resume Next
                 Next i
 
                 For i = 1 To 7
-                    If Weekday("4/" & i & "/" & Y) = 1 Then
+                    If Weekday("4/" & i & "/" & (Y + 1)) = 1 Then
                         mx = i
                         Exit For
                     End If
@@ -114,7 +114,7 @@ ERR:    Resume Next
                 DaylightSaving = Y & " 4 " & mn & " 2 0 0 " & Y & " 9 " & mx & " 1 0 0"
 
             Case Else
-                DaylightSaving = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                DaylightSaving = "1980 1 1 1 0 0 1980 12 1 1 0 0"
 
         End Select
 
