@@ -101,8 +101,8 @@ Partial Module m_cnr
         '
         If dt <> "0" And dt <> "" Then
             ' '  dt = "Jun 17, 2011  10:00:00"
-            titles = Split(dt, " ")
-            ' This expects "Mon DD, YYYY HH:MM:SS" with single spaces. Left 2 drops the comma
+            titles = Split(Replace(dt, "  ", " "), " ")
+            ' Double spaces are collapsed first, so this reads "Mon DD, YYYY HH:MM:SS". Left 2 drops the comma
             ' after the day, and titles(3) must hold the time. Example: "Jun 17, 2011 10:00:00"
             ' gives z_time "06172011".
             z_time = Left(titles(1), 2) & titles(2)
@@ -129,18 +129,20 @@ Partial Module m_cnr
             ' When ZULU_Time is nonzero, the time is moved back by GMT seconds. Example: a GMT of
             ' 3600 gives one hour earlier.
             If ZULU_Time = 0 Then
-                time_string = Now.ToString("HH:mm:ss")
-                time_Zone = Now.ToString("HHmm")
+                Dim NowDT As Date = Now
+                time_string = NowDT.ToString("HH:mm:ss")
+                time_Zone = NowDT.ToString("HHmm")
                 time_Zone = Replace(time_Zone, ",", ".", 1)
-                z_time = Now.ToString("MMddyyyy")
-                dt = Now.ToString("MMM dd, yyyy") & "  " & time_string
+                z_time = NowDT.ToString("MMddyyyy")
+                dt = NowDT.ToString("MMM dd, yyyy") & "  " & time_string
             Else
                 GMT = Get_GMT()
-                time_string = DateAdd(DateInterval.Second, -GMT, Now).ToString("HH:mm:ss")
-                time_Zone = DateAdd(DateInterval.Second, -GMT, Now).ToString("HHmm")
+                Dim NowDT As Date = DateAdd(DateInterval.Second, -GMT, Now)
+                time_string = NowDT.ToString("HH:mm:ss")
+                time_Zone = NowDT.ToString("HHmm")
                 time_Zone = Replace(time_Zone, ",", ".", 1)
-                z_time = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMddyyyy")
-                dt = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMM dd, yyyy") & "  " & time_string
+                z_time = NowDT.ToString("MMddyyyy")
+                dt = NowDT.ToString("MMM dd, yyyy") & "  " & time_string
             End If
         End If
         '
@@ -413,7 +415,7 @@ l_err:
         ' Levels 111 to 208 are stored as priority 1 to 98, the same scale as levels 1 to 99.
         ' Example: 115 is stored as priority 5.
         If (lt > 110) Then lt = lt - 110
-        If RegRet = 0 Then RegRet = Region_Return(cnr)
+        If RegRet = 0 Then RegRet = Region_Return(src)
 
         t0 = SQLt
         k = ""
