@@ -342,6 +342,7 @@ err_exec_cmds:
         If Err.Number = 52 Then
             FileClose(read_file)
             FileRead = False
+            Exec_Flag = False
         Else
             Resume Next
         End If
