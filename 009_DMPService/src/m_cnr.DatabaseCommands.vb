@@ -40,6 +40,7 @@ Partial Module m_cnr
         rs.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         ' Only commands whose address starts with this driver's ID followed by a dot are read.
         rs.Open(OS.IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%'"))
+        If rs.State = ADODB.ObjectStateEnum.adStateClosed Then Exit Sub
 
         Do While Not rs.EOF
             cmd = Trim("" & rs.Fields.Item("cmd").Value)
@@ -133,6 +134,8 @@ Partial Module m_cnr
                         rs.Close()
                         Exec_Flag = False
                         Exit Sub
+                    Case Else
+                        Select Case Val(tokens(0))
                     Case 108
                         modNum = Val("0" & tokens(2))
                         IAddr = Val("0" & tokens(3))
@@ -198,6 +201,7 @@ Partial Module m_cnr
 
                     Case 402
                     Case Else
+                        End Select
                 End Select
 check:
                 Add_List(cmd)
