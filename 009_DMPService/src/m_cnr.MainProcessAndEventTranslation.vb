@@ -36,7 +36,7 @@ Partial Module m_cnr
             rst.Open(IS2_Lib.TSQL("select acl_id,device_address,time_schedule,region_id from ACL where ACL_ID = " & al & " and device_address = '" & Replace(adr, "'", "''") & "' and region_id = " & Regs))
             gbl_errnum = 0
             If rst.EOF = False Then
-                If db_err_proc() Then Exit Function
+                If db_err_proc() Then rst.Close() : Exit Function
                 ' Prefixing "0" makes a null or empty time_schedule read as 0.
                 a1 = CShort(Val("0" & rst.Fields("time_schedule").Value))
                 ACL_Check = CByte(a1)
@@ -59,7 +59,11 @@ Partial Module m_cnr
                     rst2.Open(IS2_Lib.TSQL("select * from ACRG where ACRG_ID = " & Val(acrg) & " and device_address = '" & Replace(adr, "'", "''") & "'"))
                     gbl_errnum = 0
                     If rst2.EOF = False Then
-                        If db_err_proc() Then Exit Function
+                        If db_err_proc() Then
+                            rst2.Close()
+                            rst.Close()
+                            Exit Function
+                        End If
                         ' The schedule comes from the ACL row (rst), not the ACRG row; ACRG only
                         ' confirms that the reader belongs to the group.
                         a1 = CShort(Val("0" & rst.Fields("time_schedule").Value))
@@ -353,8 +357,8 @@ err_Main:
     ''' second tick from draining the queue while an earlier one is still working.
     ''' </summary>
     Public Sub EventHandlerTimerFunction(randomObject As Object)
-        If _eventProcessing Then Return
         SyncLock _eventLock
+            If _eventProcessing Then Return
             _eventProcessing = True
         End SyncLock
         Dim msg As ISMessage
