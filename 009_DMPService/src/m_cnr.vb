@@ -353,8 +353,9 @@ Partial Module m_cnr
                         sp1 = InStr(s1, ".")  'Peek at period seperator
                         cnr_adr = RemotePath & "\Drivers\" & Left(s1, sp1 - 1)
                         Dim sp2 As Short
-                        ' A null property1 raises an error here and is skipped by the handler.
+                        ' A null property1 raises an error here, and the step sends nothing.
                         sp2 = CType(rs.Fields("property1").Value, Short) 'zone_number
+                        If IsDBNull(rs.Fields("property1").Value) Then i = 0
                         Select Case i
                             Case 17000
                                 ' property2 selects the action: 1 and 2 are the two arm forms and
