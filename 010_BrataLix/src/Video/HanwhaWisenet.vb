@@ -74,7 +74,7 @@ Namespace Video
             'The calculated values will be used to create a hash value in the following format: "username:nonce:hashResponse".  This value is base64 encoded.
             Try
                 'Step 1. first get nonce
-                Dim getNonceUrl As String = $"http://{ServerAddress}:{ServerPort}/api/getNonce"
+                Dim getNonceUrl As String = $"https://{ServerAddress}:{ServerPort}/api/getNonce"
                 Dim get_nonce_http As New ChilkatDtoNet452.Http() With {.Login = Username, .Password = Password}
                 Dim response As String = get_nonce_http.QuickGetStr(getNonceUrl)
                 If get_nonce_http.LastStatus = 200 Then
@@ -438,6 +438,7 @@ Namespace Video
 
             Catch ex As Exception
                 Dim msgFormat As String = $"Msg : [{ex.Message}]; \n {ex.StackTrace}"
+                Console.WriteLine(msgFormat)
             End Try
 
         End Sub
@@ -489,6 +490,7 @@ Namespace Video
 
             Catch ex As Exception
                 Dim msgFormat As String = $"Msg : [{ex.Message}]; \n {ex.StackTrace}"
+                Console.WriteLine(msgFormat)
             End Try
         End Sub
 
