@@ -35,9 +35,9 @@ Friend Class VivotekCloud
 				GetNewAuthToken()
 			End If
 		Catch ex As Exception
-
+			Throw
 		End Try
-		' Empty when both sign-in paths fail, because exceptions are swallowed above.
+		' Empty when both sign-in paths fail without an exception; exceptions are rethrown above.
 		Return AccessToken
 	End Function
 
@@ -53,7 +53,7 @@ Friend Class VivotekCloud
 		Dim resp As Chilkat.HttpResponse = http.PostJson2(apiEndpoint, "application/json", requestJson.ToString)
 
 		'Check value of the response
-		If http.LastMethodSuccess = True Then
+		If http.LastMethodSuccess = True AndAlso resp.StatusCode >= 200 AndAlso resp.StatusCode < 300 Then
 			'This is the response to the post request
 			Dim respBody As String = resp.BodyStr
 			Dim respJson As JObject = JObject.Parse(respBody)
