@@ -103,7 +103,8 @@ err_Send_InterComm:
     ''' </summary>
     Public Sub send_vid_cmd(ByVal cmd As Short, ByRef m As String, ByRef c As String, ByVal d As String)
         Dim adr As String = "" 'CONTROLLER ADDRESS
-        On Error Resume Next
+        Dim fno As Short
+        On Error GoTo err_send_vid_cmd
 
         ' In standalone mode nothing is sent.
         If standalone_mode = 0 Then
@@ -133,7 +134,6 @@ err_Send_InterComm:
                 Dim dc As Driver_Com
                 Dim mconntest As Short
                 Dim fname As String
-                Dim fno As Short
 
                 'begin the Monitor message
                 x1 = InStr(m, ".")
@@ -156,6 +156,7 @@ err_Send_InterComm:
                 ' characters) is added to Mon_Offset or Cam_Offset, so M5 with an offset of 100
                 ' gives "105". A missing setting counts as 0.
                 mconntest = Val("0" & rs.Fields("driver_type").Value)
+                rs.Close()
 
                 '*** Replace M with Monitor devices absolute address
                 m = Val("0" & Mid(m, InStr(m, "M") + 1, 4)) + Val("0" & SystemHelper.IS2_Lib.read_info(remotepath & "\hardware\" & mconntest & ".dvr", "Parameters", "Mon_Offset", False)) & ""
@@ -187,6 +188,7 @@ err_Send_InterComm:
                 dc.Connection_Type = Val("0" & rs.Fields("connection_type").Value)
                 dc.baud_rate = Val("0" & rs.Fields("baud_rate").Value)
                 dc.Password = "" & rs.Fields("password").Value
+                rs.Close()
 
                 'get driver commands
                 uc.CKM = read_protocol(mconntest & ".dvr", "CKM")
@@ -300,6 +302,11 @@ err_Send_InterComm:
 
             End If
         End If
+        Exit Sub
+err_send_vid_cmd:
+        errName = "err_send_vid_cmd"
+        show_err(errName & ":  " & Err.Description)
+        If fno > 0 Then FileClose(fno)
     End Sub
     ''' <summary>
     ''' Returns a network camera address for ct 30000. Any other ct returns nothing.
