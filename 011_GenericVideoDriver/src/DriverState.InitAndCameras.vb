@@ -47,6 +47,7 @@ Partial Module DriverState
         locrs.Fields("comm_channel").Value = 2
         locrs.Update()
         locrs.MoveLast()
+        locrs.Close()
 
         Dim al1, gd As String
         al1 = ha & "." & ca & "." & l & "s"
@@ -211,7 +212,7 @@ oops:
                 PollDriver(J) = 1
                 drv1 = Val("0" & locrs.Fields("Connection_Type").Value) & ""
                 Controller(J).Password = "" & locrs.Fields("password").Value
-                If LTrim(RTrim(Password)) = "" Then Password = "password"
+                If LTrim(RTrim(Controller(J).Password)) = "" Then Controller(J).Password = "password"
                 Controller(J).Port = Val("0" & locrs.Fields("baud_rate").Value)
                 ' Resetting to -1 makes the next Add_Sub re-read the highest sub-controller number
                 ' from the database.
