@@ -20,6 +20,7 @@ Partial Module DriverState
 		Dim l As Short
 		Dim d_log, t_log As String
 		Dim tslog As String
+		Dim log_now As Date
 		Dim file_out As Short
 		Dim card_type As Short
 		Dim r As Double
@@ -84,19 +85,21 @@ Partial Module DriverState
 		If event_time = "0" Or event_time = "" Then
 			If ZULU_Time = 0 Then
 				'Local Date and Time
-				t_log = Now.ToString("HH:mm:ss")
-				tslog = Now.ToString("HHmm")
+				log_now = Now
+				t_log = log_now.ToString("HH:mm:ss")
+				tslog = log_now.ToString("HHmm")
 				tslog = Replace(tslog, ",", ".")
-				d_log = Now.ToString("MMddyyyy")
-				event_time = Now.ToString("MMM dd, yyyy") & "  " & t_log
+				d_log = log_now.ToString("MMddyyyy")
+				event_time = log_now.ToString("MMM dd, yyyy") & "  " & t_log
 			Else
 				GmtOffset = Get_GMT()
 				'GMT Time and Date
-				t_log = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HH:mm:ss")
-				tslog = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HHmm")
+				log_now = DateAdd(DateInterval.Second, -GmtOffset, Now)
+				t_log = log_now.ToString("HH:mm:ss")
+				tslog = log_now.ToString("HHmm")
 				tslog = Replace(tslog, ",", ".")
-				d_log = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MMddyyyy")
-				event_time = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MMM dd, yyyy") & "  " & t_log
+				d_log = log_now.ToString("MMddyyyy")
+				event_time = log_now.ToString("MMM dd, yyyy") & "  " & t_log
 			End If
 		Else
 			' A supplied time must follow the layout built above, "MMM dd, yyyy  HH:mm:ss". Split
