@@ -141,8 +141,8 @@ Partial Module DriverState
                         sqts = sqts & "VALUES (" & RegRet & "," & b & "," & t1 & ",'" & t & "','" & src & "','" & ad & "','" & dev & "','" & e & "','" & ed & "','" & n & "',' '," & lt & ") "
                 End Select
             Else
-                ' The data form also sets group_id to 0 and stores PID, which the other two forms
-                ' leave out.
+                ' The data form also sets data to 0 and stores PID in group_id, which the other two
+                ' forms leave out.
                 sqts = "INSERT INTO events ([region_id],[date], time_num, time_string, address, address_description, device, event_id, event_description, name, data2, log_type, data, group_id) "
                 If c = "" Then c = " "
                 Select Case SQL_Server
@@ -196,9 +196,9 @@ err_IILogEvent:
         DB_Hardware.Execute(SystemHelper.IS2_Lib.TSQL("update [controllers] set cstatus=0 where address = '" & Driver_ID & "." & ca & "'"))
         SystemHelper.IS2_Lib.Update_State("0|" & Controller(ca).DateTime, Driver_ID & "." & ca)
         GeneralVideoManager.Instance.RemoveController(ca)
-        ' The file name pads the address to three digits, so 7 becomes Controller007. Kill raises
-        ' an error if the file is missing, and this sub has no error handler.
-        Kill(LocalPath & "\Status\Controller" + Right("000" & ca, 3))
+        ' The file name pads the address to three digits, so 7 becomes Controller007. Kill is only
+        ' called when the file exists, as this sub has no error handler.
+        If System.IO.File.Exists(LocalPath & "\Status\Controller" + Right("000" & ca, 3)) Then Kill(LocalPath & "\Status\Controller" + Right("000" & ca, 3))
         ' This only raises the flag to 1; a higher pending value is left as it is.
         If Write_Status(ca) < 1 Then Write_Status(ca) = 1
     End Sub
@@ -278,12 +278,12 @@ err_IILogEvent:
                         ' files get this; .alm files keep dt as passed.
                         If Len(dt) < 8 Then
                             If ZULU_Time = 0 Then
-                                dt = Now.ToString("MM/dd/yyyy") + " " + Now.ToString("HH:mm:ss")
+                                dt = Now.ToString("MM/dd/yyyy HH:mm:ss")
                             Else
                                 ' Subtracting the offset gives UTC. At UTC-5 the offset is -18000,
                                 ' so five hours are added.
                                 GmtOffset = Get_GMT()
-                                dt = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MM/dd/yyyy") + " " + DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HH:mm:ss")
+                                dt = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MM/dd/yyyy HH:mm:ss")
                             End If
                         End If
                     End If
