@@ -26,7 +26,8 @@ Partial Module DriverState
         Rs.CursorLocation = CursorLocationEnum.adUseClient
         ' Addresses take the form "driver.controller", so Driver_ID 2 matches "2.5" but not
         ' "25.1".
-        Rs.Open(TSQL("select * from controller_commands where address like '" & Driver_ID & ".%'"))
+        Rs.Open(TSQL("select * from controller_commands where address like '" & Driver_ID & ".%' order by id"))
+        If Rs.State = ObjectStateEnum.adStateClosed Then Exit Sub
 
         Do While Rs.EOF = False
             cmdstr2 = Trim("" & Rs.Fields("cmd").Value)
@@ -113,6 +114,8 @@ Partial Module DriverState
                         Rs.Close()
                         Exec_Flag = False
                         Exit Sub
+                    Case Else
+                        Select Case Val(cmd_array(0))
                     Case 108
                         data1 = Val("0" & cmd_array(2))
                         cid = Val("0" & cmd_array(3))
@@ -132,6 +135,7 @@ Partial Module DriverState
                     Case 302
                         data1 = Val("0" & cmd_array(1))
                         Add_List("Set Date Time for WAP " & data1)
+                        End Select
                 End Select
                 Add_List(cmdstr2)
             End If
