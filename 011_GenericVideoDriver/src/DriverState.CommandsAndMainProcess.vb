@@ -275,6 +275,7 @@ err_exec_cmds:
         If Err.Number = 52 Then
             FileClose(i)
             FileRead = False
+            Exec_Flag = False
         Else
             Resume Next
         End If
@@ -303,6 +304,7 @@ err_exec_cmds:
         If Not rs.EOF Then
             ' If db_err_proc reports an error, the function returns 0.
             If db_err_proc() Then
+                rs.Close()
                 Exit Function
             End If
             ts = Val("0" & rs.Fields("time_schedule").Value)
@@ -330,6 +332,8 @@ err_exec_cmds:
                 gbl_errnum = 0
                 If Not rs2.EOF Then
                     If db_err_proc() Then
+                        rs.Close()
+                        rs2.Close()
                         Exit Function
                     End If
                     ' The schedule comes from the ACL group row in rs. rs2 only confirms that the
