@@ -116,10 +116,11 @@ Partial Module DriverState
     ''' the query. Does nothing when StandAlone_Mode is nonzero.
     ''' </summary>
     Public Sub Execute_SysMacro(ByVal m As Short, ByVal src As String)
-        ' On any error the handler logs it and resumes at the statement after the one that failed,
-        ' so one bad row or step does not stop the rest.
+        ' On an error within a row the handler logs it and moves on to the next row, so one bad
+        ' row does not stop the rest. Any other error is logged and ends the run.
         On Error GoTo L2
         Dim command As String = ""
+        Dim inRow As Boolean = False
         If StandAlone_Mode = 0 Then
             Dim rs As ADODB.Recordset
             Dim dotPos As Short
@@ -139,6 +140,7 @@ Partial Module DriverState
             rs.Open(SystemHelper.IS2_Lib.TSQL("select address,property1,property2,property3,command,message from macros where macro_id = " & m & " and controller_address = '" & Replace(src, "'", "''") & "' and (command=2 or command=3 or command=4 or command=19 or command =26 or command=30 or command =31 or command = 33 or command = 34 or command =35 or command=36)"))
             gbl_errnum = 0
             Do While Not rs.EOF
+                inRow = True
                 ' Checked before each row; a True result ends the loop.
                 If db_err_proc() Then
                     Exit Do
@@ -311,6 +313,8 @@ Partial Module DriverState
                             DriverCommands.DynScrn_Req(target, "005 " & message & Right("000" & nodeNum, 3))
                         End If
                 End Select
+L3:
+                inRow = False
                 rs.MoveNext()
             Loop
             rs.Close()
@@ -320,7 +324,9 @@ L2:
         ' Records the command code of the row being processed when the error occurred.
         errName = "err_SysMacro:  Command=" & command
         show_err("Execute_SysMacro:  " & Err.Description)
-        Resume Next
+        If inRow Then
+            Resume L3
+        End If
     End Sub
 
 End Module
