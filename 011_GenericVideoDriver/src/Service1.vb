@@ -138,8 +138,13 @@ Public Class Service1
         ' Single quotes are doubled so the name stays inside the SQL string literal. Only the
         ' first matching row is used.
         rec.Open(IS2_Lib.TSQL("select * from drivers where computer_name = '" & Replace(UCase(ComputerName), "'", "''") & "' and driver_type = '" & 30304 & "'"))
-        ' If no row matches, this read fails, the error handler resumes, and Driver_ID keeps its
-        ' earlier value. The zero check below reports that case.
+        ' If no row matches, startup reports it and stops here, so no later step runs without a
+        ' driver id.
+        If rec.EOF Then
+            DriverState.Add_List("ERROR:  Driver ID is 0, could not find Computername:  " & ComputerName & " in drivers table.")
+            rec.Close()
+            Exit Sub
+        End If
         DriverState.Driver_ID = rec("driver_id").Value
         ' Prefixing "" turns a Null field into "", so both Null and empty get the local IP. Both
         ' branches mark the driver with status 1.
