@@ -128,7 +128,7 @@ Module SystemHelper
         Do Until rs2.EOF
             ' db_err_proc is checked on every row after gbl_errnum is cleared. A reported error
             ' ends the check with False.
-            If DriverState.db_err_proc() = True Then Return Chk_Time
+            If DriverState.db_err_proc() = True Then rs2.Close() : Return Chk_Time
             dur = rs2.Fields("holiday_duration").Value
             ' A holiday covers holiday_duration days starting at holiday_date, so duration 3
             ' matches that date and the two days after. Both sides use the same format, so only
@@ -143,6 +143,7 @@ Module SystemHelper
             rs2.MoveNext()
         Loop
 IS_HOLIDAY:
+        rs2.Close()
         ' cday becomes a column name in the next query, so each text must match a column of
         ' timeschedules.
         Select Case today
@@ -176,7 +177,7 @@ IS_HOLIDAY:
         d1 = Now.ToString("HHmm")
         DriverState.gbl_errnum = 0
         Do Until rs2.EOF
-            If DriverState.db_err_proc() = True Then Return Chk_Time
+            If DriverState.db_err_proc() = True Then rs2.Close() : Return Chk_Time
             begin_time = "" & rs2.Fields("begin_time").Value
             end_time = "" & rs2.Fields("end_time").Value
             ' Times compare as HHmm numbers with both ends inclusive. For example, 09:30 is 930,
@@ -221,7 +222,7 @@ L1:
         str = ""
         DriverState.gbl_errnum = 0
         Do Until rs.EOF
-            If DriverState.db_err_proc() = True Then Return GetFirstFaultyDevice
+            If DriverState.db_err_proc() = True Then rs.Close() : Return GetFirstFaultyDevice
             adr = ""
             adr = rs.Fields("address").Value
             ' An empty address ends the scan, and the rows after it are not checked.
