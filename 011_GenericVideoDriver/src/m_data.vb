@@ -57,7 +57,7 @@ Module m_data
                         Select Case evt
                             Case "RO001", "RO002", "RO020", "RO021", "RO022", "RO023", "RO024", "RO025", "RO044", "RO045", "RO071", "RO074", "RO075"
                                 DB_Access.Execute(IS2_Lib.TSQL("update Personnel set [last_reader] = '" & SqlText(Padr) & "' where id = " & PID))
-                                DB_Access.Execute(IS2_Lib.TSQL("update Personnel set [last_used] = " & dt & " where id = " & PID))
+                                If dt <> "" Then DB_Access.Execute(IS2_Lib.TSQL("update Personnel set [last_used] = " & dt & " where id = " & PID))
                                 Select Case evt
                                     Case "RO001", "RO002", "RO024", "RO025", "RO074", "RO075"
                                         tai_id = Val("0" & rs.Fields("ai_id").Value)
@@ -396,7 +396,7 @@ errHandle:
             rs.CursorType = CursorTypeEnum.adOpenDynamic
             rs.LockType = LockTypeEnum.adLockOptimistic
             rs.CursorLocation = CursorLocationEnum.adUseClient
-            rs.Open(IS2_Lib.TSQL("select " & fld & " from " & DB & " where driver_id = " & ga & ""))
+            rs.Open(IS2_Lib.TSQL("select " & fld & " from " & DB & " where driver_id = " & SqlNumber(ga) & ""))
             If rs.EOF = False Then
                 r_driver = "" & rs.Fields(fld).Value
             End If

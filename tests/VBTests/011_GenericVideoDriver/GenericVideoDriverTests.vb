@@ -97,5 +97,26 @@ Namespace GenericVideoDriver011
             Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.2'") = "0", 15))
             Assert.True(VideoDriverFixture.WaitFor(Function() f.Logged().Any(Function(l) l.Contains("'PO003'") AndAlso l.Contains("'3304.2'")), 15))
         End Sub
+
+        <Fact>
+        Public Sub ReInitCodeRowBringsServerOnline()
+            Dim server As New VideoServer.Server(47314, "Yard")
+            VideoDriverFixture.Sql("insert into controllers (address,driver_id,controller_address,poll,controller_type,EC_1_Name,baud_rate,ec_1_physical_address,password) values ('3304.3',3304,3,1,30301,'127.0.0.1',47314,'admin','pw')")
+            VideoDriverFixture.Sql("insert into controller_commands (address,cmd) values ('3304.3','9103 1 3')")
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.3'") = "1", 15))
+            server.Stop()
+        End Sub
+
+        <Fact>
+        Public Sub CardEventStoresLastUsed()
+            VideoDriverFixture.Sql("delete from personnel where id=930411; insert into personnel (id,first_name,last_name,card_number) values (930411,'Ann','Lee',77001)")
+            Dim server As New VideoServer.Server(47315, "Side")
+            VideoDriverFixture.Sql("insert into controllers (address,driver_id,controller_address,poll,controller_type,EC_1_Name,baud_rate,ec_1_physical_address,password) values ('3304.4',3304,4,1,30308,'127.0.0.1',47315,'admin','pw')")
+            VideoDriverFixture.Sql("insert into controller_commands (address,cmd) values ('3304.4','POLL 4 1')")
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select cstatus from controllers where address='3304.4'") = "1", 15))
+            server.AddEvent("RO001", 0, "77001")
+            Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select count(*) from personnel where id=930411 and last_used is not null") = "1", 15))
+            server.Stop()
+        End Sub
     End Class
 End Namespace
