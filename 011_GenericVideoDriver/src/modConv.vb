@@ -49,7 +49,9 @@ Module modConv
         Else
 
             Temp = ""
+            Err.Clear()
             InTemp = InputData
+            If Err.Number <> 0 Then Exit Function
             Do
                 ' Halving a whole number leaves .5 exactly when its low bit is 1, and subtracting
                 ' 0.5 then floors it. Both separators are checked because Double.ToString follows
@@ -471,7 +473,7 @@ Module modConv
 
     Private Function RoundOverInt(ByVal Value As Double) As Double
 
-        If Value = Int(Value) Then RoundOverInt = Value
+        If Value = Int(Value) Then Return Value
         RoundOverInt = Int(Value) + 1
 
     End Function
@@ -518,9 +520,10 @@ Module modConv
         DeleteZeros = Word
 
         Position = InStr(1, DeleteZeros, "0", CompareMethod.Text)
-        If Position = 1 Then
+        Do While Position = 1
             DeleteZeros = Right(DeleteZeros, Len(DeleteZeros) - 1)
-        End If
+            Position = InStr(1, DeleteZeros, "0", CompareMethod.Text)
+        Loop
 
         If InStr(1, DeleteZeros, Separator, CompareMethod.Text) Then
             Position = InStr(Len(DeleteZeros) - 1, DeleteZeros, "0", CompareMethod.Text)
