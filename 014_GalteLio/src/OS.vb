@@ -5,6 +5,7 @@ Option Explicit On
 Imports System.IO
 Imports System.Xml.Serialization
 Imports System.Linq
+Imports System.Runtime.InteropServices
 
 Module OS
     Public IS2_Lib As Object
@@ -51,7 +52,7 @@ Module OS
         Dim th32ParentProcessID As Integer
         Dim pcPriClassBase As Integer
         Dim dwFlags As Integer
-        <VBFixedString(260)> Public szexeFile As Char
+        <VBFixedString(260), MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)> Public szexeFile As String
     End Structure
 
     ''' <summary>
@@ -250,6 +251,7 @@ Module OS
         m_cnr.gbl_errnum = 0   'reset
         Do While Not hrecordset.EOF
             If m_cnr.db_err_proc Then
+                hrecordset.Close()
                 Exit Function
             End If
             ' Each holiday row covers holiday_duration consecutive days starting at holiday_date.
@@ -281,6 +283,7 @@ Module OS
             Case 7 : rec_day = "Saturday"
             Case 8 : rec_day = "Holiday"
         End Select
+        hrecordset.Close()
         hrecordset = New ADODB.Recordset
         hrecordset.ActiveConnection = m_cnr.DB_Access
         hrecordset.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -299,6 +302,7 @@ Module OS
         m_cnr.gbl_errnum = 0   'reset
         Do While Not hrecordset.EOF
             If m_cnr.db_err_proc Then
+                hrecordset.Close()
                 Exit Function
             End If
             sch_begin = "" & hrecordset.Fields("begin_time").Value
@@ -961,8 +965,8 @@ L0: errName = "err_get_dev_status"
             ' passes through unchanged.
             sqlOut = Replace(sqlOut, "distinctrow", "distinct")
             sqlOut = Replace(sqlOut, "DISTINCTROW", "distinct")
-            ' Every "/" past the third character must sit inside a quoted M/D/YYYY date, because
-            ' the loop only ends once no such "/" remains. Worked example: '1/5/2024' becomes
+            ' Each "/" past the third character is examined once, and a quoted M/D/YYYY date
+            ' around it is converted. Worked example: '1/5/2024' becomes
             ' To_Date('01-05-2024','MM-DD-YYYY').
             pos = InStr(sqlOut, "/")
             Do While pos > 3
@@ -975,7 +979,7 @@ L0: errName = "err_get_dev_status"
                 If p > 0 Then
                     buffer = Mid(buffer, p + 1)
                     p = InStr(buffer, "'")
-                    If pos > 0 Then
+                    If p > 0 Then
                         buffer = Left(buffer, p - 1)
                         ' A one-digit month or day leaves a trailing "/" in the two-character
                         ' slice. That "/" is dropped and a leading zero added, so "1/" becomes
@@ -992,12 +996,12 @@ L0: errName = "err_get_dev_status"
                             sName = Left("0" & sName, 2)
                         End If
                         i = Right(buffer, 4) ' get year from end
-                        ' Replacing the literal removes its slashes, which is what moves the next
-                        ' search on to the following date.
+                        ' Replacing the literal removes its slashes, and the next search starts
+                        ' after the current "/".
                         sqlOut = Replace(sqlOut, "'" & buffer & "'", "To_Date('" & sSQL & "-" & sName & "-" & i & "','MM-DD-YYYY')")
                     End If
                 End If
-                pos = InStr(sqlOut, "/")
+                pos = InStr(pos + 1, sqlOut, "/")
             Loop
             For p = 1 To 513
                 pos = 0
