@@ -173,6 +173,7 @@ err_Send_InterComm:
                 RS.CursorLocation = ADODB.CursorLocationEnum.adUseClient
                 RS.Open(OS.TSQL("select driver_type from drivers where driver_id = " & Val(dvr_id) & ""))
                 dvr_type = Val("0" & RS.Fields("driver_type").Value)
+                RS.Close()
                 ' m and c are ByRef, so the caller gets back the offset numbers. Up to four
                 ' characters after the first "M" (or "C") are read, e.g. "M0002" with Mon_Offset 1
                 ' gives 3. A missing offset reads as 0.
@@ -197,6 +198,7 @@ err_Send_InterComm:
                 dc.Connection_Type = Val("0" & RS.Fields("connection_type").Value)
                 dc.baud_rate = Val("0" & RS.Fields("baud_rate").Value)
                 dc.Password = "" & RS.Fields("password").Value
+                RS.Close()
                 uni_com.CKM = read_protocol(dvr_type & ".dvr", "CKM")
                 uni_com.EOM = read_protocol(dvr_type & ".dvr", "EOM")
                 uni_com.SOM = read_protocol(dvr_type & ".dvr", "SOM")
@@ -535,7 +537,7 @@ err_Send_InterComm:
                         'event by swithching to VB Script
                         'modification for client
                         Select Case v
-                            Case 1
+                            Case 0
                                 'Zoom Out
                                 vid_cmd = vid_cmd & "/cgi-bin/camctrl.cgi?zoom=wide"
                             Case 2

@@ -96,6 +96,7 @@ Module PEL
                 RS.CursorLocation = ADODB.CursorLocationEnum.adUseClient
                 RS.Open(TSQL("select driver_type from drivers where driver_id = " & Val(dvr_id) & ""))
                 dvr_type = Val("0" & RS.Fields("driver_type").Value)
+                RS.Close()
                 ' m and c are ByRef, so the caller gets back the offset numbers. Up to four
                 ' characters after the first "M" (or "C") are read, e.g. "M0002" with Mon_Offset 1
                 ' gives 3. A missing offset reads as 0.
@@ -120,6 +121,7 @@ Module PEL
                 dc.Connection_Type = Val("0" & RS.Fields("connection_type").Value)
                 dc.baud_rate = Val("0" & RS.Fields("baud_rate").Value)
                 dc.Password = "" & RS.Fields("password").Value
+                RS.Close()
                 uni_com.Checksum = read_protocol(dvr_type & ".dvr", "CKM")
                 uni_com.EndOfMessage = read_protocol(dvr_type & ".dvr", "EOM")
                 uni_com.StartOfMessage = read_protocol(dvr_type & ".dvr", "SOM")
@@ -458,7 +460,7 @@ Module PEL
                         'event by swithching to VB Script
                         'modification for client
                         Select Case v
-                            Case 1
+                            Case 0
                                 'Zoom Out
                                 vid_cmd = vid_cmd & "/cgi-bin/camctrl.cgi?zoom=wide"
                             Case 2
