@@ -75,7 +75,7 @@ Public Class Service1
 
     Public Sub START_UP()
         ' Any failing statement jumps to err_Start_UP, which logs and resumes with the next
-        ' statement, so startup keeps going after errors and only the explicit End calls stop it.
+        ' statement; a driver ID left unset by a failed lookup stops the start below.
         On Error GoTo err_Start_UP
         Dim description As String = ""
         Dim equipment_code As String = ""
@@ -131,9 +131,9 @@ Public Class Service1
         m_cnr.IP_Address = Dns.GetHostByName(host).AddressList(0).ToString()
         ' EXITS PROGRAM IF DIRECTORY IS NOT PRESENT... NETWORK DOWN
         temp_filename = Dir(m_cnr.RemotePath & "\", FileAttribute.Normal)
-        ' Dir returns an empty string when RemotePath holds no normal file, and End then
-        ' terminates the whole process at once without running OnStop.
-        If temp_filename = "" Then
+        ' Dir returns an empty string when RemotePath holds no normal file; End then terminates
+        ' the whole process at once, without running OnStop, when the folder is missing.
+        If temp_filename = "" AndAlso Not IO.Directory.Exists(m_cnr.RemotePath) Then
             End
         End If
         ' Copied before the trailing backslash is trimmed below, so OS.IS2_Lib.RemotePath keeps
@@ -243,9 +243,11 @@ Public Class Service1
         m_cnr.LocalPath = m_cnr.RemotePath & "\Drivers\" & m_cnr.Driver_ID
 
         m_cnr.Add_List("This checks for Driver ID 0:  Driver_ID is " & CStr(m_cnr.Driver_ID))
-        ' Only logged; startup continues and uses the Drivers\0 folder.
+        ' A failed drivers lookup leaves the ID at 0; the service then shuts down like a missing row.
         If (m_cnr.Driver_ID = 0) Then
             m_cnr.Add_List("ERROR:  Driver ID is 0, could not find Computername:  " & OS.ComputerName & " in drivers table.")
+            m_cnr.Shutdown()
+            End
         End If
         If OS.Display_MCS Then
             m_cnr.Add_List("Driver_ID:  " & CStr(m_cnr.Driver_ID))
@@ -425,7 +427,7 @@ err_Start_UP:
         m_cnr.show_err(m_cnr.errName)
         m_cnr.Add_List(m_cnr.errName)
         ' Resuming after the failed statement means later steps may run with values that were
-        ' never set.
+        ' never set; the driver ID is checked after its lookup.
         Resume Next
     End Sub
 
