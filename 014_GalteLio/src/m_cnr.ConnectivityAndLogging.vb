@@ -111,20 +111,20 @@ errhandler:
         Dim AP As Short
         Dim ON_ As Short
         t = ""
-        ' A failed CDate is skipped, which leaves AP or ON_ at 0 in the result. CDate parses these
-        ' month/day strings using the current culture.
+        ' DateSerial builds each date from numbers, so the result does not depend on the date
+        ' culture.
         On Error Resume Next
         n = Y
         Select Case dsm
             Case 1 ' USA (daylight saving time for US & Canada)
                 For DoI_1 As Short = 8 To 14
-                    If Weekday(CDate("3" & "/" & DoI_1 & "/" & n), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(DateSerial(n, 3, DoI_1), FirstDayOfWeek.Sunday) = 1 Then
                         AP = DoI_1
                         Exit For
                     End If
                 Next
                 For DoI_2 As Short = 1 To 7
-                    If Weekday(CDate("11" & "/" & DoI_2 & "/" & n), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(DateSerial(n, 11, DoI_2), FirstDayOfWeek.Sunday) = 1 Then
                         ON_ = DoI_2
                         Exit For
                     End If
@@ -135,13 +135,13 @@ errhandler:
                 t = n & " 3 " & AP & " 2 0 0 " & n & " 11 " & ON_ & " 1 0 0"
             Case 2 ' Latin America
                 For DoI_1 As Short = 1 To 7
-                    If Weekday(CDate("10" & "/" & DoI_1 & "/" & n), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(DateSerial(n, 10, DoI_1), FirstDayOfWeek.Sunday) = 1 Then
                         AP = DoI_1
                         Exit For
                     End If
                 Next
                 For DoI_2 As Short = 1 To 7
-                    If Weekday(CDate("4" & "/" & DoI_2 & "/" & n), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(DateSerial(n + 1, 4, DoI_2), FirstDayOfWeek.Sunday) = 1 Then
                         ON_ = DoI_2
                         Exit For
                     End If
@@ -152,13 +152,13 @@ errhandler:
             Case 3, 4, 5
                 ' Europe
                 For DoI_1 As Short = 31 To 25 Step -1
-                    If Weekday(CDate("3" & "/" & DoI_1 & "/" & n), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(DateSerial(n, 3, DoI_1), FirstDayOfWeek.Sunday) = 1 Then
                         AP = DoI_1
                         Exit For
                     End If
                 Next
                 For DoI_2 As Short = 31 To 25 Step -1
-                    If Weekday(CDate("10" & "/" & DoI_2 & "/" & n), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(DateSerial(n, 10, DoI_2), FirstDayOfWeek.Sunday) = 1 Then
                         ON_ = DoI_2
                         Exit For
                     End If
@@ -169,20 +169,20 @@ errhandler:
                 For DoI_1 As Short = 30 To 24 Step -1
                     ' With Sunday as day 1, 6 is Friday and 5 below is Thursday. This gives the
                     ' last Friday of April to the last Thursday of September.
-                    If Weekday(CDate("4" & "/" & DoI_1 & "/" & n), FirstDayOfWeek.Sunday) = 6 Then
+                    If Weekday(DateSerial(n, 4, DoI_1), FirstDayOfWeek.Sunday) = 6 Then
                         AP = DoI_1
                         Exit For
                     End If
                 Next
                 For DoI_2 As Short = 30 To 24 Step -1
-                    If Weekday(CDate("9" & "/" & DoI_2 & "/" & n), FirstDayOfWeek.Sunday) = 5 Then
+                    If Weekday(DateSerial(n, 9, DoI_2), FirstDayOfWeek.Sunday) = 5 Then
                         ON_ = DoI_2
                         Exit For
                     End If
                 Next
                 t = n & " 4 " & AP & " 2 0 0 " & n & " 9 " & ON_ & " 1 0 0"
             Case Else ' None '
-                t = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                t = "1980 1 1 1 0 0 1980 12 1 1 0 0"
         End Select
         DaylightSaving = t
     End Function

@@ -228,17 +228,15 @@ Err_Write_Info:
                 '1. Daylight Saving Time begins at 2:00 a.m. on the second Sunday in March.
                 '2. Daylight Saving Time ends at 2:00 a.m. on the first Sunday in November.
                 For i = 8 To 14
-                    ' The date strings are month/day/year and go through Weekday's date
-                    ' conversion, so the current culture must read month first. Seven consecutive
-                    ' days hold each weekday once, so every scan finds a match when the date
-                    ' converts; if it does not, On Error Resume Next leaves the day at 0.
-                    If Weekday("3/" & CStr(i) & "/" & CStr(y2)) = 1 Then
+                    ' DateSerial builds each date from numbers, so the date culture does not matter.
+                    ' Seven consecutive days hold each weekday once, so every scan finds a match.
+                    If Weekday(DateSerial(y2, 3, i)) = 1 Then
                         dsm1 = i
                         Exit For
                     End If
                 Next i
                 For i = 1 To 7
-                    If Weekday("11/" & CStr(i) & "/" & CStr(y2)) = 1 Then
+                    If Weekday(DateSerial(y2, 11, i)) = 1 Then
                         dsm2 = i
                         Exit For
                     End If
@@ -250,13 +248,13 @@ Err_Write_Info:
                 '1998 to 2006 Daylight saving rule
 
                 For i = 1 To 7
-                    If Weekday("10/" & CStr(i) & "/" & CStr(y2)) = 1 Then
+                    If Weekday(DateSerial(y2, 10, i)) = 1 Then
                         dsm1 = i
                         Exit For
                     End If
                 Next i
                 For i = 1 To 7
-                    If Weekday("4/" & CStr(i) & "/" & CStr(y2)) = 1 Then
+                    If Weekday(DateSerial(y2 + 1, 4, i)) = 1 Then
                         dsm2 = i
                         Exit For
                     End If
@@ -271,13 +269,13 @@ Err_Write_Info:
                 '2007 to 2010. Therefore, when it is 2011, the rule will be revert back to dsm=1
 
                 For i = 31 To 25 Step -1
-                    If Weekday("3/" & CStr(i) & "/" & CStr(y2)) = 1 Then
+                    If Weekday(DateSerial(y2, 3, i)) = 1 Then
                         dsm1 = i
                         Exit For
                     End If
                 Next i
                 For i = 31 To 25 Step -1
-                    If Weekday("10/" & CStr(i) & "/" & CStr(y2)) = 1 Then
+                    If Weekday(DateSerial(y2, 10, i)) = 1 Then
                         dsm2 = i
                         Exit For
                     End If
@@ -291,13 +289,13 @@ Err_Write_Info:
                 'New Zealand uses local time between 2 and 3 am.
 
                 For i = 30 To 24 Step -1
-                    If Weekday("4/" & CStr(i) & "/" & CStr(y2)) = vbFriday Then
+                    If Weekday(DateSerial(y2, 4, i)) = vbFriday Then
                         dsm1 = i
                         Exit For
                     End If
                 Next i
                 For i = 30 To 24 Step -1
-                    If Weekday("9/" & CStr(i) & "/" & CStr(y2)) = vbThursday Then
+                    If Weekday(DateSerial(y2, 9, i)) = vbThursday Then
                         dsm2 = i
                         Exit For
                     End If
@@ -309,7 +307,7 @@ Err_Write_Info:
 
             Case Else
                 ' Any other dsm, including 0, returns this fixed string.
-                DaylightSaving = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                DaylightSaving = "1980 1 1 1 0 0 1980 12 1 1 0 0"
 
         End Select
 
