@@ -108,14 +108,14 @@ Partial Module m_cnr
                 ' When ZULU_Time is nonzero, the stamp is moved back by Get_GMT seconds.
                 If ZULU_Time = 0 Then
                     tme = Now().ToString("HH:mm:ss")
-                    hr = Now().ToString("hhmm")
+                    hr = Now().ToString("HHmm.ss")
                     hr = Replace(hr, ",", ".")
                     FileN = Now().ToString("MMddyyyy")
                     data_id = Now().ToString("MMM dd, yyyy") + "  " + tme
                 Else
                     GMT = Get_GMT()
                     tme = DateAdd(DateInterval.Second, -GMT, Now()).ToString("HH:mm:ss")
-                    hr = DateAdd(DateInterval.Second, -GMT, Now()).ToString("hhmm")
+                    hr = DateAdd(DateInterval.Second, -GMT, Now()).ToString("HHmm.ss")
                     hr = Replace(hr, ",", ".")
                     FileN = DateAdd(DateInterval.Second, -GMT, Now()).ToString("MMddyyyy")
                     data_id = DateAdd(DateInterval.Second, -GMT, Now()).ToString("MMM dd, yyyy") + "  " + tme
@@ -316,9 +316,11 @@ Partial Module m_cnr
                     e_body = "Date:  " & data_id & "~vbcrlf~"
                     e_body = e_body & "Address:  " & src & "- " & Deva & "~vbcrlf~"
                     e_body = e_body & "Event:  " & MTxt & "~vbcrlf~"
-                    If oname <> "" Then e_body = e_body & "Name:  " & oname
+                    If oname <> "" Then e_body = e_body & "Name:  " & oname & "~vbcrlf~"
                     msgx = r_event_desc(e, "Alarm_Message")
                     If msgx <> "" Then e_body = e_body & "Message:  " & msgx
+                    e_body = Replace(Replace(e_body, Chr(13), ""), Chr(10), "")
+                    e_subj = Replace(Replace(e_subj, Chr(13), ""), Chr(10), "")
                     ' The e-mail is handed off as an INI file named from the computer name and
                     ' lastmod. Shell starts is2_shell hidden and does not wait for it.
                     dc = ComputerName & "_email" & IS2_Lib.lastmod & ".IS2"

@@ -420,6 +420,8 @@ Partial Module AntipassbackControl
                 If msgb <> "" Then
                     Parm2 = Parm2 & "<b>Message:</b> " & msgb & "~vbcrlf~"
                 End If
+                Parm2 = Replace(Replace(Parm2, Chr(13), ""), Chr(10), "")
+                Parm3 = Replace(Replace(Parm3, Chr(13), ""), Chr(10), "")
 
                 tfile = SystemUtilities.ComputerName & "_email" & SystemUtilities.IS2_Lib.lastmod() & ".IS2"
                 ' The request is written as an INI file under RemotePath, then is2_shell is
