@@ -410,6 +410,7 @@ L1252:
                                 Select Case Val("0" & Args(0))
                                     Case 1
                                         If UBound(Args) >= 2 Then
+                                            If UBound(Args) < 7 Then ReDim Preserve Args(7)
                                             VELDADEXManager.Instance.CallElevator(ID, Val("0" & Args(2)), Val("0" & Args(3)), Val("0" & Args(4)), Val("0" & Args(5)), Val("0" & Args(6)), Val("0" & Args(7)))
                                         End If
                                     Case 2
@@ -512,6 +513,7 @@ err_exec_cmds:
         If Err.Number = 52 Then
             FileClose(file_handle)
             FileRead = False
+            Exec_Flag = False
             Exit Sub
         End If
         Resume Next

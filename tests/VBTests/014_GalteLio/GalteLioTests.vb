@@ -74,8 +74,10 @@ Namespace GalteLio014
 
         <Fact>
         Public Sub CommandFileCallAndGrantsReachTheDispatchSystem()
-            File.WriteAllText(f.Commands & "t014.cm0", "1 1 5 0 1 1 3 1" & vbCrLf & "2 1 _ 12345 1 1 10100" & vbCrLf & "3 1 _ 12345 2 1 011" & vbCrLf)
-            Assert.True(GalteLioFixture.WaitFor(Function() f.Frames("call").Count >= 1 AndAlso f.Frames("eli").Count >= 2, 15))
+            ' The last line is a call without its destination side (seven words); it is sent too.
+            Dim calls = f.Frames("call").Count
+            File.WriteAllText(f.Commands & "t014.cm0", "1 1 5 0 1 1 3 1" & vbCrLf & "2 1 _ 12345 1 1 10100" & vbCrLf & "3 1 _ 12345 2 1 011" & vbCrLf & "1 1 6 0 2 1 4" & vbCrLf)
+            Assert.True(GalteLioFixture.WaitFor(Function() f.Frames("call").Count >= calls + 2 AndAlso f.Frames("eli").Count >= 2, 15))
             Assert.Contains(" 05 00 0A 00 01 ", f.Frames("call")(0))
             Assert.Contains("cmd=4 len=60", f.Frames("eli")(0))
             Assert.Contains("cmd=6 len=59", f.Frames("eli")(1))
