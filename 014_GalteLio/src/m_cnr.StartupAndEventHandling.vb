@@ -97,9 +97,8 @@ err_Main:
     Public Sub EventHandlerTimerFunction(randomObject As Object)
         ' System.Threading.Timer can start a new callback while an earlier one is still running,
         ' so a tick that finds the queue already being drained just returns.
-        If _eventProcessing Then Exit Sub
-
         SyncLock _eventLock
+            If _eventProcessing Then Exit Sub
             _eventProcessing = True
         End SyncLock
 
