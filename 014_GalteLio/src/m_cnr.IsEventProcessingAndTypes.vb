@@ -155,6 +155,7 @@ Partial Module m_cnr
                                 RS_Hardware.CursorLocation = 3
                                 ' The key has the form "<Driver_ID>.<ContNo>", for example "5.12".
                                 ' This matches the source passed to F_logevent.
+                                Try
                                 RS_Hardware.Open(OS.TSQL("select * from veldadex_mask where controller_address ='" & Driver_ID & "." & ContNo & "'"))
                                 gbl_errnum = 0
                                 Do Until RS_Hardware.EOF
@@ -167,10 +168,13 @@ Partial Module m_cnr
                                     DF = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("df").Value)
                                     DR = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("dr").Value)
                                     ' An empty SF becomes "0", so the loop still sends a single
-                                    ' floor 1 with no flags. Shorter SR, DF or DR strings need no
-                                    ' padding, because Mid past the end returns "" and leaves the
-                                    ' flag False.
+                                    ' floor 1 with no flags. Shorter SR, DF or DR strings are
+                                    ' padded on the left with "0" so their rightmost character
+                                    ' lines up with floor 1.
                                     If SF = "" Then SF = "0"
+                                    SR = ("" & SR).PadLeft(SF.Length, "0"c)
+                                    DF = ("" & DF).PadLeft(SF.Length, "0"c)
+                                    DR = ("" & DR).PadLeft(SF.Length, "0"c)
                                     ' Loops from the last character to the first, so the rightmost
                                     ' character is floor 1. For SF "0101", floors 1 and 3 get
                                     ' SourceFront and floors 2 and 4 do not. SF's length sets the
@@ -238,6 +242,9 @@ Partial Module m_cnr
                                     DF = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("df").Value)
                                     DR = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("dr").Value)
                                     If SF = "" Then SF = "0"
+                                    SR = ("" & SR).PadLeft(SF.Length, "0"c)
+                                    DF = ("" & DF).PadLeft(SF.Length, "0"c)
+                                    DR = ("" & DR).PadLeft(SF.Length, "0"c)
 
                                     _mask.DOPFloorID = Val("0" & RS_Hardware.Fields("dop_floor_id").Value)
                                     _mask.DOPid = Val("0" & RS_Hardware.Fields("dop_id").Value)
@@ -282,6 +289,9 @@ Partial Module m_cnr
                                     RS_Hardware.MoveNext()
                                 Loop
                                 RS_Hardware.Close()
+                                Finally
+                                    If RS_Hardware.State <> 0 Then RS_Hardware.Close()
+                                End Try
 
                             Case "SE007"
                                 Dim CC As String
