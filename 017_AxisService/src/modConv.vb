@@ -25,7 +25,7 @@ Module modConv
         Dim Remainder As String = ""
         Dim name1, name2 As String
         Dim t As Short
-        Dim S As Double
+        Dim S As Decimal
         name1 = ""
         name2 = ""
         Dim temp1, TEMP2 As String
@@ -41,16 +41,19 @@ Module modConv
         End If
         name1 = ""
 
-        S = CDbl(InputData)
+        Err.Clear()
+        S = CDec(InputData)
+        If Err.Number <> 0 Then
+            Return data
+        End If
 
         Do
             S = S / 2
-            ' Double.ToString uses the current culture's decimal mark, so both "." and "," are
-            ' checked; a fraction after halving means the bit was 1.
-            If InStr(1, S.ToString, DEFAULT_SEPARATOR) Or InStr(1, S.ToString, COMMA_SEPARATOR) Then
+            ' A fraction after halving means the bit was 1.
+            If S <> Decimal.Truncate(S) Then
                 name1 = name1 & "1"
                 ' Removes the half so S stays a whole number before the next halving.
-                S = S - 0.5
+                S = S - 0.5D
                 If S < 1 Then
                     Exit Do
                 End If
