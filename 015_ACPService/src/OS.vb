@@ -189,7 +189,7 @@ Module OS
         m_cnr.gbl_errnum = 0
         While Not rs.EOF
             ' A database error ends the check with the False set above.
-            If m_cnr.db_err_proc() Then Exit Function
+            If m_cnr.db_err_proc() Then rs.Close() : Exit Function
             Dim dr As Short = CShort(rs.Fields("holiday_duration").Value)
             ' A holiday covers its start date plus duration minus one following days; a duration
             ' of 2 matches the start date and the next day.
@@ -204,6 +204,7 @@ Module OS
             Next
             rs.MoveNext()
         End While
+        rs.Close()
         Select Case dn
             Case 1 : dow = "Sunday"
             Case 2 : dow = "Monday"
@@ -229,7 +230,7 @@ Module OS
         rx = Now.ToString("HHmm")
         m_cnr.gbl_errnum = 0
         While Not rs1.EOF
-            If m_cnr.db_err_proc() Then Exit Function
+            If m_cnr.db_err_proc() Then rs1.Close() : Exit Function
             b = "" & rs1.Fields("begin_time").Value
             e = "" & rs1.Fields("end_time").Value
 
