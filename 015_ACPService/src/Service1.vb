@@ -14,11 +14,14 @@ Public Class Service1
     Private components As System.ComponentModel.IContainer
 
     Protected Overrides Sub OnStart(ByVal args() As String)
-        ' OnStart does not return until the wait, Start_Main and START_UP have all finished. All
-        ' of that counts against the time the service control manager allows for startup.
-        Threading.Thread.Sleep(15000)
-        Call m_cnr.Start_Main()
-        Call START_UP()
+        ' The wait, Start_Main and START_UP run on a separate thread, so OnStart returns at once
+        ' and none of that counts against the time the service control manager allows for startup.
+        Dim startupThread As New Thread(Sub()
+                                            Threading.Thread.Sleep(15000)
+                                            Call m_cnr.Start_Main()
+                                            Call START_UP()
+                                        End Sub)
+        startupThread.Start()
     End Sub
 
     Protected Overrides Sub OnStop()
