@@ -111,19 +111,21 @@ Partial Module m_cnr
         ' An empty or "0" timestamp means now. When ZULU_Time is set, GMT seconds are subtracted
         ' to give UTC.
         If D1 = "0" Or D1 = "" Then
+            Dim NowStamp As Date = Now
             If ZULU_Time = 0 Then
-                Dtime = Now.ToString("HH:mm:ss")
-                TFLD = Now.ToString("HHmm")
+                Dtime = NowStamp.ToString("HH:mm:ss")
+                TFLD = NowStamp.ToString("HHmm")
                 TFLD = Replace(TFLD, ",", ".")
-                Fld_Name = Now.ToString("MMddyyyy")
-                D1 = Now.ToString("MMM dd, yyyy") & "  " & Dtime
+                Fld_Name = NowStamp.ToString("MMddyyyy")
+                D1 = NowStamp.ToString("MMM dd, yyyy") & "  " & Dtime
             Else
                 GMT = Get_GMT()
-                Dtime = DateAdd(DateInterval.Second, -GMT, Now).ToString("HH:mm:ss")
-                TFLD = DateAdd(DateInterval.Second, -GMT, Now).ToString("HHmm")
+                NowStamp = DateAdd(DateInterval.Second, -GMT, NowStamp)
+                Dtime = NowStamp.ToString("HH:mm:ss")
+                TFLD = NowStamp.ToString("HHmm")
                 TFLD = Replace(TFLD, ",", ".")
-                Fld_Name = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMddyyyy")
-                D1 = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMM dd, yyyy") & "  " & Dtime
+                Fld_Name = NowStamp.ToString("MMddyyyy")
+                D1 = NowStamp.ToString("MMM dd, yyyy") & "  " & Dtime
             End If
         Else
             ' D1 arrives as "MMM dd, yyyy  HH:mm:ss". Split on spaces gives Arr(1)="dd," and
