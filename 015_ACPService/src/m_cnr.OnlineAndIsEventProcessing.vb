@@ -92,7 +92,7 @@ Partial Module m_cnr
         rs.Open(IS2_Lib.TSQL("select address,state from states where address like '" & Driver_ID & "." & addr & ".%'"))
 
         gbl_errnum = 0
-        While rs.EOF = False
+        While rs.State = ObjectStateEnum.adStateOpen AndAlso rs.EOF = False
             targ = "" & rs.Fields("address").Value
             temp = Split(targ, ".")
             ' The type letter is looked for anywhere in the address. The index is its last
