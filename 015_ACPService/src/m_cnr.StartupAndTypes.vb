@@ -222,8 +222,8 @@ err_Main:
                     file = Dir()
                 End While
             End If
+            Process_Flag = False
         End If
-        Process_Flag = False
         ReDim values(0)
         Exit Sub
 
@@ -246,6 +246,7 @@ err_Process_Evt_Files:
         ' controller.
         rs.Open(OS.IS2_Lib.TSQL("select address,latch_mode from devices where address like '" & CStr(Driver_ID) & "." & CStr(cnr) & ".1.R%'"))
         Dim reader As Integer
+        If rs.State = ADODB.ObjectStateEnum.adStateClosed Then Exit Sub
         ' Holding lockStatusUpdate keeps other code that takes the same lock from seeing a
         ' half-updated InOut array.
         SyncLock lockStatusUpdate
@@ -294,10 +295,10 @@ err_Process_Evt_Files:
     Public Sub EventHandlerTimerFunction(ByVal randomObject As Object)
         ' Lets a tick return at once while an earlier tick is still draining the queue, since the
         ' 50 ms timer does not wait.
-        If _eventProcessing Then
-            Exit Sub
-        End If
         SyncLock _eventLock
+            If _eventProcessing Then
+                Exit Sub
+            End If
             _eventProcessing = True
         End SyncLock
         Dim evt As ISMessage
@@ -323,17 +324,17 @@ err_Process_Evt_Files:
         End Try
     End Sub
     Sub CommandTimerFunction(ByVal randomObject As Object)
-        If _commandQueueProcessing Then
-            Exit Sub
-        Else
-            SyncLock _commandQueueProcessingLock
-                _commandQueueProcessing = True
-            End SyncLock
-        End If
+        SyncLock _commandQueueProcessingLock
+            If _commandQueueProcessing Then
+                Exit Sub
+            End If
+            _commandQueueProcessing = True
+        End SyncLock
 
         Try
             ' Scans all 512 controller slots on every tick.
             For CNR As Integer = 0 To 511
+                Try
                 ' Only online controllers (Status 1) with pending commands and no command thread
                 ' already running are picked up.
                 If Controller(CNR).Status = 1 And Not Controller(CNR).ProcessingCommand And Controller(CNR).CommandBuffer.Any Then
@@ -345,6 +346,9 @@ err_Process_Evt_Files:
                     Logger.Instance.LoggerWriteLine(ISLoggingLevel.Info, String.Concat(Date.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), " - CommandTimerFunction() Controller ", CNR, " has ", Controller(CNR).CommandBuffer.Count, " commands. Queueing thread"))
                     Create_Thread(CNR)
                 End If
+                Catch ex As Exception
+                    Logger.Instance.LogException(ISLoggingLevel.Error, String.Concat(Date.Now.ToString("MMM dd, yyyy HH:mm:ss:fff"), " - CommandTimerFunction() Controller ", CNR), "", ex)
+                End Try
             Next
         Catch ex As Exception
 
