@@ -28,7 +28,7 @@ Partial Module m_cnr
         rec.CursorLocation = ADODB.CursorLocationEnum.adUseClient
         rec.Open(TSQL("select " & fd & " from controllers where address = '" & Driver_ID & "." & ca & "'"))
         If Not rec.EOF Then
-            R_CNR = "" & rec.Fields(fd).Value
+            If IsDBNull(rec.Fields(fd).Value) Then R_CNR = 0 Else R_CNR = "" & rec.Fields(fd).Value
         Else
             R_CNR = 0
         End If
@@ -198,7 +198,11 @@ err_handler:
         Dim caller As ConnectDelegate = CType(ar.AsyncState, ConnectDelegate)
 
         ' complete the call
-        caller.EndInvoke(ar)
+        Try
+            caller.EndInvoke(ar)
+        Catch ex As Exception
+            show_err("Connect_Controller:  " & ex.Message)
+        End Try
     End Sub
     Sub FinishWorkGoOffline(ByVal ar As IAsyncResult)
         On Error Resume Next
@@ -214,7 +218,7 @@ err_handler:
         Dim i As Integer = 0
         Dim num As Integer = 0
         Dim args As String = ""
-        Dim fs As FileStream = File.OpenRead(filename)
+        Using fs As FileStream = File.OpenRead(filename)
         Dim len As Integer = fs.Length
         ' The upper bound is len - 1, which gives exactly len bytes.
         Dim param(len - 1) As Byte
@@ -234,6 +238,7 @@ err_handler:
 
             fs.Close()
         End If
+        End Using
     End Sub
 
     Sub Set_Param(ByVal ca As UInteger, ByVal str As String)
@@ -347,7 +352,11 @@ err_handler:
                     End If
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            show_err("Set_Param:  " & ex.Message)
+            SyncLock lockStatusUpdate
+                Controller(ca).ErrorFlag = True
+            End SyncLock
         End Try
     End Sub
 
@@ -413,7 +422,11 @@ err_handler:
             ReDim ar(0)
             ReDim param(0)
 
-        Catch
+        Catch ex As Exception
+            show_err("Process_History:  " & ex.Message)
+            SyncLock lockStatusUpdate
+                Controller(ca).pHistory = False
+            End SyncLock
         End Try
     End Sub
 
