@@ -135,6 +135,7 @@ Partial Module m_cnr
                                         Controller(ca).FixAlarmState = Val("0" & ParamItem(1).ToString)
                                     End SyncLock
                                     ParamItem(0) = Replace(ParamItem(0).ToString, "FixAlarmState", "ReportAuxInputs")
+                                    Call Write_Info("Properties", ParamItem(0).ToString, ParamItem(1).ToString, "\Data\Hardware" & Right("000" & ca.ToString, 3) & ".txt")
                                 Case "door4closeandlock"
                                     ParamItem(0) = Replace(ParamItem(0).ToString, "CloseAndLock", "LockDoorWhenOpened")
                                     ' The controller number is zero-padded to three digits, so 7
