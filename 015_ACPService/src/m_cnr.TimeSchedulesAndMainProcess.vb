@@ -139,7 +139,7 @@ Partial Module m_cnr
 
         gbl_errnum = 0
         Do While Not RS.EOF
-            If db_err_proc() Then Exit Sub
+            If db_err_proc() Then RS.Close() : Exit Sub
             Dim idx As Integer = CInt(RS.Fields("region_id").Value)
             ' Rows come ordered by region_id, so the first id above Max_Regions ends the loop and
             ' the remaining rows are ignored.
@@ -348,8 +348,8 @@ failed:
 
             ' Position i of this string is schedule i, and "0" means off.
             TimeSchedCurrently = Strings.StrDup(100, "0")
-            ' This expects a time ending in AM or PM. "08:30:15 PM" becomes 830 + 1200 = 2030, and
-            ' "08:30:15 AM" becomes "0830", in the same HHMM form as the schedule ranges.
+            ' The time may end in AM or PM or be in 24-hour form. "08:30:15 PM" becomes 830 + 1200 = 2030, and
+            ' "08:30:15 AM" or "08:30:15" becomes "0830", in the same HHMM form as the schedule ranges.
             ST = Trim$(Microsoft.VisualBasic.Right$(Controller(ca).DateTime, 11)) 'current time
             '**********************************************************************************************************
             'PM to 24hr setting
@@ -357,7 +357,8 @@ failed:
                 ST = Left$(ST, 5)   'hh:mm
                 ST = Replace$(ST, ":", "")
                 ST = CStr(Val("0" & ST) + 1200)
-            Else        'AM
+            Else        'AM or 24hr
+                If Microsoft.VisualBasic.Right$(ST, 2) <> "AM" Then ST = Microsoft.VisualBasic.Right$(ST, 8) 'hh:mm:ss
                 ST = Left$(ST, 5)   'hh:mm
                 ST = Replace$(ST, ":", "")
             End If
