@@ -140,7 +140,7 @@ Partial Module m_cnr
                             Kill(LocalPath & "\" & strFile)
                             FileRead = False
 
-                            Select Case Right(strInfo, 1)
+                            Select Case If(InStr(strInfo, " ") > 0, Right(strInfo, 1), "")
                                 Case "1"    'Broadcast on all doors
                                     Call i_Init(Driver_ID & "." & nret)
                                 Case Else    ' For offline or Broadcast off doors
@@ -206,8 +206,8 @@ Partial Module m_cnr
                                             ",Door3Drivertime=" & Val("0" & retstr(6)) & ",Door4Drivertime=" & Val("0" & retstr(7))
                                         strTmp = strTmp & ",Door1Detectortime=" & Val("0" & retstr(8)) & ",Door2Detectortime=" & Val("0" & retstr(9)) & _
                                             ",Door3Detectortime=" & Val("0" & retstr(10)) & ",Door4Detectortime=" & Val("0" & retstr(11))
-                                        strTmp = strTmp & ",Door1REXTimeout=" & Val("0" & retstr(8)) & ",Door2REXTimeout=" & Val("0" & retstr(9)) & _
-                                            ",Door3REXTimeout=" & Val("0" & retstr(10)) & ",Door4REXTimeout=" & Val("0" & retstr(11))
+                                        strTmp = strTmp & ",Door1REXTimeout=" & Val("0" & retstr(16)) & ",Door2REXTimeout=" & Val("0" & retstr(17)) & _
+                                            ",Door3REXTimeout=" & Val("0" & retstr(18)) & ",Door4REXTimeout=" & Val("0" & retstr(19))
                                         Add_Q(nret, "Set_Param", strTmp)
                                         strTmp = "Door1SensorType=" & Val("0" & retstr(12)) & ",Door2SensorType=" & Val("0" & retstr(13)) & _
                                             ",Door3SensorType=" & Val("0" & retstr(14)) & ",Door4SensorType=" & Val("0" & retstr(15))
@@ -237,8 +237,8 @@ Partial Module m_cnr
                                         If UBound(retstr) = 5 Then
                                             UsrRegion = Val("0" & retstr(5))
                                             strItem = Add_UserAuth(UsrRegion, nret, Val("0" & retstr(4)), Val("0" & retstr(3)))
-                                            ' strHol is shared with the 9304 path, which
-                                            ' overwrites and clears it.
+                                            ' strHol is not used by the 9304 path, which
+                                            ' sends its own authorisation.
                                             If strHol = "" Then
                                                 strHol = strItem
                                             Else
@@ -359,7 +359,7 @@ Partial Module m_cnr
                                             ' Nothing is written when the card number or field 3
                                             ' is 0. For 9304 the deletes above are already queued,
                                             ' so such a line only removes the user.
-                                            If Val("0" & ik) > 0 And Val("0" & retstr(3)) > 0 Then
+                                            If Val("0" & ik) > 0 And Val("0" & retstr(3)) > 0 And (Val("0" & retstr(0)) <> 9304 Or No_Card_Update = 0) Then
                                                 If Right(strBits, 1) = "1" Then
                                                     strItem = "CardNo=" & ik & vbTab & "Pin=" & ik & vbTab & "Password=" & retstr(6) & vbTab & "Group=" & _
                                                         Val("0" & retstr(47)) & vbTab & "StartTime=" & retstr(41) & vbTab & "EndTime=" & retstr(42)
@@ -426,10 +426,10 @@ Partial Module m_cnr
                                                                 ' with its own authorisation. The buffers are then
                                                                 ' cleared so the end-of-file flush does not resend
                                                                 ' it.
-                                                                strHol = Add_UserAuth(UsrRegion, nret, Val("0" & retstr(1)), ik)
-                                                                Add_Q(nret, "write_single_user", tfKey & "|" & strHol & "|1")
+                                                                strItem = Add_UserAuth(UsrRegion, nret, Val("0" & retstr(1)), ik)
+                                                                Add_Q(nret, "write_single_user", tfKey & "|" & strItem & "|1")
                                                                 tfKey = ""
-                                                                strHol = ""
+                                                                strItem = ""
                                                                 If mKey <> "" Then
                                                                     Select Case LCase(Controller(nret).Model)
                                                                         Case "inbio160", "inbio260", "inbio460"
@@ -732,18 +732,14 @@ Partial Module m_cnr
             End If
             If t15 Then
                 If tfKey <> "" Then
-                    If iCmd <> 9304 Then
-                        Add_Q(nret, "Write_Table", "user|" & tfKey & "|0")
-                    End If
+                    Add_Q(nret, "Write_Table", "user|" & tfKey & "|0")
                     tfKey = ""
                 End If
 
                 If mKey <> "" Then
                     Select Case LCase(Controller(nret).Model)
                         Case "inbio160", "inbio260", "inbio460"
-                            If iCmd <> 9304 Then
-                                Add_Q(nret, "Write_Table", "templatev10|" & mKey & "|0")
-                            End If
+                            Add_Q(nret, "Write_Table", "templatev10|" & mKey & "|0")
                             mKey = ""
                     End Select
                 End If
@@ -790,6 +786,7 @@ err_exec_cmds:
         If Err.Number = 52 Then
             FileClose(Handle)
             FileRead = False
+            Exec_Flag = False
         Else
             Resume Next
         End If

@@ -18,13 +18,38 @@ Namespace ACPService015
                 "(1503, 2, '1500.1.1.R2', 0, 5), (1503, 2, 'G', 1503, 6), (1503, 2, '1500.2.1.R1', 0, 5), (1503, 2, '1500.1.1.R3', 0, 0), (1503, 3, '1500.1.1.R1', 0, 5)",
                 "insert into acrg (acrg_id, region_id, device_address, time_schedule) values (1503, 2, '1500.1.1.R4', 0)")
             Try
-                PanelJobsTests.RunCommandFile(ca, "u.cm0", "116 0 1 4711 1503 2")
+                ' A user update (9304) after the download sends its own authorisation and leaves the batched ones alone.
+                PanelJobsTests.RunCommandFile(ca, "u.cm0", "116 0 1 4711 1503 2" & vbCrLf & UserLine("9304", 4712))
                 Dim rows = IO.File.ReadAllLines(IO.Path.Combine(PanelJobsTests.Dir, PanelJobsTests.Ip, "userauthorize.txt")).Where(Function(l) l.StartsWith("Pin=4711" & vbTab)).ToList()
                 Assert.Equal({"Pin=4711" & vbTab & "AuthorizeTimezoneId=5" & vbTab & "AuthorizeDoorId=2",
                               "Pin=4711" & vbTab & "AuthorizeTimezoneId=6" & vbTab & "AuthorizeDoorId=8"}, rows)
             Finally
                 KeyStorageServiceFixture.Sql(Clean)
+                ZK.DeleteDeviceData(m_cnr.hAdr(ca), "user", "CardNo=4712", "")
             End Try
+        End Sub
+
+        ' A user record line (304 and the like): code, level, controller 1, flags 1, card/pin, and zeros up to field 47.
+        Private Shared Function UserLine(code As String, pin As Integer) As String
+            Return code & " 0 1 1 " & pin & String.Concat(Enumerable.Repeat(" 0", 43))
+        End Function
+
+        ' With card updates off, a closing 9304 writes nothing, and the user lines before it still reach the panel.
+        <Fact>
+        Public Sub UserLinesBeforeAnUnwrittenUpdateReachThePanel()
+            Dim ca = PanelJobsTests.Panel()
+            PanelJobsTests.Logged()
+            m_cnr.Controller(ca).ProcessingCommandLockObject = New Object()
+            m_cnr.No_Card_Update = 1
+            Try
+                PanelJobsTests.RunCommandFile(ca, "v.cm0", UserLine("304", 4801) & vbCrLf & UserLine("9304", 4802))
+            Finally
+                m_cnr.No_Card_Update = 0
+            End Try
+            Dim users = IO.File.ReadAllText(IO.Path.Combine(PanelJobsTests.Dir, PanelJobsTests.Ip, "user.txt"))
+            ZK.DeleteDeviceData(m_cnr.hAdr(ca), "user", "CardNo=4801", "")
+            Assert.Contains("CardNo=4801" & vbTab, users)
+            Assert.DoesNotContain("CardNo=4802" & vbTab, users)
         End Sub
     End Class
 End Namespace
