@@ -31,7 +31,8 @@ Partial Module m_cnr
         rst.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
         rst.LockType = ADODB.LockTypeEnum.adLockOptimistic
         rst.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-        rst.Open(IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%'"))
+        rst.Open(IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%' order by id"))
+        If rst.State = ADODB.ObjectStateEnum.adStateClosed Then Exit Sub
 
         'loop through all commands
         Do While Not rst.EOF
@@ -108,7 +109,7 @@ Partial Module m_cnr
                         ' The recordset is closed here, so both branches below must leave the Sub
                         ' and never return to the loop.
                         rst.Close()
-                        Select Case Right(dbCMD, 1)
+                        Select Case If(InStr(dbCMD, " ") > 0, Right(dbCMD, 1), "")
                             Case "1" 'Reset the Controller Information
                                 'Update the controller status and mark the driver as Online
                                 Controller(j).Info = ""
@@ -188,7 +189,7 @@ exec_FT_dbcmds:
                         Add_Q(j, "Set_Param", uCMD)
                         uCMD = ""
 
-                    ' Reads fields up to a(43). a(8)-a(11) feed both Detectortime and REXTimeout.
+                    ' Reads fields up to a(43). a(8)-a(11) feed Detectortime and a(16)-a(19) REXTimeout.
                     ' The parameters go out in four separate Set_Param batches, in this order.
                     Case "115"
                         'ini_DoorSchd serial <f2 (time to relock> <Sensor type>
@@ -197,8 +198,8 @@ exec_FT_dbcmds:
                             & ",Door3Drivertime=" & Val("0" & a(6)) & ",Door4Drivertime=" & Val("0" & a(7))
                         uCMD = uCMD & ",Door1Detectortime=" & Val("0" & a(8)) & ",Door2Detectortime=" & Val("0" & a(9)) _
                             & ",Door3Detectortime=" & Val("0" & a(10)) & ",Door4Detectortime=" & Val("0" & a(11))
-                        uCMD = uCMD & ",Door1REXTimeout=" & Val("0" & a(8)) & ",Door2REXTimeout=" & Val("0" & a(9)) _
-                            & ",Door3REXTimeout=" & Val("0" & a(10)) & ",Door4REXTimeout=" & Val("0" & a(11))
+                        uCMD = uCMD & ",Door1REXTimeout=" & Val("0" & a(16)) & ",Door2REXTimeout=" & Val("0" & a(17)) _
+                            & ",Door3REXTimeout=" & Val("0" & a(18)) & ",Door4REXTimeout=" & Val("0" & a(19))
                         Add_Q(j, "Set_Param", uCMD)
 
                         uCMD = "Door1SensorType=" & Val("0" & a(12)) & ",Door2SensorType=" & Val("0" & a(13)) _
