@@ -5,11 +5,14 @@ Partial Module m_cnr
 
     Public Sub Send_Data(ByVal strMsg As String)
         Dim client As New TcpClient()
-        client.Connect(Web_IP, CInt(SDK_Port))
-        Dim stream As IO.Stream = client.GetStream()
-        Dim myByte() As Byte = Text.Encoding.ASCII.GetBytes(strMsg)
-        stream.Write(myByte, 0, myByte.Length)
-        client.Close()
+        Try
+            client.Connect(Web_IP, CInt(SDK_Port))
+            Dim stream As IO.Stream = client.GetStream()
+            Dim myByte() As Byte = Text.Encoding.ASCII.GetBytes(strMsg)
+            stream.Write(myByte, 0, myByte.Length)
+        Finally
+            client.Close()
+        End Try
     End Sub
 
     Public Sub Write_Info(ByRef APPname As String, ByVal fld As String, ByVal dta As String, ByVal DB As String)
@@ -48,7 +51,7 @@ werror:
     End Sub
     Public Function WritePrivateProfileStringIS(ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
         SyncLock _iniLock
-            WritePrivateProfileString(lpApplicationName, lpKeyName, lpString, lpFileName)
+            WritePrivateProfileStringIS = WritePrivateProfileString(lpApplicationName, lpKeyName, lpString, lpFileName)
         End SyncLock
     End Function
 
