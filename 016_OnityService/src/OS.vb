@@ -270,6 +270,7 @@ Module OS
         ' The loop returns False as soon as m_cnr.db_err_proc is true.
         Do While Not TSRS.EOF
             If m_cnr.db_err_proc Then
+                TSRS.Close()
                 Exit Function
             End If
             h = TSRS.Fields("holiday_duration").Value
@@ -306,6 +307,7 @@ Module OS
             Case 8
                 str = "Holiday"
         End Select
+        TSRS.Close()
         v = New System.Guid("00000535-0000-0010-8000-00AA006D2EA4")
         TSRS = New ADODB.Recordset
         TSRS.ActiveConnection = m_cnr.DB_Access
@@ -322,6 +324,7 @@ Module OS
         m_cnr.gbl_errnum = 0
         While Not TSRS.EOF
             If m_cnr.db_err_proc Then
+                TSRS.Close()
                 Exit Function
             End If
             Sh_Time = "" & TSRS.Fields("begin_time").Value
@@ -1027,9 +1030,9 @@ L0:     m_cnr.errName = "err_get_dev_status"
 
             ''''''''''''''''New method to convert dates to SQL Server compatible statement
             f = InStr(TSQL, "/")
-            ' This loop ends only once no "/" remains at position 4 or later, so every such slash
-            ' must sit inside a quoted date literal that starts within the 12 characters around
-            ' it. Each pass rewrites one literal and searches again from the start.
+            ' A slash is rewritten only when it sits inside a quoted date literal that starts and
+            ' ends within the 12 characters around it. Each pass rewrites at most one literal and
+            ' then searches on from the next character, so other slashes are left as they are.
             While f > 3
                 ' The quoted literal must be month/day/year with a four-digit year at the end and
                 ' no time part, because the year is taken as its last four characters.
@@ -1038,7 +1041,7 @@ L0:     m_cnr.errName = "err_get_dev_status"
                 If i > 0 Then
                     d = Mid(d, i + 1)   'Extract date string
                     i = InStr(d, "'")   'Locate the last quote
-                    If f > 0 Then   'If last quote found
+                    If i > 0 Then   'If last quote found
                         d = Left(d, i - 1)   'Extract the date
                         m = Left(d, 2)  'Extract month
                         If Right(m, 1) = "/" Then    'If month is single digit
@@ -1060,7 +1063,7 @@ L0:     m_cnr.errName = "err_get_dev_status"
                         TSQL = Replace(TSQL, "'" & d & "'", "To_Date('" & m & "-" & s & "-" & y & "','MM-DD-YYYY')")
                     End If
                 End If
-                f = InStr(TSQL, "/")
+                f = InStr(f + 1, TSQL, "/")
             End While
 
             ' 513 is the last filled entry of kw. A new keyword needs both this limit and the
