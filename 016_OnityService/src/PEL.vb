@@ -155,6 +155,7 @@ tagError:
                 ' Hndl holds the driver type here, not a file handle. The type selects
                 ' hardware\<type>.dvr until FreeFile reuses the variable for the output file.
                 Hndl = Microsoft.VisualBasic.Val("0" & rs1.Fields("driver_type").Value)
+                rs1.Close()
 
                 ' Up to four characters after the first "M" (or "C") are read and the driver's
                 ' offset is added. For example, "M7" with Mon_Offset 100 gives 107. The "0" prefix
@@ -186,6 +187,7 @@ tagError:
                 com.Connection_Type = Microsoft.VisualBasic.Val("0" & rs.Fields("connection_type").Value)
                 com.baud_rate = Microsoft.VisualBasic.Val("0" & rs.Fields("baud_rate").Value)
                 com.Password = "" & rs.Fields("password").Value
+                rs.Close()
 
                 uni_command.CKM = read_protocol(Hndl & ".dvr", "CKM")
                 uni_command.EOM = read_protocol(Hndl & ".dvr", "EOM")
@@ -464,9 +466,12 @@ tagError:
 tagError:
         errName = "err_DynScrn_Req"
         show_err(errName & ":  " & Err.Description)
-        ' On error the handler closes the file and leaves the sub without resuming, so the
-        ' temporary file can remain in LocalPath.
+        ' On error the handler closes the file, removes any temporary file left in LocalPath and
+        ' leaves the sub without resuming.
         FileClose(Hndl)
+        If Len(scrFileName) > 0 AndAlso Dir(LocalPath & "\" & scrFileName) <> "" Then
+            Kill(LocalPath & "\" & scrFileName)
+        End If
     End Sub
 
 End Module
