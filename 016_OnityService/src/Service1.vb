@@ -440,6 +440,7 @@ Public Class Service1
             ReDim m_cnr.Controller(cntrl_index).Lock_WLM_Version(70)
             ReDim m_cnr.Controller(cntrl_index).DC_Flag(70)
             ReDim m_cnr.Controller(cntrl_index).DC_Time(70)
+            ReDim m_cnr.Controller(cntrl_index).DC_ACTime(70)
             For Scanner_Module = 1 To 32
                 m_cnr.Controller(cntrl_index).DC_Time(Scanner_Module) = Now
                 m_cnr.Controller(cntrl_index).DC_Flag(Scanner_Module) = False
