@@ -579,6 +579,7 @@ Partial Module m_cnr
                                         mPDAOper.canViewLockAudits = True
                                         mPDAOper.canViewPDAAudits = True
                                         mPDAOper.canWLMDiagnostics = True
+                                        mPDAOpers.Clear()
                                         mPDAOpers.Add(mPDAOper)
                                         WAPManager.Instance.AddOperatorToPDAConfig(mPDAOpers)
                                         Dim _SiteID As UInteger = GetSiteID()
@@ -1085,6 +1086,7 @@ err_exec_cmds:
         If Err.Number = 52 Then
             FileClose(hndl)
             FileRead = False
+            Exec_Flag = False
             Exit Sub
         Else
             Resume Next
