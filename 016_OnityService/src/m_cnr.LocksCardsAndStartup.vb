@@ -151,6 +151,7 @@ Partial Module m_cnr
             gbl_errnum = 0
             If (.EOF = False) Then
                 If db_err_proc() = True Then
+                    .Close()
                     Return xTSR
                 End If
                 xCode = Val("0" & .Fields("time_schedule").Value)
@@ -177,6 +178,8 @@ Partial Module m_cnr
                         gbl_errnum = 0
                         If (.EOF = False) Then
                             If db_err_proc() = True Then
+                                .Close()
+                                iRs.Close()
                                 Return xTSR
                             End If
                             ' The schedule comes from the ACL row in iRs. The ACRG match only
@@ -344,11 +347,11 @@ err_Process2:
 
         'Return True if the violation for this lock matches the evt input.
         Evt_Buffer_Check = False
-        ' The list for a lock ends at its first empty slot. A matched entry is cleared, so a match
-        ' is consumed only once.
+        ' Empty slots are skipped, since a cleared entry can sit before later ones. A matched entry
+        ' is cleared, so a match is consumed only once.
         For i = 0 To 999
             p = LockMsg(c, l, i)
-            If p = "" Then Exit For
+            If p = "" Then Continue For
             If p = evt Then
                 LockMsg(c, l, i) = ""
                 Evt_Buffer_Check = True
