@@ -279,8 +279,10 @@ Partial Module m_cnr
 
                 Controller(j).Model = Controller_Model
                 Controller(j).Polly = 3 ' start off with a high post value so that device can report status
-                Controller(j).Frequency_Agility = BitBool(Val("0" & rs.Fields("bio_flags").Value))
-                Controller(j).Channel_ID = Val("0" & rs.Fields("Bio_Record_Type").Value)
+                If StandAlone_Mode = 0 Then
+                    Controller(j).Frequency_Agility = BitBool(Val("0" & rs.Fields("bio_flags").Value))
+                    Controller(j).Channel_ID = Val("0" & rs.Fields("Bio_Record_Type").Value)
+                End If
 
             End If
             gbl_errnum = 0
