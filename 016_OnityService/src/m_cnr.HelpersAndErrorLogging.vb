@@ -16,14 +16,14 @@ Partial Module m_cnr
         Select Case dsm
             Case 1
                 For i = 8 To 14
-                    td = Weekday(CDate("3/" & i & "/" & sy), vbSunday)
+                    td = Weekday(DateSerial(sy, 3, i), vbSunday)
                     If td = 1 Then
                         td = i
                         Exit For
                     End If
                 Next
                 For i = 1 To 7
-                    td1 = Weekday(CDate("11/" & i & "/" & sy), vbSunday)
+                    td1 = Weekday(DateSerial(sy, 11, i), vbSunday)
                     If td1 = 1 Then
                         td1 = i
                         Exit For
@@ -33,14 +33,14 @@ Partial Module m_cnr
             ' The end date falls in the following year (sy + 1).
             Case 2
                 For i = 1 To 7
-                    td = Weekday(CDate("10/" & i & "/" & sy), vbSunday)
+                    td = Weekday(DateSerial(sy, 10, i), vbSunday)
                     If td = 1 Then
                         td = i
                         Exit For
                     End If
                 Next
                 For i = 1 To 7
-                    td1 = Weekday(CDate("4/" & i & "/" & sy + 1), vbSunday)
+                    td1 = Weekday(DateSerial(sy + 1, 4, i), vbSunday)
                     If td1 = 1 Then
                         td1 = i
                         Exit For
@@ -49,14 +49,14 @@ Partial Module m_cnr
                 temp = sy & " 10 " & td & " 2 0 0 " & (sy + 1) & " 4 " & td1 & " 1 0 0"
             Case 3, 4, 5
                 For i = 31 To 25 Step -1
-                    td = Weekday(CDate("3/" & i & "/" & sy), vbSunday)
+                    td = Weekday(DateSerial(sy, 3, i), vbSunday)
                     If td = 1 Then
                         td = i
                         Exit For
                     End If
                 Next
                 For i = 31 To 25 Step -1
-                    td1 = Weekday(CDate("10/" & i & "/" & sy), vbSunday)
+                    td1 = Weekday(DateSerial(sy, 10, i), vbSunday)
                     If td1 = 1 Then
                         td1 = i
                         Exit For
@@ -67,14 +67,14 @@ Partial Module m_cnr
                 ' Looks for weekday 6 (Friday) in the last week of April, then weekday 5
                 ' (Thursday) in the last week of September.
                 For i = 30 To 24 Step -1
-                    td = Weekday(CDate("4/" & i & "/" & sy), vbSunday)
+                    td = Weekday(DateSerial(sy, 4, i), vbSunday)
                     If td = 6 Then
                         td = i
                         Exit For
                     End If
                 Next
                 For i = 30 To 24 Step -1
-                    td1 = Weekday(CDate("9/" & i & "/" & sy), vbSunday)
+                    td1 = Weekday(DateSerial(sy, 9, i), vbSunday)
                     If td1 = 5 Then
                         td1 = i
                         Exit For
@@ -82,7 +82,7 @@ Partial Module m_cnr
                 Next
                 temp = sy & " 4 " & td & " 2 0 0 " & sy & " 9 " & td1 & " 1 0 0"
             Case Else
-                temp = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                temp = "1980 1 1 1 0 0 1980 12 1 1 0 0"
         End Select
         Return temp
     End Function
