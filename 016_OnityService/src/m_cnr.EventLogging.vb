@@ -85,14 +85,14 @@ Partial Module m_cnr
             Case Is = "0", ""
                 If ZULU_Time = 0 Then
                     tk = Now.ToString("HH:mm:ss")
-                    mk = Now.ToString("hhmm")
+                    mk = Now.ToString("HHmm.ss")
                     mk = Replace(mk, ",", ".")
                     tb = Now.ToString("MMddyyyy")
                     tm_p = Now.ToString("MMM dd, yyyy") & "  " & tk
                 Else
                     GMT = Get_GMT()
                     tk = DateAdd(DateInterval.Second, -GMT, Now).ToString("HH:mm:ss")
-                    mk = DateAdd(DateInterval.Second, -GMT, Now).ToString("hhmm")
+                    mk = DateAdd(DateInterval.Second, -GMT, Now).ToString("HHmm.ss")
                     mk = Replace(mk, ",", ".")
                     tb = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMddyyyy")
                     tm_p = DateAdd(DateInterval.Second, -GMT, Now).ToString("MMM dd, yyyy") & "  " & tk
