@@ -167,6 +167,7 @@ ERR_Add_Event_Type:
 
         For i = 0 To 3
             s = Trim(IS2_Lib.read_info(RemotePath & "\Drivers\" & Driver_ID & "\Data\PDA." & Right("000" & cnr, 3), "Card Formats", "" & i))
+            If s = "" Then Continue For
             d = Split(s, " ")
             ' Field 3 is zero-based, so priorities come out as 1 to 4; anything else is skipped.
             j = Val("0" & d(3)) + 1

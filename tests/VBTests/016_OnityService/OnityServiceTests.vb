@@ -73,5 +73,36 @@ Namespace OnityService016
             End Using
             File.Delete("COM97")
         End Sub
+
+        <Fact>
+        Public Sub DateTimeLiteralLeavesTheSqlServerRewriteToFinish()
+            Dim was As Short = m_cnr.SQL_Server
+            m_cnr.SQL_Server = 2
+            Try
+                ' A literal with a time part is left as it is; the date after it is still rewritten.
+                Dim t = System.Threading.Tasks.Task.Run(Function() CStr(OS.TSQL("select * from events where d1 > '12/24/2024 10:00' and d2 < '12/25/2024'")))
+                Assert.True(t.Wait(10000), "TSQL did not return")
+                Assert.Contains("'12/24/2024 10:00'", t.Result)
+                Assert.Contains("To_Date('12-25-2024','MM-DD-YYYY')", t.Result)
+            Finally
+                m_cnr.SQL_Server = was
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub CardFormatsAfterABlankSlotAreBuilt()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "onity016-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir & "/Drivers/1601/Data")
+            m_cnr.Start_Main()
+            m_cnr.Driver_ID = 1601 : m_cnr.RemotePath = dir
+            ' Slot 0 is blank; slot 1 is a 26-bit format of priority 2.
+            File.WriteAllText(dir & "/Drivers/1601/Data/PDA.001", "[Card Formats]" & vbLf & "1=0 0 0 1 5 0 1 0 26 0 0 0 0 8 1 16 9" & vbLf)
+            Try
+                Dim f = m_cnr.Build_Formats("1").Single()
+                Assert.Equal(26US, f.totalBitCount)
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
     End Class
 End Namespace
