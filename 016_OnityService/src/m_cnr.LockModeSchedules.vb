@@ -23,6 +23,7 @@ Partial Module m_cnr
 		' The region key is "<Driver_ID>.<cnr>". It filters every timeschedules query below to
 		' this controller's region.
 		PDA_drive_id = OS.IS2_Lib.Region_Return(CStr(Driver_ID) & "." & cnr)
+		Lock_ID = LockNID
 		
 		LockModeSchedules = New List(Of OnityInterface.OnityAutomaticLockMode)
 		' Keys 1 to 32 of the MPG section are read from PDA.nnn, where cnr is padded to three
