@@ -75,12 +75,12 @@ Module modConv
     ' "0".
     dNumber = CDbl(InputData)
 
-    ' Halving an odd value leaves a fraction, which shows as a separator in the text and gives bit
+    ' Halving an odd value leaves a fraction, which gives bit
     ' 1. Subtracting 0.5 then keeps the whole half. For example, 6 gives 3 ("0"), 1.5 ("1"), 0.5
     ' ("1"), so the bits come out lowest first as "011".
     Do
       dNumber = dNumber / 2
-      If InStr(1, dNumber.ToString(), ".") Or InStr(1, dNumber.ToString, ",") Then
+      If dNumber <> Math.Floor(dNumber) Then
         Working = Working + "1"
         dNumber = dNumber - 0.5
         If dNumber < 1 Then
@@ -699,12 +699,13 @@ Module modConv
     Dim Counter As Short
     Dim OutputWord As String = ""
     OutputWord = Word
-    ' At most one leading zero is removed, which is the one extra high cell Convert may leave. For
+    ' All leading zeros are removed, which are the extra high cells Convert may leave. For
     ' example, "0FF" gives "FF".
     Counter = InStr(1, OutputWord, "0", vbTextCompare)
-    If Counter = 1 Then
+    Do While Counter = 1
       OutputWord = Right(OutputWord, Len(OutputWord) - 1)
-    End If
+      Counter = InStr(1, OutputWord, "0", vbTextCompare)
+    Loop
 
     If InStr(1, OutputWord, Separator, vbTextCompare) Then
       Counter = InStr(Len(OutputWord) - 1, OutputWord, "0", vbTextCompare)
