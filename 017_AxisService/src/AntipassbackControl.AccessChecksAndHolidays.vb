@@ -440,7 +440,11 @@ Out_of_range:
                     rs4.Open(SystemUtilities.IS2_Lib.TSQL("select * from ACRG where ACRG_ID = " & Val(acrgId) & " and device_address = '" & Replace(adr, "'", "''") & "'"))
                     gbl_errnum = 0
                     If Not rs4.EOF Then
-                        If db_err_proc() Then Exit Function
+                        If db_err_proc() Then
+                            rs3.Close()
+                            rs4.Close()
+                            Exit Function
+                        End If
                         ksn = CShort(Val("0" & rs3.Fields("time_schedule").Value))
                         ACL_Check = CByte(ksn)
                         rs3.Close()
