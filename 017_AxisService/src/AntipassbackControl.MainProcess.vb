@@ -93,6 +93,7 @@ Partial Module AntipassbackControl
                                 IS2_Lib.Update_State(Snum2 & "|" & Controller(CInt(Cid16)).DateTime, Driver_ID & "." & Cid16 & ".0.R" & (Doornum + 1))
                             Case 24
                                 Doornum = CUInt(Val("0" & Right(Adr, 1)))
+                                Cid16 = hax_addr(1)
                                 Add_List("Mom Unlock to " & Driver_ID & "." & Cid16 & ".0.D" & Doornum)
                                 ' Here the door number is taken as 1-based and reduced only for
                                 ' the call, so the logged door and the unlocked door match.
@@ -152,7 +153,7 @@ Err_tm1:
         t_rs.Open(IS2_Lib.TSQL("select region_id,description from region_descriptions order by region_id"))
         gbl_errnum = 0
         Do Until t_rs.EOF
-            If db_err_proc() Then Exit Sub
+            If db_err_proc() Then Exit Do
             rn = CInt(t_rs.Fields("region_id").Value)
             ' Rows come sorted by region_id, so the first id above Max_Regions ends the scan.
             If rn <= Max_Regions Then
