@@ -165,8 +165,8 @@ err_request_io:
     Public Sub EventHandlerTimerFunction(ByVal randomObject As Object)
         ' Skips this tick while an earlier tick is still draining the queue, so the 50 ms ticks
         ' never process events side by side and events keep their arrival order.
-        If _eventProcessing Then Return
         SyncLock _eventLock
+            If _eventProcessing Then Return
             _eventProcessing = True
         End SyncLock
 
