@@ -171,6 +171,7 @@ nextcpt:
             Dim Phys_Addr As Short
             Dim Con_type, rcount As String
             Dim chan, model, Pass As String
+            Dim cc_type, cc_site As String
 
             Add_List("Turn POLLING ON for " & port_addr)
             If StandAlone_Mode = 0 Then
@@ -202,6 +203,8 @@ nextcpt:
                 ccip = "" & hw.Fields("EC_1_Name").Value
                 chan = Val("0" & hw.Fields("channel").Value)
                 model = "" & hw.Fields("model").Value
+                cc_type = "" & hw.Fields("controller_type").Value
+                cc_site = "" & hw.Fields("site").Value
             Else
                 Max_Events = Val("0" & Read_Config("Controller_" & Driver_ID & "." & port_addr, "Max_Events"))
                 If Max_Events = 0 Then Max_Events = 5000
@@ -227,12 +230,14 @@ nextcpt:
 
                 chan = Val("0" & Read_Config("Controller_" & Driver_ID & "." & port_addr, "Channel"))
                 model = Read_Config("Controller_" & Driver_ID & "." & port_addr, "Model")
+                cc_type = "" & Read_Config("Controller_" & Driver_ID & "." & port_addr, "Controller_Type")
+                cc_site = "" & Read_Config("Controller_" & Driver_ID & "." & port_addr, "Site")
             End If
             Add_List("Controller " & port_addr & " has IP " & ccip & ":" & ccbaud)
 
             ' controller_type decides how the controller is registered, always with user "root". A
             ' type that matches no case is not registered, but its fields are still reset below.
-            Select Case hw.Fields("controller_type").Value
+            Select Case cc_type
                 Case "26004"
                     Controller(port_addr).IpAddress = ccip
                     ' baud_rate is used here as the HTTP port, and 0 becomes 80.
@@ -249,7 +254,7 @@ nextcpt:
                 Case "26000"
                     Controller(port_addr).IpAddress = ccip
                     ' A nonzero site registers over the secure flag with default port 443.
-                    If Val("0" & hw.Fields("site").Value) = 0 Then
+                    If Val("0" & cc_site) = 0 Then
                         If CDbl(ccbaud) = 0 Then ccbaud = 80
                         AxisManager.Instance.AddController(Controller(port_addr).IpAddress, CInt(ccbaud), port_addr, False)
                     Else
