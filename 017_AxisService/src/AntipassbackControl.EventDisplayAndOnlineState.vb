@@ -106,7 +106,6 @@ Partial Module AntipassbackControl
         Dim S As String, SQLd As String
         If RegRet = 0 Then RegRet = Region_Return(cnr)
         SQLd = SQLt
-        PreviousValue = CurrentValue
         S = ""
 
         ad = Clean_Str(ad)
@@ -142,6 +141,7 @@ Partial Module AntipassbackControl
                     S = S & "VALUES (" & RegRet & "," & SQLd & "," & t1 & ",'" & t & "','" & src & "','" & ad & "','" & dev & "','" & e & "','" & ed & "','" & n & "'," & lt & ") "
             End Select
         End If
+        PreviousValue = CurrentValue
         'make sure we actually did build a good SQL statement. The build my fail if the device type is not found
         If InStr(S, "VALUES") Then
             IS2_Lib.Write_EventAlarm(S, 0)
