@@ -43,7 +43,7 @@ Partial Module AntipassbackControl
             ' The LIKE pattern keeps only rows whose address starts with this driver's number and
             ' a dot. With Driver_ID 3 it matches "3.1" and "3.12" but not "31.1". Rows are handled
             ' in the order the query returns them.
-            .Open(SystemUtilities.IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%'"),, -1, -1)
+            .Open(SystemUtilities.IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%' order by id"),, -1, -1)
         End With
         Do Until rst.EOF
             ' The loop stops once gbl_errnum is above zero. It is cleared at the start so a value
@@ -362,8 +362,8 @@ LaDee:
                         ctrl_num = Val("0" & data(2))
                         triggersandmacros = New List(Of AxisTriggerAndMacro)
                         triggerlist = New AxisTriggerAndMacro
-                        ' v_stuff decides whether the list is sent at the end. The Area3 block
-                        ' does not set it, so its triggers go out only when a later block sets it.
+                        ' v_stuff decides whether the list is sent at the end. Each block that
+                        ' adds triggers sets it.
                         v_stuff = False
                         ' Existing triggers are cleared first, so the list built here replaces
                         ' those on the controller.
@@ -387,6 +387,7 @@ LaDee:
                             triggerlist.Door = 0
                             triggerlist.EventCodeTrigger = "IO008"
                             triggersandmacros.Add(triggerlist)
+                            v_stuff = True
                             AxisManager.Instance.ChangeIOMode(ctrl_num, 1, IS2000Common.Enums.IOType.InputAlwaysActive, True)
                         End If
                         db_readers = Val("0" & m_data.r_CNR("Area4", Driver_ID & "." & ctrl_num))

@@ -169,6 +169,10 @@ Namespace AxisService017
             AntipassbackControl.Exec_dbCMDs()
             Assert.True(AxisServiceTests.WaitFor(Function() linked("IO009 Door1 Trigger", "IO2High") And linked("IO009 Door1 Reset", "IO2Low") And linked("IO008 Door1 Trigger", "IO2High")),
                 String.Join(";", F.Devices(2).Seen))
+            ' A row 119 with only Area3 set (door 0 on output 2) sends door 0's triggers too.
+            AxisServiceTests.Sql("UPDATE controllers SET Area3 = 2, Area4 = 0 WHERE address = '1701.3'; INSERT INTO controller_commands (address, cmd) VALUES ('1701.3', '119 0 3')")
+            AntipassbackControl.Exec_dbCMDs()
+            Assert.True(AxisServiceTests.WaitFor(Function() linked("IO009 Door0 Trigger", "IO2High") And linked("IO008 Door0 Trigger", "IO2High")), String.Join(";", F.Devices(2).Seen))
         End Sub
 
         ' Two wrong PINs at reader 1, whose Event_Source is a reader of driver 1799: each sends its own 326 display file to that driver.
