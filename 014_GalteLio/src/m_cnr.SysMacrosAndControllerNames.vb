@@ -11,9 +11,10 @@ Partial Module m_cnr
     ''' query. Rows with other codes never load here. Nothing runs in stand-alone mode.
     ''' </summary>
     Sub Execute_SysMacro(ByVal m As Short, ByVal src As String)
-        ' Any failing step is logged and execution resumes at the next statement, so one bad row
-        ' does not stop the remaining rows.
+        ' Any failing step is logged; an error within a row skips the rest of that row, so one bad
+        ' row does not stop the remaining rows.
         On Error GoTo err_SysMacro
+        Dim rowBusy As Boolean = False
 
         Dim rs As Recordset
         Dim CMD As String = ""
@@ -42,6 +43,7 @@ Partial Module m_cnr
         Do While rs.EOF = False
             ' The loop stops as soon as db_err_proc reports a database error.
             If db_err_proc() Then Exit Do
+            rowBusy = True
 
             CMD = Val("0" & rs.Fields("command").Value)
             ' The description stays in p1 only for command 26, where it becomes the e-mail subject
@@ -233,6 +235,8 @@ Partial Module m_cnr
                     End If
 
             End Select
+NextRow:    rowBusy = False
+            If rs2 IsNot Nothing AndAlso rs2.State <> ADODB.ObjectStateEnum.adStateClosed Then rs2.Close()
             rs.MoveNext()
         Loop
         rs.Close()
@@ -241,7 +245,7 @@ Partial Module m_cnr
 err_SysMacro:
         errName = "err_SysMacro:  Command=" & CMD
         show_err("Execute_SysMacro:  " & Err.Description)
-        Resume Next
+        If rowBusy Then Resume NextRow Else Resume Next
     End Sub
     ''' <summary>
     ''' Errors are ignored, so on any failure the existing Description is left unchanged. cnr must

@@ -157,9 +157,10 @@ Partial Module AntipassbackControl
     ''' </summary>
     Public Sub Execute_SysMacro(ByVal m As Int16, ByVal src As String) ' get message from source controller, send it to the binded device
 
-        ' Any error is logged through L1 and execution resumes at the next statement, so a bad row
-        ' does not stop the remaining rows.
+        ' Any error is logged through L1; an error within a row skips the rest of that row, so a
+        ' bad row does not stop the remaining rows.
         On Error GoTo L1
+        Dim rowBusy As Boolean = False
         Dim sysmacro_cmd_rs As ADODB.Recordset
         Dim p As Int16
         Dim mess As String = ""
@@ -190,6 +191,7 @@ Partial Module AntipassbackControl
 
             Do While Not sysmacro_cmd_rs.EOF
                 If gbl_errnum > 0 Then Exit Do
+                rowBusy = True
                 ' Prefixing "0" makes a null or empty field read as 0 and leaves digits unchanged:
                 ' "19" becomes "019", and Val gives 19.
                 xcmd = Val((Chr(48) & sysmacro_cmd_rs.Fields("command").Value))
@@ -371,14 +373,16 @@ Partial Module AntipassbackControl
                             Call IS2_Lib.DynScrn_Req(mdriver, "005 " + mess + Right(Chr(48) + Chr(48) + Chr(48) + CStr(rel), 3), "")
                         End If
                 End Select
+NextRow:        rowBusy = False
+                If rs IsNot Nothing AndAlso rs.State <> ADODB.ObjectStateEnum.adStateClosed Then rs.Close()
                 sysmacro_cmd_rs.MoveNext()
             Loop
             sysmacro_cmd_rs.Close()
         End If
         Exit Sub
-' xcmd is recorded so the log names the failing command. Resume Next continues after the failing
-' statement.
-L1:     errName = "err_SysMacro: " & " Command=" & xcmd : Call show_err("Execute_SysMacro:  " & Err.Description) : Resume Next
+' xcmd is recorded so the log names the failing command. Within a row, execution resumes at the
+' next row; elsewhere Resume Next continues after the failing statement.
+L1:     errName = "err_SysMacro: " & " Command=" & xcmd : Call show_err("Execute_SysMacro:  " & Err.Description) : If rowBusy Then Resume NextRow Else Resume Next
 
     End Sub
 
