@@ -106,10 +106,10 @@ Public Class Service1
         AntipassbackControl.IP_Address = strIPAddress
 
 
-        ' Dir$ on a folder path returns its first file name. If the remote folder is missing or
-        ' has no files the result is empty, and End stops the whole process at once.
+        ' Dir$ on a folder path returns its first file name. If that is empty and the remote folder
+        ' is missing, End stops the whole process at once.
         LocalPath = Dir$(AntipassbackControl.RemotePath & "\")
-        If LocalPath = "" Then
+        If LocalPath = "" AndAlso Not Directory.Exists(AntipassbackControl.RemotePath) Then
             End
         End If
 
