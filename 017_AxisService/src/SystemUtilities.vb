@@ -38,8 +38,8 @@ Module SystemUtilities
         Public th32ParentProcessID As Integer
         Public pcPriClassBase As Integer
         Public dwFlags As Integer
-        <VBFixedString(260)> _
-        Public szexeFile As Char
+        <VBFixedString(260), Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=260)> _
+        Public szexeFile As String
     End Structure
     Public Structure PROCESS_INFORMATION
         Public hProcess As Integer
@@ -284,6 +284,7 @@ Module SystemUtilities
             End If
         End If
 proc_end:
+        On Error Resume Next
         ' Only denials are logged here. A grant was logged when the door was unlocked, so it is
         ' never logged twice.
         If l_result = "RO017" OrElse l_result = "RO003" OrElse l_result = "RO009" OrElse l_result = "RO005" Then
@@ -291,10 +292,10 @@ proc_end:
         End If
         Exit Sub
 proc_err:
-        ' Resume Next carries on from the statement after the failure, so the check continues with
-        ' whatever result it had reached.
+        ' Resume proc_end abandons the rest of the check and logs whatever denial result it had
+        ' reached.
         AntipassbackControl.show_err("Access_Control_Check:  " & Err.Description)
-        Resume Next
+        Resume proc_end
     End Sub
 
     ''' <summary>
@@ -424,8 +425,8 @@ proc_err:
     End Sub
 
     ''' <summary>
-    ''' Returns True when at least one acrg row exists for the group in region r. The query filters
-    ''' only on group and region.
+    ''' Returns True when at least one acrg row exists for the group in region r whose device address
+    ''' equals rdr.
     ''' </summary>
     Public Function Chk_ACRG(ByVal ACRG As Integer,
                              ByVal rdr As String,
@@ -443,13 +444,15 @@ proc_err:
         rs_acrg.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
         rs_acrg.LockType = ADODB.LockTypeEnum.adLockOptimistic
         rs_acrg.CursorLocation = ADODB.CursorLocationEnum.adUseClient
-        rs_acrg.Open(IS2_Lib.TSQL("select * from acrg where acrg_id = " & CStr(ACRG) & " and region_id = " & CStr(r)))
+        Dim cmd_acrg As New ADODB.Command
+        cmd_acrg.ActiveConnection = AntipassbackControl.DB_Hardware
+        cmd_acrg.CommandText = IS2_Lib.TSQL("select * from acrg where acrg_id = " & CStr(ACRG) & " and region_id = " & CStr(r) & " and device_address = ?")
+        cmd_acrg.Parameters.Append(cmd_acrg.CreateParameter("", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 50, rdr))
+        rs_acrg.Open(cmd_acrg)
 
-        If Not rs_acrg.EOF Then
-            Chk_ACRG = True
-        Else
-            Chk_ACRG = False
-        End If
+        ' A failed query leaves the result False, because the failing test is skipped.
+        Chk_ACRG = False
+        Chk_ACRG = Not rs_acrg.EOF
         rs_acrg.Close()
 
     End Function
@@ -490,6 +493,7 @@ proc_err:
         While Not rs_sch.EOF
             ' If the database reports an error, the function leaves at once and returns False.
             If AntipassbackControl.db_err_proc() Then
+                rs_sch.Close()
                 Exit Function
             End If
             Holiday_Duration = CShort(rs_sch.Fields("holiday_duration").Value)
@@ -526,6 +530,7 @@ Found_Holiday:
             Case 8 '"Holiday"
                 dow = "Holiday"
         End Select
+        rs_sch.Close()
         rs_sch = New ADODB.Recordset
         rs_sch.ActiveConnection = AntipassbackControl.DB_Access
         rs_sch.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -596,6 +601,7 @@ proc_err:
         AntipassbackControl.gbl_errnum = 0
         While Not rs_sch.EOF
             If AntipassbackControl.db_err_proc() Then
+                rs_sch.Close()
                 Exit Function
             End If
             Holiday_Duration = CShort(rs_sch.Fields("holiday_duration").Value)
@@ -628,6 +634,7 @@ Found_Holiday:
             Case 8 '"Holiday"
                 dow = "Holiday"
         End Select
+        rs_sch.Close()
         rs_sch = New ADODB.Recordset
         rs_sch.ActiveConnection = AntipassbackControl.DB_Access
         rs_sch.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
