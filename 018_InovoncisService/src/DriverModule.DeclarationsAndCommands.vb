@@ -107,9 +107,9 @@ Partial Module DriverModule
                 Select Case Controller(Units).Status
                     Case 0, 2
 
-                        FileCopy(LocalPath & "\Commands\" & Comnd, LocalPath & "\CBuffer\" & Comnd)
-
-                        Kill(LocalPath & "\Commands\" & Comnd)
+                        If CopyCommandFile(LocalPath & "\Commands\" & Comnd, LocalPath & "\CBuffer\" & Comnd) Then
+                            Kill(LocalPath & "\Commands\" & Comnd)
+                        End If
                         Exec_Flag = False
                         Exit Sub
 
@@ -127,7 +127,10 @@ Partial Module DriverModule
             Create = 1
             ' The file is moved out of Commands before it is read, so the next Dir scan cannot
             ' pick it up again.
-            FileCopy(LocalPath & "\Commands\" & Comnd, LocalPath & "\" & Comnd)
+            If Not CopyCommandFile(LocalPath & "\Commands\" & Comnd, LocalPath & "\" & Comnd) Then
+                Exec_Flag = False
+                Exit Sub
+            End If
             Kill(LocalPath & "\Commands\" & Comnd)
             FileRead = True
 
@@ -361,5 +364,14 @@ err_exec_cmds:
             Resume Next
         End If
     End Sub
+
+    Private Function CopyCommandFile(ByVal src As String, ByVal dest As String) As Boolean
+        Try
+            FileCopy(src, dest)
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
 #End Region
 End Module
