@@ -28,7 +28,8 @@ Partial Module DriverModule
         rs.CursorType = CursorTypeEnum.adOpenForwardOnly
         rs.LockType = LockTypeEnum.adLockOptimistic
         rs.CursorLocation = CursorLocationEnum.adUseClient
-        rs.Open(SystemBridge.IS2_Lib.tsql("select * from controller_commands where address like '" & Driver_ID & ".%'"))
+        rs.Open(SystemBridge.IS2_Lib.tsql("select * from controller_commands where address like '" & Driver_ID & ".%' order by id"))
+        If rs.State = ObjectStateEnum.adStateClosed Then Exit Sub
 
         Do While Not rs.EOF
             line = Trim("" & rs.Fields("cmd").Value)
@@ -199,7 +200,11 @@ err_exec_DBcmds:
 
                 gbl_errnum = 0
                 If Not rs2.EOF Then
-                    If db_err_proc() Then Exit Function
+                    If db_err_proc() Then
+                        rs1.Close()
+                        rs2.Close()
+                        Exit Function
+                    End If
                     ' The schedule comes from the ACL row (rs1), not from the reader-group row.
                     isok = Val("0" & rs1.Fields("time_schedule").Value)
                     ACL_Check = isok
