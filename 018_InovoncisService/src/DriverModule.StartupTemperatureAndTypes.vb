@@ -377,14 +377,15 @@ err_request_io:
     ''' <summary>
     ''' Entries 0 to 140 are scanned for the first resistance below r, and the temperature of the
     ''' entry before it is returned. For example, with gRes(3)=1200, gRes(4)=1100 and r=1150, the
-    ''' result is gTemp(3). If no entry is below r, the result is "".
+    ''' result is gTemp(3). If gRes(0) is already below r, gTemp(0) is returned. If no entry is
+    ''' below r, the result is "".
     ''' </summary>
     Public Function Ret_cTemp(ByVal r As Double) As String
         Dim i As Integer
         Ret_cTemp = ""
         For i = 0 To 140
             If r > gRes(i) Then
-                Ret_cTemp = gTemp(i - 1)
+                Ret_cTemp = gTemp(Max(i - 1, 0))
                 Exit For
             End If
         Next i
@@ -403,6 +404,7 @@ err_request_io:
         Dim xfile As String = CStr(SystemBridge.IS2_Lib.LocalPath & "\Drivers\27000.dll")
         If File.Exists(xfile) Then
             sr = New StreamReader(xfile)
+            Using sr
             i = 0
             Do While sr.Peek() <> -1
                 B = sr.ReadLine()
@@ -411,6 +413,7 @@ err_request_io:
                 gRes(i) = Val("0" & A(1))
                 i += 1
             Loop
+            End Using
         Else
         End If
     End Sub

@@ -47,6 +47,11 @@ Namespace InovoncisService018
             Dim logged = Directory.GetFiles(dir & "/Events", "*.evn").Select(Function(f) CStr(SystemBridge.IS2_Lib.xKeyShow(File.ReadAllText(f), "IMY"))).ToList()
             Assert.Contains(logged, Function(l) l.Contains("271.0.5.I1") And l.Contains("SE015"))
             Assert.DoesNotContain(logged, Function(l) l.Contains("271.0.6.I1"))
+
+            ' A second-input resistance above the first table entry reads as that entry's temperature.
+            DriverModule.gTemp(0) = -40 : DriverModule.gRes(0) = 10000
+            Reading("40976", 1, "20000")
+            Assert.Contains("6=1;6;40976;Cellar;21.5000    -40", File.ReadAllText(dir & "/Status/Driver"))
         End Sub
     End Class
 End Namespace
