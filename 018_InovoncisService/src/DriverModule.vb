@@ -178,7 +178,7 @@ Partial Module DriverModule
                         p = Mid(Left(act_info, ppv - 1), pp + 1)
                         ' Rows whose unit is this driver itself are skipped; requests go only to
                         ' other drivers' folders under RemotePath\Drivers.
-                        If Driver_ID <> CDbl(asset_cntl_unit) Then
+                        If ppv > 0 AndAlso IsNumeric(asset_cntl_unit) AndAlso Driver_ID <> CDbl(asset_cntl_unit) Then
                             asset_cntl_unit = RemotePath & "\Drivers\" & asset_cntl_unit
                             ' property1 fills the 5-digit value field of the on command; off sends
                             ' zeros there.
@@ -209,7 +209,7 @@ Partial Module DriverModule
                         asset_cntl_unit = act_info
                         pp = InStr(asset_cntl_unit, ".")
                         asset_cntl_unit = Left(asset_cntl_unit, pp - 1)
-                        If Driver_ID <> CDbl(asset_cntl_unit) Then
+                        If IsNumeric(asset_cntl_unit) AndAlso InStr(pp + 1, act_info, ".") > 0 AndAlso Driver_ID <> CDbl(asset_cntl_unit) Then
                             ppv = InStr(pp + 1, act_info, ".")
                             p = Mid(Left(act_info, ppv - 1), pp + 1)
                             ' The last character of the address is placed in the command as a
@@ -338,7 +338,7 @@ Partial Module DriverModule
                         asset_cntl_unit = Left(asset_cntl_unit, pp - 1)
                         ppv = InStr(pp + 1, act_info, ".")
                         p = Mid(Left(act_info, ppv - 1), pp + 1)
-                        If Driver_ID <> CDbl(asset_cntl_unit) Then
+                        If ppv > 0 AndAlso IsNumeric(asset_cntl_unit) AndAlso Driver_ID <> CDbl(asset_cntl_unit) Then
                             asset_cntl_unit = RemotePath & "\Drivers\" & asset_cntl_unit
                             ' The message goes in unpadded, so its length decides where the
                             ' 3-digit p field lands.
