@@ -196,8 +196,9 @@ Public Class Service1
                 Driver_Info.Close()
 
                 DriverModule.Add_List("Database Error:  Couldn't find a driver associated to this computer name. ")
-                ' START_UP does not return here, so the remaining steps still run after Shutdown.
+                ' START_UP returns here, so the remaining steps do not run after Shutdown.
                 DriverModule.Shutdown()
+                Exit Sub
 
 
             End If
