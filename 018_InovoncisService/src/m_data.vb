@@ -127,6 +127,7 @@ Module m_data
         End If
         Exit Function
 L13:
+        errName = "err_R_Card"
         show_err(errName & ":  " & Err.Description)
         Resume Next
     End Function
