@@ -325,7 +325,7 @@ WR_Err:
 					End If
 				Next 
 				For dayIndex = 1 To 7
-					If Weekday(CDate("4/" & dayIndex & "/" & p_date), FirstDayOfWeek.Sunday) = 1 Then
+					If Weekday(CDate("4/" & dayIndex & "/" & (p_date + 1)), FirstDayOfWeek.Sunday) = 1 Then
 						UD_Flag = dayIndex
 						Exit For
 					End If
@@ -369,7 +369,7 @@ WR_Err:
 				ds = CStr(p_date) & " 4 " & CStr(StartDay) & " 2 0 0 " & CStr(p_date) & " 9 " & CStr(UD_Flag) & " 1 0 0"
 			Case Else
 				' Any other dsm returns this fixed rule string.
-				ds = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+				ds = "1980 1 1 1 0 0 1980 12 1 1 0 0"
 		End Select
 		DaylightSaving = ds
 	End Function

@@ -151,7 +151,7 @@ Err_Handler:
                     End If
                 Next
                 For F = 1 To 7
-                    If Weekday(CDate("4/" & F & "/" & L), FirstDayOfWeek.Sunday) = 1 Then
+                    If Weekday(CDate("4/" & F & "/" & (L + 1)), FirstDayOfWeek.Sunday) = 1 Then
                         DSEnd = F
                         Exit For
                     End If
@@ -191,7 +191,7 @@ Err_Handler:
                 DSLine = L & " 4 " & DSStart & " 2 0 0 " & L & " 9 " & DSEnd & " 1 0 0"
             Case Else
                 ' Any other dsm gives this fixed 1980 line.
-                DSLine = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                DSLine = "1980 1 1 1 0 0 1980 12 1 1 0 0"
         End Select
         DaylightSaving = DSLine
     End Function

@@ -72,11 +72,14 @@ Set_ConneX_Error:
     ''' </summary>
     Sub Send_Data(ByVal strMsg As String)
         Dim Client As New System.Net.Sockets.TcpClient()
-        Client.Connect(Web_IP, CInt(SDK_Port))
-        Dim NetStream As NetworkStream = Client.GetStream()
-        Dim Msg() As [Byte] = System.Text.Encoding.ASCII.GetBytes(strMsg)
-        NetStream.Write(Msg, 0, Msg.Length)
-        Client.Close()
+        Try
+            Client.Connect(Web_IP, CInt(SDK_Port))
+            Dim NetStream As NetworkStream = Client.GetStream()
+            Dim Msg() As [Byte] = System.Text.Encoding.ASCII.GetBytes(strMsg)
+            NetStream.Write(Msg, 0, Msg.Length)
+        Finally
+            Client.Close()
+        End Try
     End Sub
 
     Sub Write_Info(ByRef APPname As String, ByVal fld As String, ByVal dta As String, ByVal DB As String)
@@ -152,7 +155,7 @@ WriteInfo_err:
                             End If
                         Next
                         For i = 1 To 7
-                            If Weekday(CDate("4/" & i & "/" & Y), FirstDayOfWeek.Sunday) = 1 Then
+                            If Weekday(CDate("4/" & i & "/" & (Y + 1)), FirstDayOfWeek.Sunday) = 1 Then
                                 s_end = i
                                 Exit For
                             End If
@@ -189,7 +192,7 @@ WriteInfo_err:
                         Next
                         ret_dst = Y & " 4 " & s_start & " 2 0 0 " & Y & " 9 " & s_end & " 1 0 0"
                     Case Else
-                        ret_dst = "1980 1 1 1 0 0 1980 12 1 1 1 0 0"
+                        ret_dst = "1980 1 1 1 0 0 1980 12 1 1 0 0"
                 End Select
         End Select
         Return ret_dst

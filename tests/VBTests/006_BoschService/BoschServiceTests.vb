@@ -109,6 +109,21 @@ Namespace BoschService006
         End Sub
 
         <Fact>
+        Public Sub HighOutputEventOfAD7412PanelGoesToTheControllerOutputGroup()
+            Dim panel = Started.Value
+            Dim old = m_cnr.Controller(1).PanelType
+            m_cnr.Controller(1).PanelType = DalteDor.Enums.BoschPanelType.D7412GV4
+            Try
+                ' p1 (5) is an event field, not the controller number; output 260 is ".0.O9" on this panel type.
+                Dim adr As String = "1106.1", pt As String = ""
+                m_cnr.Translate_Event_New(adr, pt, "BH040", "", "0", "5", "", "260")
+                Assert.Equal("1106.1.0.O9", adr)
+            Finally
+                m_cnr.Controller(1).PanelType = old
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub CommandFileForAnOfflineControllerIsKeptInTheBuffer()
             Dim panel = Started.Value
             File.WriteAllText((m_cnr.LocalPath & "\Commands\cmd_D.009").Replace("\", "/"), "325 9 2" & vbCrLf)
