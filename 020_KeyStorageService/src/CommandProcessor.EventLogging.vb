@@ -303,7 +303,7 @@ Partial Module CommandProcessor
                             ' If gbl_errnum becomes nonzero during the loop, the remaining macros
                             ' are skipped.
                             gbl_errnum = 0
-                            While Not rs_wallet.EOF
+                            While rs_wallet.State = ADODB.ObjectStateEnum.adStateOpen AndAlso Not rs_wallet.EOF
                                 If gbl_errnum > 0 Then Exit While
                                 paosSubID = rs_wallet.Fields("time_schedule").Value
                                 pid = rs_wallet.Fields("macro_id").Value
