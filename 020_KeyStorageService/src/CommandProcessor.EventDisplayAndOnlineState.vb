@@ -22,6 +22,7 @@ Partial Module CommandProcessor
         mrs.Fields(mField).Value = mValue
         mrs.Fields("last_updated").Value = dt
         mrs.Update()
+        mrs.Close()
         Exit Sub
 
 err_Add_or_Update:
@@ -433,6 +434,7 @@ err_Add_Event_Type:
                     rsg.Open(IS2_Lib.TSQL("select * from acrg where acrg_id = " & g & " and device_address like '" & Replace(cnr, "'", "''") & ".%.A%' and region_id = " & r))
                     If rsg.EOF = False Then
                         Check_ACLKeys = True
+                        rsg.Close()
                         Exit Do
                     Else
                         rsg.Close()
