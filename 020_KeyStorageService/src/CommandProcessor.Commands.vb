@@ -134,8 +134,9 @@ Partial Module CommandProcessor
             If allowControllerBypass Then
                 Select Case Controller(c_num).Status
                     Case 0, 2
-                        FileCopy(LocalPath & "\Commands\" & FileName, LocalPath & "\CBuffer\" & FileName)
-                        Kill(LocalPath & "\Commands\" & FileName)
+                        If CopyCommandFile(LocalPath & "\Commands\" & FileName, LocalPath & "\CBuffer\" & FileName) Then
+                            Kill(LocalPath & "\Commands\" & FileName)
+                        End If
                         Exec_Flag = False
                         Exit Sub
                     Case 1
@@ -149,7 +150,10 @@ Partial Module CommandProcessor
             End If
             ' The file is moved out of Commands before it is read, so a later call cannot pick it
             ' up a second time.
-            FileCopy(LocalPath & "\Commands\" & FileName, LocalPath & "\" & FileName)
+            If Not CopyCommandFile(LocalPath & "\Commands\" & FileName, LocalPath & "\" & FileName) Then
+                Exec_Flag = False
+                Exit Sub
+            End If
             Kill(LocalPath & "\Commands\" & FileName)
 
             FileRead = True
@@ -167,7 +171,7 @@ Partial Module CommandProcessor
                     Kill(LocalPath & "\" & FileName)
                     Exit Sub
                 End If
-                Input(FileNum, FileInput)
+                FileInput = LineInput(FileNum)
                 FileInput = Trim(FileInput)
                 Add_List("Received Command " & FileInput)
 
@@ -421,11 +425,22 @@ Partial Module CommandProcessor
                                                         Else
                                                             user.IsActive = False
                                                         End If
-                                                        user_list.Add(user)
                                                     End If
                                                 End If
                                                 pass = pass + 1
                                             Loop
+                                            If add_users Then user_list.Add(user)
+                                            ' Outside a full download each card is applied as its line is read:
+                                            ' removed when no group qualified, added or modified when one did.
+                                            If Not fullDown Then
+                                                If Not add_users Then
+                                                    Dim rmvUsrs As List(Of String) = New List(Of String)
+                                                    rmvUsrs.Add("t" & card_add)
+                                                    KeySystemsInterface.KeySystemManager.Instance.RemoveUsers(c_num, rmvUsrs)
+                                                Else
+                                                    KeySystemsInterface.KeySystemManager.Instance.AddOrModifyUser(c_num, user)
+                                                End If
+                                            End If
                                         End If
                                     End If
                                 Case 2305
@@ -517,23 +532,12 @@ errout:
             End If
 
             If add_access Then
-                Dim usrs As List(Of String)
                 add_access = False
-                ' A full download sends every collected user in one call. Otherwise only the last
-                ' card in the file is applied: it is removed when no group qualified, and added or
-                ' modified when at least one did.
+                ' A full download sends every collected user in one call. Otherwise each card
+                ' was already applied as its line was read.
                 If fullDown Then
                     fullDown = False
                     KeySystemsInterface.KeySystemManager.Instance.FullDownloadUsers(c_num, user_list)
-                Else
-                    If Not add_users Then
-                        usrs = New List(Of String)
-                        usrs.Add("t" & card_add)
-                        KeySystemsInterface.KeySystemManager.Instance.RemoveUsers(c_num, usrs)
-                    Else
-                        KeySystemsInterface.KeySystemManager.Instance.AddOrModifyUser(c_num, user)
-                    End If
-
                 End If
 
             End If
@@ -561,4 +565,13 @@ err_exec_cmds:
             Resume Next
         End If
     End Sub
+
+    Private Function CopyCommandFile(ByVal src As String, ByVal dest As String) As Boolean
+        Try
+            FileCopy(src, dest)
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
 End Module
