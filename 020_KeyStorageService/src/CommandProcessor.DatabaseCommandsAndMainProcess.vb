@@ -40,7 +40,8 @@ Partial Module CommandProcessor
 
             ' Only commands whose address begins with this driver's ID and a dot are read;
             ' with Driver_ID 3 this matches "3.12" but not "31.2".
-            .Open(SystemApi.IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%'"))
+            .Open(SystemApi.IS2_Lib.TSQL("select * from controller_commands where address like '" & Driver_ID & ".%' order by id"))
+            If DBcmd_rec.State = ADODB.ObjectStateEnum.adStateClosed Then Exit Sub
 
             Do While Not DBcmd_rec.EOF
 
@@ -361,6 +362,8 @@ err_exec_DBcmds:
                         gbl_errnum = 0
                         If Not .EOF Then
                             If db_err_proc() Then
+                                t_rec.Close()
+                                s_rec.Close()
                                 Exit Function
                             End If
                             ' The schedule comes from the current ACL row in t_rec, not from
