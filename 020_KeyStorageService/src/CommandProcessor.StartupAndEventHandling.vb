@@ -271,6 +271,7 @@ err_request_io:
         Dim y As UInteger
         Dim name As String
         SyncLock (_eventLock)
+            If _eventProcessing Then Return
             _eventProcessing = True
         End SyncLock
         Try
@@ -278,8 +279,9 @@ err_request_io:
             ' for the duration of (potential multiple) calls to AddEvent.  By enclosing the Dequeue in a lock and only 
             ' reading one value at a time for processing (in a separate lock), we ensure that each lock object is 
             ' available for adding new events the whole time we're processing existing events.
-            While _eventQueue.Any()
+            While True
                 SyncLock (_eventLock)
+                    If Not _eventQueue.Any() Then Exit While
                     kmEvent = _eventQueue.Dequeue()
                 End SyncLock
 
