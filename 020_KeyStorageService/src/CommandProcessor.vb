@@ -123,6 +123,7 @@ Partial Module CommandProcessor
     Public Sub Execute_SysMacro(ByVal m As Short, ByVal src As String)
         On Error GoTo err_SysMacro
         Dim cmdval As String = ""
+        Dim rowFailed As Boolean = False
         ' Macros run only when StandAlone_Mode is 0; otherwise the call does nothing.
         If StandAlone_Mode = 0 Then
             Dim Macro_Value As Short
@@ -151,6 +152,7 @@ Partial Module CommandProcessor
                     ' The loop stops early once gbl_errnum is above zero; it is reset to zero
                     ' right after the query opens.
                     If gbl_errnum > 0 Then Exit Do
+                    rowFailed = False
                     ' Prefixing "0" makes a null or empty field evaluate to 0 instead of raising
                     ' an error.
                     cmdval = CStr(Val("0" & .Fields("command").Value))
@@ -170,6 +172,7 @@ Partial Module CommandProcessor
                             Macro_Value = CShort(Mid(Left(DU, Prop_Num - 1), dot + 1))
                             ' A request is only queued when the target driver is not this one.
                             If Driver_ID <> CDbl(MD1) Then
+                                If rowFailed Then GoTo next_row
                                 MD1 = RemotePath & "\Drivers\" & MD1
                                 Prop_Num = CShort(.Fields("property1").Value)
                                 Select Case cmdval
@@ -204,6 +207,7 @@ Partial Module CommandProcessor
                                 ' The last character of the address must be a digit, because it is
                                 ' converted directly.
                                 Macro = CShort(Right(DU, 1))
+                                If rowFailed Then GoTo next_row
                                 MD1 = RemotePath & "\Drivers\" & MD1
                                 Prop_Num = CShort(Val("0" & .Fields("property3").Value))
                                 ' A nonzero property3 becomes 1, so that field is always a single
@@ -334,12 +338,14 @@ Partial Module CommandProcessor
                             Prop_Num = InStr(dot + 1, DU, ".")
                             Macro_Value = CShort(Mid(Left(DU, Prop_Num - 1), dot + 1))
                             If Driver_ID <> CDbl(MD1) Then
+                                If rowFailed Then GoTo next_row
                                 MD1 = RemotePath & "\Drivers\" & MD1
                                 ' The stored message is sent as is, directly ahead of the
                                 ' three-digit value.
                                 SystemApi.IS2_Lib.DynScrn_Req(MD1, "005 " & tmp & Right("000" & CStr(Macro_Value), 3), "")
                             End If
                     End Select
+next_row:
                     .MoveNext()
                 Loop
                 .Close()
@@ -351,8 +357,10 @@ err_SysMacro:
         errName = "err_SysMacro:  Command=" & cmdval
         show_err("Execute_SysMacro:  " & Err.Description)
 
-        ' Execution picks up at the statement after the one that failed, so a bad row skips only
-        ' that step and the loop goes on to the next macro row.
+        ' Execution picks up at the statement after the one that failed. A row whose address
+        ' fails to parse sends no driver request. show_err has set gbl_errnum, so the loop
+        ' then stops before the next macro row.
+        rowFailed = True
         Resume Next
     End Sub
 
