@@ -301,9 +301,10 @@ err_Start_UP:
         Try
             Dim libPath As String
 
-            ' The fallback key is read only when the first key exists with an empty value. A
-            ' missing first key throws, and the Catch returns Nothing.
-            libPath = My.Computer.Registry.LocalMachine.OpenSubKey("Software\\JALBELIX Corporation\\IS2000\\OS\\").GetValue("LocalPath")
+            ' The fallback key is read when the first key is missing or its value is empty. A
+            ' missing fallback key throws, and the Catch returns Nothing.
+            Dim osKey As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\\JALBELIX Corporation\\IS2000\\OS\\")
+            If osKey IsNot Nothing Then libPath = osKey.GetValue("LocalPath")
             If libPath = "" Then
                 libPath = My.Computer.Registry.LocalMachine.OpenSubKey("Software\\JALBELIX Corporation\\IS1001\\OS\\").GetValue("LocalPath")
             End If
