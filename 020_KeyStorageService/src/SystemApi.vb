@@ -70,7 +70,7 @@ Module SystemApi
         Dim pcPriClassBase As Integer
         Dim dwFlags As Integer
 
-        <VBFixedString(260)> Dim szexeFile As Char
+        <VBFixedString(260), System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=260)> Dim szexeFile As String
     End Structure
 
     Structure Feature_Code
@@ -243,6 +243,7 @@ Module SystemApi
         gbl_errnum = 0
         Do Until rs.EOF
             If db_err_proc() Then
+                rs.Close()
                 Return rtn
             End If
             Tot_days = rs.Fields("holiday_duration").Value
@@ -259,6 +260,7 @@ Module SystemApi
             Next
             rs.MoveNext()
         Loop
+        rs.Close()
         Select Case daycode
             Case 1
                 b = "Sunday"
@@ -384,6 +386,7 @@ Err_Write_Config:
         Read_Config = rtn
         Exit Function
 Err_Read_Config:
+        rtn = "ERROR"
         Read_Config = "ERROR"
         Resume Next
     End Function
@@ -398,6 +401,7 @@ Err_Read_Config:
         Read_Config2 = rtn
         Exit Function
 Err_Read_Config2:
+        rtn = "ERROR"
         Read_Config2 = "ERROR"
         Resume Next
     End Function
