@@ -58,6 +58,8 @@ Module m_data
         Exit Function
 
 err_r_CredID:
+        errName = "err_r_CredID"
+        show_err(errName & ":  " & Err.Description)
         Resume Next
     End Function
 
