@@ -44,14 +44,14 @@ Module modConv
 	Private Digits(35) As String
 	
 	Public Function Dec2Bin(ByVal InputData As String) As String
-		' Errors are skipped and execution continues, so non-numeric input that CDbl cannot read
+		' Errors are skipped and execution continues, so non-numeric input that CDec cannot read
 		' can end with a partial or empty result.
 		On Error Resume Next
 		' Make sure there is at least 1 Value in InputData
 
 		Dim TempData As String
 		Dim index As Short
-		Dim DecInput As Double
+		Dim DecInput As Decimal
 		Dim OutputData As String
 		Dim DecOutput As String
 		Dim TempString As String
@@ -75,20 +75,22 @@ Module modConv
 		End Select
 
 		TempData = "" 'Set TempData to blank string
-		DecInput = CDbl(InputData) 'Make sure DecInput is numeric
-		' Each halving of an odd value leaves .5, which shows up as a separator in its text. For
+		Err.Clear()
+		DecInput = CDec(InputData) 'Make sure DecInput is numeric
+		If Err.Number <> 0 Then Exit Function
+		' Each halving of an odd value leaves .5, a fraction. For
 		' 13: 6.5 gives 1, then 6 gives 0, 3 gives 1 and 1 gives 1, collecting "1011".
 		Do 'Start Loop
 			DecInput = DecInput / 2 'Take DecInput and divide it by two
-			'If DecInput = x.5 then there is a separator in it
-			Select Case (InStr(1, DecInput.ToString(), DEFAULT_SEPARATOR, CompareMethod.Binary) Or InStr(1, DecInput.ToString(), COMMA_SEPARATOR, CompareMethod.Binary)) <> 0
+			'If DecInput = x.5 then it is not a whole number
+			Select Case DecInput <> Decimal.Truncate(DecInput)
 				Case True 'We got a remainder so add a 1 to binary
 					'digit TempData
 					TempData = TempData & "1" 'Add to TempData a value of 1
 					' Maths to take the remainder make up and subtract
 					'that value from DecInput to make sure we don't
 					'end up with a number of 1.5 later.
-					DecInput = DecInput - 0.5
+					DecInput = DecInput - 0.5D
 					If DecInput < 1 Then Exit Do
 				Case False
 					TempData = TempData & "0"
@@ -486,7 +488,7 @@ Module modConv
 			If i <= Len(Word) - DecarPos And i >= Len(Word) - DecarPos - Len(Separator) + 1 Then
 				'Plug to skip '.'
 				RemovedSize = CShort(RemovedSize - 1)
-			Else
+			ElseIf DecarShift + i + RemovedSize >= 0 Then
 				' Convert and write down next digit in numeric form,
 				' starting from the least significant one
 				INum(CShort(DecarShift + i + RemovedSize)) = Number(Microsoft.VisualBasic.Left(Microsoft.VisualBasic.Right(Word, i + 1), 1), IBase)
