@@ -288,9 +288,6 @@ ErrorSub:
         Dim h As RegistryKey
         Dim key As String
         Dim key2 As String
-        Dim vname As String
-        Dim regValue As Object
-        Dim subnames() As String
         Dim oemIndex As Short
 
         'reset the key for the product version
@@ -321,39 +318,32 @@ ErrorSub:
 
                 '############################ HKEY_LOCAL_MACHINE
                 h = Registry.LocalMachine
-                ' OpenSubKey returns Nothing for a missing key, so a missing source group is
-                ' skipped.
-                Using src As RegistryKey = h.OpenSubKey(key)
-                    If src IsNot Nothing Then
-                        subnames = src.GetValueNames()
-                        Using dst As RegistryKey = h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2)
-                            For Each vname In subnames
-                                ' Values are written back to DraroNex with their registry type.
-                                regValue = src.GetValue(vname, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
-                                dst.SetValue(vname, regValue, src.GetValueKind(vname))
-                            Next
-                        End Using
-                    End If
-                End Using
+                CopyRegistryGroup(h, key, key2)
 
                 '############################ HKEY_CURRENT_USER
                 h = Registry.CurrentUser
-                Using src As RegistryKey = h.OpenSubKey(key)
-                    If src IsNot Nothing Then
-                        subnames = src.GetValueNames()
-                        Using dst As RegistryKey = h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2)
-                            For Each vname In subnames
-                                regValue = src.GetValue(vname, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
-                                dst.SetValue(vname, regValue, src.GetValueKind(vname))
-                            Next
-                        End Using
-                    End If
-                End Using
+                CopyRegistryGroup(h, key, key2)
             Next
 
             PutRegistryString("HKEY_LOCAL_MACHINE\SOFTWARE\JALBELIX Corporation\DraroNex\OS", "ProductName", "DraroNex")
             PutRegistryString("HKEY_CURRENT_USER\SOFTWARE\JALBELIX Corporation\DraroNex\OS", "ProductName", "DraroNex")
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Copies the values of group key in hive h to key2 under the JALBELIX key, each with its
+    ''' registry type. OpenSubKey returns Nothing for a missing key, so a missing group is skipped.
+    ''' </summary>
+    Private Sub CopyRegistryGroup(ByVal h As RegistryKey, ByVal key As String, ByVal key2 As String)
+        Using src As RegistryKey = h.OpenSubKey(key)
+            If src IsNot Nothing Then
+                Using dst As RegistryKey = h.CreateSubKey("SOFTWARE\JALBELIX Corporation\" & key2)
+                    For Each vname As String In src.GetValueNames()
+                        dst.SetValue(vname, src.GetValue(vname, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames), src.GetValueKind(vname))
+                    Next
+                End Using
+            End If
+        End Using
     End Sub
 
     ''' <summary>
