@@ -241,7 +241,7 @@ Partial Public Class LibFunctions
 
             .Close()
         End With
-        If Not Rs2 Is Nothing AndAlso Rs2.State <> ObjectStateEnum.adStateClosed Then Rs2.Close()
+        CloseOpenRecordsets(Rs2)
         Call hide_ani()
         DLMeter_MSG = ""
         Exit Sub

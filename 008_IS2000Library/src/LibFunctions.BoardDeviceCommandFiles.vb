@@ -690,6 +690,9 @@ l41:
         Resume Next
     End Sub
 
+    ''' <summary>
+    ''' Closes each of the recordsets that is set and open.
+    ''' </summary>
     Private Sub CloseOpenRecordsets(ByVal ParamArray sets() As ADODB.Recordset)
         For Each r As ADODB.Recordset In sets
             If r IsNot Nothing AndAlso r.State <> ADODB.ObjectStateEnum.adStateClosed Then

@@ -64,7 +64,7 @@ Partial Public Class LibFunctions
 
             If db_err_proc() Then
                 DLMeter_MSG = ""
-                CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
+                CloseOpenRecordsets(rs_regions, rs_holidays, rs_controllers)
                 hide_ani()
                 Exit Sub
             End If
@@ -74,7 +74,7 @@ Partial Public Class LibFunctions
             Array.Clear(Holiday_End, 0, Holiday_End.Length)
             Array.Clear(Holiday_Span, 0, Holiday_Span.Length)
 
-            CloseHolidayRecordsets(rs_holidays)
+            CloseOpenRecordsets(rs_holidays)
             rs_holidays = New ADODB.Recordset
             rs_holidays.ActiveConnection = DB_Access
             rs_holidays.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -97,7 +97,7 @@ Partial Public Class LibFunctions
                 While Not rs_holidays.EOF
                     If db_err_proc() Then
                         DLMeter_MSG = ""
-                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
+                        CloseOpenRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
@@ -157,13 +157,13 @@ Partial Public Class LibFunctions
                     If Cancel_Flag Then
                         Cancel_All()
                         Cancel_Download = True
-                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
+                        CloseOpenRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
                 End While
 
-                CloseHolidayRecordsets(rs_controllers)
+                CloseOpenRecordsets(rs_controllers)
                 rs_controllers = New ADODB.Recordset
                 rs_controllers.ActiveConnection = DB_Hardware
                 rs_controllers.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -180,7 +180,7 @@ Partial Public Class LibFunctions
                 While Not rs_controllers.EOF
                     If db_err_proc() Then
                         DLMeter_MSG = ""
-                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
+                        CloseOpenRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
@@ -255,7 +255,7 @@ skip_region:
                     If Cancel_Flag Then
                         Cancel_All()
                         Cancel_Download = True
-                        CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
+                        CloseOpenRecordsets(rs_regions, rs_holidays, rs_controllers)
                         hide_ani()
                         Exit Sub
                     End If
@@ -270,15 +270,15 @@ skip_region:
             If Cancel_Flag Then
                 Cancel_All()
                 Cancel_Download = True
-                CloseHolidayRecordsets(rs_regions, rs_holidays, rs_controllers)
+                CloseOpenRecordsets(rs_regions, rs_holidays, rs_controllers)
                 hide_ani()
                 Exit Sub
             End If
         Loop
 
-        CloseHolidayRecordsets(rs_holidays)
+        CloseOpenRecordsets(rs_holidays)
         rs_regions.Close()
-        CloseHolidayRecordsets(rs_controllers)
+        CloseOpenRecordsets(rs_controllers)
         DLMeter_MSG = ""
         Erase hol_list
 
@@ -289,14 +289,6 @@ skip_region:
 DbErrorHandler:
         SHOW_ERR(Err.Number, Err.Description)
         Resume Next
-    End Sub
-
-    Private Sub CloseHolidayRecordsets(ByVal ParamArray rs_list() As ADODB.Recordset)
-        For Each rs_item As ADODB.Recordset In rs_list
-            If Not rs_item Is Nothing Then
-                If (rs_item.State And ADODB.ObjectStateEnum.adStateOpen) <> 0 Then rs_item.Close()
-            End If
-        Next
     End Sub
 
 End Class

@@ -56,7 +56,7 @@ Partial Public Class LibFunctions
             ' Val("0" & field) turns a null or empty field into 0 instead of raising an error.
             tsDriverId = Val("0" & rs_junction.Fields("driver_id").Value)
             addy = Val("0" & rs_junction.Fields("CONTROLLER_ADDRESS").Value)
-            If Not skr_ Is Nothing AndAlso skr_.State = ADODB.ObjectStateEnum.adStateOpen Then skr_.Close()
+            CloseOpenRecordsets(skr_)
             skr_ = New ADODB.Recordset
             skr_.ActiveConnection = DB_Access
             skr_.CursorType = ADODB.CursorTypeEnum.adOpenForwardOnly
@@ -129,7 +129,7 @@ Partial Public Class LibFunctions
             ' full.
             If Cancel_Flag = True Then Exit While
         End While
-        If Not skr_ Is Nothing AndAlso skr_.State = ADODB.ObjectStateEnum.adStateOpen Then skr_.Close()
+        CloseOpenRecordsets(skr_)
         rs_junction.Close()
         DLMeter_MSG = ""
         i = 0

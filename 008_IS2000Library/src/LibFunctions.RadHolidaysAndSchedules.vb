@@ -30,7 +30,7 @@ Partial Public Class LibFunctions
             ' A true result from db_err_proc ends the region loop.
             If Is2_Global.db_err_proc() = True Then Exit Do
             REGID = Hol_rs.Fields("region_id").Value
-            If Not Skeds Is Nothing AndAlso Skeds.State = ADODB.ObjectStateEnum.adStateOpen Then Skeds.Close()
+            CloseOpenRecordsets(Skeds)
             Skeds = New ADODB.Recordset
             With Skeds
                 .ActiveConnection = Is2_Global.DB_Hardware
@@ -64,7 +64,7 @@ Partial Public Class LibFunctions
                     If Is2_Global.Cancel_Flag = True Then Exit Do
                 Loop
                 If Is2_Global.Cancel_Flag = True Then Exit Do
-                If Not Ctrl_RS Is Nothing AndAlso Ctrl_RS.State = ADODB.ObjectStateEnum.adStateOpen Then Ctrl_RS.Close()
+                CloseOpenRecordsets(Ctrl_RS)
                 Ctrl_RS = New ADODB.Recordset
                 With Ctrl_RS
                     .ActiveConnection = Is2_Global.DB_Hardware
@@ -194,7 +194,7 @@ HandleErrors:
                     LastModVal = lastmod()
                     ' Only schedule ids 1 to 100 are looked up; missing ids write no line.
                     For SCHED_NUM = 1 To 100
-                        If Not Skeds Is Nothing AndAlso Skeds.State = ADODB.ObjectStateEnum.adStateOpen Then Skeds.Close()
+                        CloseOpenRecordsets(Skeds)
                         Skeds = New ADODB.Recordset
                         With Skeds
                             .ActiveConnection = Is2_Global.DB_Access
@@ -207,7 +207,7 @@ HandleErrors:
                         If Skeds.EOF = False Then
                             If Is2_Global.db_err_proc() = True Then
                                 FileClose(IFN)
-                                If Skeds.State = ADODB.ObjectStateEnum.adStateOpen Then Skeds.Close()
+                                CloseOpenRecordsets(Skeds)
                                 Ctrl_RS.Close()
                                 DRV_RS.Close()
                                 MyDB.Close()
