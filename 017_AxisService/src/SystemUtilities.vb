@@ -450,8 +450,8 @@ proc_err:
         cmd_acrg.Parameters.Append(cmd_acrg.CreateParameter("", ADODB.DataTypeEnum.adVarChar, ADODB.ParameterDirectionEnum.adParamInput, 50, rdr))
         rs_acrg.Open(cmd_acrg)
 
-        ' A failed query leaves the result False, because the failing test is skipped.
-        Chk_ACRG = False
+        ' A failed query leaves the result at its default, False, because the failing assignment
+        ' is skipped.
         Chk_ACRG = Not rs_acrg.EOF
         rs_acrg.Close()
 
