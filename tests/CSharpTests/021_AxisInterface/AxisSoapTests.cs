@@ -18,6 +18,9 @@ namespace CSharpTests.AxisInterface021
             return false;
         }
 
+        // The stand-in adds to Seen from its own thread, under a lock on the list.
+        static string Joined(List<string> seen) { lock (seen) return string.Join(";", seen); }
+
         // Starts a stand-in device and brings the controller online through AxisManager (PO001).
         static AxisDeviceStandIn Online(int port, uint id)
         {
@@ -67,7 +70,7 @@ namespace CSharpTests.AxisInterface021
                     device.Stored["AccessProfile"] = new Dictionary<string, System.Xml.Linq.XElement> { { "Access_Level_7_Door1",
                         System.Xml.Linq.XElement.Parse("<AccessProfile><AccessProfile><token>Access_Level_7_Door1</token><Name>Level 7 Door 1</Name></AccessProfile></AccessProfile>") } };
                 AxisManager.Instance.RemoveAccessLevel(21128u, 7);
-                Assert.True(Wait(() => { lock (device.Stored) return !device.Stored["AccessProfile"].ContainsKey("Access_Level_7_Door1"); }, 10), string.Join(";", device.Seen));
+                Assert.True(Wait(() => { lock (device.Stored) return !device.Stored["AccessProfile"].ContainsKey("Access_Level_7_Door1"); }, 10), Joined(device.Seen));
             }
             finally
             {
@@ -92,11 +95,11 @@ namespace CSharpTests.AxisInterface021
                 Assert.True(manager.AddController("127.0.0.1", 18121, 21121u, false));
                 manager.SetCredentials(21121u, "root", "pass21");
                 manager.Start();
-                Assert.True(Wait(() => { lock (results) return results.Any(r => r.StartsWith("PO001|")); }), string.Join(";", device.Seen));
-                Assert.Contains("soap GetIoAssignmentList", device.Seen);
+                Assert.True(Wait(() => { lock (results) return results.Any(r => r.StartsWith("PO001|")); }), Joined(device.Seen));
+                lock (device.Seen) Assert.Contains("soap GetIoAssignmentList", device.Seen);
 
                 manager.MomentaryUnlockDoor(21121u, 0);
-                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap AccessDoor"); }), string.Join(";", device.Seen));
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap AccessDoor"); }), Joined(device.Seen));
 
                 // A user download sends the credential (token = card number) and completes with the device's count (SE100).
                 var user = new ISUser();
@@ -131,13 +134,13 @@ namespace CSharpTests.AxisInterface021
                 Assert.True(manager.AddController("127.0.0.1", 18123, 21123u, false));
                 manager.SetCredentials(21123u, "root", "pass21");
                 manager.Start();
-                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap GetIoAssignmentList"); }), string.Join(";", device.Seen));
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Contains("soap GetIoAssignmentList"); }), Joined(device.Seen));
                 var settings = new AxisPanelSettings();
                 settings.Door1.BoltOutTime = 200;
                 settings.Door1.BoltInTime = 100;
                 manager.UpdatePanelSettings(21123u, settings);
                 System.Xml.Linq.XElement config = null;
-                Assert.True(Wait(() => { lock (device.Seen) return device.Stored.TryGetValue("DoorConfiguration", out var c) && (config = c.Values.FirstOrDefault()) != null; }), string.Join(";", device.Seen));
+                Assert.True(Wait(() => { lock (device.Seen) return device.Stored.TryGetValue("DoorConfiguration", out var c) && (config = c.Values.FirstOrDefault()) != null; }), Joined(device.Seen));
                 var values = config.Descendants().Where(e => e.Name.LocalName == "Configuration").ToDictionary(e => e.Elements().First(x => x.Name.LocalName == "Name").Value, e => e.Elements().First(x => x.Name.LocalName == "Value").Value);
                 Assert.Equal("200", values["Lock.BoltOutTime"]);
                 Assert.Equal("100", values["Lock.BoltInTime"]);
@@ -164,7 +167,7 @@ namespace CSharpTests.AxisInterface021
                 Assert.True(manager.AddController("127.0.0.1", 18122, 21122u, false));
                 manager.SetCredentials(21122u, "root", "pass21");
                 manager.Start();
-                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Any(x => x.StartsWith("stream ")); }), string.Join(";", device.Seen));
+                Assert.True(Wait(() => { lock (device.Seen) return device.Seen.Any(x => x.StartsWith("stream ")); }), Joined(device.Seen));
                 var first = AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",
                     "<tt:SimpleItem Name=\"port\" Value=\"2\"/>", "<tt:SimpleItem Name=\"state\" Value=\"1\"/>");
                 var second = AxisDeviceStandIn.Notification("tns1:Device/tnsaxis:IO/Port",
