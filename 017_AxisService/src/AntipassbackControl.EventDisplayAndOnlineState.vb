@@ -209,8 +209,6 @@ err_II_LogEvent:
                 If fn5 > 0 Then
                     FN = GenerateTag() & ".alm"   'waiting for incoming events from the database table
                     I_logevent(dt, src, e, c, lt1, cardinfo)
-                    FileCopy(LocalPath & "\" & FN, LocalPath & "\Events\" & FN)
-                    Kill(LocalPath & "\" & FN)
                 End If
                 Exit Sub
             Case 101 To 103
@@ -219,8 +217,6 @@ err_II_LogEvent:
                     If Len(dt) < 8 Then If ZULU_Time = 0 Then dt = Now.ToString("MM/dd/yyyy") & " " & Now.ToString("HH:mm:ss") Else GmtOffset = Get_GMT() : dt = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MM/dd/yyyy") & " " & DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HH:mm:ss") ' we don't have a date/time because events have been generated internally by the driver
                 End If
                 I_logevent(dt, src, e, c, lt1, cardinfo)
-                FileCopy(LocalPath & "\" & FN, LocalPath & "\Events\" & FN)
-                Kill(LocalPath & "\" & FN)
                 Exit Sub
             Case 999
                 err_Log("Data Error occured in F_Logevent case 999 for event " & e)

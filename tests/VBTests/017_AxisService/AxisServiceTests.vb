@@ -90,6 +90,10 @@ Namespace AxisService017
                 "<tt:SimpleItem Name=""port"" Value=""0""/>", "<tt:SimpleItem Name=""state"" Value=""1""/>"))
             Assert.True(WaitFor(Function() Logged().Any(Function(l) l.Contains("1700.1.0.P1") And l.Contains("IO002")), 15), String.Join(vbLf, Logged()))
             Assert.Contains(Logged(), Function(l) l.Contains("1700.1") And l.Contains("PO001"))
+            ' Logging an event leaves no error number behind, which would stop the command loops of another thread.
+            AntipassbackControl.gbl_errnum = 0
+            AntipassbackControl.F_logevent("0", "1700.1", "PO001", "")
+            Assert.Equal(0, AntipassbackControl.gbl_errnum)
         End Sub
 
         ' At its start the driver fetches what the device logged meanwhile (SOAP FetchEvents): the forced door arrives as IO009.
