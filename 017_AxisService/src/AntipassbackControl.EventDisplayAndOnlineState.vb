@@ -176,8 +176,6 @@ err_II_LogEvent:
         On Error GoTo err_f_LogEvent
         Dim s1 As Short, s2 As Short, lt1 As Short, Log_Type As Short
         Dim fn5 As Short, Deviceloglevel As Short
-        Dim FN As String
-        FN = ""
         lt1 = 999    'force the error message. this condition should never happen
         If StandAlone_Mode = 0 Then
             lt1 = Val("0" & r_event_desc(e, "Log_Type"))   'this is where the data comes from the default events.dat file
@@ -207,12 +205,10 @@ err_II_LogEvent:
             Case 1 To 99, 111 To 208    'these events go directly into the database table.  99 type go into events.tag
                 fn5 = FreeFile()  'Get a free file number
                 If fn5 > 0 Then
-                    FN = GenerateTag() & ".alm"   'waiting for incoming events from the database table
                     I_logevent(dt, src, e, c, lt1, cardinfo)
                 End If
                 Exit Sub
             Case 101 To 103
-                FN = GenerateTag() & ".evt"    'waiting for incoming events from the database table
                 If StandAlone_Mode > 0 Then
                     If Len(dt) < 8 Then If ZULU_Time = 0 Then dt = Now.ToString("MM/dd/yyyy") & " " & Now.ToString("HH:mm:ss") Else GmtOffset = Get_GMT() : dt = DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("MM/dd/yyyy") & " " & DateAdd(DateInterval.Second, -GmtOffset, Now).ToString("HH:mm:ss") ' we don't have a date/time because events have been generated internally by the driver
                 End If
