@@ -132,7 +132,7 @@ Partial Module m_cnr
                     pw_ = "" & rw.Fields("password").Value
                     ' A blank or whitespace-only password is replaced with a default.
                     If LTrim(RTrim(pw_)) = "" Then
-                        pw_ = "password"
+                        pw_ = "Bosch_Auto"
                     End If
                     baud = Val("0" & rw.Fields("baud_rate").Value) & ""
                     pdly = Val("0" & rw.Fields("Poll_Delay").Value)
@@ -164,8 +164,6 @@ Partial Module m_cnr
                 Controller(Port_Num).IP = IP
 
                 If CDbl(baud) = 0 Then baud = 7700
-                baud = 7700
-                pw_ = "Bosch_Auto"
                 BoschManager.Instance.AddController(Port_Num, Controller(Port_Num).IP, baud, pw_)
                 mdl = "B Series"
 

@@ -124,6 +124,21 @@ Namespace BoschService006
         End Sub
 
         <Fact>
+        Public Sub PanelRowWithItsOwnPortAndPasscodeComesOnline()
+            Dim panel = Started.Value
+            Dim other As New PanelStandIn(0, "Panel_2")
+            other.Start()
+            Try
+                m_cnr.DB_Hardware.Execute("INSERT INTO controllers (address, driver_id, controller_address, poll, EC_1_Name, baud_rate, password, cstatus) VALUES ('1106.2', 1106, 2, 1, '127.0.0.1', " & other.Port & ", 'Panel_2', 0)")
+                m_cnr.i_Init("1106.2")
+                Assert.True(WaitFor(Function() m_cnr.Controller(2).Status = 1))
+            Finally
+                BoschManager.Instance.RemoveController(2)
+                other.Stop()
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub CommandFileForAnOfflineControllerIsKeptInTheBuffer()
             Dim panel = Started.Value
             File.WriteAllText((m_cnr.LocalPath & "\Commands\cmd_D.009").Replace("\", "/"), "325 9 2" & vbCrLf)
