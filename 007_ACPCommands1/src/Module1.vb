@@ -194,7 +194,7 @@ anyError:
                             ' Rows with fewer than six fields are skipped, and start and end
                             ' fields are reformatted from YYYYMMDD to YYYY-MM-DD.
                             If UBound(tmp_data) >= 5 Then 'Card#,Pin,Passwd,Group,StartTime,EndTime
-                                PrintLine(ret1, tmp_data(1) & vbTab & tmp_data(2) & vbTab & tmp_data(3) & vbTab & Left(tmp_data(4), 4) & "-" & Mid(tmp_data(4), 5, 2) & "-" & Right(tmp_data(4), 2) & vbTab & Left(tmp_data(5), 4) & "-" & Mid(tmp_data(5), 5, 2) & "-" & Right(tmp_data(5), 2))
+                                PrintLine(ret1, tmp_data(0) & vbTab & tmp_data(2) & vbTab & tmp_data(3) & vbTab & Left(tmp_data(4), 4) & "-" & Mid(tmp_data(4), 5, 2) & "-" & Right(tmp_data(4), 2) & vbTab & Left(tmp_data(5), 4) & "-" & Mid(tmp_data(5), 5, 2) & "-" & Right(tmp_data(5), 2))
                             End If
                         Next datapointer
                         FileClose(ret1)

@@ -27,5 +27,19 @@ Namespace ACPCommands007
             Run("1500.2~127.0.0.159~output")
             Assert.False(IO.Directory.Exists(IO.Path.Combine(Dir, "127.0.0.159")))
         End Sub
+
+        ' Read_Table writes the user table's card numbers (CardNo) in the Card# column of Data\Cards<ca>.txt.
+        <Fact>
+        Public Sub UserTableListsTheCardNumbers()
+            Dim ip = "127.0.0.160", local = IO.Path.Combine(Dir, "home"), f = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+            IO.Directory.CreateDirectory(IO.Path.Combine(Dir, ip))
+            IO.Directory.CreateDirectory(IO.Path.Combine(local, "Data"))
+            IO.File.WriteAllText(IO.Path.Combine(Dir, ip, "user.txt"), "CardNo=4321" & vbTab & "Pin=7" & vbTab & "Password=55" & vbTab & "Group=1" & vbTab & "StartTime=20240101" & vbTab & "EndTime=20241231" & vbCrLf)
+            Environment.SetEnvironmentVariable("PLCOMMPRO_DIR", Dir)
+            GetType(ACP_Commands1.Module1).GetField("LocalPath", f).SetValue(Nothing, local)
+            GetType(ACP_Commands1.Module1).GetField("hAdr", f).SetValue(Nothing, ACP_Commands1.ZK.Connect("protocol=TCP,ipaddress=" & ip & ",port=4370,timeout=2000,passwd="))
+            ACP_Commands1.Module1.Read_Table(1, "user", "")
+            Assert.Equal("4321" & vbTab & "55" & vbTab & "1" & vbTab & "2024-01-01" & vbTab & "2024-12-31", IO.File.ReadAllLines(IO.Path.Combine(local, "Data", "Cards001.txt"))(1))
+        End Sub
     End Class
 End Namespace
