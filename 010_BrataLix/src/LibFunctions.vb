@@ -392,14 +392,14 @@ Public Class LibFunctions
             MailMan.AutoFix = True
         Else
 
-            MailMan.SmtpHost = "smtp.office365.com"
-            MailMan.SmtpUsername = "support@mailhost.example"
-            MailMan.SmtpPassword = "SMTP_PASSWORD_1"
-            MailMan.SmtpUsername = "notify@mailhost.example"
-            MailMan.SmtpPassword = "SMTP_PASSWORD_2"
+            ' Without an account in Info, the account of the system's mail settings (port 587 where none is set).
+            MailMan.SmtpHost = IS2Lib.ReadSys2("EMail", "SMTP")
+            MailMan.SmtpUsername = IS2Lib.ReadSys2("EMail", "SMTP_UserName")
+            MailMan.SmtpPassword = IS2Lib.ReadSys2("EMail", "SMTP_Password")
             MailMan.SmtpSsl = True
             MailMan.StartTLS = True
-            MailMan.SmtpPort = 587
+            MailMan.SmtpPort = Val("0" & IS2Lib.ReadSys2("EMail", "SMTP_Port"))
+            If MailMan.SmtpPort = 0 Then MailMan.SmtpPort = 587
             MailMan.AutoFix = True
         End If
 

@@ -196,4 +196,21 @@ Public Class BrataLixTests
             Assert.Empty(Directory.GetFiles(inbox))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub MailWithoutAnAccountInInfoGoesThroughTheMailSettings()
+        Dim L As New IS2000_Library.LibFunctions(), keys = {"SMTP", "SMTP_Port", "SMTP_UserName", "SMTP_Password"}
+        Dim saved = keys.Select(Function(k) L.ReadSys2("EMail", k)).ToArray()
+        Using mail As New MailServer.MailHost(0, 0)
+            mail.AddAccount("mailer", "secret")
+            Dim values = {"127.0.0.1", CStr(mail.SmtpPort), "mailer", "secret"}
+            Try
+                For i = 0 To 3 : L.WriteSys2("EMail", keys(i), values(i)) : Next
+                brx.Send_Mail("ops@site.test", "is2000@site.test", "Door forced", "Door 3 forced open", "", "")
+                Assert.Contains("Subject: Door forced", mail.Mailbox("ops@site.test").Single().Text)
+            Finally
+                For i = 0 To 3 : L.WriteSys2("EMail", keys(i), saved(i)) : Next
+            End Try
+        End Using
+    End Sub
 End Class
