@@ -458,6 +458,9 @@ oops:
         ret1 = ""
         k = FreeFile()
         FileOpen(k, p, OpenMode.Input)
+        ' A file that is missing or cannot be opened reads as "": Resume Next would take a failing
+        ' EOF back into the loop for ever.
+        If Err.Number <> 0 Then Exit Function
         Do Until EOF(k)
             Input(k, Q)
             ' Input reads comma- or newline-delimited fields and drops the delimiters and

@@ -186,6 +186,12 @@ Public Class LibFunctionsTests
         Assert.Equal(jpg, File.ReadAllBytes(L.LocalPath & "\Data\Graphics\Photos\p7.jpg"))
     End Sub
 
+    <Fact> Sub Web_file_that_is_missing_reads_as_empty()
+        Dim t = Threading.Tasks.Task.Run(Function() L.Web_X(L.RemotePath & "\no-such-page.htm"))
+        Assert.True(t.Wait(10000))
+        Assert.Equal("", t.Result)
+    End Sub
+
     <Fact> Sub TSQL_for_MariaDB()
         Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
         Assert.Equal("update t set a = 'x\\y'", L.TSQL("update t set a = 'x\y'"))
