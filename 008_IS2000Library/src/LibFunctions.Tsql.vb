@@ -10,11 +10,10 @@ Partial Public Class LibFunctions
     Public Function TSQL(ByVal SQL As String) As Object
         On Error GoTo Err_Renamed
 
-        ' pos and i are Short, so a position above 32767 raises an overflow, which the handler at
-        ' the end skips.
-        Dim pos As Short
+        ' pos and i are Integer, so they hold any position in a statement longer than 32767.
+        Dim pos As Integer
         Dim vVal, vFieldList() As String
-        Dim i As Short
+        Dim i As Integer
         Dim strDate As String = ""
         Dim SQLTMP As String = ""
         Dim strName As String = ""

@@ -311,7 +311,7 @@ Module is2_global
         Dim a As Boolean
         Dim j, i, dy, y As String
         Dim Operator1 As String
-        Dim pntr As Short, FLen As Short, d As Short, n As Short
+        Dim pntr As Short, FLen As Short, d As Integer, n As Short
         Operator1 = ""
         j = ""
         i = ""

@@ -192,6 +192,18 @@ Public Class LibFunctionsTests
         Assert.Equal("", t.Result)
     End Sub
 
+    <Fact> Sub TSQL_quotes_names_past_position_32767()
+        Dim O As New IS2000_Library.LibFunctions
+        Try
+            O.SQL_Server = 2
+            Dim t = Threading.Tasks.Task.Run(Function() CStr(O.TSQL("select name from t where x = '" & New String("-"c, 33000) & "' or name = 'b'")))
+            Assert.True(t.Wait(20000))
+            Assert.EndsWith("' or ""Name"" = 'b'", t.Result)
+        Finally
+            O.SQL_Server = L.SQL_Server
+        End Try
+    End Sub
+
     <Fact> Sub TSQL_for_MariaDB()
         Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
         Assert.Equal("update t set a = 'x\\y'", L.TSQL("update t set a = 'x\y'"))
