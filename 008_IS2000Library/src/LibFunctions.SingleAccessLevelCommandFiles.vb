@@ -325,9 +325,10 @@ L0:
                                 tmpR3 = CACL
                                 Site = Val("0" & controllers.Fields("site").Value)
 
-                                ' Access_M for this controller only runs further down. So gEACL
-                                ' here still holds what the previous Access_M call left for this
-                                ' level.
+                                ' Access_M fills gEACL and gACL of this level for this controller
+                                ' before its C18 and C1 records are built.
+                                Call Access_M(Drvr_Num, tmpR2, tmpR3, Regs)
+
                                 If gEACL(tmpR3) = Blank_EACL Then
 
                                     pns = StrDup(8, "0") & " 0 " & StrDup(8, "0") & " 0"
@@ -340,8 +341,6 @@ L0:
                                 pns = "116" & " " & tmpR2 & " " & "C18" & " " & Hex(Site) & " " & Hex(tmpR1) & " " & Hex(tmpR3) & " " & pns
 
                                 PrintLine(c, pns)
-
-                                Call Access_M(Drvr_Num, tmpR2, tmpR3, Regs)
 
                                 If gACL(tmpR3) = Blank_ACL Then
 
