@@ -42,3 +42,8 @@ CREATE TABLE IF NOT EXISTS macros (id INT AUTO_INCREMENT PRIMARY KEY, controller
 CREATE TABLE IF NOT EXISTS personnel_photos (file VARCHAR(255) PRIMARY KEY, blobdata LONGBLOB);
 CREATE TABLE IF NOT EXISTS triggers (id INT AUTO_INCREMENT PRIMARY KEY, controller_address VARCHAR(50), trigger_id INT, event_id VARCHAR(10),
   source VARCHAR(50), property VARCHAR(50), time_schedule INT, macro_id INT, tvar1 VARCHAR(20), tvar2 VARCHAR(20), tvar3 VARCHAR(20), tvar4 VARCHAR(20));
+-- The access levels' floor groups that the extended level download (Is_EAccess, Access_M, Parse_EACL) reads.
+CREATE TABLE IF NOT EXISTS acl (acl_id INT NOT NULL, region_id INT NOT NULL, device_address VARCHAR(50) NOT NULL, acrg_id INT,
+  time_schedule INT, PRIMARY KEY (acl_id, region_id, device_address));
+ALTER TABLE acl ADD COLUMN IF NOT EXISTS floor_group_id INT;
+CREATE TABLE IF NOT EXISTS floor_groups (floor_group_id INT, region_id INT, device_address VARCHAR(50), floor_address INT, timeschedule INT);

@@ -259,13 +259,13 @@ Partial Public Class LibFunctions
                 End If
             End If
 
-            ' Prepends each digit, so character 1 of ACL_bits is slot 32 and character 32 is slot
-            ' 1.
-            ACL_bits = tsn & ACL_bits
+            ' Prepends each schedule as three digits, so the first three characters of ACL_bits
+            ' are slot 32 and the last three are slot 1.
+            ACL_bits = Right("000" & tsn, 3) & ACL_bits
         Next i
 
         For i = 1 To 32
-            Select Case Val(Mid(ACL_bits, i, 1))
+            Select Case Val(Mid(ACL_bits, (i - 1) * 3 + 1, 3))
                 Case 0
                     Mid(ACL_OUTSttr, i, 1) = "0"
                     Mid(ACL_OUTSttr_TRUE, i, 1) = "0"
