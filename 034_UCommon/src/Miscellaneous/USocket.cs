@@ -254,8 +254,9 @@ namespace UCommon.Miscellaneous
         //Remember to poke the queue at completion to have it start again for for the next in line.
         private void BeginWrite(byte[] dataToSend) {
             try {
-                // Uses the plain network stream when TLS is enabled but no SslStream exists yet.
-                if (SSLEnabled && _sslStream != null)
+                // With TLS enabled only the SslStream is written; before it exists the write fails
+                // and the buffer waits for a later poke.
+                if (SSLEnabled)
                     _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create<object, byte[]>(_sslStream, dataToSend));
                 else
                     Connection.GetStream().BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create<object, byte[]>(this.Connection, dataToSend));

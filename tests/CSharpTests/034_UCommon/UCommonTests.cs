@@ -247,6 +247,21 @@ namespace CSharpTests.UCommon034
         }
 
         [Fact]
+        public void TlsSocketSendsNothingPlainBeforeItsTlsStream()
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            var s = new USocket("127.0.0.1", ((IPEndPoint)listener.LocalEndpoint).Port) { SSLEnabled = true };
+            using (var peer = listener.AcceptTcpClient())
+            {
+                s.Enqueue(new byte[] { 0x42, 0x01, 0x62 });
+                Assert.False(peer.Client.Poll(1000000, SelectMode.SelectRead));
+            }
+            s.Close();
+            listener.Stop();
+        }
+
+        [Fact]
         public void ConvertersCardFormatsAndEventCopies()
         {
             Assert.Equal("128", UConverter.BinaryToDecimalString("10000000"));
