@@ -389,7 +389,7 @@ namespace DalleMex.Milestone
         {
             try
             {
-                if (SSLEnabled && _sslStream != null)
+                if (SSLEnabled)
                 {
                     _sslStream.BeginWrite(dataToSend, 0, dataToSend.Length, endWrite, Tuple.Create(Connection, dataToSend));
                 }

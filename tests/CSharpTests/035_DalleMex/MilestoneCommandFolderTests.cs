@@ -49,6 +49,21 @@ namespace CSharpTests.DalleMex035
             }
         }
 
+        [Fact]
+        public void TlsSocketSendsNothingPlainBeforeItsTlsStream()
+        {
+            var listener = new System.Net.Sockets.TcpListener(System.Net.IPAddress.Loopback, 0);
+            listener.Start();
+            var s = new DalleMex.Milestone.MilestoneSocket("127.0.0.1", ((System.Net.IPEndPoint)listener.LocalEndpoint).Port) { SSLEnabled = true };
+            using (var peer = listener.AcceptTcpClient())
+            {
+                s.Enqueue(new byte[] { 0x52, 0x43, 0x7C });
+                Assert.False(peer.Client.Poll(1000000, System.Net.Sockets.SelectMode.SelectRead));
+            }
+            s.Close();
+            listener.Stop();
+        }
+
         static List<string> Lines(string folder) =>
             Directory.GetFiles(folder, "*.cm0").SelectMany(f => { try { return File.ReadAllLines(f); } catch (IOException) { return new string[0]; } }).Select(l => l.Trim()).ToList();
     }
