@@ -330,7 +330,9 @@ namespace IS2000Common.Network
             try
             {
                 _writePending = true;
-                if (SSLEnabled && _sslStream != null)
+                // With TLS enabled only the SslStream is written; before it exists the write fails here
+                // and the buffer waits for a later poke.
+                if (SSLEnabled)
                 {
                     // WriteAsync: under Mono SslStream's BeginWrite waits for the pending BeginRead
                     _sslStream.WriteAsync(dataToSend, 0, dataToSend.Length).ContinueWith(t => endWrite(t));

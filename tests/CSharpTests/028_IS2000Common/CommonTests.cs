@@ -88,6 +88,21 @@ namespace CSharpTests.IS2000Common028
         }
 
         [Fact]
+        public void TlsSocketSendsNothingPlainBeforeItsTlsStream()
+        {
+            var listener = new System.Net.Sockets.TcpListener(IPAddress.Loopback, 47814);
+            listener.Start();
+            var client = new ISSocket("127.0.0.1", 47814) { SSLEnabled = true };
+            using (var peer = listener.AcceptTcpClient())
+            {
+                client.Enqueue(new byte[] { 0x42, 0x01, 0x62 });
+                Assert.False(peer.Client.Poll(1000000, System.Net.Sockets.SelectMode.SelectRead));
+            }
+            client.Close();
+            listener.Stop();
+        }
+
+        [Fact]
         public void SocketReportsAPeerThatClosesTheConnection()
         {
             var server = new ISTcpServer { ListenPort = 47813 };
