@@ -181,29 +181,32 @@ namespace IS2000Common.BaseClass
 
         protected void EnableSelfSignedCertificate()
         {
-            System.Net.ServicePointManager.ServerCertificateValidationCallback = (o, certificate, chain, errors) =>
-            {
-                if (errors == SslPolicyErrors.None)
-                {
-                    return true;
-                }
+            System.Net.ServicePointManager.ServerCertificateValidationCallback = AcceptSelfSignedCertificate;
+        }
 
-                // A self-signed certificate is taken whatever host name it was made for.
-                if ((errors & ~SslPolicyErrors.RemoteCertificateNameMismatch) != SslPolicyErrors.RemoteCertificateChainErrors || chain == null)
+        // The certificate check of EnableSelfSignedCertificate, also used by 034's UBaseManager.
+        public static bool AcceptSelfSignedCertificate(object o, X509Certificate certificate, X509Chain chain, SslPolicyErrors errors)
+        {
+            if (errors == SslPolicyErrors.None)
+            {
+                return true;
+            }
+
+            // A self-signed certificate is taken whatever host name it was made for.
+            if ((errors & ~SslPolicyErrors.RemoteCertificateNameMismatch) != SslPolicyErrors.RemoteCertificateChainErrors || chain == null)
+            {
+                return false;
+            }
+
+            foreach (X509ChainStatus status in chain.ChainStatus)
+            {
+                if (status.Status != X509ChainStatusFlags.UntrustedRoot && status.Status != X509ChainStatusFlags.NoError)
                 {
                     return false;
                 }
+            }
 
-                foreach (X509ChainStatus status in chain.ChainStatus)
-                {
-                    if (status.Status != X509ChainStatusFlags.UntrustedRoot && status.Status != X509ChainStatusFlags.NoError)
-                    {
-                        return false;
-                    }
-                }
-
-                return chain.ChainElements.Count == 1;
-            };
+            return chain.ChainElements.Count == 1;
         }
     }
 }

@@ -164,23 +164,7 @@ namespace UCommon.Base
         }
         protected void EnableSelfSignedCertificate()
         {
-            ServicePointManager.ServerCertificateValidationCallback = (sender, cert, chain, sslPolicyErrors) =>
-            {
-                if (sslPolicyErrors == SslPolicyErrors.None)
-                    return true;
-
-                // A self-signed certificate is taken whatever host name it was made for.
-                if ((sslPolicyErrors & ~SslPolicyErrors.RemoteCertificateNameMismatch) != SslPolicyErrors.RemoteCertificateChainErrors || chain == null)
-                    return false;
-
-                foreach (X509ChainStatus status in chain.ChainStatus)
-                {
-                    if (status.Status != X509ChainStatusFlags.UntrustedRoot && status.Status != X509ChainStatusFlags.NoError)
-                        return false;
-                }
-
-                return chain.ChainElements.Count == 1;
-            };
+            ServicePointManager.ServerCertificateValidationCallback = IS2000Common.BaseClass.ControllerManager.AcceptSelfSignedCertificate;
 
         }
         protected async Task StartHttpListener(string[] prefixes, int maxConcurrentReq, CancellationToken cancelToken)
