@@ -443,14 +443,15 @@ WR_Err:
 		If Display_MCS Then Call Add_List(CStr(gbl_errnum) & ":  " & j)
 		Select Case gbl_errnum
 			' With SQL_Server = 1, these two error numbers shut the driver down and end the
-			' process; any other number is only logged.
+			' process; any other number is only logged. An error inside Shutdown itself is only
+			' logged, as Shutdown goes on to its own End.
 			Case - 2147467259
-                If SQL_Server = 1 Then
+                If SQL_Server = 1 And errName <> "err_MDIForm_Unload" Then
                     Call Shutdown()
                     End
                 End If
 			Case - 2147217846
-                If SQL_Server = 1 Then
+                If SQL_Server = 1 And errName <> "err_MDIForm_Unload" Then
                     Call Shutdown()
                     End
                 End If
