@@ -120,6 +120,15 @@ oops:
 #Region "Controller Status and Initialize"
 
     ''' <summary>
+    ''' Field fld of controller J: from rs, or in stand-alone mode, where there is no recordset, from
+    ''' the Controller_<Driver_ID>.<J> section of the config file, whose keys are the column names.
+    ''' </summary>
+    Private Function Ctl_Field(rs As Recordset, J As UInt32, fld As String) As Object
+        If StandAlone_Mode = 0 Then Return rs.Fields(fld).Value
+        Return SystemHelper.Read_Config("Controller_" & Driver_ID & "." & J, fld)
+    End Function
+
+    ''' <summary>
     ''' adr "I" initializes every controller of this driver; otherwise adr is "driver.controller"
     ''' and only the number after the first dot is used.
     ''' </summary>
@@ -185,7 +194,7 @@ oops:
         End If
         gbl_errnum = 0
         Do
-            Dim CT As Integer = locrs.Fields("controller_type").Value
+            Dim CT As Integer = Val("0" & Ctl_Field(locrs, J, "controller_type"))
             If StandAlone_Mode = 0 Then
                 If locrs.EOF Then Exit Do
                 If db_err_proc() Then
@@ -205,25 +214,25 @@ oops:
             ' Only controllers with poll = 1 are connected; the rest keep PollDriver at 0.
             If cntrl = 1 Then
                 Add_List("Turn POLLING ON for " & J)
-                Max_Events = Val("0" & locrs.Fields("max_events").Value)
+                Max_Events = Val("0" & Ctl_Field(locrs, J, "max_events"))
                 ' A missing or zero max_events falls back to 5000.
                 If Max_Events = 0 Then Max_Events = 5000
-                tries = Val(locrs.Fields("physical_address").Value) & ""
+                tries = Val(Ctl_Field(locrs, J, "physical_address")) & ""
                 PollDriver(J) = 1
-                drv1 = Val("0" & locrs.Fields("Connection_Type").Value) & ""
-                Controller(J).Password = "" & locrs.Fields("password").Value
+                drv1 = Val("0" & Ctl_Field(locrs, J, "Connection_Type")) & ""
+                Controller(J).Password = "" & Ctl_Field(locrs, J, "password")
                 If LTrim(RTrim(Controller(J).Password)) = "" Then Controller(J).Password = "password"
-                Controller(J).Port = Val("0" & locrs.Fields("baud_rate").Value)
+                Controller(J).Port = Val("0" & Ctl_Field(locrs, J, "baud_rate"))
                 ' Resetting to -1 makes the next Add_Sub re-read the highest sub-controller number
                 ' from the database.
                 Controller(J).LastSub = -1
-                cnt_timeout = Val("0" & locrs.Fields("Poll_Delay").Value) & ""
+                cnt_timeout = Val("0" & Ctl_Field(locrs, J, "Poll_Delay")) & ""
                 cnt_timeout = "5000"
-                Rcv_timeout = Val("0" & locrs.Fields("retry_count").Value) & ""
-                Controller(J).IP = "" & locrs.Fields("EC_1_Name").Value
-                Controller(J).User = "" & locrs.Fields("ec_1_physical_address").Value
-                Prt_info = Val("0" & locrs.Fields("channel").Value) & ""
-                Model = "" & locrs.Fields("model").Value
+                Rcv_timeout = Val("0" & Ctl_Field(locrs, J, "retry_count")) & ""
+                Controller(J).IP = "" & Ctl_Field(locrs, J, "EC_1_Name")
+                Controller(J).User = "" & Ctl_Field(locrs, J, "ec_1_physical_address")
+                Prt_info = Val("0" & Ctl_Field(locrs, J, "channel")) & ""
+                Model = "" & Ctl_Field(locrs, J, "model")
                 Controller(J).Type = CT
 
                 Add_List("======================== Initializing Connection to IS Video Driver ====================")
@@ -250,7 +259,7 @@ oops:
                     Case 30309 : VST = VideoServerType.Genetec
                     Case 30000 : VST = VideoServerType.Proto
                         ' Only the Proto type takes a command port, read from poll_delay.
-                        dic.Add("CommandPort", Val("0" & locrs.Fields("poll_delay").Value))
+                        dic.Add("CommandPort", Val("0" & Ctl_Field(locrs, J, "poll_delay")))
                     Case 30302 'DVR
                     Case 30303 'Annex
                 End Select

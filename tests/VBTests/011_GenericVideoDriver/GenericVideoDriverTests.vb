@@ -118,5 +118,23 @@ Namespace GenericVideoDriver011
             Assert.True(VideoDriverFixture.WaitFor(Function() VideoDriverFixture.Q("select count(*) from personnel where id=930411 and last_used is not null") = "1", 15))
             server.Stop()
         End Sub
+
+        <Fact>
+        Public Sub StandAloneInitTakesTheServerFromTheConfigFile()
+            Dim server As New VideoServer.Server(47316, "Hall")
+            Directory.CreateDirectory(Path.Combine(f.Folder, "Drivers"))
+            File.WriteAllText(Path.Combine(f.Folder, "Drivers", "30304.ini"), "[Controller_3304.5]" & vbCrLf & "Poll=1" & vbCrLf & "Controller_Type=30301" & vbCrLf &
+                "EC_1_Name=127.0.0.1" & vbCrLf & "Baud_Rate=47316" & vbCrLf & "EC_1_Physical_Address=admin" & vbCrLf & "Password=pw" & vbCrLf)
+            DriverState.StandAlone_Mode = 1
+            Try
+                DriverState.i_Init("3304.5")
+            Finally
+                DriverState.StandAlone_Mode = 0
+            End Try
+            Assert.Equal(1, CInt(DriverState.PollDriver(5)))
+            Assert.Equal(30301, DriverState.Controller(5).Type)
+            Assert.True(VideoDriverFixture.WaitFor(Function() server.Requests.Contains("GET /status"), 15))
+            server.Stop()
+        End Sub
     End Class
 End Namespace
