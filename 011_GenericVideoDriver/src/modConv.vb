@@ -356,7 +356,7 @@ Module modConv
 
     ''' <summary>
     ''' Converts Word from FromBase to ToBase, both between 2 and 36, using the digits 0-9 and then
-    ''' A-Z. Separator marks where the fractional part starts.
+    ''' A-Z. Separator marks where the fractional part starts; the digits after it are dropped.
     ''' </summary>
     Public Function VeryLongConvert(ByVal Word As String, ByVal FromBase As Short, ByVal ToBase As Short, Optional ByVal Separator As String = DEFAULT_SEPARATOR) As String
 
@@ -415,7 +415,7 @@ Module modConv
         For I = 0 To Len(Word) - 1
             If I <= Len(Word) - Position And I >= Len(Word) - Position - Len(Separator) + 1 Then
                 Low = Low - 1
-            Else
+            ElseIf LowLimit + I + Low >= 0 Then
                 ' This picks the I-th character from the right, so "1A" in base 16 puts 10 in the
                 ' lowest slot and 1 above it.
                 INum(LowLimit + I + Low) = Number(Left(Right(Word, I + 1), 1), IBase)

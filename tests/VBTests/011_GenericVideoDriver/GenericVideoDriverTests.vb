@@ -136,5 +136,11 @@ Namespace GenericVideoDriver011
             Assert.True(VideoDriverFixture.WaitFor(Function() server.Requests.Contains("GET /status"), 15))
             server.Stop()
         End Sub
+
+        <Fact>
+        Public Sub VeryLongConvertTakesTheWholePartOfANumberWithAFraction()
+            Assert.Equal("FF", modConv.VeryLongConvert("255", 10, 16))
+            Assert.Equal("FF", modConv.VeryLongConvert("255.5", 10, 16))
+        End Sub
     End Class
 End Namespace
