@@ -58,9 +58,9 @@ Module DriverCommands
             x2 = 199
             fno = FreeFile()
             path = RemotePath & "\Drivers\" & x2
-            ' The file name is fixed and Output mode overwrites it, so a command the server has
-            ' not picked up yet is replaced.
-            FileOpen(fno, path & "\Commands\it.000", OpenMode.Output)
+            ' The file name is fixed; Append mode adds to it, so a command the server has not
+            ' picked up yet is kept.
+            FileOpen(fno, path & "\Commands\it.000", OpenMode.Append)
             PrintLine(fno, msg)
             FileClose(fno)
         End If

@@ -138,6 +138,14 @@ Namespace GenericVideoDriver011
         End Sub
 
         <Fact>
+        Public Sub InterCommandsSentBeforeTheServerReadsThemAreAllKept()
+            Directory.CreateDirectory(Path.Combine(f.Folder, "Drivers", "199", "Commands"))
+            DriverCommands.Send_InterComm("I", "1", "2")
+            DriverCommands.Send_InterComm("R", "3", "")
+            Assert.Equal({"IFFF1FFF2", "R0003"}, File.ReadAllLines(Path.Combine(f.Folder, "Drivers", "199", "Commands", "it.000")))
+        End Sub
+
+        <Fact>
         Public Sub VeryLongConvertTakesTheWholePartOfANumberWithAFraction()
             Assert.Equal("FF", modConv.VeryLongConvert("255", 10, 16))
             Assert.Equal("FF", modConv.VeryLongConvert("255.5", 10, 16))
