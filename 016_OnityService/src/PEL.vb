@@ -51,8 +51,8 @@ Module PEL
             Hndl = Microsoft.VisualBasic.FreeFile
 
             sFileName = RemotePath & "\Drivers\" & Driver_ID
-            ' Every call overwrites the same it.000 file in driver 199's commands folder.
-            FileOpen(Hndl, sFileName & "\Commands" & "\it.000", OpenMode.Output)
+            ' Every call appends to the same it.000 file in driver 199's commands folder.
+            FileOpen(Hndl, sFileName & "\Commands" & "\it.000", OpenMode.Append)
 
             PrintLine(Hndl, base_Msg)
             FileClose(Hndl)

@@ -38,9 +38,9 @@ Module DriverCommands
             I_dev = FreeFile()
             'Change 02/05/09 Added Pathing
             O_DN = CommandProcessor.RemotePath & "\Drivers\" & A11
-            ' Always writes to driver folder 199. Opening for Output replaces any it.000 that is
+            ' Always writes to driver folder 199. Opening for Append keeps any it.000 that is
             ' still there.
-            FileOpen(I_dev, O_DN & "\Commands\it.000", OpenMode.Output)
+            FileOpen(I_dev, O_DN & "\Commands\it.000", OpenMode.Append)
             PrintLine(I_dev, Entry)
             FileClose(I_dev)
         End If
