@@ -510,7 +510,7 @@ Module modConv
       ' Skip the separator characters
       If Counter <= Len(Word) - Position And Counter >= Len(Word) - Position - Len(Separator) + 1 Then
         x = x - 1
-      Else
+      ElseIf NegatedPosition + Counter + x >= 0 Then
         ' Right then Left takes the character that is Counter places from the right end.
         INum(NegatedPosition + Counter + x) = Number(Left(Right(Word, Counter + 1), 1), IBase)
       End If

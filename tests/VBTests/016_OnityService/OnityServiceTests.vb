@@ -104,5 +104,24 @@ Namespace OnityService016
                 Directory.Delete(dir, True)
             End Try
         End Sub
+
+        <Fact>
+        Public Sub InterCommandsSentBeforeTheServerReadsThemAreAllKept()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "onity016-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir & "/Drivers/199/Commands")
+            m_cnr.RemotePath = dir
+            Try
+                PEL.Send_InterComm("I", "1", "2")
+                PEL.Send_InterComm("R", "3", "")
+                Assert.Equal({"IFFF1FFF2", "R0003"}, File.ReadAllLines(dir & "/Drivers/199/Commands/it.000"))
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub VeryLongConvertTakesTheWholePartOfANumberWithAFraction()
+            Assert.Equal("FF", modConv.VeryLongConvert("255.5", 10, 16))
+        End Sub
     End Class
 End Namespace
