@@ -289,10 +289,11 @@ Write_Error:
 
         Select Case gbl_errnum
 
-            ' On these two connection errors with SQL Server, the process ends after Shutdown.
+            ' On these two connection errors with SQL Server, the process ends after Shutdown. An
+            ' error inside Shutdown itself is only logged, as Shutdown goes on to its own End.
             Case -2147467259, -2147217846
 
-                If SQL_Server = 1 Then
+                If SQL_Server = 1 And errName <> "err_MDIForm_Unload" Then
                     Logger.Instance.LoggerWriteLine(ISLoggingLevel.Error, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") _
                                       & " - ERROR: SQL DISCONNECT ! SHUTTING DOWN")
                     Shutdown()

@@ -366,15 +366,16 @@ Err_Write_Info:
 
         Add_List(CStr(gbl_errnum) & ":  " & j)
         ' A data error, or either listed error number while SQL_Server is above 0, shuts the
-        ' driver down and ends the process.
-        If SystemUtilities.Data_Error Then
+        ' driver down and ends the process. An error inside Shutdown itself is only logged, as
+        ' Shutdown goes on to its own End.
+        If SystemUtilities.Data_Error And errName <> "err_MDIForm_Unload" Then
             Shutdown()
             End
         End If
 
         Select Case gbl_errnum
             Case -2147467259, -2147217846
-                If SQL_Server > 0 Then
+                If SQL_Server > 0 And errName <> "err_MDIForm_Unload" Then
                     IS2000Common.Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.LogError, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") & " - ERROR: SQL DISCONNECT ! SHUTTING DOWN")
                     Shutdown()
                     End
