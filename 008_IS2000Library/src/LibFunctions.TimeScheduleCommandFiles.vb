@@ -187,6 +187,9 @@ Partial Public Class LibFunctions
 									RS_DayType.MoveNext()
 									Dec_val = RS_DayType.Fields("timeschedule_id").Value
 								Loop 
+							Case Else
+								' Other models of these types get no line, so their file stays empty.
+								RS_DayType.MoveNext()
 						End Select
 						
 						DLMeter_Val(ts_id / 100)

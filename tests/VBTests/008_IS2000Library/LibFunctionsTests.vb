@@ -115,6 +115,19 @@ Public Class LibFunctionsTests
         Assert.Contains("117 0 1 4 2 3 7 5 7 16 2 0 0 0 0 -1 -1 -1 -1", CommandFile("VM001_D.001"))
     End Sub
 
+    <Fact> Sub Time_schedules_pass_over_a_polled_model_with_no_schedule_line()
+        Try
+            L.Execute_DB_Hardware("replace into regions (address, region_id) values ('7.4', 4)")
+            L.Execute_DB_Hardware("replace into controllers (address, driver_id, controller_address, physical_address, controller_type, poll) values ('7.4', 7, 4, 4, 19100, 1)")
+            L.Execute_DB_Access("replace into timeschedules (region_id, timeschedule_id, `interval`, begin_time, end_time, holiday, monday) values (4, 2, 1, 830, 1700, 0, 1)")
+            Assert.True(Threading.Tasks.Task.Run(Sub() L.I_Time("7.4")).Wait(20000))
+        Finally
+            L.Execute_DB_Access("delete from timeschedules where region_id = 4")
+            L.Execute_DB_Hardware("delete from controllers where address = '7.4'")
+            L.Execute_DB_Hardware("delete from regions where address = '7.4'")
+        End Try
+    End Sub
+
     <Fact> Sub Holidays_of_one_region_stay_out_of_the_next()
         Try
             L.Execute_DB_Hardware("replace into regions (address, region_id) values ('7.3', 2)")
