@@ -872,8 +872,9 @@ Module is2_global
         IS2Props_TSQL = Replace(IS2Props_TSQL, "distinctrow", "distinct")
         IS2Props_TSQL = Replace(IS2Props_TSQL, "DISTINCTROW", "distinct")
 
-        ' Rewrites each quoted M/D/YYYY literal as a To_Date call, one literal per pass. The loop
-        ' runs until no slash is left beyond the third character.
+        ' Rewrites each quoted M/D/YYYY literal as a To_Date call. Each pass looks at the next
+        ' slash, and the loop ends after the last one or at a slash within the first three
+        ' characters.
         d = InStr(IS2Props_TSQL, "/")
 
         Do Until d <= 3
@@ -903,7 +904,7 @@ Module is2_global
                     IS2Props_TSQL = Replace(IS2Props_TSQL, "'" & j & "'", "To_Date('" & i & "-" & dy & "-" & y & "','MM-DD-YYYY')")
                 End If
             End If
-            d = InStr(IS2Props_TSQL, "/")
+            d = InStr(d + 1, IS2Props_TSQL, "/")
         Loop
         ' Each name is applied to the whole statement in table order. A shorter name inside a
         ' longer one, such as Region in Region_ID or ID in Region_ID, is not touched because the

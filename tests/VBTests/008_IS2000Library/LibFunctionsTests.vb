@@ -217,6 +217,15 @@ Public Class LibFunctionsTests
         End Try
     End Sub
 
+    <Fact> Sub Oracle_date_rewrite_ends_on_a_slash_that_is_no_date()
+        Try
+            L.SQL_Server = 2
+            Assert.True(Threading.Tasks.Task.Run(Function() L.Read_Data("global_settings", 30, "Door 1/2")).Wait(20000))
+        Finally
+            L.SQL_Server = 4
+        End Try
+    End Sub
+
     <Fact> Sub TSQL_for_MariaDB()
         Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
         Assert.Equal("update t set a = 'x\\y'", L.TSQL("update t set a = 'x\y'"))
