@@ -220,12 +220,10 @@ Partial Public Class LibFunctions
                             tmp_inx = 0
                             io_inx = inx_1_tmp * 16 + tmp_inx
                             tmp_str = "118 " & tm & " " & macs & " " & fn_mac & " " & 1 + inx_2_tmp & " " & macs & " " & io_inx & " 0"
-                            PrintLine(fn, tmp_str)
                         Case 27
                             'Stop alarm
                             cmd_num = 12
                             tmp_str = "118 " & tm & " " & macs & " " & fn_mac & " " & 12 & " " & mac.Fields("message").Value
-                            PrintLine(fn, tmp_str)
                         Case 28
                             'Momentary on \ off
                             tmp_str = "118 " & tm & " " & macs & " " & fn_mac & " " & 8 + inx_2_tmp & " " & macs & " " & mac.Fields("property1").Value & " " & mac.Fields("property2").Value
@@ -250,13 +248,11 @@ Partial Public Class LibFunctions
                             tmp_inx = CShort(Val(Mid(adr_tmp, InStr(adr_tmp, "R") + 1, 4)) - 1)
                             rel_inx = inx_1_tmp * 2 + tmp_inx
                             tmp_str = "118 " & tm & " " & macs & " " & fn_mac & " " & 19 & " " & macs & " " & rel_inx & " " & 2 & " " & 1 & " " & Val("0" & mac.Fields("property1").Value) & " " & Val("0" & mac.Fields("property2").Value) & " " & Val("0" & mac.Fields("property3").Value) & " " & 1
-                            PrintLine(fn, tmp_str)
                         Case 38
                             'Set controller relative module
                             tmp_inx = CShort(Val(Mid(adr_tmp, InStr(adr_tmp, "R") + 1, 4)) - 1)
                             rel_inx = inx_1_tmp * 2 + tmp_inx
                             tmp_str = "118 " & tm & " " & macs & " " & fn_mac & " " & 19 & " " & macs & " " & rel_inx & " " & 1 & " " & 1 & " " & Val("0" & mac.Fields("property1").Value) & " " & Val("0" & mac.Fields("property2").Value) & " " & Val("0" & mac.Fields("property3").Value) & " " & 1
-                            PrintLine(fn, tmp_str)
                     End Select
                     If tmp_str <> "" Then
                         PrintLine(fn, tmp_str)

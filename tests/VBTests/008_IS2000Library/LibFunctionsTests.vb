@@ -106,9 +106,11 @@ Public Class LibFunctionsTests
         L.I_Time("7.1")
         Assert.StartsWith("1103 0 1 2 2 12", CommandFile("time001_D.001"))
         L.Execute_DB_Access("delete from macros where controller_address = '7.1'")
-        L.Execute_DB_Access("insert into macros (controller_address, macro_id, action_prefix, address, command) values ('7.1', 3, 0, '7.1.0.I5', 1)")
+        L.Execute_DB_Access("insert into macros (controller_address, macro_id, action_prefix, address, command, message) values ('7.1', 3, 0, '7.1.0.I5', 1, null), ('7.1', 5, 0, '7.1', 27, 'Stop')")
         L.I_macros("7.1")
         Assert.Contains("118 0 1 3 1 1 5 1" & vbCrLf, CommandFile("mac_D.001"))
+        ' A stop-alarm step is written once.
+        Assert.Single(CommandFile("mac_D.001").Split({vbCrLf}, StringSplitOptions.None), "118 0 1 5 12 Stop")
         L.Execute_DB_Access("delete from triggers where controller_address = '7.1'")
         L.Execute_DB_Access("insert into triggers (controller_address, trigger_id, event_id, source, time_schedule, macro_id) values ('7.1', 4, 'IO002', '7.1.0.I5', 2, 3)")
         L.I_Triggers("7.1")
