@@ -199,7 +199,7 @@ Partial Public Class LibFunctions
                                             X2 = Right(DB_rstData3.Fields("address").Value, 1)
                                         Else
                                             DB_rstData3.MoveNext()
-                                            If Not DB_rstData3.EOF And Val(Microsoft.VisualBasic.Mid$(TR_SOURCE, X2 + 1)) = DB_rstData3.Fields("REX1_address").Value Then
+                                            If Not DB_rstData3.EOF AndAlso Val(Microsoft.VisualBasic.Mid$(TR_SOURCE, X2 + 1)) = DB_rstData3.Fields("REX1_address").Value Then
                                                 X2 = Right(DB_rstData3.Fields("address").Value, 1)
                                             Else
                                                 X2 = 1
