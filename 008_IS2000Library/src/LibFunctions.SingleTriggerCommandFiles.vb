@@ -177,7 +177,7 @@ Partial Public Class LibFunctions
                                         End If
                                         DB_rstData3.MoveNext()
                                     Loop
-                                    X2 = Right(DB_rstData3.Fields("address").Value.ToString, 1)
+                                    If DB_rstData3.EOF Then X2 = 1 Else X2 = Right(DB_rstData3.Fields("address").Value.ToString, 1)
                                     DB_rstData3.Close()
                                 ElseIf DEV_RX1 = "IO010" Then
                                     X2 = InStr(TR_SOURCE, "I")
