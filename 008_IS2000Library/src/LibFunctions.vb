@@ -83,7 +83,7 @@ Partial Public Class LibFunctions
 
         If o = 0 Then       '**** IMPORT PROC
             mystr = Replace(mystr, "EOM", "_")
-            mystr = Replace(dta, "|", "_")
+            mystr = Replace(mystr, "|", "_")
             ' Import output starts with "|", and any "|" in dta becomes "_", so the leading
             ' marker is the only one.
             mystr = "|" & mystr

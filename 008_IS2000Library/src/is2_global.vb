@@ -1858,9 +1858,9 @@ ErrProc:
         If o = 0 Then
             r = Replace(r, "EOM", "_")
 
-            ' With o = 0 the result is dta with "|" replaced by "_" and a leading "|". For
-            ' example, "a|b" gives "|a_b".
-            r = Replace(dta, "|", "_")
+            ' With o = 0 the result is dta with "EOM" and "|" replaced by "_" and a leading "|".
+            ' For example, "a|b" gives "|a_b".
+            r = Replace(r, "|", "_")
             r = "|" & r
         Else
             Select Case (LCase(fd))

@@ -228,6 +228,10 @@ Public Class LibFunctionsTests
         End Try
     End Sub
 
+    <Fact> Sub Import_text_without_end_marker_or_bar()
+        Assert.Equal("|a_b_c", L.XML_Str("Name", "aEOMb|c", 0))
+    End Sub
+
     <Fact> Sub TSQL_for_MariaDB()
         Assert.Equal("SELECT name,`interval` from alarms where a = 'x\\y' order by id Limit 5", L.TSQL("select top 5 [name],[interval] from [dbo].[alarms] where a = 'x\y' order by id"))
         Assert.Equal("update t set a = 'x\\y'", L.TSQL("update t set a = 'x\y'"))
