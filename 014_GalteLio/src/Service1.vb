@@ -244,7 +244,8 @@ Public Class Service1
 
         m_cnr.Add_List("This checks for Driver ID 0:  Driver_ID is " & CStr(m_cnr.Driver_ID))
         ' A failed drivers lookup leaves the ID at 0; the service then shuts down like a missing row.
-        If (m_cnr.Driver_ID = 0) Then
+        ' Stand-alone mode opens no database, keeps the ID 0 and reads its controllers from the ini.
+        If (m_cnr.Driver_ID = 0) And m_cnr.StandAlone_Mode = 0 Then
             m_cnr.Add_List("ERROR:  Driver ID is 0, could not find Computername:  " & OS.ComputerName & " in drivers table.")
             m_cnr.Shutdown()
             End

@@ -121,19 +121,19 @@ Partial Module m_cnr
 
             If x = 1 Then
                 Add_List("Turn POLLING ON for " & loopcount)
-                Max_Events = Val("0" & rth.Fields("max_events").Value)
+                Max_Events = Val("0" & Init_Field(rth, loopcount, "max_events"))
                 If Max_Events = 0 Then Max_Events = 5000
-                card_format = "" & Val("0" & rth.Fields("physical_address").Value)
+                card_format = "" & Val("0" & Init_Field(rth, loopcount, "physical_address"))
                 PollDriver(CInt(loopcount)) = 1 '1 = turn on polling
-                temp_module = "" & Val("0" & rth.Fields("Connection_Type").Value)
-                temp_password = "" & rth.Fields("password").Value
+                temp_module = "" & Val("0" & Init_Field(rth, loopcount, "Connection_Type"))
+                temp_password = "" & Init_Field(rth, loopcount, "password")
                 If Trim(temp_password) = "" Then temp_password = "password"
 
-                temp_baud = "" & Val("0" & rth.Fields("baud_rate").Value)
-                temp_d = "" & Val("0" & rth.Fields("Poll_Delay").Value)
+                temp_baud = "" & Val("0" & Init_Field(rth, loopcount, "baud_rate"))
+                temp_d = "" & Val("0" & Init_Field(rth, loopcount, "Poll_Delay"))
                 temp_d = "5000"
-                temp_r = "" & Val("0" & rth.Fields("retry_count").Value)
-                temp_format = "" & rth.Fields("Card_Format1").Value
+                temp_r = "" & Val("0" & Init_Field(rth, loopcount, "retry_count"))
+                temp_format = "" & Init_Field(rth, loopcount, "Card_Format1")
                 ' Each Card_Format field is split at the colon into host and port; a value without
                 ' a colon makes ff_option(1) raise an index error, which the handler logs before
                 ' resuming at the next line.
@@ -142,26 +142,26 @@ Partial Module m_cnr
                 temp_baud = ff_option(1)
                 Controller(loopcount).IP1 = temp_format
                 Controller(loopcount).Port1 = temp_baud
-                temp_format = "" & rth.Fields("Card_Format2").Value
+                temp_format = "" & Init_Field(rth, loopcount, "Card_Format2")
                 ff_option = Split(temp_format, ":")
                 temp_format = ff_option(0)
                 temp_baud = ff_option(1)
                 Controller(loopcount).IP2 = temp_format
                 Controller(loopcount).Port2 = temp_baud
-                temp_format = "" & rth.Fields("Card_Format3").Value
+                temp_format = "" & Init_Field(rth, loopcount, "Card_Format3")
                 ff_option = Split(temp_format, ":")
                 temp_format = ff_option(0)
                 temp_baud = ff_option(1)
                 Controller(loopcount).IP3 = temp_format
                 Controller(loopcount).Port3 = temp_baud
-                temp_format = "" & rth.Fields("Card_Format4").Value
+                temp_format = "" & Init_Field(rth, loopcount, "Card_Format4")
                 ff_option = Split(temp_format, ":")
                 temp_format = ff_option(0)
                 temp_baud = ff_option(1)
                 Controller(loopcount).IP4 = temp_format
                 Controller(loopcount).Port4 = temp_baud
-                temp_channel = "" & Val("0" & rth.Fields("channel").Value)
-                temp_type = "" & rth.Fields("model").Value
+                temp_channel = "" & Val("0" & Init_Field(rth, loopcount, "channel"))
+                temp_type = "" & Init_Field(rth, loopcount, "model")
                 ' At this point temp_format and temp_baud hold the Card_Format4 host and port.
                 Add_List("Controller " & loopcount & " has IP " & temp_format & ":" & temp_baud)
                 ' Keep this argument order: formats 3 and 4 come before 1 and 2, for hosts and
@@ -181,8 +181,12 @@ Partial Module m_cnr
             End If
             gbl_errnum = 0
 
-            rth.MoveNext()
-            If rth.EOF Then Exit Do
+            If StandAlone_Mode = 0 Then
+                rth.MoveNext()
+                If rth.EOF Then Exit Do
+            Else
+                loopcount = loopcount + 1
+            End If
         Loop
 
         If StandAlone_Mode = 0 Then
@@ -203,6 +207,13 @@ err_I_Init:
         Resume Next
 
     End Sub
+
+    ' A controllers field for i_Init: from the row in rth, or in stand-alone mode from the key of the
+    ' same name in the ini section "Controller_" & Driver_ID & "." & n, where Poll is read too.
+    Private Function Init_Field(ByVal rth As ADODB.Recordset, ByVal n As UInteger, ByVal key As String) As Object
+        If StandAlone_Mode = 0 Then Return rth.Fields(key).Value
+        Return OS.Read_Config("Controller_" & Driver_ID & "." & n, key)
+    End Function
 
     Public Sub Trigger_Camera(ByRef s As String)
 

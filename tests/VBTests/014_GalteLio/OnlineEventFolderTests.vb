@@ -4,7 +4,7 @@ Imports Xunit
 
 Namespace GalteLio014
 
-    ''' <summary>The elevator driver (driver 2914, controller 2914.1) started under mono-service against the dispatch stand-in (ELI 47291, RCGIF 47293).</summary>
+    ''' <summary>The elevator driver started under mono-service against the dispatch stand-in: driver 2914, controller 2914.1 (ELI 47291, RCGIF 47293), and stand-alone.</summary>
     Public Class OnlineEventFolderTests
 
         Private Shared Sub Sql(ParamArray lines As String())
@@ -40,6 +40,33 @@ Namespace GalteLio014
                 Sql("delete from controllers where driver_id=2914", "delete from drivers where driver_id=2914")
                 For Each f In Directory.GetFiles(remote & "/Events", "2914_*.*") : File.Delete(f) : Next
                 Directory.Delete(remote & "/Drivers/2914", True)
+            End Try
+        End Sub
+
+        ' With StandAlone=1 in the driver's ini the service opens no database, keeps driver ID 0 and links the controllers of
+        ' the ini sections Controller_0.<n> (ELI 47281, RCGIF 47283) with the dispatch stand-in.
+        <Fact>
+        Public Sub StandAloneStartLinksTheControllerOfTheIniSettings()
+            Dim remote = New IS2000_Library.LibFunctions().ReadSys1("OS", "RemotePath").Replace("\", "/")
+            Dim ini = remote & "/Drivers/21000.ini"
+            Dim kept = If(File.Exists(ini), File.ReadAllText(ini), Nothing)
+            File.WriteAllText(ini, "[General]" & vbCrLf & "StandAlone=1" & vbCrLf & "[Controller_0.1]" & vbCrLf & "Poll=1" & vbCrLf &
+                              "Card_Format1=127.0.0.1:47281" & vbCrLf & "Card_Format3=127.0.0.1:47283" & vbCrLf)
+            Dim dispatch As New ElevatorDispatch.Dispatcher(47281, 47283)
+            Dim service = GalteLioFixture.StartService("/tmp/vbtests014sa.lock")
+            Try
+                Assert.True(GalteLioFixture.WaitFor(Function()
+                                                        SyncLock dispatch.Received
+                                                            Return dispatch.Received.Exists(Function(l) l.StartsWith("47281 heartbeat")) AndAlso
+                                                                dispatch.Received.Exists(Function(l) l.StartsWith("47283 heartbeat"))
+                                                        End SyncLock
+                                                    End Function, 40))
+            Finally
+                Process.Start("kill", service.Id.ToString()).WaitForExit()
+                service.WaitForExit(20000)
+                dispatch.Stop()
+                If kept Is Nothing Then File.Delete(ini) Else File.WriteAllText(ini, kept)
+                If Directory.Exists(remote & "/Drivers/0") Then Directory.Delete(remote & "/Drivers/0", True)
             End Try
         End Sub
     End Class
