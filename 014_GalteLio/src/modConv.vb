@@ -413,12 +413,13 @@ Module modConv
         End If
         ReDim INum(Length)
         ' With no separator, INum(0) holds the rightmost digit; for example "1F" in base 16 gives
-        ' INum(0)=15 and INum(1)=1.
+        ' INum(0)=15 and INum(1)=1. Digits after a separator would fall below INum(0) and are
+        ' skipped, so only the whole part is converted.
         For Digit = 0 To Len(Word) - 1
             If Digit <= Len(Word) - IExp And _
                 Digit >= Len(Word) - IExp - Len(Separator) + 1 Then
                 Exp = Exp - 1
-            Else
+            ElseIf Bias + Digit + Exp >= 0 Then
                 INum(Bias + Digit + Exp) = Number(Left(Right(Word, Digit + 1), 1), _
                     IBase)
             End If
