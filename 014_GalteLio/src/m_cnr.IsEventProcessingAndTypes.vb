@@ -168,10 +168,11 @@ Partial Module m_cnr
                                     DF = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("df").Value)
                                     DR = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("dr").Value)
                                     ' An empty SF becomes "0", so the loop still sends a single
-                                    ' floor 1 with no flags. Shorter SR, DF or DR strings are
-                                    ' padded on the left with "0" so their rightmost character
-                                    ' lines up with floor 1.
+                                    ' floor 1 with no flags. SF is padded on the left with "0" to
+                                    ' the longest of the four, and SR, DF and DR to SF's length, so
+                                    ' each rightmost character lines up with floor 1.
                                     If SF = "" Then SF = "0"
+                                    SF = SF.PadLeft(Math.Max(Math.Max(SF.Length, ("" & SR).Length), Math.Max(("" & DF).Length, ("" & DR).Length)), "0"c)
                                     SR = ("" & SR).PadLeft(SF.Length, "0"c)
                                     DF = ("" & DF).PadLeft(SF.Length, "0"c)
                                     DR = ("" & DR).PadLeft(SF.Length, "0"c)
@@ -242,6 +243,7 @@ Partial Module m_cnr
                                     DF = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("df").Value)
                                     DR = OS.IS2_Lib.mhex2bin("" & RS_Hardware.Fields("dr").Value)
                                     If SF = "" Then SF = "0"
+                                    SF = SF.PadLeft(Math.Max(Math.Max(SF.Length, ("" & SR).Length), Math.Max(("" & DF).Length, ("" & DR).Length)), "0"c)
                                     SR = ("" & SR).PadLeft(SF.Length, "0"c)
                                     DF = ("" & DF).PadLeft(SF.Length, "0"c)
                                     DR = ("" & DR).PadLeft(SF.Length, "0"c)
