@@ -73,9 +73,9 @@ Module PEL
             dv = 199
             fn = FreeFile()
             d = m_cnr.RemotePath + "\Drivers\" + CStr(dv)
-            ' OpenMode.Output replaces it.000 on every call, so the file only ever holds the
-            ' latest command.
-            FileOpen(fn, d + "\Commands\it.000", OpenMode.Output)
+            ' OpenMode.Append adds to it.000 on every call, so a command the server has not read
+            ' yet is kept.
+            FileOpen(fn, d + "\Commands\it.000", OpenMode.Append)
             PrintLine(fn, cm)
             FileClose(fn)
         End If
