@@ -69,9 +69,9 @@ Partial Module m_cnr
                 wd2 = "1:00"
                 wdn1 = 0
                 wdn2 = 0
-                ' The Australian window starts in October and ends in April of the following year,
-                ' so the end date uses the next year.
-                yr2 = yr1 + 1
+                ' The Australian window starts in October and ends in April of the following year.
+                ' Both dates are taken in the same year, and the compare below counts a time on or
+                ' after the October date, or before the April date, as inside the window.
             Case 3 To 5
                 'EUROPE
                 m1 = 3
@@ -126,7 +126,7 @@ Partial Module m_cnr
             d0 = Date.Parse(Controller(ca).DateTime)
         End If
         'Compare Date
-        If d0 >= d1 And d2 > d0 Then
+        If d0 >= d1 And d2 > d0 Or d1 > d2 And (d0 >= d1 Or d2 > d0) Then
             Return 1
         Else
             Return 0
