@@ -40,7 +40,7 @@ Partial Module m_cnr
 
         Dim da, q, evas As String
 
-        If RegRet = 0 Then RegRet = Region_Return(cnr)
+        If RegRet = 0 Then RegRet = Region_Return(src)
         da = SQLt
         q = ""
 

@@ -36,6 +36,9 @@ Namespace DMPService009
             IO.Directory.CreateDirectory(m_cnr.LocalPath.Replace("\", "/") & "/Events")
             ReDim m_cnr.Controller(254)
             Dim since As Date = Date.Now.AddSeconds(-1)
+            ' The controller's region goes into the events row.
+            m_cnr.DB_Hardware.Execute("DELETE FROM regions WHERE address = '1709.9'")
+            m_cnr.DB_Hardware.Execute("INSERT INTO regions (address, region_id) VALUES ('1709.9', 5)")
             DMPInterface.DMPManager.Instance.AddController(9, "127.0.0.1", panel.Port, "9", "pw")
             Try
                 Assert.True(WaitFor(Function() m_cnr.Controller(9).Status = 1))
@@ -43,9 +46,11 @@ Namespace DMPService009
                 Assert.True(WaitFor(Function() Mid(m_cnr.Controller(9).Input_Status, 5, 1) = "S"))
                 ' The event file for the IS2000 event loader: the events row it inserts.
                 Assert.True(WaitFor(Function() IO.Directory.GetFiles(m_cnr.RemotePath.Replace("\", "/") & "/Events", "*.evn").Any(Function(f) IO.File.GetLastWriteTime(f) >= since AndAlso
-                    OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("'1709.9.0.I5'") AndAlso OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("'IO002'"))))
+                    OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("'1709.9.0.I5'") AndAlso OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("'IO002'") AndAlso
+                    OS.IS2_Lib.xKeyShow(IO.File.ReadAllText(f), "IMY").Contains("VALUES (5,"))))
             Finally
                 DMPInterface.DMPManager.Instance.RemoveController(9)
+                m_cnr.DB_Hardware.Execute("DELETE FROM regions WHERE address = '1709.9'")
                 panel.Stop()
             End Try
         End Sub
