@@ -349,7 +349,7 @@ l_err:
         errName = "err_I_logevent"
         If isOpen Then FileClose(fnbr)
         show_err(errName & ":  " + Err.Description)
-        show_err("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & lt & "," & cinfo)
+        Add_List("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & lt & "," & cinfo)
         Select Case V
             Case ""
                 Resume Next

@@ -113,6 +113,7 @@ L0:
         On Error GoTo L1
         Dim day As String = WeekdayName(Weekday(Now), False, FirstDayOfWeek.Sunday)
         Dim rs As ADODB.Recordset = Open_Rs(DB_Access, "select holiday_date,holiday_duration from holidays where holiday_duration > 0")
+        If rs Is Nothing Then Exit Function
         Do While Not rs.EOF
             Dim first As Date = CDate(rs.Fields("holiday_date").Value).Date
             If Today >= first And Today < first.AddDays(CInt(rs.Fields("holiday_duration").Value)) Then day = "Holiday"
@@ -121,6 +122,7 @@ L0:
         rs.Close()
         Dim hhmm As Integer = CInt(Now.ToString("HHmm"))
         rs = Open_Rs(DB_Access, "select * from timeschedules where timeschedule_id = " & t & " and " & day & " = 1 order by [interval]")
+        If rs.State = ADODB.ObjectStateEnum.adStateClosed Then Exit Function
         Do While Not rs.EOF
             If Val("0" & rs.Fields("begin_time").Value) <= hhmm And hhmm <= Val("0" & rs.Fields("end_time").Value) Then Chk_Time = True
             rs.MoveNext()

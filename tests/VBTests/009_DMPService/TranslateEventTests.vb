@@ -26,14 +26,7 @@ Namespace DMPService009
         Public Sub ZoneTrippedOnThePanel_IsLoggedAsInputOn()
             Dim panel As New DMPPanelStandIn.Panel(0, "pw")
             panel.Start()
-            m_cnr.Start_Main()
-            m_cnr.RemotePath = OS.IS2_Lib.ReadSys2("OS", "RemotePath").TrimEnd("\"c)
-            OS.IS2_Lib.RemotePath = m_cnr.RemotePath
-            OS.IS2_Lib.LocalPath = OS.IS2_Lib.ReadSys2("OS", "LocalPath")
-            m_cnr.Set_ConneX(1)
-            m_cnr.Driver_ID = 1709
-            m_cnr.LocalPath = m_cnr.RemotePath & "\Drivers\1709"
-            IO.Directory.CreateDirectory(m_cnr.LocalPath.Replace("\", "/") & "/Events")
+            Started()
             ReDim m_cnr.Controller(254)
             Dim since As Date = Date.Now.AddSeconds(-1)
             ' The controller's region goes into the events row.
@@ -54,6 +47,48 @@ Namespace DMPService009
                 panel.Stop()
             End Try
         End Sub
+
+        ''' <summary>
+        ''' With the database connection down, a panel event that has a trigger row still returns
+        ''' from I_logevent: the trigger loop and the time-schedule check end on the failed query.
+        ''' </summary>
+        <Fact>
+        Public Sub EventWithATriggerReturnsWhenTheDatabaseIsDown()
+            Started()
+            m_cnr.StandAlone_Mode = 0
+            m_cnr.DB_Hardware.Execute("DELETE FROM triggers WHERE controller_address = '1709.9'")
+            m_cnr.DB_Hardware.Execute("INSERT INTO triggers (event_id, controller_address, macro_id, time_schedule) VALUES ('PO001', '1709.9', 1, 1)")
+            Try
+                m_cnr.DB_Access.Close()
+                Assert.True(Returns(Sub() m_cnr.I_logevent("0", "1709.9", "PO001", "", 103, "")))
+                m_cnr.DB_Hardware.Close()
+                Assert.True(Returns(Sub() m_cnr.I_logevent("0", "1709.9", "PO001", "", 103, "")))
+            Finally
+                m_cnr.Set_ConneX(1)
+                m_cnr.DB_Hardware.Execute("DELETE FROM triggers WHERE controller_address = '1709.9'")
+            End Try
+        End Sub
+
+        ' As the service's start sets them: settings, database, driver 1709 and its Events folder.
+        Private Shared Sub Started()
+            m_cnr.Start_Main()
+            m_cnr.RemotePath = OS.IS2_Lib.ReadSys2("OS", "RemotePath").TrimEnd("\"c)
+            OS.IS2_Lib.RemotePath = m_cnr.RemotePath
+            OS.IS2_Lib.LocalPath = OS.IS2_Lib.ReadSys2("OS", "LocalPath")
+            m_cnr.Set_ConneX(1)
+            m_cnr.Driver_ID = 1709
+            m_cnr.LocalPath = m_cnr.RemotePath & "\Drivers\1709"
+            IO.Directory.CreateDirectory(m_cnr.LocalPath.Replace("\", "/") & "/Events")
+        End Sub
+
+        ' True when the call returns within 15 s; one that does not is stopped.
+        Private Shared Function Returns(a As Action) As Boolean
+            Dim t As New Threading.Thread(Sub() a()) With {.IsBackground = True}
+            t.Start()
+            If t.Join(15000) Then Return True
+            t.Abort()
+            Return False
+        End Function
 
         Private Shared Function WaitFor(f As Func(Of Boolean)) As Boolean
             For i As Integer = 1 To 100
