@@ -353,7 +353,7 @@ err_I_logevent:
             FileClose(m)
         End If
         show_err(errName & ":  " & Err.Description)
-        show_err("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & CStr(lt) & "," & cinfo)
+        Add_List("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & CStr(lt) & "," & cinfo)
         ' Post2 is always empty here, so after reporting the fields, execution resumes at the
         ' statement after the failing one.
         If Post2 <> "" Then

@@ -465,7 +465,7 @@ err_I_logevent:    ' called each time error occurs on this screen
             FileClose(rstFile)
         End If
         show_err(errName & ":  " & Err.Description)
-        show_err("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & lt & "," & cinfo)
+        Add_List("Fields:  " & ddt & "," & src & "," & e & "," & c & "," & lt & "," & cinfo)
         Select Case Err.Number 'case else instruction added 5/9/97
             Case 57097
                 Resume Next
