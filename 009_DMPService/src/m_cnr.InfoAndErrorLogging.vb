@@ -176,8 +176,8 @@ ERR:    Resume Next
         Select Case gbl_errnum
             Case -2147467259, -2147217846
                 ' These two errors stop the process only when SQL_Server is 1. End runs after
-                ' Shutdown.
-                If SQL_Server = 1 Then
+                ' Shutdown. An error inside Shutdown itself is only logged.
+                If SQL_Server = 1 And errName <> "err_MDIForm_Unload" Then
                     Logger.Instance.LoggerWriteLine(IS2000Common.Enums.ISLoggingLevel.Fatal, DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") & " - " & "ERROR: SQL DISCONNECT ! SHUTTING DOWN")
                     Shutdown()
                     End

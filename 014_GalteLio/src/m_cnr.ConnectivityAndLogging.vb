@@ -248,8 +248,8 @@ errhandler:
         gbl_errnum = Err.Number
         Add_List(gbl_errnum & ":  " & j)
         Select Case gbl_errnum
-            Case -2147467259, -2147217846 ' SQL
-                If SQL_Server = 1 Then
+            Case -2147467259, -2147217846 ' SQL; an error inside Shutdown itself is only logged
+                If SQL_Server = 1 And errName <> "err_MDIForm_Unload" Then
                     Logger.Instance.LoggerWriteLine(ISLoggingLevel.Mustinform, System.DateTime.Now.ToString("MMM dd, yyyy HH:mm:ss:fff") & " - ERROR: SQL DISCONNECT ! SHUTTING DOWN")
                     Shutdown()
                     End

@@ -143,19 +143,20 @@ werror:
         gbl_errnum = Err.Number
         Log_Error_Events("*** " & j)
         If OS.Display_MCS = True Then Add_List(gbl_errnum & ":  " & j)
-        ' End stops the process after Shutdown, so nothing after this runs.
-        If OS.Data_Error = True Then
+        ' End stops the process after Shutdown, so nothing after this runs. An error inside
+        ' Shutdown itself is only logged.
+        If OS.Data_Error = True And errName <> "err_MDIForm_Unload" Then
             Shutdown()
             End
         Else
             Select Case gbl_errnum
                 Case -2147467259 '- SQL being stupid.
-                    If SQL_Server > 0 Then
+                    If SQL_Server > 0 And errName <> "err_MDIForm_Unload" Then
                         Shutdown()
                         End
                     End If
                 Case -2147217846
-                    If SQL_Server > 0 Then
+                    If SQL_Server > 0 And errName <> "err_MDIForm_Unload" Then
                         Shutdown()
                         End
                     End If
