@@ -140,13 +140,14 @@ anyError:
     End Sub
 
     ''' <summary>
-    ''' Returns 1 to 32000, then 0, then counts up again. The counter starts over in each process,
-    ''' so event file names are unique only within one run.
+    ''' Returns a new GUID and the counter, which runs 1 to 32000, then 0, then counts up again.
+    ''' The counter starts over in each process, so the GUID keeps event file names of separate
+    ''' runs apart.
     ''' </summary>
-    Public Function utag() As Integer
+    Public Function utag() As String
         Utag_Counter += 1
         If Utag_Counter > 32000 Then Utag_Counter = 0
-        Return Utag_Counter
+        Return Guid.NewGuid().ToString() & "_" & Utag_Counter
     End Function
     Public Sub Read_Table(ByVal ca As Integer, ByVal devtablename As String, ByVal devdatfilter As String)
         Dim dev_data As String

@@ -28,6 +28,16 @@ Namespace ACPCommands007
             Assert.False(IO.Directory.Exists(IO.Path.Combine(Dir, "127.0.0.159")))
         End Sub
 
+        ' Two runs each log an event (SE066, holidays written): both event files stay for the service to read.
+        <Fact>
+        Public Sub EventsOfTwoRunsAreBothKept()
+            Dim events = Replace(New IS2000_Library.LibFunctions().ReadSys2("OS", "RemotePath"), "\", "/") & "/Drivers/1507/Events"
+            IO.Directory.CreateDirectory(events)
+            Run("1507.1~127.0.0.161~write_table~holiday|Holiday=20240101" & vbTab & "HolidayType=1" & vbTab & "Loop=1|0")
+            Run("1507.2~127.0.0.161~write_table~holiday|Holiday=20240102" & vbTab & "HolidayType=1" & vbTab & "Loop=1|0")
+            Assert.Equal(2, IO.Directory.GetFiles(events, "*.evt").Length)
+        End Sub
+
         ' Read_Table writes the user table's card numbers (CardNo) in the Card# column of Data\Cards<ca>.txt.
         <Fact>
         Public Sub UserTableListsTheCardNumbers()
