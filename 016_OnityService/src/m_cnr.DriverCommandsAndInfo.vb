@@ -131,7 +131,7 @@ Partial Module m_cnr
         Next
 
         If Write_Status(cc) > 2 Then ' detailed lock information
-            For kk = 0 To 31
+            For kk = 1 To 32
                 Write_Info("Status_Controllers", "Sub_Status" & kk, Right("0" & kk, 2) & id(kk), _
                     "\Status\Controller" & Right("000" & cc, 3))
                 Write_Info("Lock" & kk, "Name", Controller(cc).Lock_Name(kk), "\Status\Controller" & Right("000" & cc, 3))

@@ -123,5 +123,28 @@ Namespace OnityService016
         Public Sub VeryLongConvertTakesTheWholePartOfANumberWithAFraction()
             Assert.Equal("FF", modConv.VeryLongConvert("255.5", 10, 16))
         End Sub
+        <Fact>
+        Public Sub DetailedStatusWritesEachLockUnderItsNumber()
+            Dim dir As String = Path.Combine(Path.GetTempPath(), "onity016-" & Guid.NewGuid().ToString("N"))
+            Directory.CreateDirectory(dir & "/Status")
+            m_cnr.LocalPath = dir
+            ReDim m_cnr.Controller(254) : ReDim m_cnr.Write_Status(254) : ReDim m_cnr.STAT_CNTRL(254, 32, 5)
+            ReDim m_cnr.TimeL(254) : ReDim m_cnr.ava_ram(254) : ReDim m_cnr.tot_ram(254) : ReDim m_cnr.LastCardy(254) : ReDim m_cnr.cardy(254)
+            ReDim m_cnr.Bio1Cardy(254) : ReDim m_cnr.Bio2Cardy(254) : ReDim m_cnr.hw_ver(254) : ReDim m_cnr.sw_ver(254)
+            ReDim m_cnr.input_scrn(254, 532) : ReDim m_cnr.output_scrn(254, 532) : ReDim m_cnr.Reader_Scrn(254, 70)
+            ReDim m_cnr.Controller(2).Lock_Status(70)
+            ' Lock 32 of WAP 2 (lock id 64) is stored at 32.
+            m_cnr.Controller(2).Lock_Status(32) = "Unlocked"
+            m_cnr.STAT_CNTRL(2, 32, 2) = 3
+            m_cnr.Write_Status(2) = 3
+            Try
+                m_cnr.Scrn_Controller(2)
+                Dim lines = File.ReadAllLines(dir & "/Status/Controller002")
+                Assert.Contains("Lock_Status=Unlocked", lines.SkipWhile(Function(l) l <> "[Lock32]").Take(6))
+                Assert.Contains(lines, Function(l) l.StartsWith("Sub_Status32=3224100"))
+            Finally
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
     End Class
 End Namespace
