@@ -692,8 +692,9 @@ Partial Public Class LibFunctions
                                 strValue = Left("0" + strValue, 2)
                             End If
                             tmpStr = Right(strDate, 4)
-                            ' Replace changes every copy of the same literal in one step.
-                            TSQL = Replace(TSQL, "'" & strDate & "'", "To_Date('" & strName & "-" & strValue & "-" & tmpStr & "','MM-DD-YYYY')")
+                            ' Replace changes every copy of the same literal in one step. Other
+                            ' quoted text with a slash, such as 'N/A' or a path, stays as it is.
+                            If System.Text.RegularExpressions.Regex.IsMatch(strDate, "^\d{1,2}/\d{1,2}/\d{4}$") Then TSQL = Replace(TSQL, "'" & strDate & "'", "To_Date('" & strName & "-" & strValue & "-" & tmpStr & "','MM-DD-YYYY')")
                         End If
                     End If
                     pos = InStr(pos + 1, TSQL, "/")

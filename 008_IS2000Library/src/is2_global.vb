@@ -891,7 +891,8 @@ Module is2_global
                     j = Left(j, pntr - 1)
                     ' A one-digit month or day is padded with a leading zero, and the year is
                     ' always the last four characters. For example, '3/5/YYYY' gives i "03", dy
-                    ' "05", and becomes To_Date('03-05-YYYY','MM-DD-YYYY').
+                    ' "05", and becomes To_Date('03-05-YYYY','MM-DD-YYYY'). Other quoted text
+                    ' with a slash, such as 'N/A' or a path, stays as it is.
                     i = Left(j, 2)
                     If Right(i, 1) = "/" Then
                         i = Left("0" & i, 2)
@@ -901,7 +902,7 @@ Module is2_global
                     End If
                     If Right(dy, 1) = "/" Then dy = Left("0" & dy, 2)
                     y = Right(j, 4)
-                    IS2Props_TSQL = Replace(IS2Props_TSQL, "'" & j & "'", "To_Date('" & i & "-" & dy & "-" & y & "','MM-DD-YYYY')")
+                    If System.Text.RegularExpressions.Regex.IsMatch(j, "^\d{1,2}/\d{1,2}/\d{4}$") Then IS2Props_TSQL = Replace(IS2Props_TSQL, "'" & j & "'", "To_Date('" & i & "-" & dy & "-" & y & "','MM-DD-YYYY')")
                 End If
             End If
             d = InStr(d + 1, IS2Props_TSQL, "/")

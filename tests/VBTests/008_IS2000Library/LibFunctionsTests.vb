@@ -228,6 +228,18 @@ Public Class LibFunctionsTests
         End Try
     End Sub
 
+    <Fact> Sub Oracle_date_rewrite_leaves_a_slashed_text_that_is_no_date()
+        Try
+            L.SQL_Server = 2
+            Dim g = GetType(IS2000_Library.LibFunctions).Assembly.GetType("IS2000_Library.is2_global").GetMethod("IS2Props_TSQL")
+            For Each s In {CStr(L.TSQL("update t set v = 'N/A' where w = '1/5/2020'")), CStr(g.Invoke(Nothing, {"update t set v = 'N/A' where w = '1/5/2020'"}))}
+                Assert.Equal("update t set v = 'N/A' where w = To_Date('01-05-2020','MM-DD-YYYY')", s)
+            Next
+        Finally
+            L.SQL_Server = 4
+        End Try
+    End Sub
+
     <Fact> Sub Import_text_without_end_marker_or_bar()
         Assert.Equal("|a_b_c", L.XML_Str("Name", "aEOMb|c", 0))
     End Sub
