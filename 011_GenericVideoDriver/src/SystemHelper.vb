@@ -401,9 +401,9 @@ L0:
 
             ' Each pass reads 12 characters starting 3 before the first '/'. It expects a quoted
             ' M/D/YYYY literal there and replaces it in place with To_Date(...,'MM-DD-YYYY'). A
-            ' one-digit month or day gets a leading zero, so 3/7 becomes 03-07. The loop ends only
-            ' when every '/' past position 3 has been rewritten away, so callers pass '/' only
-            ' inside quoted dates.
+            ' one-digit month or day gets a leading zero, so 3/7 becomes 03-07. Other quoted text
+            ' with a slash, such as 'N/A' or a path, stays as it is, and each pass goes on from
+            ' the next '/'.
             Do While z > 3
                 c1 = Mid(ConvertToAccessSql, z - 3, 12)
                 x = InStr(c1, "'")
@@ -425,10 +425,10 @@ L0:
                             d = Left("0" & d, 2)
                         End If
                         Dim yearPart As String = Right(c1, 4)
-                        ConvertToAccessSql = Replace(ConvertToAccessSql, "'" & c1 & "'", "To_Date('" & m & "-" & d & "-" & yearPart & "','MM-DD-YYYY')")
+                        If System.Text.RegularExpressions.Regex.IsMatch(c1, "^\d{1,2}/\d{1,2}/\d{4}$") Then ConvertToAccessSql = Replace(ConvertToAccessSql, "'" & c1 & "'", "To_Date('" & m & "-" & d & "-" & yearPart & "','MM-DD-YYYY')")
                     End If
                 End If
-                z = InStr(ConvertToAccessSql, "/")
+                z = InStr(z + 1, ConvertToAccessSql, "/")
             Loop
             ' Bounds match the filled slots 1 to 513, and slot 0 is unused. Adding names means
             ' raising both the ReDim size and this limit.

@@ -997,8 +997,9 @@ L0: errName = "err_get_dev_status"
                         End If
                         i = Right(buffer, 4) ' get year from end
                         ' Replacing the literal removes its slashes, and the next search starts
-                        ' after the current "/".
-                        sqlOut = Replace(sqlOut, "'" & buffer & "'", "To_Date('" & sSQL & "-" & sName & "-" & i & "','MM-DD-YYYY')")
+                        ' after the current "/". Other quoted text with a slash, such as 'N/A' or
+                        ' a path, stays as it is.
+                        If System.Text.RegularExpressions.Regex.IsMatch(buffer, "^\d{1,2}/\d{1,2}/\d{4}$") Then sqlOut = Replace(sqlOut, "'" & buffer & "'", "To_Date('" & sSQL & "-" & sName & "-" & i & "','MM-DD-YYYY')")
                     End If
                 End If
                 pos = InStr(pos + 1, sqlOut, "/")

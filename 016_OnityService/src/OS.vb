@@ -1059,8 +1059,9 @@ L0:     m_cnr.errName = "err_get_dev_status"
                         y = Right(d, 4) 'Extract year
                         ' For example '1/5/2024' becomes To_Date('01-05-2024','MM-DD-YYYY') and
                         ' '12/25/2024' becomes To_Date('12-25-2024','MM-DD-YYYY'). Every copy of
-                        ' the same literal is replaced at once.
-                        TSQL = Replace(TSQL, "'" & d & "'", "To_Date('" & m & "-" & s & "-" & y & "','MM-DD-YYYY')")
+                        ' the same literal is replaced at once. Other quoted text with a slash,
+                        ' such as 'N/A' or a path, stays as it is.
+                        If System.Text.RegularExpressions.Regex.IsMatch(d, "^\d{1,2}/\d{1,2}/\d{4}$") Then TSQL = Replace(TSQL, "'" & d & "'", "To_Date('" & m & "-" & s & "-" & y & "','MM-DD-YYYY')")
                     End If
                 End If
                 f = InStr(f + 1, TSQL, "/")

@@ -150,5 +150,18 @@ Namespace GenericVideoDriver011
             Assert.Equal("FF", modConv.VeryLongConvert("255", 10, 16))
             Assert.Equal("FF", modConv.VeryLongConvert("255.5", 10, 16))
         End Sub
+
+        <Fact>
+        Public Sub OracleDateRewriteLeavesATextWithASlash()
+            Dim was As Short = DriverState.SQL_Server
+            DriverState.SQL_Server = 2
+            Try
+                Dim t = System.Threading.Tasks.Task.Run(Function() CStr(SystemHelper.ConvertToAccessSql("update t set v = 'N/A' where w = '1/5/2020'")))
+                Assert.True(t.Wait(10000), "ConvertToAccessSql did not return")
+                Assert.Contains("v = 'N/A' where w = To_Date('01-05-2020','MM-DD-YYYY')", t.Result)
+            Finally
+                DriverState.SQL_Server = was
+            End Try
+        End Sub
     End Class
 End Namespace

@@ -79,10 +79,11 @@ Namespace OnityService016
             Dim was As Short = m_cnr.SQL_Server
             m_cnr.SQL_Server = 2
             Try
-                ' A literal with a time part is left as it is; the date after it is still rewritten.
-                Dim t = System.Threading.Tasks.Task.Run(Function() CStr(OS.TSQL("select * from events where d1 > '12/24/2024 10:00' and d2 < '12/25/2024'")))
+                ' A literal with a time part, or a text with a slash, is left as it is; the date after it is still rewritten.
+                Dim t = System.Threading.Tasks.Task.Run(Function() CStr(OS.TSQL("select * from events where d1 > '12/24/2024 10:00' and v = 'N/A' and d2 < '12/25/2024'")))
                 Assert.True(t.Wait(10000), "TSQL did not return")
                 Assert.Contains("'12/24/2024 10:00'", t.Result)
+                Assert.Contains("v = 'N/A'", t.Result)
                 Assert.Contains("To_Date('12-25-2024','MM-DD-YYYY')", t.Result)
             Finally
                 m_cnr.SQL_Server = was
