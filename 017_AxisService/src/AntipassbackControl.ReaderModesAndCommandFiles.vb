@@ -319,7 +319,8 @@ ERR_Add_Event_Type:
                             If String.IsNullOrEmpty(file) Then
                                 file = tempCommandFileCollection.First()
                                 ' Card downloads count against a limit shared by all controllers.
-                                ' When the limit is reached, the count is not raised.
+                                ' When the limit is reached, the count is not raised and the next
+                                ' queued file that is not a card file goes instead.
                                 If file.StartsWith("cards") Then
                                     If AxisManager.CurrentSimultaneousPersonnelDownload < AxisManager.MaxSimulatenousPersonnelDownload Then
                                         AxisManager.CurrentSimultaneousPersonnelDownload += 1
@@ -327,7 +328,7 @@ ERR_Add_Event_Type:
                                         file = String.Empty
                                         For i = 1 To tempCommandFileCollection.Count - 1
                                             Dim filetoProcess = tempCommandFileCollection.ElementAt(i)
-                                            If file.StartsWith("cards") Then
+                                            If Not filetoProcess.StartsWith("cards") Then
                                                 file = filetoProcess
                                                 Exit For
                                             End If

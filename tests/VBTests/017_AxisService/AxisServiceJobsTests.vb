@@ -188,5 +188,19 @@ Namespace AxisService017
             Assert.True(AxisServiceTests.WaitFor(Function() Directory.GetFiles(commands).Count(Function(c) File.ReadAllText(c).StartsWith("326 4 0 ")) = 2, 15),
                 String.Join(";", Directory.GetFiles(commands)))
         End Sub
+
+        ' With the card download limit reached, the file queued behind a card file of an A1001 still runs: the door is unlocked.
+        <Fact>
+        Public Sub FileBehindACardFileRunsWhileTheCardLimitHolds()
+            Assert.True(Online(3))
+            Dim held = AxisInterface.AxisManager.CurrentSimultaneousPersonnelDownload
+            AxisInterface.AxisManager.CurrentSimultaneousPersonnelDownload = AxisInterface.AxisManager.MaxSimulatenousPersonnelDownload
+            Drop("cards.003", "308 3 0 5")
+            Thread.Sleep(1500)
+            Drop("unlock.003", "311 3 0")
+            Dim unlocked = AxisServiceTests.WaitFor(Function() Seen(2, "soap AccessDoor"), 15)
+            AxisInterface.AxisManager.CurrentSimultaneousPersonnelDownload = held
+            Assert.True(unlocked, String.Join(";", F.Devices(2).Seen))
+        End Sub
     End Class
 End Namespace
