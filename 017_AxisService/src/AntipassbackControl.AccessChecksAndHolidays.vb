@@ -188,9 +188,9 @@ Partial Module AntipassbackControl
                         If gbl_errnum > 0 Then Exit Do
                         holidayTypeBits = Right("00000000" & Dec2Bin(Val("0" & rs4.Fields("holiday_type").Value)), 8)
                         If Val("0" & Mid(holidayTypeBits, 9 - tw.HolidayKind, 1)) > 0 Then
-                            tw.duration = rs4.Fields("holiday_duration").Value
-                            ' duration counts extra days. A duration of 0 adds only holiday_date,
-                            ' and 2 adds that day and the two after it.
+                            tw.duration = Val("0" & rs4.Fields("holiday_duration").Value)
+                            ' duration counts extra days, and an empty one reads as 0. A duration
+                            ' of 0 adds only holiday_date, and 2 adds that day and the two after it.
                             For long1 = 0 To tw.duration
                                 holidayDate = DateAdd("d", long1, "" & rs4.Fields("holiday_date").Value)
                                 holidayDate = Format$(DateTime.Parse(holidayDate), "yyyy/MM/dd")
@@ -240,7 +240,7 @@ Partial Module AntipassbackControl
                 gbl_errnum = 0
                 Do Until rs4.EOF
                     If gbl_errnum > 0 Then Exit Do
-                    tw.duration = rs4.Fields("holiday_duration").Value
+                    tw.duration = Val("0" & rs4.Fields("holiday_duration").Value)
                     For long1 = 0 To tw.duration
                         holidayDate = DateAdd("d", long1, "" & rs4.Fields("holiday_date").Value)
                         holidayDate = Format$(DateTime.Parse(holidayDate), "yyyy/MM/dd")

@@ -16,7 +16,8 @@ Namespace AxisService017
         Public ReadOnly Devices As AxisDeviceStandIn() = {New AxisDeviceStandIn(18271, "root", "pass17"), New AxisDeviceStandIn(18272, "root", "pass17"), New AxisDeviceStandIn(18273, "root", "pass17")}
         Public ReadOnly WorkDir As String = Path.Combine(Path.GetTempPath(), "axis017j-" & Guid.NewGuid().ToString("N"))
 
-        Const Cleanup As String = "DELETE FROM drivers WHERE driver_id = 1701; DELETE FROM controllers WHERE driver_id = 1701; DELETE FROM devices WHERE address LIKE '1701.%'; DELETE FROM controller_commands WHERE address LIKE '1701.%';"
+        Const Cleanup As String = "DELETE FROM drivers WHERE driver_id = 1701; DELETE FROM controllers WHERE driver_id = 1701; DELETE FROM devices WHERE address LIKE '1701.%'; DELETE FROM controller_commands WHERE address LIKE '1701.%';" &
+            "DELETE FROM regions WHERE address LIKE '1701.%'; DELETE FROM timeschedules WHERE region_id = 1717; DELETE FROM holidays WHERE region_id = 1717;"
 
         Public Sub New()
             AxisServiceTests.Sql(Cleanup & "INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (1701, 'AXIS017J', 26000);" &
@@ -201,6 +202,21 @@ Namespace AxisService017
             Dim unlocked = AxisServiceTests.WaitFor(Function() Seen(2, "soap AccessDoor"), 15)
             AxisInterface.AxisManager.CurrentSimultaneousPersonnelDownload = held
             Assert.True(unlocked, String.Join(";", F.Devices(2).Seen))
+        End Sub
+
+        ' Holidays of region 1717 (controller 3) on a time schedule without holiday kinds: one of 3 days, one saved without a
+        ' duration (a single day), then one more; the driver's log lists the days of each that go to the device.
+        <Fact>
+        Public Sub HolidayWithoutDurationIsOneDay()
+            AxisServiceTests.Sql("INSERT INTO regions (address, region_id) VALUES ('1701.3', 1717); INSERT INTO timeschedules (region_id, timeschedule_id, `interval`, begin_time, end_time, holiday) VALUES (1717, 1, 1, 800, 1700, 0);" &
+                "INSERT INTO holidays (region_id, holiday_id, holiday_date, holiday_duration, holiday_type) VALUES (1717, 1, '2030-01-01', 2, 1), (1717, 2, '2030-02-01', NULL, 1), (1717, 3, '2030-03-01', 0, 1)")
+            Dim log = Path.Combine(F.WorkDir, "Drivers", "26000-1701.log")
+            Directory.CreateDirectory(Path.GetDirectoryName(log))
+            AntipassbackControl.Debug_Mode = 1
+            AntipassbackControl.Process_Holidays(New String(8) {}, "3")
+            AntipassbackControl.Debug_Mode = 0
+            Dim days = File.ReadAllLines(log).Where(Function(l) l.Contains("Holiday Added for TS 1 ")).Select(Function(l) Text.RegularExpressions.Regex.Match(l, "TS 1 +(\S+)").Groups(1).Value).ToList()
+            Assert.Equal({"1/1/2030", "1/2/2030", "1/3/2030", "2/1/2030", "3/1/2030"}, days)
         End Sub
     End Class
 End Namespace
