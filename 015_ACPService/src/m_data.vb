@@ -153,11 +153,10 @@ err_VIP:
             End If
         End If
 
-        ' The "i" is stripped here, so CNID and cn hold the bare personnel id from this point on.
+        ' CNID holds the bare personnel id; cn keeps its "i", which picks the personnel-id lookup below.
         If InStr(cn, "i") <> 0 Then
             m_cnr.CNID = ""
             m_cnr.CNID = Mid(cn, 2)
-            cn = Mid(cn, 2)
         Else
             m_cnr.CNID = cn
         End If

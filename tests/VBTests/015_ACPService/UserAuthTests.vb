@@ -51,5 +51,17 @@ Namespace ACPService015
             Assert.Contains("CardNo=4801" & vbTab, users)
             Assert.DoesNotContain("CardNo=4802" & vbTab, users)
         End Sub
+
+        ' A PIN-only line's card ("i" and the personnel id) names the person of that id.
+        <Fact>
+        Public Sub PersonnelIdCardNamesTheCardholder()
+            PanelJobsTests.Logged()
+            KeyStorageServiceFixture.Sql("delete from personnel where id = 1551", "insert into personnel (id, first_name, last_name) values (1551, 'Ann', 'Lee')")
+            Try
+                Assert.Equal("Ann Lee", m_data.R_Card("i1551", "Name"))
+            Finally
+                KeyStorageServiceFixture.Sql("delete from personnel where id = 1551")
+            End Try
+        End Sub
     End Class
 End Namespace
