@@ -34,7 +34,7 @@ Partial Module CommandProcessor
             ' becomes "015", which gives 15.
             Controller(cnr).Alarm_Time = Val("0" & RecordSet1.Fields("poll_delay").value)
 
-            Write_Info("Status_Controllers", "Description", Controller(cnr).DoorState, "\Status\Controller" & Right("000" & cnr, 3))
+            Write_Info("Status_Controllers", "Description", Controller(cnr).Description, "\Status\Controller" & Right("000" & cnr, 3))
 
         End If
         RecordSet1.Close()
