@@ -129,7 +129,7 @@ Partial Module CommandProcessor
 
                             Case "SE009"
 
-                                Controller(rAddr_).DateTime = Format(DateTime.Parse(eventDate), "yyyy-MM-dd hh:mm:ss")
+                                Controller(rAddr_).DateTime = Format(DateTime.Parse(eventDate), "yyyy-MM-dd hh:mm:ss tt")
 
                             Case "RO061" ' Card alarms 
 
