@@ -285,8 +285,8 @@ Err_Write_Info:
                 DaylightSaving = CStr(y2) & " 3 " & CStr(dsm1) & " 2 0 0 " & CStr(y2) & " 10 " & CStr(dsm2) & " 1 0 0"
 
             Case 6
-                'nz daylight savings.
-                'New Zealand uses local time between 2 and 3 am.
+                'Egypt daylight savings.
+                'Last Friday of April to last Thursday of September.
 
                 For i = 30 To 24 Step -1
                     If Weekday(DateSerial(y2, 4, i)) = vbFriday Then

@@ -177,7 +177,7 @@ WriteInfo_err:
                             End If
                         Next
                         ret_dst = Y & " 3 " & s_start & " 2 0 0 " & Y & " 10 " & s_end & " 1 0 0"
-                    Case 6 'New Zealand
+                    Case 6 'Egypt
                         For i = 30 To 24 Step -1
                             If Weekday(CDate("4/" & i & "/" & Y), FirstDayOfWeek.Sunday) = 6 Then
                                 s_start = i
