@@ -1490,15 +1490,23 @@ namespace UCommon.Base
                         }
                         foreach (DataRow cmdRow in cmdTable.Rows)
                         {
-                            var cmdStr = new List<string>();
-                            cmdStr.Add((string)cmdRow["cmd"]);
-
-                            if (cmdStr.Count > 0)
+                            try
                             {
-                                ExecuteCommand(cmdStr);
+                                var cmdStr = new List<string>();
+                                cmdStr.Add((string)cmdRow["cmd"]);
+
+                                if (cmdStr.Count > 0)
+                                {
+                                    ExecuteCommand(cmdStr);
+                                }
                             }
-                            // Ids are collected only after their command has run. If the loop
-                            // throws, only the rows already run are deleted.
+                            catch (Exception ex)
+                            {
+                                Logger.Error(ex);
+                            }
+                            // Ids are collected after their command has run. A command that
+                            // throws (or a null cmd) is logged and its row deleted too, as a
+                            // command file is, so the rows after it still run.
                             delString.Append(cmdRow["id"]?.ToString() + ",");
                         }
                     }

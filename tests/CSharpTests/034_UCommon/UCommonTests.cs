@@ -71,6 +71,21 @@ namespace CSharpTests.UCommon034
             Assert.Equal(1, Convert.ToInt32(Sql("SELECT state FROM states WHERE address = '341.1.0.O2'")));
         }
 
+        [Fact]
+        public void FailedDatabaseCommandRowIsDeletedAndLaterRowsRun()
+        {
+            // Driver row 343, so that this driver's command folder is not the other test's.
+            Sql("DELETE FROM drivers WHERE driver_type = '34001'; INSERT INTO drivers (driver_id, computer_name, driver_type) VALUES (343, @p0, '34001')", Dns.GetHostName());
+            // The row without a command fails; it and the row after it leave the table.
+            Sql("INSERT INTO controller_commands (address, cmd) VALUES ('343.1', NULL), ('343.1', 'after a failed row')");
+            var d = new Driver();
+            d.Watch();
+            for (int i = 0; i < 100 && Convert.ToInt64(Sql("SELECT COUNT(*) FROM controller_commands WHERE address = '343.1'")) > 0; i++) Thread.Sleep(100);
+            d.StopService = true;
+            Sql("DELETE FROM drivers WHERE driver_id = 343");
+            Assert.Equal(0L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM controller_commands WHERE address = '343.1'")));
+        }
+
         class AccessDriver : UBaseAccessControlService, IAccessControlService
         {
             public List<string> Calls = new List<string>();
