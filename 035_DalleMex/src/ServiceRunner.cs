@@ -551,17 +551,24 @@ namespace DalleMex
 
                                 foreach (DataRow row in dt.Rows)
                                 {
-
-                                    List<string> commands = new List<string>();
-
-                                    string serializedCommands = (string)row["cmd"];
-                                        commands.Add(serializedCommands);
-                                    if (commands.Count > 0)
+                                    try
                                     {
-                                        ExecuteCommand(commands);
+                                        List<string> commands = new List<string>();
+
+                                        string serializedCommands = (string)row["cmd"];
+                                            commands.Add(serializedCommands);
+                                        if (commands.Count > 0)
+                                        {
+                                            ExecuteCommand(commands);
+                                        }
+                                    }
+                                    catch (Exception ex)
+                                    {
+                                        Logger.Error(ex);
                                     }
                                     // Ids are gathered even when ExecuteCommand fails, as it logs
-                                    // internally, so each read row is deleted.
+                                    // internally, or the row has no cmd (logged above), so each
+                                    // read row is deleted and the rows after it still run.
                                     commandIds.Append(row["id"]?.ToString() + ",");
                                 }
                             }

@@ -73,6 +73,14 @@ namespace CSharpTests.DalleMex035
         }
 
         [Fact]
+        public void Runner_DeletesACommandRowWithoutCmd_AndStillTakesTheFinAfterIt()
+        {
+            StartRunner(FreePort());
+            Sql("INSERT INTO controller_commands (address, cmd) VALUES ('35', NULL)");
+            Assert.True(Fin());
+        }
+
+        [Fact]
         public void WebVideoRunner_LogsInToTheVms_AndListsItsCameras()
         {
             using (var vms = new VmsRest.VmsServer(0, "admin", "pw"))
