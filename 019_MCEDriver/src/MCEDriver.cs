@@ -31,8 +31,8 @@ namespace MCEDriver
         static readonly int MAX_FLOORS = 200;
         private MCEManager Manager { get; set; } = null;
         /// <summary>
-        /// Events in this list are handled here; every other event goes to the base class
-        /// HandleEvent.
+        /// Card reads (EC001) are handled here; every other event, the other codes in this list
+        /// included, goes to the base class HandleEvent.
         /// </summary>
         static readonly String[] SPECIAL_EVENTS = {EventCode.EC001_CARD_READ_VALID_READER_CHIME,
                                                     EventCode.EC010_AUXILARY_INPUT,
@@ -561,6 +561,7 @@ namespace MCEDriver
                             break;
 
                         default:
+                            base.HandleEvent(o, messageArgs);
                             break;
                     }
                 }

@@ -147,5 +147,16 @@ namespace CSharpTests.MCE019
             Assert.NotNull(granted);
             Assert.Equal(BitConverter.ToUInt32(denied, 0) + 1, BitConverter.ToUInt32(granted, 0));
         }
+
+        [Fact]
+        public void TravelDataIsRecordedAsEvent()
+        {
+            Assert.NotNull(Frame(2029, p => true)); // online
+            MCEDriverFixture.Sql("REPLACE INTO event_descriptions (event_id, log_type, description) VALUES ('EC011', 102, 'Call dispatched to floor');" +
+                "DELETE FROM events WHERE event_id='EC011' AND address LIKE '1900.1.%'");
+            // Travel data (status topic 57): transaction 9, in-car code 1, from floor 2 front to floor 5 rear.
+            f.Controller.Send(57, new byte[] { 9, 0, 0, 0, 0, 1, 2, 0, 5, 1 });
+            Assert.NotNull(Until(() => MCEDriverFixture.Scalar("SELECT address FROM events WHERE event_id='EC011' AND address LIKE '1900.1.%'") as string));
+        }
     }
 }
