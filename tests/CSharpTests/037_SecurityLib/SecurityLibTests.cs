@@ -1,14 +1,17 @@
 // Jobs of 037_SecurityLib on MariaDB (db/037_securitylib.sql loaded): users and groups, login, tokens, rights, claims, profiles;
 // the client's through the SeerWS stand-in (stubs/SeerWS).
 using System;
+using System.Data.Common;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Security.Principal;
 using System.Threading;
 using System.Text;
 using System.Web.Services.Protocols;
 using System.Xml;
 using System.Xml.Serialization;
+using MySqlConnector;
 using Seer.BaseLibCS;
 using SecurityLib;
 using SecurityLib.Server;
@@ -87,6 +90,22 @@ namespace CSharpTests.SecurityLib037
                 maker.Save();
                 Thread.Sleep(500);
                 Assert.False(Sec.HasRight(user.Name, user, UserRight.DeleteUser));
+            }
+        }
+
+        [Fact]
+        public void LocalCopyLoadsInsideTheCallersTransaction()
+        {
+            var name = "tx" + Guid.NewGuid().ToString("N").Substring(0, 8);
+            using (var cn = DbUtils.Open())
+            using (var tx = cn.BeginTransaction())
+            {
+                var insert = new MySqlCommand("INSERT INTO users (SecurityId, LoginId, nm) VALUES (@id, @name, @name)", cn, tx);
+                insert.Parameters.AddWithValue("@id", Guid.NewGuid().ToString());
+                insert.Parameters.AddWithValue("@name", name);
+                insert.ExecuteNonQuery();
+                var copy = (CUserManager)typeof(CUserManager).GetConstructor(BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(DbTransaction) }, null).Invoke(new object[] { tx });
+                Assert.NotNull(copy.GetUser(name));
             }
         }
 

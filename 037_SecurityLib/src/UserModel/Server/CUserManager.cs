@@ -72,13 +72,15 @@ namespace UserModel.Server
         #region Private Methods
 
         // Generally within this class, do not cache the user manager
-        private CUserManager(bool localCopy) : 
+        private CUserManager(bool localCopy, DbTransaction tx = null) : 
             base(new NodeTypeDescriptor[]
             {
                 new NodeTypeDescriptor(typeof(CUser), "User"),
                 new NodeTypeDescriptor(typeof(CUserGroup), "Group")
             })
         {
+            // Stored before Refresh, so a local copy loads inside the caller's read transaction.
+            _securityManagerReadTx = tx;
             _utils = new Utils();
 
             Refresh();
@@ -101,9 +103,8 @@ namespace UserModel.Server
             }
         }
 
-        internal CUserManager(DbTransaction tx = null): this(true)
+        internal CUserManager(DbTransaction tx = null): this(true, tx)
         {
-            _securityManagerReadTx = tx;
         }
 
         public static CUserManager GetUserManager()
