@@ -32,12 +32,13 @@ namespace UCommon
 				using (Aes aesAlgorithm = Aes.Create())
 				{
 					aesAlgorithm.Key = GenerateKey(key);
-					aesAlgorithm.IV = new byte[16];
 
 					ICryptoTransform encryptor = aesAlgorithm.CreateEncryptor(aesAlgorithm.Key, aesAlgorithm.IV);
 
 					using (System.IO.MemoryStream msEncrypt = new System.IO.MemoryStream())
 					{
+						// The random IV goes in front of the cipher text, where the decrypt reads it.
+						msEncrypt.Write(aesAlgorithm.IV, 0, aesAlgorithm.IV.Length);
 						using (CryptoStream csEncrypt = new CryptoStream(msEncrypt, encryptor, CryptoStreamMode.Write))
 						{
 							using (System.IO.StreamWriter swEncrypt = new System.IO.StreamWriter(csEncrypt))
@@ -77,7 +78,7 @@ namespace UCommon
 				using (Aes aesAlgorithm = Aes.Create())
 				{
 					aesAlgorithm.Key = GenerateKey(key);
-					aesAlgorithm.IV = new byte[16];
+					aesAlgorithm.IV = UConverter.HexStringToByteArray(encryptedText.Substring(0, 32));
 
 					ICryptoTransform decryptor = aesAlgorithm.CreateDecryptor(aesAlgorithm.Key, aesAlgorithm.IV);
 
@@ -86,7 +87,7 @@ namespace UCommon
 
 						using (CryptoStream csEncrypt = new CryptoStream(msEncrypt, decryptor, CryptoStreamMode.Write))
 						{
-							byte[] cipherBytes = UConverter.HexStringToByteArray(encryptedText);
+							byte[] cipherBytes = UConverter.HexStringToByteArray(encryptedText.Substring(32));
 							csEncrypt.Write(cipherBytes, 0, cipherBytes.Length);
 							csEncrypt.FlushFinalBlock();
 

@@ -289,6 +289,15 @@ namespace CSharpTests.UCommon034
         }
 
         [Fact]
+        public void EachEncryptionCarriesItsOwnIv()
+        {
+            var first = USecurity.Aes256CbcEncrypt("door 12 code", "pass phrase");
+            var second = USecurity.Aes256CbcEncrypt("door 12 code", "pass phrase");
+            Assert.NotEqual(first, second);
+            Assert.Equal("door 12 code", USecurity.Aes256CbcDecrypt(second, "pass phrase"));
+        }
+
+        [Fact]
         public void SecurityAndTimeZones()
         {
             var secret = USecurity.Aes256CbcEncrypt("door 12 code", "pass phrase");
