@@ -1227,8 +1227,9 @@ proc_err:
                         yr = Right(dte, 4)
                         ' Every identical literal in the statement is replaced in one call. The
                         ' To_Date text holds no slash, so the scan does not convert it a second
-                        ' time.
-                        TSQL = Replace(TSQL, "'" & dte & "'", "To_Date('" & dte_start & "-" & mth & "-" & yr & "','MM-DD-YYYY')")
+                        ' time. Other quoted text with a slash, such as 'N/A' or a path, stays as
+                        ' it is.
+                        If System.Text.RegularExpressions.Regex.IsMatch(dte, "^\d{1,2}/\d{1,2}/\d{4}$") Then TSQL = Replace(TSQL, "'" & dte & "'", "To_Date('" & dte_start & "-" & mth & "-" & yr & "','MM-DD-YYYY')")
                     End If
                 End If
                 pos = InStr(pos + 1, TSQL, "/")
