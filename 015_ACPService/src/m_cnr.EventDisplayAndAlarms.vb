@@ -249,8 +249,8 @@ ErrHandler:
                 Controller(ca).Status = 0
                 Controller(ca).Serial_Num = ""
                 Controller(ca).SN = ""
-                ' Now.Second stores only the seconds part of the clock, 0–59.
-                Controller(ca).Off_Time = Now.Second
+                ' The time the controller went offline, as an OLE Automation date.
+                Controller(ca).Off_Time = Now.ToOADate()
             End SyncLock
             Driver_Status_Update(ca)
             uWrite_Status(ca, 1)

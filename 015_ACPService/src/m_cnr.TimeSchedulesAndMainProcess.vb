@@ -265,9 +265,9 @@ failed:
                     If TimerCount = 6 Then 'offline controllers checked less often
 
                         If Controller(ca).Polly = 3 Then
-                            If Math.Abs(DateDiff("s", Controller(ca).Off_Time, Now.Second)) > 360 Then 'Old IS-2000 use MIN 0-60
+                            If Math.Abs(DateDiff("s", Date.FromOADate(Controller(ca).Off_Time), Now)) > 360 Then 'Old IS-2000 use MIN 0-60
                                 SyncLock lockStatusUpdate
-                                    Controller(ca).Off_Time = Now.Second
+                                    Controller(ca).Off_Time = Now.ToOADate()
                                 End SyncLock
                                 Call i_Init(CStr(Driver_ID) & "." & ca)
                             End If

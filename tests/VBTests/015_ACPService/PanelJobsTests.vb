@@ -92,5 +92,33 @@ Namespace ACPService015
             Assert.Equal(1, m_cnr.Controller(ca).Doors(2))
             Assert.Equal(1, m_cnr.Controller(ca).Sensors(3))
         End Sub
+
+        ' Main_Process starts an offline panel (polled before) again only once it has been offline for 6 minutes.
+        <Fact>
+        Public Sub OfflinePanelIsStartedAgainAfterSixMinutes()
+            Dim ca = Panel()
+            Logged()
+            For i = 0 To 511 : m_cnr.Controller(i).CommandBuffer = New List(Of String) : Next
+            m_cnr.Controller(ca).Status = 1 : m_cnr.Controller(ca).Polly = 3
+            m_cnr.Go_Offline(ca)
+            m_cnr.Debug_Mode = 1 : m_cnr.Speed_Delay = 20
+            Dim log = IO.Path.Combine(Dir, "data", "Drivers", "23000-1500.log")
+            Dim started = Function() IO.File.Exists(log) AndAlso IO.File.ReadAllText(log).Contains("I_Init Function Started")
+            Dim t As New Threading.Thread(AddressOf m_cnr.Main_Process) With {.IsBackground = True}
+            t.Start()
+            Try
+                Threading.Thread.Sleep(3000)
+                Assert.False(started(), "started again at once")
+                m_cnr.Controller(ca).Off_Time = Now.AddMinutes(-7).ToOADate()
+                Dim until = Date.Now.AddSeconds(5)
+                While Not started() And Date.Now < until
+                    Threading.Thread.Sleep(100)
+                End While
+                Assert.True(started(), "not started again")
+            Finally
+                m_cnr.Shutdown_Flag = True : t.Join() : m_cnr.Shutdown_Flag = False : m_cnr.Debug_Mode = 0
+                CType(GetType(m_cnr).GetField("_commandTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Threading.Timer).Dispose()
+            End Try
+        End Sub
     End Class
 End Namespace
