@@ -243,6 +243,9 @@ err_Send_InterComm:
                 If Left(fname, 1) = "\" Then
                     fname = Mid(fname, 2, 1)
                 End If
+                ' Behind an interconnect (connection type 50) the file goes to the interconnect's
+                ' driver, the part of the password before the dot, as below.
+                If dc.Connection_Type = 50 Then path = remotepath & "\Drivers\" & Left$(dc.Password, InStr(dc.Password, ".") - 1)
                 fno = FreeFile()
                 ' The file name joins the computer name, utag() and a three-digit extension.
                 FileOpen(fno, path & "\Commands\" & SystemHelper.ComputerName & utag() & "." & Right("000" & drv_id, 3), OpenMode.Output)

@@ -145,6 +145,20 @@ Namespace GenericVideoDriver011
             Assert.Equal({"IFFF1FFF2", "R0003"}, File.ReadAllLines(Path.Combine(f.Folder, "Drivers", "199", "Commands", "it.000")))
         End Sub
 
+        ' Camera 3306.1.2 behind an interconnect (connection type 50, password "3307.0005", comm_channel 3): the 320 line goes
+        ' to the Commands folder of the interconnect's driver 3307.
+        <Fact>
+        Public Sub InterconnectVideoCommandIsWrittenForTheInterconnectDriver()
+            For Each d In {"hardware", "Drivers/3306/Commands", "Drivers/3307/Commands"} : Directory.CreateDirectory(Path.Combine(f.Folder, d)) : Next
+            File.WriteAllText(Path.Combine(f.Folder, "hardware", "30399.dvr"), "[Protocol]" & vbCrLf & "1=AB" & vbCrLf)
+            VideoDriverFixture.Sql("delete from drivers where driver_id=3306; delete from controllers where address='3306.1'; delete from sub_controllers where address='3306.1.2'; " &
+                "insert into drivers (driver_id,driver_type) values (3306,30399); insert into controllers (address,driver_id,connection_type,baud_rate,password) values ('3306.1',3306,50,9600,'3307.0005'); " &
+                "insert into sub_controllers (address,comm_channel) values ('3306.1.2',3)")
+            DriverCommands.send_vid_cmd(1, "3306.1.2.M0002", "3306.1.2.C0003", "")
+            Assert.Empty(Directory.GetFiles(Path.Combine(f.Folder, "Drivers", "3306", "Commands")))
+            Assert.Equal("320 0005 9600 0 1 41420", File.ReadAllText(Directory.GetFiles(Path.Combine(f.Folder, "Drivers", "3307", "Commands")).Single()).Trim())
+        End Sub
+
         <Fact>
         Public Sub VeryLongConvertTakesTheWholePartOfANumberWithAFraction()
             Assert.Equal("FF", modConv.VeryLongConvert("255", 10, 16))

@@ -45,21 +45,23 @@ Namespace GalteLio014
         End Sub
 
         ' IO002 calls up camera 3 on monitor 2 of video controller 1439.1, which sits on an interconnect (type 50): the
-        ' command goes out on the channel of its sub-controller's comm_channel (4: channel 2).
+        ' command goes to the interconnect's driver 1440 (its password 1440.0005), out on the channel of its
+        ' sub-controller's comm_channel (4: channel 2).
         <Fact>
         Public Sub CameraCallUpOnAnInterconnectUsesTheSubControllersChannel()
             Dim ini = Drivers & "../camera1400.ini"
-            Directory.CreateDirectory(Drivers & "1439/Commands")
+            Directory.CreateDirectory(Drivers & "1439/Commands") : Directory.CreateDirectory(Drivers & "1440/Commands")
             File.WriteAllText(ini, "[1400.1.0.P1]" & vbCrLf & "Monitor1=1439.1.1.M0002" & vbCrLf & "Camera1=1439.1.1.C0003" & vbCrLf & "Protocol1=<Mon>,<Cam>" & vbCrLf)
             KeyStorageServiceFixture.Sql("insert into controllers (address,driver_id,controller_address,connection_type,baud_rate,password) values ('1439.1',1439,1,50,9600,'1440.0005');" &
                 "insert into sub_controllers (address,comm_channel) values ('1439.1.1',4)")
             Try
                 LogEvent("1400.1.0.P1", "IO002", "")
-                Assert.True(GalteLioFixture.WaitFor(Function() Written("1439").Contains("320 0005 9600 0 2 322C330"), 20), Written("1439"))
+                Assert.True(GalteLioFixture.WaitFor(Function() Written("1440").Contains("320 0005 9600 0 2 322C330"), 20), Written("1440"))
+                Assert.Equal("", Written("1439"))
             Finally
                 KeyStorageServiceFixture.Sql("delete from controllers where address='1439.1'; delete from sub_controllers where address='1439.1.1'")
                 File.Delete(ini)
-                Directory.Delete(Drivers & "1439", True)
+                Directory.Delete(Drivers & "1439", True) : Directory.Delete(Drivers & "1440", True)
             End Try
         End Sub
 
