@@ -110,6 +110,8 @@ Partial Module DriverModule
                         rs.Close()
                         Exec_Flag = False
                         Exit Sub
+                    Case Else
+                        Select Case Val(Parts(0))
                     Case 108
                         xCmndCnt = Val("0" & Parts(2))
                         xsubaddr = Val("0" & Parts(3))
@@ -133,6 +135,7 @@ Partial Module DriverModule
                     Case 302
                         xCmndCnt = Val("0" & Parts(1))
                         Add_List("Set Date Time for WAP " & xCmndCnt)
+                        End Select
                 End Select
                 Add_List(line)
             End If

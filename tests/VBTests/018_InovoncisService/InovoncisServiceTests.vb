@@ -53,5 +53,21 @@ Namespace InovoncisService018
             Reading("40976", 1, "20000")
             Assert.Contains("6=1;6;40976;Cellar;21.5000    -40", File.ReadAllText(dir & "/Status/Driver"))
         End Sub
+
+        ' A four-digit code from controller_commands: "9103 1 5" runs i_Init for 271.5, which clears its poll flag (no
+        ' controllers row turns it on again).
+        <Fact>
+        Public Sub ReinitCommandFromTheDatabaseInitialisesTheController()
+            SystemBridge.IS2_Lib = New IS2000_Library.LibFunctions()
+            SystemBridge.IS2_Lib.init()
+            SystemBridge.IS2_Lib.SQL_Server = 4
+            DriverModule.DB_Hardware = New ADODB.Connection()
+            DriverModule.DB_Hardware.Open(SystemBridge.IS2_Lib.ReadSys2("OS", "Cxn_Hardware"), "is2000", "is2000")
+            DriverModule.Driver_ID = 271
+            ReDim DriverModule.PollDriver(254) : DriverModule.PollDriver(5) = 1
+            Sql("DELETE FROM controllers WHERE address = '271.5'; INSERT INTO controller_commands (address, cmd) VALUES ('271.1', '9103 1 5')")
+            DriverModule.Exec_dbCMDs()
+            Assert.Equal(0S, DriverModule.PollDriver(5))
+        End Sub
     End Class
 End Namespace
