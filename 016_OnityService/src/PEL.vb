@@ -239,6 +239,9 @@ tagError:
                 If Microsoft.VisualBasic.Left(filespecstr, 1) = "\" Then
                     filespecstr = Microsoft.VisualBasic.Mid(filespecstr, 2, 1)
                 End If
+                ' Behind an interconnect (connection type 50) the file goes to the interconnect's
+                ' driver, the part of the controller's password before the dot, as below.
+                If com.Connection_Type = 50 Then dbpath = RemotePath & "\Drivers\" & Microsoft.VisualBasic.Left(com.Password, InStr(com.Password, ".") - 1)
                 Hndl = FreeFile()
                 ' [type] is never assigned and stays 0, so the extension is always ".000". Mode 2
                 ' is Output, which replaces any earlier file of the same name.
@@ -280,8 +283,7 @@ tagError:
                                 End Select
 
                                 ' The controller password holds "<driver>.<id>". The part after
-                                ' the dot, up to four characters, goes into the "320" line. dbpath
-                                ' changes here, but the output file is already open.
+                                ' the dot, up to four characters, goes into the "320" line.
                                 amp1 = InStr(temp, ".")
                                 dbpath = Microsoft.VisualBasic.Left(temp, amp1 - 1)
                                 dbpath = RemotePath & "\Drivers\" & dbpath

@@ -172,6 +172,9 @@ Module PEL
                 If (Left$(it, 1) = "\") Then
                     it = Mid$(it, 2, 1)
                 End If
+                ' Behind an interconnect (connection type 50) the file goes to the interconnect's
+                ' driver, the part of the controller's password before the dot, as below.
+                If dc.Connection_Type = 50 Then d1 = RemotePath & "\Drivers\" & Left(dc.Password, InStr(dc.Password, ".", CompareMethod.Binary) - 1)
                 'start to write data in commands file
                 'get free file
                 dv = FreeFile()

@@ -185,6 +185,9 @@ Err_Chk:
                 O_DN = CommandProcessor.RemotePath & "\Drivers\" & CStr(PreferredService)
                 HOLD1 = Right(O_DN, 2)
                 If Left(HOLD1, 1) = "\" Then HOLD1 = Mid(HOLD1, 2, 1)
+                ' Behind an interconnect (connection type 50) the file goes to the interconnect's
+                ' driver, the part of the controller's password before the dot, as below.
+                If Drv_Comm.Connection_Type = 50 Then O_DN = CommandProcessor.RemotePath & "\Drivers\" & Left(Drv_Comm.Password, InStr(Drv_Comm.Password, ".", CompareMethod.Binary) - 1)
                 O_dev = FreeFile()
                 ' The extension is sub_dev padded to three digits, so a two-part command gets
                 ' ".001".
