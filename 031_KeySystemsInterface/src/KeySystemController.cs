@@ -510,6 +510,10 @@ namespace KeySystemsInterface
             catch (Exception ex)
             {
                 Logger.Instance.LogException(ISLoggingLevel.CRITICAL, ex);
+                // A command that failed before it was sent (no LastSentData) awaits no reply:
+                // the queue is released as for a null command, or no later poll would take it.
+                if (LastSentData == null)
+                    ProcessingQueue = false;
             }
             finally
             {

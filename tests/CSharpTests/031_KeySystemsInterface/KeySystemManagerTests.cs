@@ -64,6 +64,18 @@ namespace CSharpTests.KeySystems031
         }
 
         [Fact]
+        public void CommandThatFailsToBuildDoesNotStallTheQueue()
+        {
+            var cab = Connect(3104);
+            // No access level and no key list: building the user's command throws.
+            KeySystemManager.Instance.AddOrModifyUser(3104, new KeySystemUser { UserID = "78", KeyList = null });
+            KeySystemManager.Instance.UnlockAsset(3104, 2);
+            Wait(() => Event("OO006"));
+            KeySystemManager.Instance.RemoveController(3104);
+            cab.Stop();
+        }
+
+        [Fact]
         public void AssetUnlockAndKeyEventsBecomeISEvents()
         {
             var cab = Connect(3103);
