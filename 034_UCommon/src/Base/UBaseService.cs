@@ -550,9 +550,11 @@ namespace UCommon.Base
 
                             AddParameter(dbCmd, "@status", status);
                             AddParameter(dbCmd, "@address", address);
+                            // The driver's controllers are "<driver>.<controller>", e.g. 1950.1 for driver 1950.
+                            AddParameter(dbCmd, "@controllers", address + ".%");
                             dbCmd.CommandText = "UPDATE DRIVERS SET status = @status WHERE driver_id = @address";
                             dbCmd.ExecuteNonQuery();
-                            dbCmd.CommandText = "UPDATE CONTROLLERS SET cstatus = @status WHERE ADDRESS LIKE @address";
+                            dbCmd.CommandText = "UPDATE CONTROLLERS SET cstatus = @status WHERE ADDRESS LIKE @controllers";
                             dbCmd.ExecuteNonQuery();
                         }
                     }
@@ -577,9 +579,11 @@ namespace UCommon.Base
                             SetAppRole(dbCmd);
                             AddParameter(dbCmd, "@status", status);
                             AddParameter(dbCmd, "@address", address);
+                            // The driver's controllers are "<driver>.<controller>", e.g. 1950.1 for driver 1950.
+                            AddParameter(dbCmd, "@controllers", address + ".%");
                             dbCmd.CommandText = "UPDATE DRIVERS SET status = @status WHERE driver_id = @address";
                             dbCmd.ExecuteNonQuery();
-                            dbCmd.CommandText = "UPDATE CONTROLLERS SET cstatus = @status WHERE ADDRESS LIKE @address";
+                            dbCmd.CommandText = "UPDATE CONTROLLERS SET cstatus = @status WHERE ADDRESS LIKE @controllers";
                             dbCmd.ExecuteNonQuery();
                         }
                     }

@@ -69,6 +69,10 @@ namespace CSharpTests.UCommon034
             Assert.Equal(1L, Convert.ToInt64(Sql("SELECT COUNT(*) FROM events WHERE address = '341.1.0.O2' AND event_id = 'IO002'")));
             Assert.Equal("Active", Sql("SELECT status FROM alarms WHERE address = '341.1.0.O2'"));
             Assert.Equal(1, Convert.ToInt32(Sql("SELECT state FROM states WHERE address = '341.1.0.O2'")));
+            // The driver's stop marks its controllers offline.
+            Sql("REPLACE INTO controllers (address, cstatus) VALUES ('341.1', 1)");
+            d.Record("HS002", "341");
+            Assert.Equal(0, Convert.ToInt32(Sql("SELECT cstatus FROM controllers WHERE address = '341.1'")));
         }
 
         [Fact]
