@@ -375,7 +375,7 @@ Module BadgeConverter
                             ' src must contain "base64,". If it does not, IndexOf returns -1 and
                             ' the Substring call throws.
                             Dim base64AttachmentIndex = src.IndexOf("base64,", startIndex:=0)
-                            Dim type = src.Substring(0, base64AttachmentIndex).Remove(0, 5) ' remove the "data:" from the 'data:image/png'
+                            Dim type = src.Substring(0, base64AttachmentIndex).Remove(0, 5).TrimEnd(";"c) ' remove the "data:" and the ";" from 'data:image/png;'
 
                             ' JPEG is used whenever no decoder's MIME type matches.
                             Dim format = ImageFormat.Jpeg

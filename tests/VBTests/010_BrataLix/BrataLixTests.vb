@@ -136,6 +136,19 @@ Public Class BrataLixTests
     End Sub
 
     <Fact>
+    Public Sub BadgePngImageIsSavedAsPng()
+        Dim ms As New MemoryStream()
+        Using bmp As New Bitmap(4, 4)
+            bmp.Save(ms, Imaging.ImageFormat.Png)
+        End Using
+        Dim json = Path.Combine(dir, "p.json")
+        File.WriteAllText(json, "{""front"":{""orientation"":""portrait"",""objects"":[{""type"":""image"",""width"":4,""height"":4,""left"":0,""top"":0,""fill"":""white""," &
+            """backgroundColor"":""white"",""id"":""p.png"",""scaleX"":1,""scaleY"":1,""src"":""data:image/png;base64," & Convert.ToBase64String(ms.ToArray()) & """}]},""back"":{""objects"":[]}}")
+        brx.JsonToIni(json, Path.Combine(dir, "p.ini"), dir & "/")
+        Assert.Equal({&H89, &H50}, File.ReadAllBytes(Path.Combine(dir, "p.png")).Take(2).Select(Function(b) CInt(b)))
+    End Sub
+
+    <Fact>
     Public Sub BadgeLayoutSavedAndPhotoSize()
         Dim idb = Path.Combine(dir, "badge.idb"), jpg = Path.Combine(dir, "photo.jpg")
         brx.Save_IDB(idb, "{""front"":{""height"":324,""width"":204,""objects"":[{""name"":""nm"",""type"":""textbox"",""left"":10,""top"":20,""width"":100," &
