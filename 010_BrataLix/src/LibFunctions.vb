@@ -2090,6 +2090,8 @@ L0:
     Public Function SafrCreateOrUpdateIdentity(imagePath As String, recordId As String, firstName As String, lastName As String, cardNumber As String, facilityCode As String, Optional cardFormat As String = "RFID-ISO14443-A-56-Bit") As String
         Dim result = String.Empty
         Try
+            ' The identity is only deleted to be created again from the photo, so without one it stays.
+            If Not System.IO.File.Exists(imagePath) Then Return "Bad Photo. Try a new photo"
             SafrDeleteIdentity(recordId)
             Dim safrPersonId As String = String.Empty
             Dim safrRootPersonId As String = String.Empty

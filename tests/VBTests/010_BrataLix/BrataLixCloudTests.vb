@@ -201,6 +201,9 @@ Public Class BrataLixCloudTests
             Dim ann = cloud.People().Values.Single()
             Assert.Equal({"r-71", "Ann", "Lee", "1234", "17", "DraroNex", CStr(ann("personId"))},
                          {"externalId", "firstName", "lastName", "accessCardId", "accessFacilityId", "accessOrigin", "rootPersonId"}.Select(Function(k) CStr(ann(k))))
+            ' A photo that is not there leaves the identity as it was and is reported.
+            Assert.NotEqual("", brx.SafrCreateOrUpdateIdentity(photo & ".gone", "r-71", "Ann", "Lee", "1234", "17"))
+            Assert.Equal(CStr(ann("personId")), CStr(cloud.People().Values.Single()("personId")))
             ' The second form updates the identity found by its external id.
             Assert.Equal("", brx.SafrCreateOrUpdateIdentity2(photo, "r-71", "Ann", "Lee-Ray", "5678", "17"))
             Dim again = cloud.People().Values.Single()
