@@ -84,6 +84,11 @@ Partial Public Class LibFunctions
                                     ms_val = 0
                                     f_val = "0"
                                     ms_5 = "0"
+                                    ' Past the last row a slot is sent empty, as 0 0 0.
+                                    If RS.EOF Then
+                                        msg = msg & " 0 0 0 "
+                                        Continue For
+                                    End If
                                     ' Times are stored as HHMM and are converted to minutes since
                                     ' midnight; 730 pads to "0730", giving 7*60+30 = 450.
                                     f_val = 60 * Val(Left(Right("0000" & RS.Fields("begin_time").Value, 4), 2)) + Val(Right(Right("0000" & RS.Fields("begin_time").Value, 4), 2)) & ""
@@ -119,9 +124,10 @@ Partial Public Class LibFunctions
                                 tmp_msg = "1103 " & CStr(percentage) & " " & physical_address & " " & tsm & ""
                                 msg = ""
                                 For total = 1 To 5
-                                    f_val = RS.Fields("timeschedule_id").Value
-                                    ' Only rows matching tsm are consumed. Any other position gets
-                                    ' a zero entry and leaves the row for the next slot.
+                                    f_val = If(RS.EOF, -1, RS.Fields("timeschedule_id").Value)
+                                    ' Only rows matching tsm are consumed. Any other position, or
+                                    ' one past the last row (-1), gets a zero entry and leaves the
+                                    ' row for the next slot.
                                     If tsm = f_val Then
                                         ' On this controller type the times are sent as stored,
                                         ' without converting them to minutes.

@@ -112,9 +112,9 @@ Partial Public Class LibFunctions
 								intervals = ""
 								
 								' At most 12 intervals go on one line. The loop stops early when
-								' the next row belongs to another schedule.
+								' the rows end or the next row belongs to another schedule.
 								For rCnt = 1 To 12
-									If ts_id = RS_DayType.Fields("timeschedule_id").Value Then
+									If Not RS_DayType.EOF AndAlso ts_id = RS_DayType.Fields("timeschedule_id").Value Then
 										st = 0
 										et = 0
 										
@@ -156,10 +156,11 @@ Partial Public Class LibFunctions
 								rCnt = 1
 								' This type always gets exactly five intervals. Absent ones are
 								' padded with zeros, and the times are sent as stored, not
-								' converted to minutes.
+								' converted to minutes. Past the last row the id reads as -1, which
+								' matches no schedule.
 								Do 
 									
-									Dec_val = RS_DayType.Fields("timeschedule_id").Value
+									Dec_val = If(RS_DayType.EOF, -1, RS_DayType.Fields("timeschedule_id").Value)
 									If ts_id = Dec_val Then
 										st = Val("0" & RS_DayType.Fields("begin_time").Value)
 										et = Val("0" & RS_DayType.Fields("end_time").Value)
@@ -181,11 +182,11 @@ Partial Public Class LibFunctions
 								
 								' This skips any rows of this schedule beyond the five already
 								' written.
-								Dec_val = RS_DayType.Fields("timeschedule_id").Value
+								Dec_val = If(RS_DayType.EOF, -1, RS_DayType.Fields("timeschedule_id").Value)
 								Do While ts_id = Dec_val
 									If RS_DayType.EOF Then Exit Do
 									RS_DayType.MoveNext()
-									Dec_val = RS_DayType.Fields("timeschedule_id").Value
+									Dec_val = If(RS_DayType.EOF, -1, RS_DayType.Fields("timeschedule_id").Value)
 								Loop 
 							Case Else
 								' Other models of these types get no line, so their file stays empty.
