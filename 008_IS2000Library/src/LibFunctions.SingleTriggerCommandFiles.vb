@@ -102,8 +102,8 @@ Partial Public Class LibFunctions
             TimerBU = Convert.ToString(Timer)
             TimerBU = Replace(TimerBU, ".", "_")
             ' MacroID is taken once from the first trigger row and used for every line in this
-            ' file.
-            Dim MacroID As Short = Check_Macro(X1, Y, Val("0" & DB_rstData4.Fields("macro_id").Value))
+            ' file; with no trigger row it is 0.
+            Dim MacroID As Short = If(DB_rstData4.EOF, 0, Check_Macro(X1, Y, Val("0" & DB_rstData4.Fields("macro_id").Value)))
             FileOpen(FX, LocalPath & "\" & ComputerName & "trg" & TimerBU & RandNum & ".tmp", OpenMode.Output)
             If RecordCount > 0 Then
                 gbl_errnum = 0
