@@ -281,7 +281,7 @@ Partial Public Class LibFunctions
         Loop
         DLMeter_MSG = ""
         con.Close()
-        mac.Close()
+        If Not mac Is Nothing Then mac.Close()
         hide_ani()
         Exit Sub
 GeneralError:
