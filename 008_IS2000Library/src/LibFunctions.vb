@@ -580,14 +580,11 @@ l0:
                 Select Case val
                     Case 1
                         ' No rotation required.
-                    Case 3
-                    Case 4
+                    Case 3, 4
                         rotFlip = System.Drawing.RotateFlipType.Rotate180FlipNone
-                    Case 5
-                    Case 6
+                    Case 5, 6
                         rotFlip = System.Drawing.RotateFlipType.Rotate90FlipNone
-                    Case 7
-                    Case 8
+                    Case 7, 8
                         rotFlip = System.Drawing.RotateFlipType.Rotate270FlipNone
 
                 End Select
